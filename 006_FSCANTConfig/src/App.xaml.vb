@@ -1,0 +1,5 @@
+''' <summary>
+''' Code-behind for App.xaml, whose StartupUri opens MainWindow.xaml at launch.
+''' </summary>
+Public Class Application
+End Class

@@ -1,0 +1,193 @@
+Imports System.Runtime.InteropServices
+Imports System.Runtime.InteropServices.ComTypes
+
+' Documentation on msdn:
+' Shell Objects for Folders http://msdn2.microsoft.com/en-us/library/ms723207.aspx
+' IShellDispatch7 http://msdn2.microsoft.com/en-us/library/windows/desktop/gg537132(v=VS.85).aspx
+
+Namespace TB.FileSystem.Shell32
+    ''' <summary>
+    ''' Declared dual, so calls bind by vtable slot: members must stay in this order and none may be
+    ''' removed or inserted.
+    ''' </summary>
+    <ComImport, Guid("BBCBDE60-C3FF-11CE-8350-444553540000"),
+    TypeLibType(TypeLibTypeFlags.FOleAutomation),
+    InterfaceType(ComInterfaceType.InterfaceIsDual)>
+    Public Interface Folder
+        ReadOnly Property Title() As String
+        ReadOnly Property Application() As IDispatch
+        ReadOnly Property Parent() As IDispatch
+        ReadOnly Property ParentFolder() As Folder
+
+        Function Items() As FolderItems
+        Function ParseName(bName As String) As FolderItem
+        Sub NewFolder(bName As String, Optional vOptions As Object = Nothing)
+        Sub MoveHere(vItem As Object, Optional vOptions As Object = Nothing)
+        Sub CopyHere(vItem As Object, Optional vOptions As Object = Nothing)
+        Function GetDetailsOf(vItem As Object, iColumn As Integer) As String
+    End Interface
+
+    <ComImport,
+    TypeLibType(TypeLibTypeFlags.FOleAutomation),
+    InterfaceType(ComInterfaceType.InterfaceIsDual), Guid("FAC32C80-CBE4-11CE-8350-444553540000")>
+    Public Interface FolderItem
+        ReadOnly Property Application() As IDispatch
+        ReadOnly Property Parent() As IDispatch
+        Property Name() As String
+        ReadOnly Property Path() As String
+        ReadOnly Property GetLink() As IDispatch
+        ReadOnly Property GetFolder() As IDispatch
+        ReadOnly Property IsLink() As Boolean
+        ReadOnly Property IsFolder() As Boolean
+        ReadOnly Property IsFileSystem() As Boolean
+        ReadOnly Property IsBrowsable() As Boolean
+
+        Property ModifyDate() As DateTime
+        ReadOnly Property Size() As Integer
+        ReadOnly Property Type() As String
+
+        Function Verbs() As FolderItemVerbs
+        Sub InvokeVerb(vVerb As Object)
+    End Interface
+
+    <ComImport,
+    TypeLibType(TypeLibTypeFlags.FOleAutomation),
+    InterfaceType(ComInterfaceType.InterfaceIsDual), Guid("08EC3E00-50B0-11CF-960C-0080C7F4EE85")>
+    Public Interface FolderItemVerb
+        ReadOnly Property Application() As IDispatch
+        ReadOnly Property Parent() As IDispatch
+        ReadOnly Property Name() As String
+
+        Sub DoIt()
+    End Interface
+
+    <ComImport,
+    TypeLibType(TypeLibTypeFlags.FOleAutomation),
+    InterfaceType(ComInterfaceType.InterfaceIsDual), Guid("1F8352C0-50B0-11CF-960C-0080C7F4EE85")>
+    Public Interface FolderItemVerbs
+        ReadOnly Property Count() As Integer
+        ReadOnly Property Application() As IDispatch
+        ReadOnly Property Parent() As IDispatch
+
+        Function Item(index As Object) As FolderItemVerb
+        ''' <summary>
+        ''' DispId -4 marks the enumerator, which lets For Each walk the verbs.
+        ''' </summary>
+        <DispId(-4), TypeLibFunc(TypeLibFuncFlags.FRestricted Or TypeLibFuncFlags.FHidden)>
+        Function _NewEnum() As Runtime.InteropServices.ComTypes.IEnumVARIANT
+    End Interface
+
+    <ComImport,
+    TypeLibType(TypeLibTypeFlags.FOleAutomation),
+    InterfaceType(ComInterfaceType.InterfaceIsDual), Guid("744129E0-CBE5-11CE-8350-444553540000")>
+    Public Interface FolderItems
+        ReadOnly Property Count() As Integer
+        ReadOnly Property Application() As IDispatch
+        ReadOnly Property Parent() As IDispatch
+
+        Function Item(index As Object) As FolderItem
+        ''' <summary>
+        ''' DispId -4 marks the enumerator, which lets For Each walk the items.
+        ''' </summary>
+        <DispId(-4), TypeLibFunc(TypeLibFuncFlags.FRestricted Or TypeLibFuncFlags.FHidden)>
+        Function _NewEnum() As Runtime.InteropServices.ComTypes.IEnumVARIANT
+    End Interface
+
+    ''' <summary>
+    ''' Based on IUnknown, so these four methods follow its three slots in the order listed.
+    ''' </summary>
+    <InterfaceType(ComInterfaceType.InterfaceIsIUnknown),
+    Guid("00020400-0000-0000-c000-000000000046")>
+    Public Interface IDispatch
+        ''' <summary>
+        ''' PreserveSig returns the HRESULT as an Integer instead of throwing.
+        ''' </summary>
+        <PreserveSig>
+        Function GetTypeInfoCount() As Integer
+        ''' <summary>
+        ''' Without PreserveSig, a failing HRESULT here is raised as an exception.
+        ''' </summary>
+        Function GetTypeInfo(<MarshalAs(UnmanagedType.U4)> iTInfo As Integer, <MarshalAs(UnmanagedType.U4)> lcid As Integer) As ITypeInfo
+        ''' <summary>
+        ''' Returns the HRESULT; rgDispId receives one id per name in rgsNames.
+        ''' </summary>
+        <Runtime.InteropServices.PreserveSig>
+        Function GetIDsOfNames(ByRef riid As Guid, rgsNames As String(), <MarshalAs(UnmanagedType.U4)> cNames As Integer, <MarshalAs(UnmanagedType.U4)> lcid As Integer, rgDispId As Integer()) As Integer
+        <PreserveSig>
+        Function Invoke(dispIdMember As Integer, ByRef riid As Guid, <MarshalAs(UnmanagedType.U4)> lcid As Integer, <MarshalAs(UnmanagedType.U4)> dwFlags As Integer, ByRef pDispParams As ComTypes.DISPPARAMS, <Out> pVarResult As Object(), ByRef pExcepInfo As ComTypes.EXCEPINFO, <Out> pArgErr As IntPtr()) As Integer
+    End Interface
+
+    <ComImport,
+    TypeLibType(TypeLibTypeFlags.FOleAutomation),
+    InterfaceType(ComInterfaceType.InterfaceIsDual), Guid("D8F015C0-C278-11CE-A49E-444553540000")>
+    Public Interface IShellDispatch
+        ReadOnly Property Application() As IDispatch
+        ReadOnly Property Parent() As IDispatch
+        ''' <summary>
+        ''' Brackets are needed because Namespace is a Visual Basic keyword.
+        ''' </summary>
+        Function [Namespace](vDir As Object) As Folder
+        Function BrowseForFolder(hWnd As Integer, Title As String, Otions As Integer, RootFolder As Object) As Folder
+        Function Windows() As IDispatch
+        Sub Open(vDir As Object)
+        Sub Explore(vDir As Object)
+        Sub MinimizeAll()
+        Sub UndoMinimizeALL()
+        Sub FileRun()
+        Sub CascadeWindows()
+        Sub TileVertically()
+        Sub TileHorizontally()
+        Sub ShutdownWindows()
+        Sub Suspend()
+        Sub EjectPC()
+        Sub SetTime()
+        Sub TrayProperties()
+        Sub Help()
+        Sub FindFiles()
+        Sub FindComputer()
+        Sub RefreshMenu()
+        Sub ControlPanelItem(bstrDir As String)
+    End Interface
+
+    ''' <summary>
+    ''' Same GUID as Folder but dispatch only, so each call goes by its DispId, not by declaration
+    ''' order. A DispId must not change even if the member is moved.
+    ''' </summary>
+    <ComImport,
+    TypeLibType(TypeLibTypeFlags.FDual Or TypeLibTypeFlags.FDispatchable),
+    InterfaceType(ComInterfaceType.InterfaceIsIDispatch), Guid("BBCBDE60-C3FF-11CE-8350-444553540000")>
+    Public Interface ShellFolder
+        <DispId(1610743809)>
+        ReadOnly Property Dummi1() As Object
+
+        <DispId(1610743810)>
+        ReadOnly Property Dummi2() As Object
+
+        <DispId(1610743811)>
+        ReadOnly Property ParentFolder() As ShellFolder
+
+        ''' <summary>
+        ''' DispId 0 is the default member.
+        ''' </summary>
+        <DispId(0)>
+        ReadOnly Property Title() As String
+
+        <DispId(1610743816)>
+        Sub CopyHere(<[In]> vItem As Object, <[In]> Optional vOptions As Object = Nothing)
+
+        <DispId(1610743817)>
+        Function Dummi3(vItem As Object, iColumn As Integer) As String
+
+        ''' <summary>
+        ''' Both arguments are required here, unlike CopyHere.
+        ''' </summary>
+        <DispId(1610743815)>
+        Sub MoveHere(vItem As Object, vOptions As Object)
+
+        <DispId(1610743814)>
+        Sub Dummi4(bName As String, vOptions As Object)
+
+        <DispId(1610743812)>
+        Function Items() As Object
+    End Interface
+End Namespace

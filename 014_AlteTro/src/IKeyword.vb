@@ -1,0 +1,20 @@
+Imports System.IO
+
+Public Interface IKeyword
+    ''' <summary>
+    ''' ListIndex travels with the parsed data so a handler can tell which entry produced it.
+    ''' </summary>
+    Event Parsed(sender As Object, datas As clsQueueItems, ListIndex As Integer)
+    Sub DataReceivedFromDevice(sender As Object, ByRef datas As clsQueueItems)
+    Property Active As Boolean
+    Property Title As String
+    Property Example As String
+    Property Description As String
+    ''' <summary>
+    ''' AnyItemsFound is an output flag set by the parser. datas is ByRef and may be replaced.
+    ''' </summary>
+    Sub Parse(ByRef datas As clsQueueItems, ByVal IKeyPluginIndex As Integer, ByRef AnyItemsFound As Boolean)
+    Sub Clear()
+    Sub LoadSetting(fi As FileInfo)
+    Sub SaveSetting(fi As FileInfo)
+End Interface

@@ -1,0 +1,34 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Class RestartAppliactionRequest
+    Enum AnswerEnum
+        UnKnown
+        Yes
+        No
+    End Enum
+    ''' <summary>
+    ''' Stays UnKnown until a button is pressed or the window closes.
+    ''' </summary>
+    Public Answer As AnswerEnum = AnswerEnum.UnKnown
+    Event OnAnswer(ByVal Answer As AnswerEnum)
+
+    Private Sub btnYes_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnYes.Click
+        Answer = AnswerEnum.Yes
+        RaiseEvent OnAnswer(Answer)
+    End Sub
+
+    Private Sub btnNo_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnNo.Click
+        Answer = AnswerEnum.No
+        RaiseEvent OnAnswer(Answer)
+
+    End Sub
+
+    ''' <summary>
+    ''' Any close sets the answer to No and raises OnAnswer again, so listeners can get a second
+    ''' event after a button click.
+    ''' </summary>
+    Private Sub RestartAppliactionRequest_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+        Answer = AnswerEnum.No
+        RaiseEvent OnAnswer(Answer)
+    End Sub
+End Class

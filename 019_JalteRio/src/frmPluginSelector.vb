@@ -1,0 +1,61 @@
+Imports System.Text
+
+Public Class frmPluginSelector
+    ' Pass the newly selected dongle to all objects able to handle it
+    Public Event SetDongle(ByVal PluginInfo As clsPiaPlugins.PluginInfoStructure)
+    Public Property ExitActive As Boolean = False
+
+    Private Sub ListPlugins(ByVal L As List(Of clsPiaPlugins.PluginInfoStructure))
+        ' Load data to datagrid
+        dgv.Rows.Clear()
+        For Each P As clsPiaPlugins.PluginInfoStructure In L
+            ' The values must follow the column order: N°, Active, Title, Description, Dongle.
+            dgv.Rows.Add(New Object() {P.OrderIndex, P.Active, P.ClassName, P.Description, P.Dongle.ToString})
+        Next
+        ' After a reload no row is selected, so the info panel is cleared.
+        dgv.ClearSelection()
+        ShowPlugInInfo(Nothing)
+    End Sub
+
+    Public Sub ShowPlugInInfo(ByVal PlugInInfo As clsPiaPlugins.PluginInfoStructure)
+        ' Updates plugin info area
+        Dim SB As New StringBuilder
+        If PlugInInfo.Equals(Nothing) Then
+            lblKey.Text = ""
+            lblVendor.Text = ""
+            picIcon.Image = Nothing
+            rtb.Text = ""
+            Exit Sub
+        End If
+        lblKey.Text = PlugInInfo.ClassName
+        lblVendor.Text = PlugInInfo.AboutInfo
+        If PlugInInfo.Icon48x48 IsNot Nothing Then
+            picIcon.Image = PlugInInfo.Icon48x48.Clone
+        Else
+            picIcon.Image = Nothing
+        End If
+        SB.AppendLine("Description: " & PlugInInfo.Description)
+        SB.AppendLine(" ")
+        SB.AppendLine("Vendor: " & PlugInInfo.AboutInfo)
+        SB.AppendLine("Version: " & PlugInInfo.Version)
+        SB.AppendLine("Dongle: " & PlugInInfo.Dongle.ToString)
+        SB.AppendLine("Time to activate new assembly: " & PlugInInfo.TimeToLoadMs & "ms")
+        SB.AppendLine("Time to unload assembly: " & PlugInInfo.TimeToUnLoadMs & "ms")
+        rtb.Text = SB.ToString
+    End Sub
+
+    Private Sub frmPlugins_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        ' Hiding the form before Application.Exit matters, because Exit raises FormClosing again
+        ' and the form is then not visible, so that close goes through. Setting ExitActive lets
+        ' the form close without ending the application.
+        If Not ExitActive And Me.Visible Then
+            e.Cancel = True
+            Me.Visible = False
+            Application.Exit()
+        End If
+    End Sub
+
+    Private Sub dgv_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgv.CellContentClick
+
+    End Sub
+End Class

@@ -1,0 +1,172 @@
+Imports System.Windows
+Imports System.Collections.ObjectModel
+
+Class MainWindow
+
+    Private _Database As UserManagerEntities
+
+    Public DatabaseFound As Boolean = False
+
+
+    Private UserInfoXml As New UserInfo2014ViewModelItems
+    Private IsAutoStart As Boolean
+
+    Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Dim cs As New ConnectionStringHelper
+
+        Try
+            Dim fi = cs.GetDatabaseFile
+            If fi IsNot Nothing Then
+                DatabaseFound = True
+                txtSqlFile.Text = fi.FullName
+                cs.Setup()
+            End If
+
+            _Database = New UserManagerEntities
+
+            txtSqlItemCount.Text = _Database.fUserSets.Count.ToString & " users"
+        Catch ex As Exception
+
+        End Try
+
+
+        Try
+            Dim di = UserInfo2014ViewModelItems.GetDatabaseDirectory
+            txtXmlFile.Text = di.FullName
+
+
+            UserInfoXml.LoadAllUsersFromDirectory()
+            txtXmlItemCount.Text = UserInfoXml.Users.Count.ToString & " users"
+
+
+        Catch ex As Exception
+
+        End Try
+
+        If Environment.CommandLine.Contains("autorun=1") = True Then
+            IsAutoStart = True
+        End If
+        If IsAutoStart = True Then
+            ' Deferred so the window finishes loading and shows before conversion starts.
+            Dispatcher.BeginInvoke(
+                Sub()
+                    btnStart_Click(Nothing, Nothing)
+                End Sub
+            )
+        End If
+    End Sub
+    Private Sub btnStart_Click(sender As Object, e As RoutedEventArgs)
+        btnStart.IsEnabled = False
+        Dispatcher.BeginInvoke(
+            Sub()
+                ' Autorun converts only when the XML directory holds no users yet; a manual click
+                ' always converts. Autorun closes the window either way.
+                If IsAutoStart = False Or UserInfoXml.Users.Count = 0 Then
+                    Try
+                        Start()
+                    Catch ex As Exception
+
+                    End Try
+
+
+                End If
+                If IsAutoStart = True Then
+                    Close()
+                End If
+            End Sub
+        )
+    End Sub
+
+
+    Private Sub Start()
+
+        Dim tt = _Database.fUserSets
+
+        Dim collectionAllMy As ObservableCollection(Of fUserSets) = New ObservableCollection(Of fUserSets)(From fUser In tt Where fUser.Active IsNot Nothing And fUser.ActiveAdmin = True Select fUser)
+        For counter1 As Integer = 0 To collectionAllMy.Count - 1
+            ' Divides by Count - 1 so the last user reaches 100; with 5 users this gives 0, 25,
+            ' 50, 75, 100. Math.Max keeps a single user from dividing by zero.
+            prog1.Value = (counter1 / Math.Max(collectionAllMy.Count - 1, 1)) * 100
+            ' The loop runs on the UI thread, so this lets the progress bar repaint between users.
+            System.Windows.Forms.Application.DoEvents()
+            Dim user = collectionAllMy.Item(counter1)
+            Dim newUserInfoItemXml As New UserInfo2014ViewModelItem
+            ' Copies values by matching property name; a property missing on the target or of
+            ' another type is skipped by the inner catch.
+            For Each prop In user.GetType.GetProperties
+                Try
+                    Dim value = prop.GetValue(user, Nothing)
+                    Dim newProp = newUserInfoItemXml.GetType.GetProperty(prop.Name)
+                    newProp.SetValue(newUserInfoItemXml, value, Nothing)
+                Catch ex As Exception
+                End Try
+            Next
+
+            Try
+                ' Advanced settings, then location, are copied after the user record, so
+                ' same-named properties end up with the later value. With no advanced record the
+                ' outer catch skips this step and the user is still saved.
+                Dim collectionAdvancedUser = (From itAdv In _Database.fAdvancedUserSetSet Where itAdv.User_Id = user.Id).FirstOrDefault
+                For Each prop In collectionAdvancedUser.GetType.GetProperties
+                    Try
+                        Dim value = prop.GetValue(collectionAdvancedUser, Nothing)
+                        Dim newProp = newUserInfoItemXml.GetType.GetProperty(prop.Name)
+                        newProp.SetValue(newUserInfoItemXml, value, Nothing)
+                    Catch ex As Exception
+                    End Try
+                Next
+            Catch ex As Exception
+
+            End Try
+
+            Try
+                Dim collectionLocationUser = New List(Of fLocationSets)(From Item In _Database.fLocationSets Where Item.Id = user.Location_IdPrivate Select Item)
+                ' Index 0 throws when no location matches; the user is kept without location data.
+                For Each prop In collectionLocationUser(0).GetType.GetProperties
+                    Try
+                        Dim value = prop.GetValue(collectionLocationUser(0), Nothing)
+                        Dim newProp = newUserInfoItemXml.GetType.GetProperty(prop.Name)
+                        newProp.SetValue(newUserInfoItemXml, value, Nothing)
+                    Catch ex As Exception
+                    End Try
+                Next
+            Catch ex As Exception
+            End Try
+
+            Dim FrequencyItems = New List(Of fFrequencySets)(From Item In _Database.fFrequencySets Where Item.Id_User = user.Id Select Item)
+            For Each frequencyItem As fFrequencySets In FrequencyItems
+                Dim SimpleItem As New SimpleDataViewModel
+                SimpleItem.FrequencyItems = FrequencyInterfaceLibrary.Helper.ExportImportToString.ImportFromString(frequencyItem.SettingsString, frequencyItem.Comment.Contains("Solratix"))
+
+                For Each prop In frequencyItem.GetType.GetProperties
+                    Try
+                        Dim value = prop.GetValue(frequencyItem, Nothing)
+                        Dim newProp = SimpleItem.GetType.GetProperty(prop.Name)
+                        newProp.SetValue(SimpleItem, value, Nothing)
+                    Catch ex As Exception
+                    End Try
+                Next
+                ' Setups whose string imports to no items are left out.
+                If SimpleItem.FrequencyItems.Count > 0 Then
+                    newUserInfoItemXml.FrequencyModels.Items.Add(SimpleItem)
+                End If
+            Next
+
+
+            ' A user with neither nickname nor last name gets no XML file.
+            If String.IsNullOrEmpty(newUserInfoItemXml.Nickname) = False Or String.IsNullOrEmpty(newUserInfoItemXml.LastName) = False Then
+                UserInfoXml.Add(newUserInfoItemXml)
+
+                UserInfoXml.Save(newUserInfoItemXml)
+            End If
+
+
+        Next
+
+
+        txtXmlItemCount.Text = UserInfoXml.Users.Count.ToString & " users"
+
+        btnStart.IsEnabled = True
+    End Sub
+
+End Class

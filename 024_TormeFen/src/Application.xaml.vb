@@ -1,0 +1,3 @@
+Partial Class Application
+
+End Class

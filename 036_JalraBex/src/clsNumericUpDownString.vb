@@ -1,0 +1,23 @@
+Imports MAINInterface.TB.Projects.PluginManager
+
+Public Class clsNumericUpDownString
+    Inherits clsNumericUpDownGeneric(Of String)
+
+    Protected Overrides Function StringToValue(ByVal Text As String) As String
+        Return Text
+    End Function
+
+    Protected Overrides Function TrimValue(ByVal ValueToTrim As String) As String
+        Dim vi As ValueInfoSingle = Nothing
+        ' Only a ValueInfoSingle trims the text; other value info leaves it untouched.
+        If TypeOf _ValueInfo Is ValueInfoSingle Then vi = CType(_ValueInfo, ValueInfoSingle)
+        If vi Is Nothing Then Return ValueToTrim
+        ' Read as a Single and written back, so "5.0" may return as "5".
+        Return CStr(vi.Trimvalue(CSng(ValueToTrim)))
+    End Function
+
+    Protected Overrides Function ValueToString(ByVal Value As String) As String
+        Return Value
+    End Function
+
+End Class
