@@ -480,7 +480,7 @@ Namespace TB.Projects.PluginManager
             Dim imaValue As Single = prop.GetValue(ImageMatrix, Nothing)
             ' A new ColorMatrix is the identity, so "empty" means identity within 0.00001, not all
             ' zeros. A matrix whose Matrix00 is 0.5 counts as not empty.
-            If Math.Abs(BlanckyMatrixValue - imaValue) > 0.00001 Then
+            If System.Math.Abs(BlanckyMatrixValue - imaValue) > 0.00001 Then
               myIsEmpty = False
               Exit For
             End If

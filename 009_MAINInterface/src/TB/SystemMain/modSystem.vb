@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports Microsoft.Win32
-Imports JalraBex.TB.Controls
+Imports MAINInterface.TB.Controls
 
 Namespace TB.SystemMain
 ''' <summary>

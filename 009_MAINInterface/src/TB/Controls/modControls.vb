@@ -1,4 +1,4 @@
-Imports [lib] = JalraBex.TB.Math.modMath
+Imports [lib] = MAINInterface.TB.Math.modMath
 
 Namespace TB.Controls
 
@@ -570,7 +570,7 @@ DrawLinesLoop:
 
       ElseIf DestinationType.Name = GetType(IntPtr).Name Then
         '' =>IntPtr 
-        DstObj = New IntPtr([lib].myVal(Src, False) Mod &H7FFFFFFF)
+        DstObj = New IntPtr(CInt([lib].myVal(Src, False) Mod &H7FFFFFFF))
 
       ElseIf DestinationType.Name = GetType(System.Drawing.Color).Name Then
         '' =>Color

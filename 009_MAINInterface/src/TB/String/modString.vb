@@ -1,0 +1,87 @@
+Namespace TB.String
+''' <summary>
+''' String helpers of the toolbox, shared by every part through MAINInterface.
+''' </summary>
+Public Module modString
+
+    ''' <summary>Character sets for TrimToChars.</summary>
+    Public Enum TrimToCharsEnum
+        ''' <summary>Letters, digits, space, "-", "_" and ".": safe in a file name.</summary>
+        FileNameSimple
+        ''' <summary>Letters and digits only.</summary>
+        LettersAndDigits
+    End Enum
+
+    ''' <summary>
+    ''' Returns the text between StartMark and EndMark, searching from StartIndex. StartIndex moves
+    ''' past the EndMark so a loop reads one item after the other; it is -1 when no StartMark is found.
+    ''' Without EndMark the rest of the text is returned when ToEndWithoutEndMark is set, else "".
+    ''' </summary>
+    Public Function ExtractStringFromString(ByVal Source As String, ByRef StartIndex As Integer, ByVal StartMark As String, ByVal EndMark As String, Optional ByVal ToEndWithoutEndMark As Boolean = False) As String
+        If String.IsNullOrEmpty(Source) OrElse StartIndex < 0 OrElse StartIndex >= Source.Length Then
+            StartIndex = -1
+            Return ""
+        End If
+        Dim p1 As Integer = If(String.IsNullOrEmpty(StartMark), StartIndex, Source.IndexOf(StartMark, StartIndex, StringComparison.Ordinal))
+        If p1 < 0 Then
+            StartIndex = -1
+            Return ""
+        End If
+        p1 += If(StartMark, "").Length
+        Dim p2 As Integer = If(String.IsNullOrEmpty(EndMark), -1, Source.IndexOf(EndMark, p1, StringComparison.Ordinal))
+        If p2 < 0 Then
+            If Not ToEndWithoutEndMark Then
+                StartIndex = -1
+                Return ""
+            End If
+            StartIndex = Source.Length
+            Return Source.Substring(p1)
+        End If
+        StartIndex = p2 + EndMark.Length
+        Return Source.Substring(p1, p2 - p1)
+    End Function
+
+    ''' <summary>The text repeated Count times.</summary>
+    Public Function StringDub(ByVal Count As Integer, ByVal Text As String) As String
+        Dim sb As New System.Text.StringBuilder
+        For i As Integer = 1 To Count
+            sb.Append(Text)
+        Next
+        Return sb.ToString
+    End Function
+
+    ''' <summary>Keeps only the characters of AllowedChars.</summary>
+    Public Function TrimToChars(ByVal Text As String, ByVal AllowedChars As Char()) As String
+        If Text Is Nothing Then Return ""
+        Dim sb As New System.Text.StringBuilder
+        For Each c As Char In Text
+            If Array.IndexOf(AllowedChars, c) >= 0 Then sb.Append(c)
+        Next
+        Return sb.ToString
+    End Function
+    Public Function TrimToChars(ByVal Text As String, ByVal AllowedChars As String) As String
+        Return TrimToChars(Text, AllowedChars.ToCharArray)
+    End Function
+    Public Function TrimToChars(ByVal Text As String, ByVal Kind As TrimToCharsEnum) As String
+        Const Alnum As String = "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
+        If Kind = TrimToCharsEnum.FileNameSimple Then Return TrimToChars(Text, Alnum & " -_.")
+        Return TrimToChars(Text, Alnum)
+    End Function
+    ''' <summary>Keeps letters and digits only.</summary>
+    Public Function TrimToChars(ByVal Text As String) As String
+        Return TrimToChars(Text, TrimToCharsEnum.LettersAndDigits)
+    End Function
+
+    ''' <summary>True when the value reads as a number in the invariant or the current culture.</summary>
+    Public Function IsNumeric(ByVal Value As Object) As Boolean
+        If Value Is Nothing Then Return False
+        If TypeOf Value Is String Then
+            Dim d As Double
+            Return Double.TryParse(CStr(Value), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d) _
+                OrElse Double.TryParse(CStr(Value), d)
+        End If
+        Return Microsoft.VisualBasic.Information.IsNumeric(Value)
+    End Function
+
+End Module
+End Namespace
