@@ -15,9 +15,9 @@ Public Class Copy
     Sub New(ByVal fiSrc As System.IO.FileInfo, ByVal fiDst As System.IO.FileInfo, ByVal StartCopy As Boolean)
         _fiSrc = fiSrc
         _fiDst = fiDst
-        ' With StartCopy True, the copy starts before xCopy is assigned. Its handlers are not
-        ' attached yet, so early events reach no one, and AllowWriteAttributes is not applied.
-        xCopy = New vXCopy.ProcessFileCopy(fiSrc, fiDst, StartCopy)
+        ' The copy starts only after xCopy is assigned, so its handlers are attached.
+        xCopy = New vXCopy.ProcessFileCopy(fiSrc, fiDst, False)
+        If StartCopy Then StartNow()
     End Sub
     Public Sub StartNow()
         ' Must be set before StartCopy, because the thread reads the flag only when the copy

@@ -170,8 +170,8 @@ Class ProcessFileCopy
     ''' Decides how to write the destination. If it is missing, a new file is created. If write
     ''' time, creation time and length all match, the file is opened for append with nothing left to
     ''' copy. If the times match and the destination is shorter, the copy resumes. If the times
-    ''' match but anything else differs, the destination is truncated. If the destination is older,
-    ''' it is truncated. If it is newer, the source is appended from the destination's length.
+    ''' match but anything else differs, the destination is truncated. If the destination is older
+    ''' or newer, it is truncated.
     ''' </summary>
     Friend Sub ProcessFile(ByVal state As Object)
         Dim fsrFile As FileStream = Nothing
@@ -264,10 +264,7 @@ Class ProcessFileCopy
                     Else
                         'File is older 
                         sStatus = "Older Version"
-                        fswFile = New FileStream(fileToProcess.destFile, FileMode.Append, FileAccess.Write)
-                        nStartOffset = CInt(fswFile.Length)
-                        fsrFile.Seek(fiFileDest.Length, SeekOrigin.Begin)
-                        fswFile.Seek(fiFileDest.Length, SeekOrigin.Begin)
+                        fswFile = New FileStream(fileToProcess.destFile, FileMode.Create, FileAccess.Write)
                         fileToProcess.ItemNumber = nRow
                         fileToProcess.ThreadID = Thread.CurrentThread.GetHashCode
 
@@ -305,20 +302,21 @@ Class ProcessFileCopy
                 ' below. Example: 10,000 bytes with 4096-byte chunks copies 8192 here and 1808
                 ' after the loop. For an empty file the array is empty and the loop does not run.
                 While fswFile.Position < fsrFile.Length - nBufferSize
-                    fsrFile.Read(ChunckSize, 0, nBufferSize)
-                    fswFile.Write(ChunckSize, 0, ChunckSize.Length)
+                    Dim nRead As Integer = fsrFile.Read(ChunckSize, 0, nBufferSize)
+                    If nRead = 0 Then Exit While
+                    fswFile.Write(ChunckSize, 0, nRead)
                     nbyte = CInt(fsrFile.Length - fswFile.Position)
                     ProcessStatus = (CDec(fswFile.Length) / fsrFile.Length) * 100
                     Monitor.Enter(stateLock)          ' this starts a block of code that uses locks
                     fileToProcess.ProcessStatus = ProcessStatus
-                    fileToProcess.BytesCopied += nBufferSize
+                    fileToProcess.BytesCopied += nRead
                     Monitor.Exit(stateLock)     ' this ends a block of code that uses locks
                     ' Unlike the other events, this one passes Nothing as the sender.
                     RaiseEvent EventfileProcessStatusToProcess(Nothing, fileToProcess)
                 End While
                 nbyte = CInt(fsrFile.Length - fsrFile.Position)
                 If nbyte <> 0 Then
-                    fsrFile.Read(ChunckSize, 0, nbyte)
+                    nbyte = fsrFile.Read(ChunckSize, 0, nbyte)
                     fswFile.Write(ChunckSize, 0, nbyte)
                 End If
                 fswFile.Flush()
@@ -392,7 +390,7 @@ Class ProcessFileCopy
 
         Try
             Thread.Sleep(10)
-            SetFileAttributes(False)
+            SetFileAttributes(bFileCompleted)
         Catch ex As Exception
             fileToProcess.ErrorStatus = ex.Message
             RaiseEvent EventfileErrorToProcess(Me, fileToProcess)
