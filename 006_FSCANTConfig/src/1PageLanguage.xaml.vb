@@ -76,7 +76,7 @@ Class _1PageLanguage
                                             "DATE=" & DateTime.UtcNow.Ticks.ToString & " ; " & DateTime.Now.ToString & vbCrLf & _
                                             "APPLICATION=CONFIG", False, System.Text.Encoding.Unicode)
 
-        MainWindow.NavigationService.Navigate(New Uri("Pages/2PageWelcome.xaml", UriKind.Relative))
+        MainWindow.NavigationService.Navigate(New Uri("2PageWelcome.xaml", UriKind.Relative))
 
     End Sub
 

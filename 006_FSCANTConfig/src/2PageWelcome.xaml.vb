@@ -3,7 +3,7 @@ Imports System.Windows
 Class _2PageWelcome
 
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
-        MainWindow.NavigationService.Navigate(New Uri("Pages/3PageDevice.xaml", UriKind.Relative))
+        MainWindow.NavigationService.Navigate(New Uri("3PageDevice.xaml", UriKind.Relative))
     End Sub
 
     Private Sub _2PageWelcome_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded

@@ -105,7 +105,7 @@ Class _3PageDevice
             End Select
         End If
 
-        MainWindow.NavigationService.Navigate(New Uri("Pages/4PageFcode.xaml", UriKind.Relative))
+        MainWindow.NavigationService.Navigate(New Uri("4PageFcode.xaml", UriKind.Relative))
     End Sub
 
 End Class

@@ -23,7 +23,7 @@ Public Class _4PageFcode
             MessageBox.Show(ex.Message)
         End Try
         ' This runs even when writing failed, once the error box is closed.
-        MainWindow.NavigationService.Navigate(New Uri("Pages/5PageConnect.xaml", UriKind.Relative))
+        MainWindow.NavigationService.Navigate(New Uri("5PageConnect.xaml", UriKind.Relative))
     End Sub
 
     Private Sub _4PageFcode_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded

@@ -24,7 +24,7 @@ Public Class _5PageConnect
     End Sub
 
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
-        MainWindow.NavigationService.Navigate(New Uri("Pages/6PageCheckDevice.xaml", UriKind.Relative))
+        MainWindow.NavigationService.Navigate(New Uri("6PageCheckDevice.xaml", UriKind.Relative))
     End Sub
 
 End Class

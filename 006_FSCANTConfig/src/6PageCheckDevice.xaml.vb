@@ -73,8 +73,11 @@ Partial Public Class _6PageCheckDevice
                                     If fi.Exists Then
                                         Dim xbuilder As New clsXmlBuilder
 
+                                        ' In wireless mode the list holds "ip, interface" and the IP is what is written.
+                                        Dim Key As String = If(chkWireless.IsChecked, "TelnetIp", "PortName")
+                                        Dim Selected As String = If(chkWireless.IsChecked, lst1.SelectedItem.ToString.Split(","c)(0).Trim, lst1.SelectedItem.ToString)
                                         Dim OldCom As String = ""
-                                        xbuilder.ReadSingleValue(fi.FullName, "Settings", "SerialPort", "PortName", OldCom)
+                                        xbuilder.ReadSingleValue(fi.FullName, "Settings", "SerialPort", Key, OldCom)
 
                                         Dim fa As FileAttributes = fi.Attributes
 
@@ -84,7 +87,7 @@ Partial Public Class _6PageCheckDevice
 
                                         If chkWireless.IsChecked Then
                                             xbuilder.Modify(fi.FullName, "Settings", "SerialPort", "TelnetActive", "1")
-                                            xbuilder.Modify(fi.FullName, "Settings", "SerialPort", "TelnetIp", "192.168.1.1")
+                                            xbuilder.Modify(fi.FullName, "Settings", "SerialPort", "TelnetIp", Selected)
                                             xbuilder.Modify(fi.FullName, "Settings", "SerialPort", "TelnetPort", "2000")
                                         Else
                                             xbuilder.Modify(fi.FullName, "Settings", "SerialPort", "TelnetActive", "0")
@@ -94,15 +97,15 @@ Partial Public Class _6PageCheckDevice
                                         fi.Attributes = fa
 
                                         Dim NewCOM As String = ""
-                                        xbuilder.ReadSingleValue(fi.FullName, "Settings", "SerialPort", "PortName", NewCOM)
+                                        xbuilder.ReadSingleValue(fi.FullName, "Settings", "SerialPort", Key, NewCOM)
 
                                         ' An unchanged port that already equals the selection is
                                         ' not reported.
                                         If OldCom <> NewCOM Then
                                             MessageBox.Show("Port successfully set from " & OldCom & " to " & NewCOM, "Success", MessageBoxButton.OK)
                                         Else
-                                            If NewCOM <> lst1.SelectedItem.ToString Then
-                                                MessageBox.Show("The old value was " & OldCom & " and in case of permission issue it was not able to set it to " & lst1.SelectedItem.ToString, "#ERROR", MessageBoxButton.OK)
+                                            If NewCOM <> Selected Then
+                                                MessageBox.Show("The old value was " & OldCom & " and in case of permission issue it was not able to set it to " & Selected, "#ERROR", MessageBoxButton.OK)
                                             End If
                                         End If
 
@@ -124,7 +127,7 @@ Partial Public Class _6PageCheckDevice
         End If
 
         ' Reached in every case, including no selection and failed writes.
-        MainWindow.NavigationService.Navigate(New Uri("Pages/9PageFinish.xaml", UriKind.Relative))
+        MainWindow.NavigationService.Navigate(New Uri("9PageFinish.xaml", UriKind.Relative))
 
     End Sub
 

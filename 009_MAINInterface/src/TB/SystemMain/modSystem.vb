@@ -50,6 +50,12 @@ Public Module modSystem
         Return ret
     End Function
 
+    ''' <summary>The full path of the running program's file (the entry assembly).</summary>
+    Public Function ExecutingApplicationPath() As String
+        Dim a As Assembly = If(Assembly.GetEntryAssembly, Assembly.GetCallingAssembly)
+        Return New Uri(a.CodeBase).LocalPath
+    End Function
+
     Public Function ExecutingApplication() As String
         ' An empty string is returned when the lookup throws.
         Dim ret As String = ""
