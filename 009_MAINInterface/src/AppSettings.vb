@@ -1,9 +1,9 @@
-Imports SyriNor.TB.FileSystem
+Imports MAINInterface.TB.FileSystem
 Imports System.IO
 Imports System.Text
 Imports System.Xml
 Imports System.Timers
-Imports SyriNor.TB.SystemMain
+Imports MAINInterface.TB.SystemMain
 
 ''' <summary>
 ''' Stellt die Settings zentral über eine Klasse bereit

@@ -83,5 +83,28 @@ Public Module modString
         Return Microsoft.VisualBasic.Information.IsNumeric(Value)
     End Function
 
+    ''' <summary>
+    ''' Removes TrimText from the end of Text: once, or as often as it ends with it when TrimAll is set
+    ''' ("A - B - " with " - " gives "A - B").
+    ''' </summary>
+    Public Function TrimEnd(ByVal Text As String, ByVal TrimText As String, ByVal TrimAll As Boolean) As String
+        If String.IsNullOrEmpty(Text) OrElse String.IsNullOrEmpty(TrimText) Then Return Text
+        Do While Text.EndsWith(TrimText, StringComparison.Ordinal)
+            Text = Text.Substring(0, Text.Length - TrimText.Length)
+            If Not TrimAll Then Exit Do
+        Loop
+        Return Text
+    End Function
+
+    ''' <summary>The text's bytes in the given encoding (UTF-16 by default) as Base64.</summary>
+    Public Function ToBase64String(ByVal Text As String, Optional ByVal Enc As System.Text.Encoding = Nothing) As String
+        Return Convert.ToBase64String(If(Enc, System.Text.Encoding.Unicode).GetBytes(If(Text, "")))
+    End Function
+
+    ''' <summary>The reverse of ToBase64String.</summary>
+    Public Function FromBase64String(ByVal Base64 As String, Optional ByVal Enc As System.Text.Encoding = Nothing) As String
+        Return If(Enc, System.Text.Encoding.Unicode).GetString(Convert.FromBase64String(If(Base64, "")))
+    End Function
+
 End Module
 End Namespace

@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Text
 Imports System.IO
 Imports System.Text.RegularExpressions
-Imports INPUT___CameraCapture_WPF.TB.String
+Imports MAINInterface.TB.String
 Imports System.Threading
 Imports System.Linq
 

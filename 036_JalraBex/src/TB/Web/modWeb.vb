@@ -7,7 +7,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Security.Cryptography
 Imports System.Net.NetworkInformation
-Imports MAINInterface.TB.String
+Imports JalraBex.TB.String
 
 Namespace TB.Web
 Public Module modWeb
@@ -292,7 +292,7 @@ Public Module modWeb
 
             While True
                 If reader.EndOfStream Then Exit While
-                Dim buffer(System.Math.Min(reader.Peek, BufferLength - 1)) As Char
+                Dim buffer(Math.Min(reader.Peek, BufferLength - 1)) As Char
                 reader.Read(buffer, 0, buffer.Length)
                 ret.AddRange(buffer)
             End While

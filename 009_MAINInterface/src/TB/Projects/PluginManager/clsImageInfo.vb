@@ -268,7 +268,7 @@ Namespace TB.Projects.PluginManager
       _Image = Nothing
       UpdateImageInfosWithoutSync()
       UnlockInternal()
-      _PixelFormat = Imaging.PixelFormat.Undefined
+      _PixelFormat = System.Drawing.Imaging.PixelFormat.Undefined
     End Sub
     Public Property Image() As Bitmap
       Get
@@ -296,7 +296,7 @@ Namespace TB.Projects.PluginManager
 
           LockInternal()
           _Image = value
-          PixelFormat = Imaging.PixelFormat.Undefined
+          PixelFormat = System.Drawing.Imaging.PixelFormat.Undefined
           UpdateImageInfosWithoutSync()
           UnlockInternal()
         End If
@@ -318,7 +318,7 @@ Namespace TB.Projects.PluginManager
         End Try
       Else
         ImageSize = Size.Empty
-        PixelFormat = Imaging.PixelFormat.Undefined
+        PixelFormat = System.Drawing.Imaging.PixelFormat.Undefined
       End If
     End Sub
 
@@ -326,10 +326,10 @@ Namespace TB.Projects.PluginManager
       Get
         ' Any other format, including Undefined and 16-bit formats, reports 3 bytes per pixel.
         Select Case PixelFormat
-          Case Imaging.PixelFormat.Format8bppIndexed : Return 1
-          Case Imaging.PixelFormat.Format24bppRgb : Return 3
-          Case Imaging.PixelFormat.Format32bppArgb : Return 4
-          Case Imaging.PixelFormat.Format32bppRgb : Return 4
+          Case System.Drawing.Imaging.PixelFormat.Format8bppIndexed : Return 1
+          Case System.Drawing.Imaging.PixelFormat.Format24bppRgb : Return 3
+          Case System.Drawing.Imaging.PixelFormat.Format32bppArgb : Return 4
+          Case System.Drawing.Imaging.PixelFormat.Format32bppRgb : Return 4
           Case Else : Return 3
         End Select
       End Get
@@ -410,7 +410,7 @@ Namespace TB.Projects.PluginManager
       ClonedData.ImageSize = ImageSize
       ClonedData.Title = Title
       If ImageMatrix IsNot Nothing Then
-        ClonedData.ImageMatrix = New Imaging.ColorMatrix
+        ClonedData.ImageMatrix = New System.Drawing.Imaging.ColorMatrix
         ' Copies Matrix00 to Matrix44 value by value through reflection, so the clone never shares
         ' the source's matrix instance.
         For Each prop In ClonedData.ImageMatrix.GetType.GetProperties
@@ -472,7 +472,7 @@ Namespace TB.Projects.PluginManager
     Public Function IsImageMatrixEmpty() As Boolean
       If ImageMatrix Is Nothing Then Return True
       Dim myIsEmpty As Boolean = True
-      Dim BlanckyMatrix As New Imaging.ColorMatrix
+      Dim BlanckyMatrix As New System.Drawing.Imaging.ColorMatrix
       For Each prop In ImageMatrix.GetType.GetProperties
         Try
           If prop.Name.StartsWith("Matrix") = True AndAlso prop.CanWrite = True And prop.CanRead = True Then
@@ -622,7 +622,7 @@ Namespace TB.Projects.PluginManager
       Dim fi As New IO.FileInfo("C:\Test" & IndexNumer.ToString("00"))
       Try
         If fi.Exists = True Then fi.Delete()
-        Call _Image.Save(fi.FullName, Imaging.ImageFormat.Bmp)
+        Call _Image.Save(fi.FullName, System.Drawing.Imaging.ImageFormat.Bmp)
       Catch ex As Exception
 
       End Try

@@ -134,11 +134,11 @@ Module modImaging
 
 
 #Region "Bitmap to BitmapSource for WPF, Imaging"
-    Private Delegate Function BitmapToWpfBitmapSourceDelegate(bm As Drawing.Bitmap, Control As System.Windows.DependencyObject, Priority As System.Windows.Threading.DispatcherPriority) As System.Windows.Media.Imaging.BitmapSource
+    Private Delegate Function BitmapToWpfBitmapSourceDelegate(bm As System.Drawing.Bitmap, Control As System.Windows.DependencyObject, Priority As System.Windows.Threading.DispatcherPriority) As System.Windows.Media.Imaging.BitmapSource
 
     Private Delegate Function CreateBitmapSourceFromBitmapDelegate(stream As System.IO.Stream) As System.Windows.Media.Imaging.BitmapSource
 
-    Public Function BitmapToWpfBitmapSource(bmSrc As Drawing.Bitmap, Control As System.Windows.FrameworkElement) As System.Windows.Media.Imaging.BitmapSource
+    Public Function BitmapToWpfBitmapSource(bmSrc As System.Drawing.Bitmap, Control As System.Windows.FrameworkElement) As System.Windows.Media.Imaging.BitmapSource
         Return BitmapToWpfBitmapSource(bmSrc, Control, System.Windows.Threading.DispatcherPriority.Normal)
     End Function
 
@@ -159,7 +159,7 @@ Module modImaging
     End Function
 
     <Obsolete("*Not obsolet. But check 32Bit BGR convention. I can be wrong. 11.4.2014. Detected for IconGen2 Button generator.")>
-    Public Function BitmapToWpfBitmapSource2012(bm As Drawing.Bitmap, Control As System.Windows.DependencyObject,
+    Public Function BitmapToWpfBitmapSource2012(bm As System.Drawing.Bitmap, Control As System.Windows.DependencyObject,
                                                Priority As System.Windows.Threading.DispatcherPriority) As System.Windows.Media.Imaging.BitmapSource
         ' A Nothing bitmap returns Nothing before any dispatcher check.
         If bm Is Nothing Then Return Nothing
@@ -177,15 +177,15 @@ Module modImaging
             Dim bmw As System.Windows.Media.Imaging.WriteableBitmap = Nothing
             Select Case (BytesPerPixel)
                 Case 3
-                    If bm.PixelFormat = Drawing.Imaging.PixelFormat.Format24bppRgb Then
+                    If bm.PixelFormat = System.Drawing.Imaging.PixelFormat.Format24bppRgb Then
                         bmw = New WriteableBitmap(Rect.Width, Rect.Height, 96, 96, PixelFormats.Bgr24, Nothing)
                     Else
                         bmw = New WriteableBitmap(Rect.Width, Rect.Height, 96, 96, PixelFormats.Bgr24, Nothing)
                     End If
                 Case 4
-                    If bm.PixelFormat = Drawing.Imaging.PixelFormat.Format32bppArgb Then
+                    If bm.PixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppArgb Then
                         bmw = New WriteableBitmap(Rect.Width, Rect.Height, 96, 96, PixelFormats.Pbgra32, Nothing)
-                    ElseIf bm.PixelFormat = Drawing.Imaging.PixelFormat.Format32bppPArgb Then
+                    ElseIf bm.PixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppPArgb Then
                         bmw = New WriteableBitmap(Rect.Width, Rect.Height, 96, 96, PixelFormats.Pbgra32, Nothing)
                     Else
                         bmw = New WriteableBitmap(Rect.Width, Rect.Height, 96, 96, PixelFormats.Pbgra32, Nothing)
@@ -211,7 +211,7 @@ Module modImaging
     ''' Goes through an in-memory BMP so WPF's decoder produces the BitmapSource. Any failure yields
     ''' Nothing instead of an exception.
     ''' </summary>
-    Public Function BitmapToWpfBitmapSource(bmSrc As Drawing.Bitmap, Control As System.Windows.DependencyObject, Priority As System.Windows.Threading.DispatcherPriority) As System.Windows.Media.Imaging.BitmapSource
+    Public Function BitmapToWpfBitmapSource(bmSrc As System.Drawing.Bitmap, Control As System.Windows.DependencyObject, Priority As System.Windows.Threading.DispatcherPriority) As System.Windows.Media.Imaging.BitmapSource
         Dim Result As System.Windows.Media.Imaging.BitmapSource = Nothing
         Try
             If bmSrc Is Nothing Then Return Nothing
@@ -219,7 +219,7 @@ Module modImaging
             Using stream = New System.IO.MemoryStream()
                 ' Save to a memory stream...
                 bmSrc.Save(stream,
-                Drawing.Imaging.ImageFormat.Bmp)
+                System.Drawing.Imaging.ImageFormat.Bmp)
                 ' Rewind the stream...
                 stream.Seek(0,
                 SeekOrigin.Begin)
@@ -321,7 +321,7 @@ Module modImaging
     ''' <param name="source"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function WpfBitmapSourceToBitmap(source As BitmapSource, Control As System.Windows.DependencyObject) As Drawing.Bitmap
+    Public Function WpfBitmapSourceToBitmap(source As BitmapSource, Control As System.Windows.DependencyObject) As System.Drawing.Bitmap
         Return WpfBitmapSourceToBitmap(source, Control, System.Windows.Threading.DispatcherPriority.Normal)
     End Function
 
@@ -338,7 +338,7 @@ Module modImaging
         If Disp IsNot Nothing AndAlso Not Disp.CheckAccess Then
             ' An unfrozen BitmapSource can only be read on its owner thread, so callers on other
             ' threads are served through Disp. The call blocks until it is done.
-            Return Disp.Invoke(New Func(Of BitmapSource, Drawing.Bitmap)(AddressOf WpfBitmapSourceToBitmapLocalThread), Priority, source)
+            Return Disp.Invoke(New Func(Of BitmapSource, System.Drawing.Bitmap)(AddressOf WpfBitmapSourceToBitmapLocalThread), Priority, source)
         End If
         Result = WpfBitmapSourceToBitmapLocalThread(source)
         Return Result
@@ -369,24 +369,24 @@ Module modImaging
         Dim PxFormat As System.Drawing.Imaging.PixelFormat
         Select Case source.Format
             Case Windows.Media.PixelFormats.Bgr24
-                PxFormat = Drawing.Imaging.PixelFormat.Format24bppRgb
+                PxFormat = System.Drawing.Imaging.PixelFormat.Format24bppRgb
             Case Windows.Media.PixelFormats.Bgr32
-                PxFormat = Drawing.Imaging.PixelFormat.Format32bppRgb
+                PxFormat = System.Drawing.Imaging.PixelFormat.Format32bppRgb
             Case Windows.Media.PixelFormats.Bgra32
-                PxFormat = Drawing.Imaging.PixelFormat.Format32bppArgb
+                PxFormat = System.Drawing.Imaging.PixelFormat.Format32bppArgb
             Case Windows.Media.PixelFormats.Pbgra32
-                PxFormat = Drawing.Imaging.PixelFormat.Format32bppPArgb
+                PxFormat = System.Drawing.Imaging.PixelFormat.Format32bppPArgb
             Case Windows.Media.PixelFormats.Bgr555
-                PxFormat = Drawing.Imaging.PixelFormat.Format16bppRgb555
+                PxFormat = System.Drawing.Imaging.PixelFormat.Format16bppRgb555
             Case Windows.Media.PixelFormats.Bgr565
-                PxFormat = Drawing.Imaging.PixelFormat.Format16bppRgb565
+                PxFormat = System.Drawing.Imaging.PixelFormat.Format16bppRgb565
             Case Windows.Media.PixelFormats.Rgb48
-                PxFormat = Drawing.Imaging.PixelFormat.Format48bppRgb
+                PxFormat = System.Drawing.Imaging.PixelFormat.Format48bppRgb
             Case Windows.Media.PixelFormats.Rgba64
-                PxFormat = Drawing.Imaging.PixelFormat.Format64bppArgb
+                PxFormat = System.Drawing.Imaging.PixelFormat.Format64bppArgb
         End Select
         Dim Result As New System.Drawing.Bitmap(source.PixelWidth, source.PixelHeight, PxFormat)
-        Dim DataB As System.Drawing.Imaging.BitmapData = Result.LockBits(New Drawing.Rectangle([Drawing].Point.Empty, Result.Size),
+        Dim DataB As System.Drawing.Imaging.BitmapData = Result.LockBits(New System.Drawing.Rectangle(System.Drawing.Point.Empty, Result.Size),
                                                                 System.Drawing.Imaging.ImageLockMode.WriteOnly, PxFormat)
         ' Int32Rect.Empty copies the whole source, and the buffer is rows times stride. GDI+ pads
         ' each row to 4 bytes, so 100 rows of a 30-pixel Bgr24 image use a stride of 92 (90

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 Imports System.IO
 Imports System.Text
 Imports System.Drawing.Drawing2D
-Imports TB_Language_Editor.TB.String
+Imports MAINInterface.TB.String
 
 Namespace TB.Imaging
 	''' <summary>
@@ -177,7 +177,7 @@ Namespace TB.Imaging
 									End If
 								End If
 
-								rowHeight = Math.Max(rowHeight, wordSize.Height)
+								rowHeight = System.Math.Max(rowHeight, wordSize.Height)
 								wordEntry += 1
 							Next
 
@@ -814,9 +814,9 @@ Namespace TB.Imaging
 								' and stretched around 127. Equal pixels end near mid-gray: 100
 								' and 100 give 127.5 before rounding.
 								If Value(1) = 0 Then
-									Red = Math.Abs(R - Rb2)
-									Green = Math.Abs(G - Gb2)
-									Blue = Math.Abs(B - Bb2)
+									Red = System.Math.Abs(R - Rb2)
+									Green = System.Math.Abs(G - Gb2)
+									Blue = System.Math.Abs(B - Bb2)
 
 									Red = Red * Vg
 									Green = Green * Vg
@@ -833,25 +833,25 @@ Namespace TB.Imaging
 							Case 8 'Add
 								' Added bytes saturate at 255: 200 + 100 gives 255.
 								If Value(1) = 1 Then
-									Alpha = Math.Min(255, A + Ab2)
+									Alpha = System.Math.Min(255, A + Ab2)
 								Else
 									Alpha = A
 								End If
 
 								If Value(2) = 1 Then
-									Red = Math.Min(255, R + Rb2)
+									Red = System.Math.Min(255, R + Rb2)
 								Else
 									Red = R
 								End If
 
 								If Value(3) = 1 Then
-									Green = Math.Min(255, G + Gb2)
+									Green = System.Math.Min(255, G + Gb2)
 								Else
 									Green = G
 								End If
 
 								If Value(4) = 1 Then
-									Blue = Math.Min(255, B + Bb2)
+									Blue = System.Math.Min(255, B + Bb2)
 								Else
 									Blue = B
 								End If
@@ -859,9 +859,9 @@ Namespace TB.Imaging
 						End Select
 
 						'Correct wrong values
-						NewRawArray(RGB + 0) = Convert.ToByte(Math.Max(Math.Min(Red, 255), 0))
-						NewRawArray(RGB + 1) = Convert.ToByte(Math.Max(Math.Min(Green, 255), 0))
-						NewRawArray(RGB + 2) = Convert.ToByte(Math.Max(Math.Min(Blue, 255), 0))
+						NewRawArray(RGB + 0) = Convert.ToByte(System.Math.Max(System.Math.Min(Red, 255), 0))
+						NewRawArray(RGB + 1) = Convert.ToByte(System.Math.Max(System.Math.Min(Green, 255), 0))
+						NewRawArray(RGB + 2) = Convert.ToByte(System.Math.Max(System.Math.Min(Blue, 255), 0))
 						' Alpha is stored without clamping. CByte throws OverflowException outside
 						' 0 to 255, so every mode has to keep Alpha in that range.
 						If BytesInPixel = 4 Then
@@ -1156,13 +1156,13 @@ Namespace TB.Imaging
 			rect0 = New Rectangle(0, 0, bmSrc.Width, bmSrc.Height)
 
 			If AllowExpandImageSize Then
-				DblR = Math.PI / 180.0
+				DblR = System.Math.PI / 180.0
 				' Bounding box of the rotated rectangle: 100 x 50 at 90° gives 50 x 100; at 45°
 				' both sides give (50 + 100) × 0.707 = 106.
-				FltR = Math.Abs(rect0.Height * Math.Sin((Angle * DblR))) + Math.Abs(rect0.Width * Math.Cos((Angle * DblR)))
-				FltH = Math.Abs(rect0.Height * Math.Cos((Angle * DblR))) + Math.Abs(rect0.Width * Math.Sin((Angle * DblR)))
+				FltR = System.Math.Abs(rect0.Height * System.Math.Sin((Angle * DblR))) + System.Math.Abs(rect0.Width * System.Math.Cos((Angle * DblR)))
+				FltH = System.Math.Abs(rect0.Height * System.Math.Cos((Angle * DblR))) + System.Math.Abs(rect0.Width * System.Math.Sin((Angle * DblR)))
 
-				bmDst = New Bitmap(Math.Abs(CInt(FltR)), Math.Abs(CInt(FltH)), bmSrc.PixelFormat)
+				bmDst = New Bitmap(System.Math.Abs(CInt(FltR)), System.Math.Abs(CInt(FltH)), bmSrc.PixelFormat)
 			Else
 				bmDst = New Bitmap(bmSrc.Width, bmSrc.Height, bmSrc.PixelFormat)
 			End If
