@@ -3,7 +3,6 @@ Imports System.Windows.Media
 Imports INPUT___CameraCapture_WPF.TB.Imaging.WPF.modImaging
 Imports INPUT___CameraCapture_WPF.TB.Imaging.modImaging
 Imports INPUT___CameraCapture_WPF.TB.Math.modMath
-Imports MAINInterface.TB.Projects.PluginManager.IBase
 
 ''' <summary>
 ''' Test window that drives one capture device and shows each frame, its size and the frame rates.
@@ -11,7 +10,6 @@ Imports MAINInterface.TB.Projects.PluginManager.IBase
 Class MainWindow
     Inherits Window
 
-    Dim WndChild As New ChildWindow
 
     Private WithEvents dev As New clsCameraCaptureWpf
 

@@ -100,10 +100,10 @@ Public Class clsCameraCaptureWpf
     End Sub
 
     Private Sub CheckConnectAndRunNow()
-        ' Only the connect flag is checked here. A stopped device is kept, and a new one is made
-        ' only while Dev is Nothing.
+        ' Only the connect flag is checked here. A stopped device is dropped, so the next connect
+        ' makes a new one.
         If Not _Connect Then
-            If Dev IsNot Nothing Then Dev.Stop()
+            If Dev IsNot Nothing Then Dev.Stop() : Dev = Nothing
         Else
             If Dev Is Nothing Then Dev = New WpfCap.CapDevice
         End If

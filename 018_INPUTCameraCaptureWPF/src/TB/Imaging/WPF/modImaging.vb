@@ -132,9 +132,9 @@ Module modImaging
       Dim writeableBitmap As System.Windows.Media.Imaging.WriteableBitmap = Nothing
       If Not bm Is Nothing Then
         Dim bounds As New System.Windows.Int32Rect(0, 0, bm.Width, bm.Height)
-        Dim bytesPerPixel As Integer = TB.Imaging.BytesInPixelFormat(bm)
+        Dim bytesPerPixel As Integer = MAINInterface.TB.Imaging.BytesInPixelFormat(bm)
 
-        Dim ll As Integer = TB.Imaging.GetScanline(bm)
+        Dim ll As Integer = MAINInterface.TB.Imaging.GetScanline(bm)
 
         Dim wbx As System.Windows.Media.Imaging.WriteableBitmap = Nothing
         ' Only 3 and 4 bytes per pixel are mapped: 3 becomes Bgr24 and 4 becomes Pbgra32. Any
