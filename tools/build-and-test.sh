@@ -12,7 +12,7 @@ runner=$(ls ~/.nuget/packages/xunit.runner.console/*/tools/net48/xunit.console.e
 mkdir -p bin/test-results
 rm -f bin/test-results/*.xml
 status=0
-for proj in tests/*/*.Tests.vbproj; do
+for proj in $(dotnet sln FSCANT3.sln list | grep "^tests/"); do
   name=$(basename "$proj" .vbproj)
   dll=$(dirname "$proj")/bin/Debug/net48/$name.dll
   echo "== $name"

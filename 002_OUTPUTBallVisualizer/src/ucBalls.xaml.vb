@@ -191,7 +191,7 @@ Partial Public Class ucBalls
                     AddHandler item.PropertyChanged, AddressOf Item_PropertyChanged
                 Next
             End If
-        Else
+        ElseIf _FrequencyItems IsNot Nothing Then
             For Each item As FrequencySet In _FrequencyItems
                 AddHandler item.PropertyChanged, AddressOf Item_PropertyChanged
             Next

@@ -80,6 +80,7 @@ Public Class MainWindow
 
     Private Sub Tmr2_Tick(sender As Object, e As EventArgs) Handles Tmr2.Tick
         Dim nextValue As Integer = Prg1.Value + 1
+        Prg1.Value = nextValue
     End Sub
 
     Private Sub ChildGrid_InputGuiDemoContent_Loaded(sender As Object, e As RoutedEventArgs) Handles ChildGrid_InputGuiDemoContent.Loaded

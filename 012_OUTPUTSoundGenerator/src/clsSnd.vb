@@ -15,6 +15,7 @@ Public Class clsSnd
         _MaximumFrequency = 12000
         _Frequency = 1000
         _AmplitudePercent = 50
+        _FrequencyCalculated = CalcFrequency(_Frequency)
         Me.ClassDescription = "Sends a frequency to the computer speaker"
 
         ' One-shot: Tick stops the timer, so each Run assignment leads to one restart about 100 ms
@@ -50,9 +51,9 @@ Public Class clsSnd
             If waveOutDevice Is Nothing Then
 
                 Dim sineProvider As New SineWaveProvider32
-                ' 16 kHz mono float; the highest tone this rate can represent is 8 kHz.
-                sineProvider.SetWaveFormat(16000, 1) ' 16kHz mono
-                sineProvider.Frequency = CSng(Frequency)
+                ' 44.1 kHz mono float, so tones up to the 12 kHz maximum play without aliasing.
+                sineProvider.SetWaveFormat(44100, 1) ' 44.1kHz mono
+                sineProvider.Frequency = CSng(FrequencyCalculated)
                 ' Percent to the 0..1 scale: 50 gives 0.5.
                 sineProvider.Amplitude = CSng(AmplitudePercent / 100)
                 waveOutDevice = New WaveOut()
@@ -62,6 +63,7 @@ Public Class clsSnd
             waveOutDevice.Play()
 
         End If
+        _ForceReset = False
     End Sub
 
     Private Sub StopPlay()
@@ -78,6 +80,7 @@ Public Class clsSnd
         Set(ByVal value As Double)
             If _MinimumFrequency <> value Then
                 _MinimumFrequency = value
+                FrequencyCalculated = CalcFrequency(_Frequency)
                 OnPropertyChanged(Guid)
             End If
         End Set
@@ -91,6 +94,7 @@ Public Class clsSnd
         Set(ByVal value As Double)
             If _MaximumFrequency <> value Then
                 _MaximumFrequency = value
+                FrequencyCalculated = CalcFrequency(_Frequency)
                 OnPropertyChanged(Guid)
             End If
         End Set
@@ -164,8 +168,8 @@ Public Class clsSnd
 
 
     Private Sub RestartPlay(ForceReset As Boolean)
-        ' The flag is left set for the worker to read. If the worker is already busy, the request
-        ' is dropped, not queued.
+        ' The flag is left set for the worker to read, which clears it once the device is rebuilt. If
+        ' the worker is already busy, the request is dropped, not queued.
         If ForceReset Then _ForceReset = True
 
         If BwPlayer.IsBusy Then Exit Sub

@@ -1,4 +1,4 @@
-Imports FrequencyInterfaceLibrary.TB.Math.modMath
+Imports MAINInterface.TB.Math.modMath
 Imports System.Windows
 Imports System.Windows.Data
 

@@ -37,7 +37,7 @@ Public Class FrequencySet
             For Each tk As String In Notes.Keys
                 ' Entries are added one at a time into the clone's own dictionary, so the two
                 ' sets never share the same Notes instance.
-                FrequencyInterfaceLibrary.TB.Controls.modControls.AddToDic(n.Notes, tk, Notes(tk))
+                MAINInterface.TB.Controls.modControls.AddToDic(n.Notes, tk, Notes(tk))
             Next
         End If
         Return n

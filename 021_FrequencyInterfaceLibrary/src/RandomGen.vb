@@ -174,9 +174,9 @@ Public Class RandomGen
         result = (VBMath.Rnd * 25) + k1 + k11 + k111
         Dim Ratio As Double
         Ratio = (Freq + 10000) / 1000000
-        Ratio = TB.Math.modMath.myTrim(Ratio, 0.0, 0.9)
+        Ratio = MAINInterface.TB.Math.modMath.myTrim(Ratio, 0.0, 0.9)
         result = result * (1.0 - Ratio)
-        result = TB.Math.modMath.myTrim(result, 0, 100)
+        result = MAINInterface.TB.Math.modMath.myTrim(result, 0, 100)
         _RndIndex1 += 1
         _RndIndex11 += 1
         _RndIndex111 += 1

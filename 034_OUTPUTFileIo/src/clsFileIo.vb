@@ -43,7 +43,7 @@ Public Class clsFileIo
             If filename.Length > 5 Then
                 filename = filename.Substring(0, 5)
             End If
-            filename = TB.String.modString.TrimEnd(filename, "_QH", True)
+            filename = MAINInterface.TB.String.modString.TrimEnd(filename, "_QH", True)
             filename += "_QH"
             fInfo = New IO.FileInfo(IO.Path.Combine(fInfo.Directory.FullName, filename & ".txt"))
             My.Computer.FileSystem.WriteAllText(fInfo.FullName, s.ToString, False, Encoding.ASCII)
@@ -103,11 +103,11 @@ Public Class clsFileIo
                             Case 3
                                 SaveQuantumHarmony()
                             Case Else
-                                System.Windows.MessageBox.Show("#ERROR: Selection wrong. File format unknown.")
+                                System.Windows.Forms.MessageBox.Show("#ERROR: Selection wrong. File format unknown.")
                         End Select
                     End If
                 Else
-                    System.Windows.MessageBox.Show("Selection is Empty")
+                    System.Windows.Forms.MessageBox.Show("Selection is Empty")
                 End If
                 ' The reset thread starts even when the list is empty or the dialog is
                 ' cancelled.
@@ -145,7 +145,7 @@ Public Class clsFileIo
                     If Not headerWritten Then
                         sbHeader.Append(p.Name & ";")
                     End If
-                    value = TB.Controls.modControls.TypeToString(p.GetValue(fs, Nothing))
+                    value = MAINInterface.TB.Controls.modControls.TypeToString(p.GetValue(fs, Nothing))
                     ' Semicolons inside a value become | so they do not split the column.
                     value = value.Replace(";", "|")
                 Catch ex As Exception
@@ -165,7 +165,7 @@ Public Class clsFileIo
             ' Encoding.Unicode writes UTF-16.
             My.Computer.FileSystem.WriteAllText(dlg.FileName, content, False, Encoding.Unicode)
         Catch ex As Exception
-            System.Windows.MessageBox.Show("#Error [162]: " & ex.Message)
+            System.Windows.Forms.MessageBox.Show("#Error [162]: " & ex.Message)
         End Try
     End Sub
     Public Sub SavePlasma()

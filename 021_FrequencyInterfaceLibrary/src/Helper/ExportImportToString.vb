@@ -1,8 +1,8 @@
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Text
-Imports FrequencyInterfaceLibrary.TB
-Imports FrequencyInterfaceLibrary.TB.String
+Imports MAINInterface.TB
+Imports MAINInterface.TB.String
 
 Namespace Helper
     Public Module ExportImportToString
@@ -16,7 +16,7 @@ Namespace Helper
             If Not Col Is Nothing Then
                 For Each f As FrequencySet In Col
                     sb.Append("<INDEX=" & c.ToString("0") & ";")
-                    sb.Append("FRE=" & TB.Math.modMath.kHzMhzToHz(f.Frequency) & ";")
+                    sb.Append("FRE=" & MAINInterface.TB.Math.modMath.kHzMhzToHz(f.Frequency) & ";")
                     sb.Append("MV=" & f.MeasureValuePercent.ToString("00") & ";")
                     If f.Notes.ContainsKey("ContactivityValuePercent") Then
                         sb.Append("CV=" & String.Format("{0:00}", f.Notes("ContactivityValuePercent")) & ";")

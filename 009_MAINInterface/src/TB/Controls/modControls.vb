@@ -595,7 +595,10 @@ DrawLinesLoop:
 
       ElseIf DestinationType.Name = GetType(System.DateTime).Name Then
         '' =>Date , store Ticks as Long
-        DstObj = New DateTime(CLng([lib].myVal(Src, True)))
+        Dim Ticks As Long = 0L
+        ' Unparsable ticks give Date.MinValue.
+        Long.TryParse(Src, Ticks)
+        DstObj = New DateTime(Ticks)
 
       ElseIf DestinationType.Name = GetType(Char).Name Then
         '' =>Char , store Ticks as  Integer

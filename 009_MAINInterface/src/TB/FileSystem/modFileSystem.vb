@@ -86,5 +86,100 @@ Public Module modFileSystem
         Return Icon.ExtractAssociatedIcon(Item.FullName).ToBitmap
     End Function
 
+    ''' <summary>
+    ''' Registers the file extension (".trm") for the current user so that opening such a file starts
+    ''' the running program with the file as its argument.
+    ''' </summary>
+    Public Sub FileAssociationRegister(ByVal Extension As String)
+        If Not Extension.StartsWith(".") Then Extension = "." & Extension
+        Dim ExePath As String = Process.GetCurrentProcess().MainModule.FileName
+        Dim ProgId As String = Path.GetFileNameWithoutExtension(ExePath) & Extension
+        Using k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Classes\" & Extension)
+            k.SetValue("", ProgId)
+        End Using
+        Using k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Classes\" & ProgId & "\shell\open\command")
+            k.SetValue("", """" & ExePath & """ ""%1""")
+        End Using
+    End Sub
+
+    ''' <summary>Where CreateShortCutFile puts a shortcut.</summary>
+    Public Enum ShortCutEnum
+        toStartMenuProgramsFolder = 0
+        toDesktop = 1
+    End Enum
+
+    ''' <summary>
+    ''' Replaces the folder keywords of setup texts. Each folder ends with "\":
+    ''' %ProgramFiles%, %CurrentDirectory% (the program's folder, AppPath), %UserDocumentDirectory%
+    ''' (the user's documents) and %UserAllDocumentDirectory% (the documents of all users).
+    ''' Example: "%ProgramFiles%MyApp" gives "C:\Program Files\MyApp".
+    ''' </summary>
+    Public Function GetFileByKeyWordReplacer(ByVal Text As String) As String
+        If Text Is Nothing Then Return Text
+        Text = Text.Replace("%ProgramFiles%", WithBackslash(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)))
+        Text = Text.Replace("%CurrentDirectory%", MAINInterface.TB.SystemMain.modSystem.AppPath())
+        Text = Text.Replace("%UserDocumentDirectory%", WithBackslash(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)))
+        Text = Text.Replace("%UserAllDocumentDirectory%", WithBackslash(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments)))
+        Return Text
+    End Function
+
+    Private Function WithBackslash(ByVal Folder As String) As String
+        If Not Folder.EndsWith("\") Then Folder &= "\"
+        Return Folder
+    End Function
+
+    ''' <summary>
+    ''' Creates a Windows shortcut (.lnk, through the WScript.Shell object) to the file in the start
+    ''' menu programs folder or on the desktop, of all users or of the current user. Name is the
+    ''' shortcut's name (the file name without extension when empty). Returns the shortcut file.
+    ''' </summary>
+    Public Function CreateShortCutFile(ByVal Target As FileInfo, ByVal Name As String, ByVal Kind As ShortCutEnum, ByVal Description As String, ByVal AllUsers As Boolean) As FileInfo
+        Dim Folder As Environment.SpecialFolder
+        If Kind = ShortCutEnum.toDesktop Then
+            Folder = If(AllUsers, Environment.SpecialFolder.CommonDesktopDirectory, Environment.SpecialFolder.DesktopDirectory)
+        Else
+            Folder = If(AllUsers, Environment.SpecialFolder.CommonPrograms, Environment.SpecialFolder.Programs)
+        End If
+        If String.IsNullOrEmpty(Name) Then Name = Path.GetFileNameWithoutExtension(Target.Name)
+        Dim fiLink As New FileInfo(Path.Combine(Environment.GetFolderPath(Folder), Name & ".lnk"))
+        Dim Shell As Object = CreateObject("WScript.Shell")
+        Dim Link As Object = Shell.CreateShortcut(fiLink.FullName)
+        Link.TargetPath = Target.FullName
+        Link.WorkingDirectory = Target.DirectoryName
+        Link.Description = If(Description, "")
+        Link.IconLocation = Target.FullName & ",0"
+        Link.Save()
+        fiLink.Refresh()
+        Return fiLink
+    End Function
+
+    Public Function CreateShortCutFile(ByVal Target As FileInfo, ByVal Name As String, ByVal Kind As ShortCutEnum, ByVal AllUsers As Boolean) As FileInfo
+        Return CreateShortCutFile(Target, Name, Kind, "", AllUsers)
+    End Function
+
+    ''' <summary>The MD5 hash of the file's content as lower-case hex ("" when it can't be read).</summary>
+    Public Function GetMD5Hash(ByVal fi As FileInfo) As String
+        Try
+            Using md5 As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create(), fs As FileStream = fi.OpenRead()
+                Return BitConverter.ToString(md5.ComputeHash(fs)).Replace("-", "").ToLowerInvariant()
+            End Using
+        Catch ex As Exception
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Writes the text to the file (replacing it). With OverWrite False an existing file is only
+    ''' replaced after the user agrees. Returns False for an empty name or a refusal.
+    ''' </summary>
+    Public Function SaveFile(ByVal FileName As String, ByVal NewData As String, Optional ByVal OverWrite As Boolean = True) As Boolean
+        If FileName = "" Then Return False
+        If OverWrite = False AndAlso File.Exists(FileName) Then
+            If MsgBox("File already exists. Overwrite file?" & vbNewLine & FileName, MsgBoxStyle.YesNo) = MsgBoxResult.No Then Return False
+        End If
+        File.WriteAllText(FileName, NewData)
+        Return True
+    End Function
+
 End Module
 End Namespace

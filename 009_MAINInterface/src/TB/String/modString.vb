@@ -106,5 +106,86 @@ Public Module modString
         Return If(Enc, System.Text.Encoding.Unicode).GetString(Convert.FromBase64String(If(Base64, "")))
     End Function
 
+    ''' <summary>
+    ''' Reversible text encoding for settings files: the UTF-8 bytes as Base64, applied Level times
+    ''' (0 or less returns the text unchanged). The result holds only XML-safe characters.
+    ''' </summary>
+    Public Function TB_Encode(ByVal Text As String, ByVal Level As Integer) As String
+        Dim Result As String = If(Text, "")
+        For i As Integer = 1 To Level
+            Result = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(Result))
+        Next
+        Return Result
+    End Function
+
+    ''' <summary>
+    ''' The reverse of TB_Encode with the same Level. Text that is not in that form is returned as is.
+    ''' </summary>
+    Public Function TB_Decode(ByVal Text As String, ByVal Level As Integer) As String
+        Dim Result As String = If(Text, "")
+        Try
+            For i As Integer = 1 To Level
+                Result = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Result))
+            Next
+        Catch ex As FormatException
+            Return If(Text, "")
+        End Try
+        Return Result
+    End Function
+
+    ''' <summary>The MD5 hash of the text's UTF-8 bytes as 32 lower-case hex digits.</summary>
+    Public Function MD5Hash(ByVal Text As String) As String
+        Using md5 As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
+            Dim hash As Byte() = md5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(If(Text, "")))
+            Return BitConverter.ToString(hash).Replace("-", "").ToLowerInvariant()
+        End Using
+    End Function
+
+    ''' <summary>The bytes as upper-case hex pairs joined by Separator (Nothing or "" joins them directly).</summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function ToHex(ByVal Data As Byte(), ByVal Separator As String) As String
+        If Data Is Nothing Then Return ""
+        Dim sb As New System.Text.StringBuilder(Data.Length * 3)
+        For i As Integer = 0 To Data.Length - 1
+            If i > 0 AndAlso Not String.IsNullOrEmpty(Separator) Then sb.Append(Separator)
+            sb.Append(Data(i).ToString("X2"))
+        Next
+        Return sb.ToString
+    End Function
+
+    ''' <summary>The reverse of ToHex: hex pairs, split at Separator or, without one, read two digits at a time.</summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function FromHex(ByVal HexText As String, ByVal Separator As String) As Byte()
+        If String.IsNullOrEmpty(HexText) Then Return New Byte() {}
+        Dim Parts As New List(Of String)
+        If String.IsNullOrEmpty(Separator) Then
+            For i As Integer = 0 To HexText.Length - 2 Step 2
+                Parts.Add(HexText.Substring(i, 2))
+            Next
+        Else
+            For Each p As String In HexText.Split(New String() {Separator}, StringSplitOptions.RemoveEmptyEntries)
+                Parts.Add(p)
+            Next
+        End If
+        Dim Result(Parts.Count - 1) As Byte
+        For i As Integer = 0 To Parts.Count - 1
+            Result(i) = Convert.ToByte(Parts(i).Trim, 16)
+        Next
+        Return Result
+    End Function
+
+    ''' <summary>
+    ''' Removes TrimText from the start of Text: once, or as often as it starts with it when TrimAll is
+    ''' set ("   x" with " " gives "x").
+    ''' </summary>
+    Public Function TrimStart(ByVal Text As String, ByVal TrimText As String, ByVal TrimAll As Boolean) As String
+        If String.IsNullOrEmpty(Text) OrElse String.IsNullOrEmpty(TrimText) Then Return Text
+        Do While Text.StartsWith(TrimText, StringComparison.Ordinal)
+            Text = Text.Substring(TrimText.Length)
+            If Not TrimAll Then Exit Do
+        Loop
+        Return Text
+    End Function
+
 End Module
 End Namespace

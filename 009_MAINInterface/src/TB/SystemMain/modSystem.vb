@@ -383,5 +383,50 @@ Public Module modSystem
 
 #End Region
 
+    ''' <summary>
+    ''' The program's title: the AssemblyTitle of the entry assembly (the calling one when there is
+    ''' none), else its ApplicationName.
+    ''' </summary>
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Public Function ApplicationTitle() As String
+        Dim a As Assembly = If(Assembly.GetEntryAssembly, Assembly.GetCallingAssembly)
+        Dim t As AssemblyTitleAttribute = CType(Attribute.GetCustomAttribute(a, GetType(AssemblyTitleAttribute)), AssemblyTitleAttribute)
+        If t IsNot Nothing AndAlso Not String.IsNullOrEmpty(t.Title) Then Return t.Title
+        Dim n As String = a.GetName.Name
+        If Not String.IsNullOrEmpty(n) Then Return n
+        Return ApplicationName()
+    End Function
+
+    ''' <summary>
+    ''' True when the file can be written: its folder is created if needed and the file opened for
+    ''' appending (a file made only by this test is deleted again).
+    ''' </summary>
+    Public Function TestWritePermissionOk(ByVal fi As FileInfo) As Boolean
+        Try
+            Dim Existed As Boolean = File.Exists(fi.FullName)
+            If Not fi.Directory.Exists Then fi.Directory.Create()
+            Using fs As New FileStream(fi.FullName, FileMode.Append, FileAccess.Write)
+            End Using
+            If Not Existed Then File.Delete(fi.FullName)
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    <System.Runtime.InteropServices.DllImport("user32.dll")>
+    Private Function SetForegroundWindow(ByVal hWnd As IntPtr) As Boolean
+    End Function
+    <System.Runtime.InteropServices.DllImport("user32.dll")>
+    Private Function ShowWindow(ByVal hWnd As IntPtr, ByVal nCmdShow As Integer) As Boolean
+    End Function
+
+    ''' <summary>Restores the window (SW_RESTORE) and brings it to the front (Windows).</summary>
+    Public Sub BringWindowOnTop(ByVal hWnd As IntPtr)
+        If hWnd = IntPtr.Zero Then Return
+        ShowWindow(hWnd, 9)
+        SetForegroundWindow(hWnd)
+    End Sub
+
 End Module
 End Namespace

@@ -544,5 +544,10 @@ Public Module modWeb
         Return IpAddress(Net.Dns.GetHostName(), FirstOnly)
     End Function
 
+    ''' <summary>The first IPv4 address of this computer.</summary>
+    Public Function IpAddress() As String
+        Return IpAddress(True)
+    End Function
+
 End Module
 End Namespace

@@ -212,10 +212,11 @@ Namespace TB.Projects.PluginManager
                 Dim str As String = ValueSettingsString
                 Dim strs() As String = str.Split(";"c)
 
-                If strs.Length >= 1 Then Minimum = StringToType(strs(0), Minimum)
-                If strs.Length >= 2 Then Maximum = StringToType(strs(1), Maximum)
-                If strs.Length >= 3 Then Interval = StringToType(strs(2), Interval)
-                If strs.Length >= 4 Then [Default] = StringToType(strs(3), [Default])
+                ' The fields are strings already.
+                If strs.Length >= 1 Then Minimum = strs(0)
+                If strs.Length >= 2 Then Maximum = strs(1)
+                If strs.Length >= 3 Then Interval = strs(2)
+                If strs.Length >= 4 Then [Default] = strs(3)
                 If strs.Length >= 5 Then OptionList = strs(4)
 
             Catch ex As Exception
@@ -243,9 +244,8 @@ Namespace TB.Projects.PluginManager
             If Min > 0 And Max > 0 Then
                 ' Null becomes empty so Length can be read.
                 If String.IsNullOrEmpty(Value) Then Value = String.Empty
-                ' This appends Min spaces rather than padding up to Min: "ab" with Min 5 becomes 7
-                ' characters long, and only then does Max cut it.
-                If Value.Length < Min Then Value += StrDup(Min, " ")
+                ' Pads with spaces up to Min: "ab" with Min 5 becomes "ab   "; then Max cuts it.
+                If Value.Length < Min Then Value = Value.PadRight(Min)
                 If Value.Length > Max Then Value = Value.Substring(0, Max)
             End If
             Return Value

@@ -81,9 +81,9 @@ Namespace TB.Projects.PluginManager
 					' makes Match throw, and the Catch turns that into False.
 					Result = Text.RegularExpressions.Regex.Match(_ValueSettingsString, "[0-9]").Success
 					If Not Result Then
-						' Split always yields at least one element, so any non-empty string
-						' counts. For example, "a|b" gives True and "" gives False.
-						Result = Not String.IsNullOrEmpty(_ValueSettingsString) AndAlso _ValueSettingsString.Split(CChar("|")).Length > 0
+						' Without digits only an option list counts. For example, "a|b" gives True,
+						' while "" and the field list "MINIMUM;MAXIMUM;..." give False.
+						Result = Not String.IsNullOrEmpty(_ValueSettingsString) AndAlso _ValueSettingsString.Split(CChar("|")).Length > 1
 					End If
 				Catch ex As Exception
 					Result = False
