@@ -164,8 +164,8 @@ Public Class clsNumericUpDownTimer
                 ' The step's sign is flipped in place, so Interval reads negative after a bounce.
                 _Interval = -_Interval
             Else
-                ' With 0 to 2000 and a step of 1, 2001 wraps to 0 + 2001 Mod 2000 = 1.
-                val = _Minimum + val Mod _Maximum
+                ' With 0 to 2000 and a step of 1, 2001 wraps to 0 + (2001 - 0) Mod (2000 - 0) = 1.
+                val = _Minimum + (val - _Minimum) Mod (_Maximum - _Minimum)
             End If
         End If
         If val < _Minimum Then
@@ -173,10 +173,10 @@ Public Class clsNumericUpDownTimer
                 val = _Minimum
                 _Interval = -_Interval
             Else
-                val = _Maximum - val Mod _Minimum
+                val = _Maximum - (_Minimum - val) Mod (_Maximum - _Minimum)
             End If
         End If
-        ' Single Mod by a zero limit gives NaN, which becomes 0 here.
+        ' Single Mod by a zero range (Minimum = Maximum) gives NaN, which becomes 0 here.
         If Single.IsNaN(val) Then val = 0
         If Single.IsInfinity(val) Then val = 0
         Value = val '                                    speichert den Wert

@@ -140,7 +140,7 @@ Public Class clsNumericUpDownTimer
             _Run = value
             ' In one-shot mode every change of Run, start or stop, puts Value back to Minimum.
             If OneShot = True Then
-                Value = Minimum
+                Me.Value = Minimum
             End If
             If _Run Then
                 ' If a wait loop is still busy, it carries on through RunWorkerCompleted instead.
@@ -220,9 +220,9 @@ Public Class clsNumericUpDownTimer
                 _Interval = -_Interval
             Else
                 If _max > _min Then
-                    ' Wraps past the top. With Minimum 0 and Maximum 2000, 2004 becomes 0 + 2004
-                    ' Mod 2000 = 4.
-                    ResultValue = _min + ResultValue Mod _max
+                    ' Wraps past the top. With Minimum 0 and Maximum 2000, 2004 becomes 0 + (2004 - 0)
+                    ' Mod (2000 - 0) = 4.
+                    ResultValue = _min + (ResultValue - _min) Mod (_max - _min)
                 End If
             End If
         End If
@@ -232,12 +232,11 @@ Public Class clsNumericUpDownTimer
                 _Interval = -_Interval
             Else
                 If _max > _min Then
-                    ResultValue = _max - ResultValue Mod _min
+                    ResultValue = _max - (_min - ResultValue) Mod (_max - _min)
                 End If
             End If
         End If
-        ' Floating Mod by zero gives NaN, as in the wrap above when Minimum is 0, so such results
-        ' become 0.
+        ' NaN or infinite results become 0.
         If Single.IsNaN(ResultValue) Then ResultValue = 0
         If Single.IsInfinity(ResultValue) Then ResultValue = 0
         Value = ResultValue

@@ -76,7 +76,7 @@ Public Class clsFrequencyItemsMerger
                 _FrequencyItemsIn1 = value
                 If _FrequencyItemsIn1 IsNot Nothing Then AddHandler _FrequencyItemsIn1.CollectionChanged, AddressOf FrequencyItemsIn1_CollectionChanged
                 ' Marks channel 1 as the last changed channel. GetIsSelected uses this when
-                ' Selector is Auto or Channel1.
+                ' Selector is Auto.
                 Calc(SelectorEnum.Channel1)
                 OnPropertyChanged(Guid)
             End If
@@ -154,14 +154,13 @@ Public Class clsFrequencyItemsMerger
 #Region "Methods"
 
     ''' <summary>
-    ''' Disabled lets every channel through. Auto or a fixed channel lets through only the channel
-    ''' changed last. For example, Selector = Channel2 after In1 changed gives False for all three,
-    ''' so CalcNow empties the output. Any other case falls through to the default False.
+    ''' Disabled lets every channel through, a fixed channel only itself, Auto only the channel
+    ''' changed last. Any other case falls through to the default False.
     ''' </summary>
     Private Function GetIsSelected(ByVal ch As SelectorEnum) As Boolean
         If _Selector = SelectorEnum.Disabled Then
             Return True
-        ElseIf _Selector = ch And _LastSelectedChannel = ch Then
+        ElseIf _Selector = ch Then
             Return True
         ElseIf _Selector = SelectorEnum.Auto And _LastSelectedChannel = ch Then
             Return True

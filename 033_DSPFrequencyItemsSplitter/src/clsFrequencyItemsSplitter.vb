@@ -54,10 +54,10 @@ Public Class clsFrequencyItemsSplitter
             Return _Selector
         End Get
         Set(value As SelectorEnum)
-            ' There is no Calc here, so a new Selector shows in the outputs only after the next
-            ' input change or output assignment.
             If _Selector <> value Then
                 _Selector = value
+                ' Auto keeps the last changed channel and only schedules a recalculation.
+                Calc(SelectorEnum.Auto)
                 OnPropertyChanged(Guid)
             End If
         End Set
@@ -114,7 +114,7 @@ Public Class clsFrequencyItemsSplitter
             If _FrequencyItemsOut1 IsNot value Then
                 _FrequencyItemsOut1 = value
                 ' Assigning an output makes it the last changed channel, which GetIsSelected uses
-                ' for Auto and fixed selectors.
+                ' for Auto.
                 Calc(SelectorEnum.Channel1)
                 OnPropertyChanged(Guid)
             End If
@@ -179,14 +179,13 @@ Public Class clsFrequencyItemsSplitter
     End Sub
 
     ''' <summary>
-    ''' Disabled selects all channels. Otherwise only the last changed channel can be selected, and
-    ''' the default is False. For example, Selector = Channel3 after Out1 was assigned selects
-    ''' nothing.
+    ''' Disabled selects all channels, a fixed channel only itself, Auto the last changed channel;
+    ''' the default is False.
     ''' </summary>
     Private Function GetIsSelected(ByVal ch As SelectorEnum) As Boolean
         If _Selector = SelectorEnum.Disabled Then
             Return True
-        ElseIf _Selector = ch And _LastSelectedChannel = ch Then
+        ElseIf _Selector = ch Then
             Return True
         ElseIf _Selector = SelectorEnum.Auto And _LastSelectedChannel = ch Then
             Return True
