@@ -691,8 +691,9 @@ Public Class clsXmlBuilder
                 SetModifyedFlag(False)
             End If
 
-            ' Matches the "A" prefix that Modify gives a BaseKey starting with a digit.
+            ' Matches the "A" prefix that Modify gives a BaseKey or ControlName starting with a digit.
             If TB.String.IsNumeric(BaseKey.Substring(0, 1)) Then BaseKey = "A" & BaseKey
+            If TB.String.IsNumeric(ControlName.Substring(0, 1)) Then ControlName = "A" & ControlName
 
             BaseKey = BaseKey.Replace(" ", "_")
             ControlName = ControlName.Replace(" ", "_")

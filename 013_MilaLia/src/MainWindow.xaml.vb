@@ -175,12 +175,12 @@ Partial Public Class MainWindow
         Catch ex As Exception
         End Try
 
-        Dim diDocuments As New System.IO.DirectoryInfo(TB.SystemMain.modSystem.DocumentPath)
-        diScripts = New System.IO.DirectoryInfo(TB.SystemMain.modSystem.DocumentPath & "Scripts\")
+        Dim diDocuments As New System.IO.DirectoryInfo(MAINInterface.TB.SystemMain.modSystem.DocumentPath)
+        diScripts = New System.IO.DirectoryInfo(MAINInterface.TB.SystemMain.modSystem.DocumentPath & "Scripts\")
         If Not diScripts.Exists Then
             ' If the per-user scripts folder is missing, it is seeded once from the all-users
             ' copy. A failed copy is ignored and leaves an empty list.
-            Dim diScriptsAllUsers As New System.IO.DirectoryInfo(TB.SystemMain.modSystem.DocumentPathAllUsers & "Scripts\")
+            Dim diScriptsAllUsers As New System.IO.DirectoryInfo(MAINInterface.TB.SystemMain.modSystem.DocumentPathAllUsers & "Scripts\")
             If diScriptsAllUsers.Exists Then
                 Try
                     My.Computer.FileSystem.CopyDirectory(diScriptsAllUsers.FullName, diScripts.FullName, True)
@@ -379,7 +379,7 @@ Partial Public Class MainWindow
             ' unique. For example, "New record 03.04 12:30:00" becomes "New record 03.04
             ' 12-30-00-" followed by the ticks, and the result goes through TrimToChars with a
             ' whitelist of letters, digits, space, "-", "_" and ".".
-            Dim sFilename As String = TB.String.TrimToChars(cScriptToEdit.Title.Replace(":", "-") & "-" & DateTime.Now.Ticks.ToString, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ 0123456789-_.")
+            Dim sFilename As String = MAINInterface.TB.String.TrimToChars(cScriptToEdit.Title.Replace(":", "-") & "-" & DateTime.Now.Ticks.ToString, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ 0123456789-_.")
             Dim fInfo As New System.IO.FileInfo(System.IO.Path.Combine(diScripts.FullName, sFilename & ".scr"))
             cScriptToEdit.File = fInfo
             cScriptToEdit.SaveToFile(cScriptToEdit.File)
@@ -512,7 +512,7 @@ Partial Public Class MainWindow
         ' If nothing has done the full Init yet, run it here, because Init assigns
         ' NavigationService before the navigation below.
         If Application.cStatic.NavigationService Is Nothing Then Init()
-        Application.cStatic.NavigationService.Navigate(TB.Web.WPF.modWeb.GetNavigationUri("/Pages/PagePlay.xaml"))
+        Application.cStatic.NavigationService.Navigate(MAINInterface.TB.Web.WPF.modWeb.GetNavigationUri("/PagePlay.xaml"))
     End Sub
 
     '#################################################################################
@@ -520,7 +520,7 @@ Partial Public Class MainWindow
         Try
 
             Try
-                TB.FileSystem.modFileSystem.CreateDirectories(diScripts)
+                MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(diScripts)
                 ' With no selected script or no file behind it, the exception falls back to
                 ' opening the scripts folder itself.
                 Process.Start("explorer.exe", "/e, /select,""" & Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).File.FullName & """")
@@ -539,7 +539,7 @@ Partial Public Class MainWindow
         ' One handler serves both states. Unchecking offers to save unsaved edits, then returns to
         ' the previous page.
         If chkEdit.IsChecked Then
-            Application.cStatic.NavigationService.Navigate(TB.Web.WPF.modWeb.GetNavigationUri("/Pages/PageRecord1.xaml"))
+            Application.cStatic.NavigationService.Navigate(MAINInterface.TB.Web.WPF.modWeb.GetNavigationUri("/PageRecord1.xaml"))
 
         Else
 

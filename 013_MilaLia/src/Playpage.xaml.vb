@@ -123,7 +123,7 @@ Public Class PagePlay
                         If snap.PropList(0).Contains("#SYSTEM#|DelayMs") Then
                             lDelay = True
                             sDelay = snap.PropList(0)
-                            sDelay = ExtractStringFromString(sDelay & ";", 0, "#SYSTEM#|DelayMs=", ";")
+                            sDelay = MAINInterface.TB.String.ExtractStringFromString(sDelay & ";", 0, "#SYSTEM#|DelayMs=", ";")
                         End If
                     End If
                 Next

@@ -27,7 +27,7 @@ Public Class SnapshotToStringConverter
                         ' A line without "=" throws here and ends the translation. Lines already
                         ' added are kept.
                         Dim SValue As String = ss.Substring(SName.Length + 1)
-                        SValue = TB.String.modString.TrimStart(SValue, " ", True)
+                        SValue = MAINInterface.TB.String.modString.TrimStart(SValue, " ", True)
                         SName = MyTranslation(SName)
 
                         Result &= SName & " = " & SValue & vbNewLine
@@ -147,14 +147,12 @@ Public Class SnapshotToStringConverter
 
     Public Shared Function MyTranslationReverse(ByVal value As String) As String
 
-        ' Every ":" becomes "|", including any ":" in the value.
-        value = value.Replace(":", "|")
         If value.Contains("=") Then
             Dim sName As String = value.Substring(0, value.IndexOf("="))
             Dim sRest As String = value.Substring(value.IndexOf("="))
-            ' Spaces are removed from the name part only. Example: "Master Volume = 5" becomes
-            ' "MasterVolume= 5".
-            value = sName.Replace(" ", "") & sRest
+            ' ":" becomes "|" and spaces are removed in the name part only, so a value such as
+            ' "C:\x" or "12:30" keeps its ":". Example: "Master Volume = 5" becomes "MasterVolume= 5".
+            value = sName.Replace(":", "|").Replace(" ", "") & sRest
         End If
 
         Return value

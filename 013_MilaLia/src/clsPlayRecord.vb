@@ -169,7 +169,7 @@ Public Class clsPlayRecord
                 ' "...", 30 in total.
                 SnapTitle = SnapTitle.Substring(0, 27) & "..."
             End If
-            SnapAllParameters.Title = TB.String.modString.TrimEnd(SnapTitle, "; ", False)
+            SnapAllParameters.Title = MAINInterface.TB.String.modString.TrimEnd(SnapTitle, "; ", False)
             Try
                 ' Inserts right after the selected snapshot. The Min caps the index at Count, so
                 ' an index past the end appends and -1 inserts at position 0. A smaller index
@@ -325,8 +325,8 @@ Public Class clsPlayRecord
     ''' loads both exclusion lists. If a file cannot be written, its list stays empty.
     ''' </summary>
     Public Sub New()
-        fiDontUsePluginKey = New System.IO.FileInfo(TB.SystemMain.modSystem.AppPath(System.Reflection.Assembly.GetExecutingAssembly()) & "Wizard_avoid_plugins.cfg")
-        fiDontUsePropertyName = New System.IO.FileInfo(TB.SystemMain.modSystem.AppPath(System.Reflection.Assembly.GetExecutingAssembly()) & "Wizard_avoid_properties.cfg")
+        fiDontUsePluginKey = New System.IO.FileInfo(MAINInterface.TB.SystemMain.modSystem.AppPath(System.Reflection.Assembly.GetExecutingAssembly()) & "Wizard_avoid_plugins.cfg")
+        fiDontUsePropertyName = New System.IO.FileInfo(MAINInterface.TB.SystemMain.modSystem.AppPath(System.Reflection.Assembly.GetExecutingAssembly()) & "Wizard_avoid_properties.cfg")
         If Not fiDontUsePluginKey.Exists Then
             Try
 

@@ -509,11 +509,11 @@ Public Class ScriptRunningImageConverter
     Dim imgS As ImageSource = Nothing
     Select Case _State
       Case ScriptRunningStateEnum.Default
-        imgS = New BitmapImage(TB.Web.WPF.GetNavigationUri("/Images/record.png"))
+        imgS = New BitmapImage(MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/record.png"))
       Case ScriptRunningStateEnum.Running
-        imgS = New BitmapImage(TB.Web.WPF.GetNavigationUri("/Images/appbar.next.rest.png"))
+        imgS = New BitmapImage(MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/appbar.next.rest.png"))
       Case ScriptRunningStateEnum.Finished
-        imgS = New BitmapImage(TB.Web.WPF.GetNavigationUri("/Images/appbar.check.rest.png"))
+        imgS = New BitmapImage(MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/appbar.check.rest.png"))
     End Select
     Return imgS
   End Function
@@ -527,7 +527,7 @@ Public Class SnapShotEventImageConverter
   Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) _
       As Object Implements IValueConverter.Convert
     ' Camera is the fallback, also used when anything below throws.
-    Dim TimerImg As Uri = TB.Web.WPF.GetNavigationUri("/Images/camera_Flush.png")
+    Dim TimerImg As Uri = MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/camera_Flush.png")
     If value Is Nothing = False Then
       Try
 
@@ -538,7 +538,7 @@ Public Class SnapShotEventImageConverter
               If String.IsNullOrEmpty(itm) = False Then
                 ' Case-sensitive match, unlike the "#event#" test below.
                 If itm.ToString.Contains("#SYSTEM#|DelayMs") Then
-                  TimerImg = TB.Web.WPF.GetNavigationUri("/Images/Timer.png")
+                  TimerImg = MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/Timer.png")
                 End If
               End If
               If itm.ToLower.Contains("#event#") Then
@@ -558,7 +558,7 @@ Public Class SnapShotEventImageConverter
         ' Diagram.
         If String.IsNullOrEmpty(CStr(value)) = False Then
           If value.ToString.ToLower.Contains("#event#") Then
-            TimerImg = TB.Web.WPF.GetNavigationUri("/Images/Diagram.png")
+            TimerImg = MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/Diagram.png")
           End If
 
         End If

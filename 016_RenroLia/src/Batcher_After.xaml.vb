@@ -4,7 +4,7 @@ Imports RenroLia.Install
 Partial Public Class Batcher_After
     Implements Install.IPage
 
-    Public Event Finished(ByVal sender As Object, ByVal Successfully As RenroLia.TB.Enumerations.ProcessEnum) Implements Install.IPage.Finished
+    Public Event Finished(ByVal sender As Object, ByVal Successfully As TB.Enumerations.ProcessEnum) Implements Install.IPage.Finished
     Public Property Index As Integer Implements Install.IPage.Index
 
     Public Sub Cancel() Implements Install.IPage.Cancel
@@ -15,7 +15,7 @@ Partial Public Class Batcher_After
         ucBatch1.Start()
     End Sub
 
-    Public ReadOnly Property Successfully As TB.Enumerations.ProcessEnum
+    Public ReadOnly Property Successfully As TB.Enumerations.ProcessEnum Implements Install.IPage.Successfully
         Get
             Return ucBatch1.Successfully
         End Get

@@ -8,7 +8,7 @@ Imports Microsoft.Win32
 Partial Public Class Computer_permission
     Implements Install.IPage
 
-    Public Event Finished(sender As Object, Successfully As RenroLia.TB.Enumerations.ProcessEnum) Implements Install.IPage.Finished
+    Public Event Finished(sender As Object, Successfully As TB.Enumerations.ProcessEnum) Implements Install.IPage.Finished
 
     Private WithEvents TimerNextStep As Timers.Timer
     Private _StepIndex As Integer
@@ -32,7 +32,7 @@ Partial Public Class Computer_permission
     Private _Cancel As Boolean = False
     Private fRestarterWnd As RestartAppliactionRequest
 
-    Public Property Index As Integer
+    Public Property Index As Integer Implements Install.IPage.Index
 
     Public Sub New()
         InitializeComponent()
@@ -315,13 +315,13 @@ Partial Public Class Computer_permission
         End If
     End Sub
 
-    Public Sub Cancel()
+    Public Sub Cancel() Implements Install.IPage.Cancel
         ' The flag is read only at the next tick, so a step that is already running still
         ' completes.
         _Cancel = True
     End Sub
 
-    Public Sub Start()
+    Public Sub Start() Implements Install.IPage.Start
         _Cancel = False
         _StepIndex = 0
         ' Start replaces the constructor's 1250 ms interval with 250 ms.
@@ -329,7 +329,7 @@ Partial Public Class Computer_permission
         TimerNextStep.Enabled = True
     End Sub
 
-    Public ReadOnly Property Successfully As ProcessEnum
+    Public ReadOnly Property Successfully As ProcessEnum Implements Install.IPage.Successfully
         Get
             ' Any entry that is not Successfully gives Exclamation, and any Failed entry gives
             ' Failed whatever the order. For example, [Successfully, None] gives Exclamation, and

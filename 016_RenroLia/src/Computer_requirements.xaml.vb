@@ -9,7 +9,7 @@ Imports System.Windows.Threading
 
 Public Class Computer_requirements
     Implements Install.IPage
-    Public Event Finished(ByVal Sender As Install.IPage, ByVal Successfully As ProcessEnum) Implements Install.IPage.Finished
+    Public Event Finished(ByVal Sender As Object, ByVal Successfully As ProcessEnum) Implements Install.IPage.Finished
 
     Private WithEvents TimerNextStep As Timer
     Dim _StepIndex As Integer
@@ -50,21 +50,21 @@ Public Class Computer_requirements
 
         ' The first argument must equal the entry's position in LLogs. Steps are chosen by
         ' comparing _StepIndex to Index, and the grid selects the row at _StepIndex.
-        LogScr1 = New MyLogEntry(0, "Screen resolution 1", "Test whether the screen meets the minimum requirements of " & My.Application.MinResolution1.ToString(), True)
-        LogScr2 = New MyLogEntry(1, "Screen resolution 2", "Test whether the screen meets the minimum requirements of " & My.Application.MinResolution2.ToString(), False)
-        LogMem1 = New MyLogEntry(2, "Memory 1", "Test whether the RAM meets the minimum requirements of total " & My.Application.MinRam1.ToString() & "MB", True)
-        LogMem2 = New MyLogEntry(3, "Memory 2", "Test whether the RAM meets the recommended requirements of total " & My.Application.MinRam2.ToString() & "MB", False)
-        LogHdd = New MyLogEntry(4, "Free disc space", "Free disc space of minimum " & My.Application.MinHdd.ToString() & "MB", True)
-        LogPrt = New MyLogEntry(5, "Printer", "Test minimum of printers. => " & My.Application.MinPinter.ToString(), False)
+        LogScr1 = New MyLogEntry(0, "Screen resolution 1", "Test whether the screen meets the minimum requirements of " & Application.MinResolution1.ToString(), True)
+        LogScr2 = New MyLogEntry(1, "Screen resolution 2", "Test whether the screen meets the minimum requirements of " & Application.MinResolution2.ToString(), False)
+        LogMem1 = New MyLogEntry(2, "Memory 1", "Test whether the RAM meets the minimum requirements of total " & Application.MinRam1.ToString() & "MB", True)
+        LogMem2 = New MyLogEntry(3, "Memory 2", "Test whether the RAM meets the recommended requirements of total " & Application.MinRam2.ToString() & "MB", False)
+        LogHdd = New MyLogEntry(4, "Free disc space", "Free disc space of minimum " & Application.MinHdd.ToString() & "MB", True)
+        LogPrt = New MyLogEntry(5, "Printer", "Test minimum of printers. => " & Application.MinPinter.ToString(), False)
 
-        LogCpu1 = New MyLogEntry(6, "CPU speed 1", "Test whether the CPU meets the minimum requirements of single core " & My.Application.MinCpu1.ToString() & " GigaFLOPS (passive mode)", True)
-
-
-        LogCpu2 = New MyLogEntry(7, "CPU speed 2", "Test whether the CPU meets the recommended requirements of dual core " & My.Application.MinCpu2.ToString() & " GigaFLOPS (passive mode)", False)
+        LogCpu1 = New MyLogEntry(6, "CPU speed 1", "Test whether the CPU meets the minimum requirements of single core " & Application.MinCpu1.ToString() & " GigaFLOPS (passive mode)", True)
 
 
-        LogGra1 = New MyLogEntry(8, "Graphic engine 1", "Test whether the graphic card meets the minimum requirements of " & My.Application.MinFps1.ToString() & "FPS using frontrenderer", True)
-        LogGra2 = New MyLogEntry(9, "Graphic engine 2", "Test whether the graphic card meets the recommended requirements of " & My.Application.MinFps2.ToString() & "FPS using frontrenderer", False)
+        LogCpu2 = New MyLogEntry(7, "CPU speed 2", "Test whether the CPU meets the recommended requirements of dual core " & Application.MinCpu2.ToString() & " GigaFLOPS (passive mode)", False)
+
+
+        LogGra1 = New MyLogEntry(8, "Graphic engine 1", "Test whether the graphic card meets the minimum requirements of " & Application.MinFps1.ToString() & "FPS using frontrenderer", True)
+        LogGra2 = New MyLogEntry(9, "Graphic engine 2", "Test whether the graphic card meets the recommended requirements of " & Application.MinFps2.ToString() & "FPS using frontrenderer", False)
 
         LogCores = New MyLogEntry(10, "Cores", "Test how many CPU cores are available.")
 
@@ -127,10 +127,10 @@ Public Class Computer_requirements
             If _StepIndex = LogScr1.Index Or _StepIndex = LogScr2.Index Then
                 Dim ReqRes As Size
                 If _StepIndex = LogScr1.Index Then
-                    ReqRes = My.Application.MinResolution1
+                    ReqRes = Application.MinResolution1
                     Log = LogScr1
                 Else
-                    ReqRes = My.Application.MinResolution2
+                    ReqRes = Application.MinResolution2
                     Log = LogScr2
                 End If
 
@@ -178,9 +178,9 @@ Public Class Computer_requirements
                     Else
                         Dim Check As Long
                         If _StepIndex = LogCpu1.Index Then
-                            Check = My.Application.MinCpu1 * 1E+09
+                            Check = Application.MinCpu1 * 1E+09
                         Else
-                            Check = My.Application.MinCpu2 * 1E+09
+                            Check = Application.MinCpu2 * 1E+09
                         End If
 
                         ' Dividing by 1000^3 turns the flop count back into GigaFLOPS, e.g.
@@ -215,8 +215,8 @@ Public Class Computer_requirements
 
                 Log.SetLog("Computer_requirements", "Check RAM...")
 
-                Dim Minimum As Long = My.Application.MinRam1
-                If _StepIndex = LogMem2.Index Then Minimum = My.Application.MinRam2
+                Dim Minimum As Long = Application.MinRam1
+                If _StepIndex = LogMem2.Index Then Minimum = Application.MinRam2
                 ' The limit is given in MB, e.g. 512 becomes 536,870,912 bytes.
                 Minimum = Minimum * 1024 * 1024
 
@@ -246,7 +246,7 @@ Public Class Computer_requirements
 
                     ' Only MinFps1 is checked, so a value of 0 or less skips the window and passes
                     ' both graphic steps.
-                    If My.Application.MinFps1 > 0 Then
+                    If Application.MinFps1 > 0 Then
                         fGraphic = New FullscreenTestFPS
                         fGraphic.Show()
                         fGraphic.Start()
@@ -262,8 +262,8 @@ Public Class Computer_requirements
 
                     Else
                         Dim FPS As Single
-                        FPS = My.Application.MinFps1
-                        If _StepIndex = LogGra2.Index Then FPS = My.Application.MinFps2
+                        FPS = Application.MinFps1
+                        If _StepIndex = LogGra2.Index Then FPS = Application.MinFps2
 
                         Log.SetLog("Computer_requirements", "Needed " & FPS.ToString("0.0") & " Frames / second")
                         Dim Found = fGraphic.FPS
@@ -290,7 +290,7 @@ Public Class Computer_requirements
 
             'Drive
             If _StepIndex = LogHdd.Index Then
-                Dim MinHDD As Long = My.Application.MinHdd
+                Dim MinHDD As Long = Application.MinHdd
                 Dim BestHDD As Long = -1
                 Dim AvailableHDD As Long
 
@@ -344,7 +344,7 @@ Public Class Computer_requirements
                 Log.SetLog("Computer_requirements", Min & " printers found")
 
                 ' A MinPinter of 0 or less always passes, even with no printers.
-                If Min >= My.Application.MinPinter Then
+                If Min >= Application.MinPinter Then
                     ProcessSucc = ProcessEnum.Successfully
                 Else
                     ProcessSucc = ProcessEnum.Failed
@@ -514,7 +514,7 @@ Public Class Computer_requirements
         TimerNextStep.Enabled = True
     End Sub
 
-    Public ReadOnly Property Successfully As RenroLia.TB.Enumerations.ProcessEnum Implements Install.IPage.Successfully
+    Public ReadOnly Property Successfully As TB.Enumerations.ProcessEnum Implements Install.IPage.Successfully
         Get
             Dim ret As ProcessEnum
             ret = ProcessEnum.Successfully

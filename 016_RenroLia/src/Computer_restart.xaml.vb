@@ -64,9 +64,8 @@ Partial Public Class Computer_restart
             sb.AppendLine("Error accessing logs on the local machine.")
         End Try
 
-        ' This is tested before txtInfo is replaced below, so it sees the text shown before this
-        ' run.
-        If txtInfo.Text.ToLower().Contains("restart") Then
+        ' A "restart" in the entries just read asks for a restart.
+        If sb.ToString.ToLower().Contains("restart") Then
             _Successfully = SELREREX.Enumerations.ProcessEnum.Exclamation
         Else
             _Successfully = SELREREX.Enumerations.ProcessEnum.Successfully

@@ -47,7 +47,7 @@ Partial Public Class Finish
             txtFileName.Text = Application.MainApplicationExe.FullName
             _Successfully = Enumerations.ProcessEnum.Successfully
         Else
-            If Not Application.IsUninstaller Then
+            If Application.IsUninstaller = 0 Then
                 imgOk.Visibility = Visibility.Hidden
                 _Successfully = Enumerations.ProcessEnum.Failed
             End If

@@ -121,6 +121,11 @@ Public Class MyLogEntry
         UpdateDgv()
     End Sub
 
+    Public Sub New(ByVal Index As Integer, Title As String, Description As String)
+        ' Without Necessary the entry is optional.
+        Me.New(Index, Title, Description, False, "")
+    End Sub
+
     Public Sub New(ByVal Index As Integer, Title As String, Description As String, ByVal Necessary As Boolean)
         ' Starts the entry with an empty log.
         Me.New(Index, Title, Description, Necessary, "")

@@ -7,7 +7,7 @@ Public Class StartRemoteProcess
     Public Shared Sub StartOnlineRemoteService(ByVal El As FrameworkElement)
         ' The element stays disabled until the worker re-enables it on its dispatcher.
         El.IsEnabled = False
-        Dim ThStart = New Threading.ParameterizedThreadStart(AddressOf StartOnlineRemoteServiceAsync)
+        Dim ThStart = New System.Threading.ParameterizedThreadStart(AddressOf StartOnlineRemoteServiceAsync)
         Dim Th = New Thread(ThStart)
         Th.IsBackground = True
         Th.Start(El)
@@ -51,7 +51,7 @@ Public Class StartRemoteProcess
                 End Try
 
                 Element.Dispatcher.BeginInvoke(Sub()
-                                                   Application.Current.MainWindow.Cursor = Cursors.Wait
+                                                   Application.Current.MainWindow.Cursor = System.Windows.Input.Cursors.Wait
                                                End Sub)
                 System.Threading.Thread.Sleep(6000)
                 Element.Dispatcher.BeginInvoke(Sub()

@@ -9,7 +9,7 @@ Partial Public Class Updates
     ''' Raised from TimerStart_Tick and again from OnUpdateAvailable, so a listener can receive
     ''' Finished more than once per Start.
     ''' </summary>
-    Public Event Finished(ByVal Page As IPage, ByVal Success As SELREREX.Enumerations.ProcessEnum) Implements Install.IPage.Finished
+    Public Event Finished(ByVal Page As Object, ByVal Success As SELREREX.Enumerations.ProcessEnum) Implements Install.IPage.Finished
 
     Public Property Index As Integer Implements Install.IPage.Index
     Public Sub Cancel() Implements Install.IPage.Cancel

@@ -145,6 +145,12 @@ Partial Public Class WindowInstallFile
     Private Sub WindowInstallFile_Closing(sender As System.Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         If Me.Visibility = Visibility.Visible Then
             e.Cancel = True
+            ' Closing with X takes the current selection (else the first file), so MainWindow does
+            ' not wait for a choice forever.
+            Try
+                RaiseEvent ItemSelected(Me, If(lst1.SelectedItem, lst1.Items(0)))
+            Catch ex As Exception
+            End Try
             Try
 
                 Dim pi As Reflection.PropertyInfo = Nothing

@@ -33,7 +33,7 @@ Public Class clsUpdateFunctions
 
     Private Function DeviceVersionToSystemVersionParser(ByVal DeviceVersion As String) As Version
         Dim wVer As New Version(0, 0, 0, 0)
-        If IsNumeric(DeviceVersion.Replace(".", "")) Then Return VersionParser(DeviceVersion)
+        If Microsoft.VisualBasic.IsNumeric(DeviceVersion.Replace(".", "")) Then Return VersionParser(DeviceVersion)
         ' The added space marks the end of the third part.
         DeviceVersion &= " "
         If Not DeviceVersion.StartsWith("V") Then Return wVer

@@ -120,7 +120,7 @@ Public Class frmUpdateSoftware
         ShowInTaskbar = False
         Try
             Me.Show()
-            Application.DoEvents()
+            System.Windows.Forms.Application.DoEvents()
         Catch ex As Exception
         End Try
 
@@ -185,7 +185,7 @@ Public Class frmUpdateSoftware
         rtbLog.SuspendLayout()
         rtbLog.Text = Ziel
         rtbLog.ResumeLayout()
-        Application.DoEvents()
+        System.Windows.Forms.Application.DoEvents()
     End Sub
 
     Private Sub frmUpdateSoftware_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
@@ -244,7 +244,7 @@ Public Class frmUpdateSoftware
             Case ProgressEnum.Start
                 _ActiveCalcFlag = True
                 prgBarAll.Value = 5
-                Log("Update software will check updates for" & Application.ProductName)
+                Log("Update software will check updates for" & System.Windows.Forms.Application.ProductName)
 
                 _Progress += 1
                 _ActiveCalcFlag = False
@@ -301,7 +301,7 @@ Public Class frmUpdateSoftware
             Case ProgressEnum.CreatingModuleList
                 _ActiveCalcFlag = True
                 prgBarAll.Value = 35
-                Log("Creating main software info for " & Application.ProductName)
+                Log("Creating main software info for " & System.Windows.Forms.Application.ProductName)
                 dgv.Rows.Clear()
 
                 SearchLocalFiles(chkChildUpdates.Checked)
@@ -380,7 +380,7 @@ Public Class frmUpdateSoftware
                 dgv.Rows.RemoveAt(x)
                 x -= 1
 
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
             End If
 
             x += 1
@@ -515,7 +515,7 @@ Public Class frmUpdateSoftware
 
                 counter += 1
             End If
-            Try : Application.DoEvents() : Catch ex As Exception : End Try
+            Try : System.Windows.Forms.Application.DoEvents() : Catch ex As Exception : End Try
             Threading.Thread.Sleep(50)
         End While
 
@@ -677,7 +677,7 @@ Public Class frmUpdateSoftware
         ui.DeviceInfo = _UpdateInfo.DeviceInfo
 
         DoColorRow(i, Col, Me.dgv)
-        bmp = ImageFromAssociatedFile(New IO.FileInfo(ChildInfo.FileName), New Drawing.Size(24, 24))
+        bmp = TB.Imaging.modImaging.ImageFromAssociatedFile(New IO.FileInfo(ChildInfo.FileName), New Drawing.Size(24, 24))
         Me.dgv.Rows(i).Cells("dgv_object").Value = ui
         Me.dgv.Rows(i).Cells("dgv_number").Value = i + 1
         Me.dgv.Rows(i).Cells("dgv_use").Value = Activate
@@ -842,7 +842,7 @@ Public Class frmUpdateSoftware
         Try
             Dim i As Integer = Index
             dgv.Rows(i).Cells("dgv_progress").Value = ProgressImage(Value)
-            Application.DoEvents()
+            System.Windows.Forms.Application.DoEvents()
         Catch ex As Exception
         End Try
     End Sub
@@ -874,7 +874,7 @@ Public Class frmUpdateSoftware
         Dim Comment As String
 
         If fiRename.Exists = False Then
-            fiRename = New FileInfo(New FileInfo(Application.ExecutablePath).DirectoryName & "\FileRenamer.exe")
+            fiRename = New FileInfo(New FileInfo(System.Windows.Forms.Application.ExecutablePath).DirectoryName & "\FileRenamer.exe")
         End If
 
         If fiRename.Exists = False Then
@@ -922,9 +922,9 @@ Public Class frmUpdateSoftware
                 Exit Sub
             End If
 
-            Dim fi As FileInfo = New FileInfo(Application.ExecutablePath)
+            Dim fi As FileInfo = New FileInfo(System.Windows.Forms.Application.ExecutablePath)
             fi = New FileInfo(fi.FullName.Substring(0, fi.FullName.Length - fi.Extension.Length) & _BetaWord & fi.Extension)
-            CreateShortCutFile(fi, Nothing, ShortCutEnum.Desktop, False)
+            CreateShortCutFile(fi, Nothing, ShortCutEnum.toDesktop, False)
         End If
 
     End Sub

@@ -81,7 +81,7 @@ Partial Public Class FullscreenTestFPS
         _Cancel = True
 
 
-        Me.Cursor = Cursors.AppStarting
+        Me.Cursor = System.Windows.Input.Cursors.AppStarting
         Me.WindowStyle = Windows.WindowStyle.None
         Me.WindowState = Windows.WindowState.Maximized
 
@@ -119,7 +119,7 @@ Partial Public Class FullscreenTestFPS
         Me.WindowState = Windows.WindowState.Normal
         Me.WindowStyle = Windows.WindowStyle.SingleBorderWindow
 
-        Me.Cursor = Cursors.None
+        Me.Cursor = System.Windows.Input.Cursors.None
 
         RaiseEvent Finished(_Fps)
 
@@ -133,7 +133,7 @@ Partial Public Class FullscreenTestFPS
 
         txtFPS.Text = "loading images..."
 
-        Me.Cursor = Cursors.Wait
+        Me.Cursor = System.Windows.Input.Cursors.Wait
 
         'load images
         Dim fi As New IO.DirectoryInfo(SystemMain.modSystem.AppPath() & "images\anim")
@@ -141,7 +141,7 @@ Partial Public Class FullscreenTestFPS
 
             For Each f As IO.FileInfo In fi.GetFiles("*.jpg")
 
-                Dim bm As Drawing.Bitmap = Imaging.modImaging.LoadBitmapWithoutLock(f.FullName, True)
+                Dim bm As Drawing.Bitmap = TB.Imaging.modImaging.LoadBitmapWithoutLock(f.FullName, True)
                 If bm IsNot Nothing Then
                     LImages.Add(bm)
                 End If
@@ -216,7 +216,7 @@ Partial Public Class FullscreenTestFPS
 
             scale = Math.Min(scale, 100)
 
-            Dim bm As Bitmap = Imaging.modImaging.CreateReScaledImage(LImages(i), scale)
+            Dim bm As Bitmap = TB.Imaging.modImaging.CreateReScaledImage(LImages(i), scale)
 
             ' This blocks until the UI thread has shown the frame, so the rate includes the full
             ' display update.
@@ -326,7 +326,7 @@ Partial Public Class FullscreenTestFPS
 
     Private Sub Window_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs)
 
-        If e.Key = Key.Escape Then _Cancel = True
+        If e.Key = System.Windows.Input.Key.Escape Then _Cancel = True
 
     End Sub
 

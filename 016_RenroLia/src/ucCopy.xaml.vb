@@ -388,7 +388,7 @@ Partial Public Class ucCopy
                 End Try
 
                 Try
-                    CreateDirectories(diSrcBase, fiSrc.Directory)
+                    CreateDirectories(diSrcBase, fiDst.Directory)
                     Try
                         ' The copy is added to LCopies before StartNow, so a Completed or Failed
                         ' event raised during StartNow finds the entry it removes.

@@ -53,7 +53,7 @@ Public Class ucPrevNext
         _SureExitRequest += 1
         ' Capping the counter keeps the increment within Int32.
         _SureExitRequest = Math.Min(9999, _SureExitRequest) 'Overflow protection
-        Threading.Thread.Sleep(2000)
+        System.Threading.Thread.Sleep(2000)
     End Sub
 
     Private Sub TimerAutoInstall_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles TimerAutoInstall.RunWorkerCompleted
@@ -87,7 +87,7 @@ Public Class ucPrevNext
                 End If
             End If
         Catch ex As Exception
-            Diagnostics.Debugger.Break()
+            System.Diagnostics.Debugger.Break()
         End Try
         ' This sits outside the Try, so the cycle keeps going after errors.
         TimerAutoInstall.RunWorkerAsync()

@@ -633,7 +633,7 @@ Public Class clsSettingsManager
     ''' </summary>
     Private Function SetPlugins(di As Dictionary(Of String, Object)) As Object
         For index = Me.GetType.GetProperties.Count - 1 To 0 Step -1
-            Dim pi = Me.GetType.GetProperties(index)
+            Dim pi = Me.GetType.GetProperties()(index)
             If di.ContainsKey(pi.Name) Then
                 Dim K1 = di(pi.Name)
                 Dim B2 As Boolean = True
@@ -661,7 +661,7 @@ Public Class clsSettingsManager
         End If
         If String.IsNullOrEmpty(name) Then name = "SettingsManager.xml"
         If name.Contains(":") = False Then
-            name = IO.Path.Combine(_DataBaseFolder, name)
+            name = IO.Path.Combine(DataBaseFolder, name)
         End If
         Return New FileInfo(name)
     End Function

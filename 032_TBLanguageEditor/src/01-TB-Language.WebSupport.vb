@@ -18,7 +18,7 @@ Public Class MsTranslator2014
                     ' IsBusy stops a second read from starting another request while one is in
                     ' flight.
                     If Not WC.IsBusy Then WC.DownloadStringAsync(
-                                     New Uri("https://api.datamarket.azure.com/Bing/MicrosoftTranslator/GetLanguagesForTranslation", UriKind.Absolute))
+                                     New Uri(My.Settings.TranslatorServiceUrl & "GetLanguagesForTranslation", UriKind.Absolute))
                 Catch ex As Exception
 
                 End Try
@@ -48,7 +48,7 @@ Public Class MsTranslator2014
             _WebItems.Clear()
             Dim Start As Integer = 0
             Do
-                Dim Str = TB.String.modString.ExtractStringFromString(Res, Start, "<d:Code m:type=""Edm.String"">", "</d:Code>")
+                Dim Str = MAINInterface.TB.String.modString.ExtractStringFromString(Res, Start, "<d:Code m:type=""Edm.String"">", "</d:Code>")
                 ' Scanning ends once Start is 0 or less after an extraction. Codes already in
                 ' the list are skipped.
                 If Start <= 0 Then Exit Do

@@ -255,7 +255,7 @@ Public Class MainWindow
                 For Each MI As TB.SystemMain.Language.clsWordItems In Me.cmbLanguages.Items
                     ' The text between "[" and "]" of the old selection is compared with each file
                     ' name, ignoring case. There is no exit, so the last match wins.
-                    Dim lang As String = TB.String.modString.ExtractStringFromString(CurrentLanguageSymbol, , "[", "]")
+                    Dim lang As String = MAINInterface.TB.String.modString.ExtractStringFromString(CurrentLanguageSymbol, 0, "[", "]")
                     If (lang.ToLower.EndsWith(MI.File.Name.ToLower)) Then
                         Me.cmbLanguages.SelectedItem = MI
 

@@ -74,9 +74,9 @@ Public Class PageAutoTranslation
     btnStart.IsEnabled = False
     btnStop.IsEnabled = True
     If Application.Current IsNot Nothing Then
-      Application.Current.MainWindow.Cursor = Input.Cursors.AppStarting
+      Application.Current.MainWindow.Cursor = System.Windows.Input.Cursors.AppStarting
     Else
-      Me.Cursor = Input.Cursors.AppStarting
+      Me.Cursor = System.Windows.Input.Cursors.AppStarting
     End If
   End Sub
   Private Sub [Stop]()
@@ -127,9 +127,8 @@ Public Class PageAutoTranslation
         Dim Wi As TB.SystemMain.Language.clsWordItem = Me.dgv.SelectedItem
         If Not String.IsNullOrEmpty(Wi.English) Then
 
-          ' Only the first space-separated token is used, e.g. "nl Dutch" gives "nl". For English
-          ' the text is copied without any request.
-          If cShared.GoogleLanguage.Split(New Char() {" "c})(0) = "en" Then
+          ' For English the text is copied without any request.
+          If LanguageCode() = "en" Then
             Wi.TranslatedSuggestion = Wi.English
             _IsDownloading = False
           Else
@@ -161,12 +160,12 @@ Fin:
     Dim TranslatorRequestUri As String
     ' An apostrophe left after escaping would end the quoted Text='...' value, so it is replaced.
     Dim qstring As String = Uri.EscapeDataString(SourceKeyWordInEnglish).Replace("'", "`")
-    Dim l As String = cShared.GoogleLanguage.Split(New Char() {" "c})(0)
-    TranslatorRequestUri = "http://api.microsofttranslator.com/v2/Http.svc/Translate?appId=" & MsKey & "&text=" & qstring & "&from=en&to=" & l
+    Dim l As String = LanguageCode()
+    TranslatorRequestUri = My.Settings.TranslatorUrl & "?appId=" & MsKey & "&text=" & qstring & "&from=en&to=" & l
     ' fiMsKey is never Nothing here, because reading MsKey on the line above has already set it.
     ' With a key file, the key is sent as both user name and password instead of the appId query.
     If fiMsKey.Exists Then
-      TranslatorRequestUri = "https://api.datamarket.azure.com/Bing/MicrosoftTranslator/Translate()?From='en'&To='" & l & "'&Text='" & qstring & "'"
+      TranslatorRequestUri = My.Settings.TranslatorServiceUrl & "Translate()?From='en'&To='" & l & "'&Text='" & qstring & "'"
       If Web.Credentials Is Nothing Then
         Dim accountKey As String = MsKey
         Web.Credentials = New NetworkCredential(accountKey, accountKey)
@@ -206,7 +205,7 @@ Fin:
         Dim Ind As Integer = 0
         ' With a key file the answer is an Atom feed, and the text is cut out between the d:Text
         ' tags. An empty match keeps the old suggestion.
-        Dim _result As String = ExtractStringFromString(result, Ind, "<d:Text m:type=""Edm.String"">", "</d:Text>")
+        Dim _result As String = modString.ExtractStringFromString(result, Ind, "<d:Text m:type=""Edm.String"">", "</d:Text>")
         If Not String.IsNullOrEmpty(_result) Then
           Wi.TranslatedSuggestion = ParseResult(_result)
           cShared._ContentChanged = True
@@ -218,6 +217,16 @@ Fin:
     Catch ex As Exception
     End Try
   End Sub
+  ''' <summary>
+  ''' The target code from the combo item PageTranslate shows, "English name - code" (e.g. "German -
+  ''' de"); the "!" that marks codes missing from the web list is not part of the code.
+  ''' </summary>
+  Private Function LanguageCode() As String
+    Dim s As String = cShared.GoogleLanguage
+    If String.IsNullOrEmpty(s) Then Return ""
+    If s.Contains(" - ") Then s = s.Substring(s.LastIndexOf(" - ") + " - ".Length)
+    Return s.Trim.TrimStart("!"c)
+  End Function
   Private Function ParseResult(ByVal Content As String) As String
     Dim s As String = Content
     Return s

@@ -74,7 +74,7 @@ Public Class PageTranslate
 
         ' This resets the grid to the full collection when it shows another list or a different
         ' count, so loading the page drops any search filter.
-        If dgvLanguageTranslator.ItemsSource IsNot _LanguageItem.WordCollection OrElse CType(dgvLanguageTranslator.ItemsSource, List(Of clsWordItem)).Count <> _LanguageItem.WordCollection.Count Then
+        If _LanguageItem IsNot Nothing AndAlso (dgvLanguageTranslator.ItemsSource IsNot _LanguageItem.WordCollection OrElse CType(dgvLanguageTranslator.ItemsSource, List(Of clsWordItem)).Count <> _LanguageItem.WordCollection.Count) Then
             dgvLanguageTranslator.ItemsSource = _LanguageItem.WordCollection
         End If
         Dim GoogleItems As New List(Of String)
@@ -281,7 +281,7 @@ Public Class PageTranslate
             NewWord.TranslatedSuggestion = ""
             NewWord.LastEditedDate = Date.Now
             NewWord.LastEditedBy = My.Computer.Name
-            NewWord.WordKind = Language.WordKindEnum.Text
+            NewWord.WordKind = TB.SystemMain.Language.WordKindEnum.Text
 
             If cShared.cLang.SelectedLanguageItem.GetWord(Item.Key, ExistingWord) = True Then
                 cShared.cLang.SelectedLanguageItem.WordCollection.Remove(ExistingWord)

@@ -84,7 +84,7 @@ Public Class clsLanguageEditor
                     WindowInstance.Top = 200
                     WindowInstance.Left = (My.Computer.Screen.Bounds.Width - WindowInstance.Width) / 2
                 End If
-                WindowInstance.Top = TB.Math.modMath.myTrim(WindowInstance.Top, 0, My.Computer.Screen.Bounds.Height / 3 * 2)
+                WindowInstance.Top = MAINInterface.TB.Math.modMath.myTrim(WindowInstance.Top, 0, My.Computer.Screen.Bounds.Height / 3 * 2)
                 WindowInstance.Show()
                 WindowInstance.Activate()
                 WindowInstance.AllowSaveIni = True

@@ -1029,48 +1029,6 @@ DrawLinesLoop:
 
     End Function
 
-    ' Bytes per pixel of a bitmap (System.Drawing level), used by the BitmapFilter copies.
-    Public Function BytesInPixelFormat(ByVal bm As Bitmap) As Integer
-        If bm Is Nothing Then Return 0
-        Return BytesInPixelFormat(bm.PixelFormat)
-    End Function
-
-    ''' <summary>
-    ''' Bytes per pixel for a format. Formats not listed are guessed from the digits in their name,
-    ''' and a name with no match counts as 3.
-    ''' </summary>
-    Public Function BytesInPixelFormat(ByVal PixelFormat As System.Drawing.Imaging.PixelFormat) As Integer
-        Dim nch As Integer = 0
-
-        If nch = 0 Then
-            Select Case PixelFormat
-                Case System.Drawing.Imaging.PixelFormat.Format8bppIndexed
-                    nch = 1
-                Case System.Drawing.Imaging.PixelFormat.Format24bppRgb
-                    nch = 3
-                Case System.Drawing.Imaging.PixelFormat.Format32bppArgb
-                    nch = 4
-                Case System.Drawing.Imaging.PixelFormat.Format32bppRgb
-                    nch = 4
-                Case Else
-                    ' Later checks override earlier ones. For example, "format48bpprgb" contains
-                    ' both "8" and "48" and ends as 6, while "format1bppindexed" matches nothing
-                    ' and gives 3.
-                    Dim st As String = PixelFormat.ToString
-                    st = st.ToLower
-                    If (st.Contains("8")) Then nch = 1
-                    If (st.Contains("16")) Then nch = 2
-                    If (st.Contains("24")) Then nch = 3
-                    If (st.Contains("32")) Then nch = 4
-                    If (st.Contains("48")) Then nch = 6
-                    If (st.Contains("64")) Then nch = 8
-                    If nch = 0 Then nch = 3
-            End Select
-        End If
-
-        Return nch
-    End Function
-
   End Module
 
 End Namespace

@@ -1,7 +1,7 @@
 Imports System.Windows
 
 Namespace TB.Controls.WPF
-Module Controls
+Public Module Controls
 
     Public Sub RemoveFocus(ByVal FrameworkElement As FrameworkElement)
 

@@ -5,7 +5,7 @@ Namespace TB.Controls.WPF
 ''' Converts values to the text form used for stored settings and back. Both directions share the
 ''' same separators: ";" inside one value, and "|" between list items and between dictionary fields.
 ''' </summary>
-Module modControls
+Public Module modControls
     'Typ to String
     Public Function TypeToString(ByVal Src As Object) As String
         Dim Rtn As String = String.Empty
@@ -292,7 +292,7 @@ Module modControls
                 End If
 
             Case GetType(IntPtr).Name
-                DstObj = New IntPtr(Math.modMath.myVal(Src, False) Mod Integer.MaxValue)
+                DstObj = New IntPtr(CLng(Math.modMath.myVal(Src, False) Mod Integer.MaxValue))
 
             Case GetType(System.Windows.Media.Color).Name
                 If TypeOf DstObj Is System.Windows.Media.Color Then

@@ -5,7 +5,7 @@ Imports System.Windows.Media
 
 Namespace TB.Imaging.WPF
 
-Module modImaging
+Public Module modImaging
 
     ''' <summary>
     ''' Releases a GDI object handle; the Win32 call returns nonzero on success and zero on failure.
@@ -172,8 +172,8 @@ Module modImaging
 
         If bm IsNot Nothing Then
             Dim Rect = New Windows.Int32Rect(0, 0, bm.Width, bm.Height)
-            Dim BytesPerPixel = TB.Imaging.modImaging.BytesInPixelFormat(bm)
-            Dim ScanLine As Integer = TB.Imaging.modImaging.GetScanline(bm)
+            Dim BytesPerPixel = MAINInterface.TB.Imaging.modImaging.BytesInPixelFormat(bm)
+            Dim ScanLine As Integer = MAINInterface.TB.Imaging.modImaging.GetScanline(bm)
             Dim bmw As System.Windows.Media.Imaging.WriteableBitmap = Nothing
             Select Case (BytesPerPixel)
                 Case 3
@@ -192,7 +192,7 @@ Module modImaging
                     End If
             End Select
             If bmw IsNot Nothing Then
-                Dim Data() As Byte = Imaging.modImaging.BitmapDataToArray(bm)
+                Dim Data() As Byte = MAINInterface.TB.Imaging.modImaging.BitmapDataToArray(bm)
                 Dim Is32bpp As Boolean
                 If Is32bpp Then Array.Reverse(Data)
                 If Data IsNot Nothing Then bmw.WritePixels(Rect, Data, bmw.BackBufferStride, 0)

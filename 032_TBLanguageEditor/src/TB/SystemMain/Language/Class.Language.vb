@@ -24,6 +24,10 @@ Namespace TB.SystemMain.Language
         ''' Returns success as the Boolean and hands the text back through Result.
         ''' </summary>
         Function GetWord(Key As String, ByRef Result As String, CreateIfNotAvailable As Boolean) As Boolean
+        ''' <summary>
+        ''' Without creating the key; Result keeps its value when the key is missing.
+        ''' </summary>
+        Function GetWord(Key As String, ByRef Result As String) As Boolean
         Function SetWord(Key As String, Value As String) As Boolean
         Sub ReadKeysFromRegisteredControls()
 
@@ -32,9 +36,9 @@ Namespace TB.SystemMain.Language
         ''' KeyList is passed ByRef, so a handler may add keys or replace the list outright.
         ''' </summary>
         Event ReadKeys(ByRef KeyList As List(Of String))
-        Event LangageChanged(NewLanguage As TB.SystemMain.Language.LanguageComponent.clsWordItems)
+        Event LangageChanged(NewLanguage As clsWordItems)
 
-        Property SelectedLanguageItem As TB.SystemMain.Language.LanguageComponent.clsWordItems
+        Property SelectedLanguageItem As clsWordItems
         Property AutoLoad As Boolean
         Property DataBaseFolder As String
         Property IniFileName As String

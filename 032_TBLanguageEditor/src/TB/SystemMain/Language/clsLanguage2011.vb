@@ -39,7 +39,7 @@ Namespace TB.SystemMain.Language
         Private WithEvents BW_Load As BackgroundWorker
         Private WithEvents BW_SelectedLanguageEvent As New BackgroundWorker
         Private _WaitWithAutoLoad As Boolean
-        Private Event LanguageChanged As ILanguage.LangageChangedEventHandler Implements ILanguage.LangageChanged
+        Public Event LanguageChanged As ILanguage.LangageChangedEventHandler Implements ILanguage.LangageChanged
         Public Event ReadKeys As ILanguage.ReadKeysEventHandler Implements ILanguage.ReadKeys
         Public WordItems As clsWordItems
 
@@ -351,7 +351,8 @@ Namespace TB.SystemMain.Language
             FileName &= ".lan"
             Langitem = New clsWordItems
             Langitem.File = New FileInfo(Path.Combine(DataBaseFolder, FileName))
-            Langitem.Save()
+            ' An existing file keeps its words: Save on a list never loaded writes the header only.
+            If Not Langitem.File.Exists Then Langitem.Save()
 
             Return Langitem.File
         End Function
@@ -382,6 +383,16 @@ Namespace TB.SystemMain.Language
                     GetWord = True
                 End If
             End If
+        End Function
+        ''' <summary>
+        ''' The three-argument lookup without creating the key. Value is only set when the selected
+        ''' language has the key, so a control text passed in stays as it is otherwise.
+        ''' </summary>
+        Public Function GetWord(ByVal Key As String, ByRef Value As String) As Boolean Implements ILanguage.GetWord
+            Dim Word As String = Nothing
+            If Not GetWord(Key, Word, False) Then Return False
+            Value = Word
+            Return True
         End Function
         Public Function SetWord(ByVal Key As String, ByVal Value As String) As Boolean Implements ILanguage.SetWord
             Dim wi As clsWordItem

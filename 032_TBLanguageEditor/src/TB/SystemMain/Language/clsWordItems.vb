@@ -38,13 +38,14 @@ Public Class clsWordItems
     Property LastWriteTime As DateTime
     Property CreateTime As DateTime
     ''' <summary>
-    ''' Text between the first " - " and the last dot, e.g. "de - German.lan" gives "German".
+    ''' Text between the first " - " and the last dot, e.g. "de - German.lan" gives "German";
+    ''' without " - " the name up to the last dot ("english.lan" gives "english").
     ''' </summary>
     ReadOnly Property LanguageName As String
         Get
             If File IsNot Nothing Then
                 Dim _Name As String = File.Name
-                _Name = _Name.Substring(_Name.IndexOf(" - ") + " - ".Length)
+                If _Name.Contains(" - ") Then _Name = _Name.Substring(_Name.IndexOf(" - ") + " - ".Length)
                 _Name = _Name.Substring(0, _Name.LastIndexOf("."))
                 Return _Name
             Else
@@ -127,7 +128,7 @@ Public Class clsWordItems
                     ' ignored.
                     If i <= _Line.Split(";").Length - 1 Then
                         Try
-                            Dim _Itm = Controls.modControls.StringToType(_Line.Split(";")(i), _Value)
+                            Dim _Itm = MAINInterface.TB.Controls.modControls.StringToType(_Line.Split(";")(i), _Value)
                             If _Value IsNot Nothing Then
                                 ' An unset date becomes the current UTC time instead of
                                 ' Date.MinValue.
@@ -229,7 +230,7 @@ Public Class clsWordItems
     End Function
 
     Sub Save()
-        TB.FileSystem.modFileSystem.CreateDirectories(Me.File.Directory)
+        MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(Me.File.Directory)
         ' The list is written to a ".tmp" file and moved over the target only when complete, so a
         ' failed write leaves the old file in place.
         Dim _TempFile As New IO.FileInfo(Me.File.FullName & ".tmp")
@@ -250,7 +251,7 @@ Public Class clsWordItems
             _Line = New System.Text.StringBuilder
             For Each pi In _Item.GetType.GetProperties
                 Dim _Value = pi.GetValue(_Item, Nothing)
-                Dim _StringValue As String = Controls.modControls.TypeToString(_Value)
+                Dim _StringValue As String = MAINInterface.TB.Controls.modControls.TypeToString(_Value)
                 If _StringValue Is Nothing Then _StringValue = String.Empty
                 _Line.Append(_StringValue & ";")
             Next
@@ -273,7 +274,7 @@ Public Class clsWordItems
     Sub SaveResx()
         ' Written into a "resx" folder beside the file, with the same base name.
         Dim _File As New IO.FileInfo(IO.Path.Combine(IO.Path.Combine(File.Directory.FullName, "resx"), IO.Path.GetFileNameWithoutExtension(Me.File.Name) & ".resx"))
-        TB.FileSystem.modFileSystem.CreateDirectories(_File.Directory)
+        MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(_File.Directory)
         Dim resx As New Resources.ResXResourceWriter(_File.FullName)
 
         For Each _Item In WordCollection
@@ -282,7 +283,7 @@ Public Class clsWordItems
                 Dim _OlinName = _Item.Key
                 ' Keys keep only ASCII letters, digits, space, "-" and "_", so keys differing only
                 ' in other characters get the same resource name.
-                _OlinName = TB.String.modString.TrimToChars(_OlinName, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789 -_".ToCharArray)
+                _OlinName = MAINInterface.TB.String.modString.TrimToChars(_OlinName, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789 -_".ToCharArray)
 
                 ' The translation wins over the suggestion; English goes into the comment, which
                 ' LoadResx reads back as English.

@@ -1,6 +1,6 @@
 Namespace TB.Web.WPF
 
-    Module modWeb
+    Public Module modWeb
        
 
 #Region "Navigation, Pages and Links"

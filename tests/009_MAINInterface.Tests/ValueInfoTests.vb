@@ -1,0 +1,73 @@
+Imports System.Drawing
+
+''' <summary>
+''' The settings string "Min;Max;Interval;Default;OptionList" of the ValueInfo classes (the plugins'
+''' value limits, e.g. 036's NumericUpDown plugins) and how values are trimmed with it.
+''' </summary>
+Public Class ValueInfoTests
+
+    <Theory>
+    <InlineData(5.0F, 4.0F)>
+    <InlineData(9.9F, 10.0F)>
+    <InlineData(12.0F, 10.0F)>
+    <InlineData(-3.0F, 0.0F)>
+    Public Sub ValueInfoSingle_ClampsThenSnapsToInterval(ByVal Value As Single, ByVal Expected As Single)
+        Dim vi As New ValueInfoSingle
+        vi.ValueSettingsString = "0;10;2;4;"
+        Assert.Equal(0.0F, vi.Minimum)
+        Assert.Equal(10.0F, vi.Maximum)
+        Assert.Equal(4.0F, vi.Default)
+        Assert.Equal(Expected, vi.Trimvalue(Value))
+    End Sub
+
+    <Fact>
+    Public Sub ValueInfoSingle_OptionListGivesIndexRangeAndStarredDefault()
+        Dim vi As New ValueInfoSingle
+        vi.ValueSettingsString = "Low|*Mid|High"
+        Assert.Equal(0.0F, vi.Minimum)
+        Assert.Equal(2.0F, vi.Maximum)
+        Assert.Equal(1.0F, vi.Default)
+        Assert.Equal("Low|*Mid|High", vi.OptionList)
+    End Sub
+
+    <Theory>
+    <InlineData("MINIMUM;MAXIMUM;INTERVAL;DEFAULT;OPTIONLIST", False)>
+    <InlineData("", False)>
+    <InlineData("a|b", True)>
+    <InlineData("0;10;1;0;", True)>
+    Public Sub SettingsAvailable_OnlyWithNumbersOrAnOptionList(ByVal Settings As String, ByVal Expected As Boolean)
+        Dim vi As New ValueInfoSingle
+        vi.ValueSettingsString = Settings
+        Assert.Equal(Expected, vi.SettingsAvailable)
+    End Sub
+
+    <Fact>
+    Public Sub ValueInfoSingle_FieldListPlaceholderLeavesValuesAsTheyAre()
+        ' The NumericUpDown plugins install this field list when ValueInfoString is first read.
+        Dim vi As New ValueInfoSingle
+        vi.ValueSettingsString = "MINIMUM;MAXIMUM;INTERVAL;DEFAULT;OPTIONLIST"
+        Assert.Equal(7.0F, vi.Trimvalue(7.0F))
+    End Sub
+
+    <Theory>
+    <InlineData("ab", "ab   ")>
+    <InlineData("abcdefghijkl", "abcdefghij")>
+    <InlineData("abcdef", "abcdef")>
+    Public Sub ValueInfoString_ParsesLengthLimitsAndPads(ByVal Value As String, ByVal Expected As String)
+        Dim vi As New ValueInfoString
+        vi.ValueSettingsString = "5;10;1;abc;"
+        Assert.Equal("5", vi.Minimum)
+        Assert.Equal("10", vi.Maximum)
+        Assert.Equal("abc", vi.Default)
+        Assert.Equal(Expected, vi.Trimvalue(Value))
+    End Sub
+
+    <Fact>
+    Public Sub ValueInfoSizeF_ClampsAndSnapsEachAxis()
+        Dim vi As New ValueInfoSizeF
+        ' Components are joined with "," inside a field, as ";" separates the fields.
+        vi.ValueSettingsString = "0,0;100,100;10,10;5,5"
+        Assert.Equal(New SizeF(100, 50), vi.Trimvalue(New SizeF(123, 47)))
+    End Sub
+
+End Class

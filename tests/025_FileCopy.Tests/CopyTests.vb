@@ -1,0 +1,103 @@
+Public Class CopyTests
+    Implements IDisposable
+
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "fc_" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each f In Directory.GetFiles(dir, "*", SearchOption.AllDirectories)
+            File.SetAttributes(f, FileAttributes.Normal)
+        Next
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Shared Function Bytes(n As Integer, seed As Integer) As Byte()
+        Dim b(n - 1) As Byte
+        Dim r As New Random(seed)
+        r.NextBytes(b)
+        Return b
+    End Function
+
+    ''' <summary>Runs one copy through FileCopy.Copy and waits for Completed or Failed.</summary>
+    Private Shared Function RunCopy(src As String, dst As String, Optional attrs As Boolean = False) As Boolean
+        Dim done As New Threading.ManualResetEvent(False)
+        Dim ok As Boolean = False
+        Dim c As New Copy(New FileInfo(src), New FileInfo(dst), False)
+        c.AllowWriteAttributes = attrs
+        AddHandler c.Completed, Sub(s, a, b)
+                                    ok = True
+                                    done.Set()
+                                End Sub
+        AddHandler c.Failed, Sub(s, a, b) done.Set()
+        c.StartNow()
+        Assert.True(done.WaitOne(30000), "no Completed/Failed event")
+        Threading.Thread.Sleep(200) ' the attribute step runs after the event
+        Return ok
+    End Function
+
+    <Theory>
+    <InlineData(0)>
+    <InlineData(1500)>
+    <InlineData(10000)>
+    <InlineData(2000000)>
+    Public Sub NewFile_IsCopiedIntoMissingFolder(size As Integer)
+        Dim src = Path.Combine(dir, "src.bin")
+        Dim dst = Path.Combine(dir, "out", "sub", "dst.bin")
+        Dim data = Bytes(size, size)
+        File.WriteAllBytes(src, data)
+        Assert.True(RunCopy(src, dst))
+        Assert.Equal(data, File.ReadAllBytes(dst))
+        Assert.True(Math.Abs((File.GetLastWriteTimeUtc(src) - File.GetLastWriteTimeUtc(dst)).TotalMilliseconds) < 1)
+    End Sub
+
+    <Fact>
+    Public Sub SameTimesShorterDestination_Resumes()
+        Dim src = Path.Combine(dir, "src.bin")
+        Dim dst = Path.Combine(dir, "dst.bin")
+        Dim data = Bytes(10000, 2)
+        File.WriteAllBytes(src, data)
+        Dim part(2999) As Byte ' zeros: shows the existing prefix is kept, not copied again
+        File.WriteAllBytes(dst, part)
+        ' Whole seconds: the file system keeps them exactly, and the copier compares ticks.
+        Dim t As New Date(2020, 1, 1, 0, 0, 0, DateTimeKind.Utc)
+        For Each f In {src, dst}
+            File.SetCreationTimeUtc(f, t)
+            File.SetLastWriteTimeUtc(f, t)
+        Next
+        Assert.True(RunCopy(src, dst))
+        Dim result = File.ReadAllBytes(dst)
+        Assert.Equal(10000, result.Length)
+        Assert.Equal(part, result.Take(3000).ToArray())
+        Assert.Equal(data.Skip(3000).ToArray(), result.Skip(3000).ToArray())
+    End Sub
+
+    <Theory>
+    <InlineData(3000, 1)>
+    <InlineData(3000, -1)>
+    <InlineData(20000, 1)>
+    Public Sub OtherDestination_IsReplaced(dstSize As Integer, daysNewer As Integer)
+        Dim src = Path.Combine(dir, "src.bin")
+        Dim dst = Path.Combine(dir, "dst.bin")
+        Dim data = Bytes(10000, 3)
+        File.WriteAllBytes(src, data)
+        File.WriteAllBytes(dst, Bytes(dstSize, 4))
+        File.SetLastWriteTimeUtc(dst, File.GetLastWriteTimeUtc(src).AddDays(daysNewer))
+        Assert.True(RunCopy(src, dst))
+        Assert.Equal(data, File.ReadAllBytes(dst))
+    End Sub
+
+    <Theory>
+    <InlineData(True, True)>
+    <InlineData(False, False)>
+    Public Sub ReadOnlySource_AttributesFollowAllowWriteAttributes(allow As Boolean, expectReadOnly As Boolean)
+        Dim src = Path.Combine(dir, "src.bin")
+        Dim dst = Path.Combine(dir, "dst.bin")
+        File.WriteAllBytes(src, Bytes(5000, 5))
+        File.SetAttributes(src, FileAttributes.ReadOnly)
+        Assert.True(RunCopy(src, dst, allow))
+        Assert.Equal(expectReadOnly, (File.GetAttributes(dst) And FileAttributes.ReadOnly) = FileAttributes.ReadOnly)
+    End Sub
+End Class
