@@ -82,7 +82,7 @@ Class MainWindow
 
         Dim tt = _Database.fUserSets
 
-        Dim collectionAllMy As ObservableCollection(Of fUserSets) = New ObservableCollection(Of fUserSets)(From fUser In tt Where fUser.Active IsNot Nothing And fUser.ActiveAdmin = True Select fUser)
+        Dim collectionAllMy As ObservableCollection(Of fUserSets) = New ObservableCollection(Of fUserSets)(UserConversion.UsersToConvert(tt))
         For counter1 As Integer = 0 To collectionAllMy.Count - 1
             ' Divides by Count - 1 so the last user reaches 100; with 5 users this gives 0, 25,
             ' 50, 75, 100. Math.Max keeps a single user from dividing by zero.
@@ -91,30 +91,14 @@ Class MainWindow
             System.Windows.Forms.Application.DoEvents()
             Dim user = collectionAllMy.Item(counter1)
             Dim newUserInfoItemXml As New UserInfo2014ViewModelItem
-            ' Copies values by matching property name; a property missing on the target or of
-            ' another type is skipped by the inner catch.
-            For Each prop In user.GetType.GetProperties
-                Try
-                    Dim value = prop.GetValue(user, Nothing)
-                    Dim newProp = newUserInfoItemXml.GetType.GetProperty(prop.Name)
-                    newProp.SetValue(newUserInfoItemXml, value, Nothing)
-                Catch ex As Exception
-                End Try
-            Next
+            UserConversion.CopyByName(user, newUserInfoItemXml)
 
             Try
                 ' Advanced settings, then location, are copied after the user record, so
                 ' same-named properties end up with the later value. With no advanced record the
                 ' outer catch skips this step and the user is still saved.
                 Dim collectionAdvancedUser = (From itAdv In _Database.fAdvancedUserSetSet Where itAdv.User_Id = user.Id).FirstOrDefault
-                For Each prop In collectionAdvancedUser.GetType.GetProperties
-                    Try
-                        Dim value = prop.GetValue(collectionAdvancedUser, Nothing)
-                        Dim newProp = newUserInfoItemXml.GetType.GetProperty(prop.Name)
-                        newProp.SetValue(newUserInfoItemXml, value, Nothing)
-                    Catch ex As Exception
-                    End Try
-                Next
+                UserConversion.CopyByName(collectionAdvancedUser, newUserInfoItemXml)
             Catch ex As Exception
 
             End Try
@@ -122,21 +106,14 @@ Class MainWindow
             Try
                 Dim collectionLocationUser = New List(Of fLocationSets)(From Item In _Database.fLocationSets Where Item.Id = user.Location_IdPrivate Select Item)
                 ' Index 0 throws when no location matches; the user is kept without location data.
-                For Each prop In collectionLocationUser(0).GetType.GetProperties
-                    Try
-                        Dim value = prop.GetValue(collectionLocationUser(0), Nothing)
-                        Dim newProp = newUserInfoItemXml.GetType.GetProperty(prop.Name)
-                        newProp.SetValue(newUserInfoItemXml, value, Nothing)
-                    Catch ex As Exception
-                    End Try
-                Next
+                UserConversion.CopyLocation(collectionLocationUser(0), newUserInfoItemXml)
             Catch ex As Exception
             End Try
 
             Dim FrequencyItems = New List(Of fFrequencySets)(From Item In _Database.fFrequencySets Where Item.Id_User = user.Id Select Item)
             For Each frequencyItem As fFrequencySets In FrequencyItems
                 Dim SimpleItem As New SimpleDataViewModel
-                SimpleItem.FrequencyItems = FrequencyInterfaceLibrary.Helper.ExportImportToString.ImportFromString(frequencyItem.SettingsString, frequencyItem.Comment.Contains("Solratix"))
+                SimpleItem.FrequencyItems = UserConversion.ImportFrequencies(frequencyItem)
 
                 For Each prop In frequencyItem.GetType.GetProperties
                     Try

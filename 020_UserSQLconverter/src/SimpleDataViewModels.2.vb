@@ -111,13 +111,14 @@ Public Class UserInfo2014ViewModelItems
     End Sub
     ''' <summary>
     ''' The folder sits under the parent of DocumentPath, beside the document folder rather than
-    ''' inside it. Every call creates it if it is missing, so callers may go straight to listing or
+    ''' inside it: the host's "F-SCANT3 Main\database\UserManager\", where the user manager (024) reads
+    ''' its users. Every call creates it if it is missing, so callers may go straight to listing or
     ''' writing files.
     ''' </summary>
     Public Shared Function GetDatabaseDirectory() As IO.DirectoryInfo
         Dim diMainpath As New IO.DirectoryInfo(TB.SystemMain.modSystem.DocumentPath)
         Dim diDatabase As IO.DirectoryInfo = New IO.DirectoryInfo(IO.Path.Combine(diMainpath.Parent.FullName & "\F-SCANT3 Main"))
-        Dim diSaveDirectory As IO.DirectoryInfo = New IO.DirectoryInfo(diDatabase.FullName & "\database\UserManager_converted\")
+        Dim diSaveDirectory As IO.DirectoryInfo = New IO.DirectoryInfo(diDatabase.FullName & "\database\UserManager\")
         TB.FileSystem.modFileSystem.CreateDirectories(diSaveDirectory)
 
         Return diSaveDirectory
@@ -188,7 +189,7 @@ Public Class UserInfo2014ViewModelItems
             Filename = TB.String.modString.TrimToChars(Filename, TB.String.modString.TrimToCharsEnum.FileNameSimple)
 
             ' Plain concatenation, so DocumentPath must end with a separator. Photos go under
-            ' DocumentPath itself, not under the converted database folder.
+            ' DocumentPath itself, not under the user database folder.
             Dim diPhotoDir As New IO.DirectoryInfo(TB.SystemMain.modSystem.DocumentPath & "database\photos\")
             Call TB.FileSystem.modFileSystem.CreateDirectories(diPhotoDir)
             Dim fiNewPhotoFile As New IO.FileInfo(IO.Path.Combine(diPhotoDir.FullName, Filename & ".jpg"))
@@ -849,7 +850,7 @@ Public Class UserInfo2014ViewModelItem
     End Sub
 
     ''' <summary>
-    ''' Id 7, "Smith", "Ann" gives "00007 - Smith - Ann.ft3" in the converted database folder.
+    ''' Id 7, "Smith", "Ann" gives "00007 - Smith - Ann.ft3" in the user database folder.
     ''' </summary>
     Private Function GetFi() As IO.FileInfo
         Dim diSaveDirectory As IO.DirectoryInfo = UserInfo2014ViewModelItems.GetDatabaseDirectory()

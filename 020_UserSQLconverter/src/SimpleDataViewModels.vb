@@ -198,17 +198,17 @@ Public Class SimpleDataViewModels
     End Sub
 
     Public Sub LoadDelayed(ByVal fi As System.IO.FileInfo)
-        Dim t As Threading.Thread
-        Dim st As Threading.ParameterizedThreadStart
+        Dim t As System.Threading.Thread
+        Dim st As System.Threading.ParameterizedThreadStart
 
         IsDataLoaded = True
         Progress = 5
         Items.Clear()
 
-        st = New Threading.ParameterizedThreadStart(AddressOf LoadThread)
-        t = New Threading.Thread(st)
+        st = New System.Threading.ParameterizedThreadStart(AddressOf LoadThread)
+        t = New System.Threading.Thread(st)
         t.IsBackground = True
-        t.Priority = Threading.ThreadPriority.BelowNormal
+        t.Priority = System.Threading.ThreadPriority.BelowNormal
 
         fi.Refresh()
         t.Start(fi)

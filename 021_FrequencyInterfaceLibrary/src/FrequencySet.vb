@@ -162,7 +162,7 @@ Namespace Helper
                     result = WaveFormEnum.Rectangle
                 End If
                 If s = "squ" Then
-                    result = WaveFormEnum.Rectangle
+                    result = WaveFormEnum.Square
                 End If
                 If s = "carrier" Then
                     result = WaveFormEnum.Smart

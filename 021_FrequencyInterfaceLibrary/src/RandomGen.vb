@@ -162,7 +162,7 @@ Public Class RandomGen
                 _RndIndex113 = (VBMath.Rnd * 150) + _RndIndex112
             End If
         Else
-            k11 = 0
+            k111 = 0
         End If
         ' Averaging with the previous value smooths jumps. Example: 30 and 10 give 20.
         k1 = (k1 + k1Old) / 2

@@ -179,8 +179,9 @@ Public Class ucFrequencySet
         Scale1.ScaleY = 0
         ScaleWaveSimulator.ScaleY = 0
 
-        If FrequencySet IsNot Nothing Then
-            FrequencySet = FrequencySet
+        If FrequencySet IsNot Nothing OrElse TypeOf DataContext Is FrequencySet Then
+            ' A card in an item template gets its set as DataContext only.
+            FrequencySet = If(FrequencySet, CType(DataContext, FrequencySet))
 
 
         Else

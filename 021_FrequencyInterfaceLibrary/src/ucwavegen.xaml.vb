@@ -131,6 +131,9 @@ Public Class ucWaveGen : Implements INotifyPropertyChanged
         Dim ns As Size = LayoutRoot.RenderSize
 
         Geo.Clear()
+        Col1.Color = ColDark
+        Col2.Color = ColLight
+        Col3.Color = ColDark
         Dim fig As New PathFigureCollection
         Dim pf As PathFigure = New PathFigure
         pf.StartPoint = New Point(ns.Width * 0, ns.Height * 1 / 2)

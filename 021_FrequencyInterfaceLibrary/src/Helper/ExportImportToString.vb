@@ -73,8 +73,8 @@ Namespace Helper
         End Function
 
         ''' <summary>
-        ''' Invalid Base64 or a Nothing argument throws before any parsing. Only errors within a
-        ''' single field are swallowed. WasASolratix becomes True as soon as any block has an MV key.
+        ''' Invalid Base64 throws before any parsing; an empty or Nothing text gives an empty list.
+        ''' Only errors within a single field are swallowed. WasASolratix becomes True as soon as any block has an MV key.
         ''' </summary>
         Public Function ImportFromString(Data As String, ByRef WasASolratix As Boolean) As ObservableCollection(Of FrequencySet)
             Dim result As New ObservableCollection(Of FrequencySet)
@@ -156,6 +156,7 @@ Namespace Helper
         End Function
 
         Public Function DecompressString(ByVal compressedText As String) As String
+            If String.IsNullOrEmpty(compressedText) Then Return ""
             Dim gzBuffer As Byte() = Convert.FromBase64String(compressedText)
             Using ms = New MemoryStream()
                 Dim msgLength = BitConverter.ToInt32(gzBuffer, 0)
@@ -166,7 +167,13 @@ Namespace Helper
 
                 ms.Position = 0
                 Using zip = New Compression.GZipStream(ms, Compression.CompressionMode.Decompress)
-                    zip.Read(buffer, 0, buffer.Length)
+                    ' Read returns at most one block at a time: read until the buffer is full.
+                    Dim done As Integer = 0
+                    Do While done < buffer.Length
+                        Dim n As Integer = zip.Read(buffer, done, buffer.Length - done)
+                        If n <= 0 Then Exit Do
+                        done += n
+                    Loop
                 End Using
 
                 Return System.Text.Encoding.UTF8.GetString(buffer)

@@ -408,8 +408,14 @@ DrawLinesLoop:
       ''' ###########################################
 
       ElseIf TypeOf Src Is System.Collections.IDictionary Then
-        '' a dictionary simply store the Value with ToString
-        Res = Src.ToString
+        '' a Dictionary(Of String, Object) is stored as "key|value|" pairs, any other with ToString
+        If TypeOf Src Is Dictionary(Of String, Object) Then
+          For Each kv As KeyValuePair(Of String, Object) In CType(Src, Dictionary(Of String, Object))
+            Res &= kv.Key & "|" & TypeToString(kv.Value) & "|"
+          Next
+        Else
+          Res = Src.ToString
+        End If
 
       ElseIf TypeOf Src Is System.Drawing.Pen Then
         '' =>Pen -> color;width;dashstyle
@@ -742,9 +748,18 @@ DrawLinesLoop:
 
         End If
 
-      ElseIf TypeOf CObj(Src) Is System.Collections.IDictionary Then
-        '' a dictionary simply save the Value ToString
-        DstObj = Src.ToString
+      ElseIf TypeOf DstObj Is System.Collections.IDictionary Then
+        '' "key|value|" pairs back into a Dictionary(Of String, Object), the values as text
+        If TypeOf DstObj Is Dictionary(Of String, Object) Then
+          Dim di As New Dictionary(Of String, Object)
+          Dim parts As String() = Src.Split("|"c)
+          For i As Integer = 0 To parts.Length - 2 Step 2
+            If Not di.ContainsKey(parts(i)) Then di.Add(parts(i), parts(i + 1))
+          Next
+          DstObj = di
+        Else
+          DstObj = Src.ToString
+        End If
 
       ElseIf TypeOf DstObj Is System.Drawing.Pen Then
         '' =>Pen color;width;dashstyle 

@@ -1,7 +1,7 @@
 Imports User_SQL_converter.TB.Math
 Imports System.Drawing.Drawing2D
 
-Namespace TB.Controls.WPF
+Namespace Global.MAINInterface.TB.Controls.WPF
 
 Friend Module modControls
 
