@@ -9,7 +9,7 @@ Public Class ColorTable
     ''' </summary>
     Shared Function GetColor(Index As Integer) As Color
 
-        Select Case 3
+        Select Case Index
             Case 0
                 Return Color.FromArgb(255, 0, 255, 255)
             Case 1

@@ -15,7 +15,7 @@ Public Class StartRemoteProcess
         ' The element is disabled on the calling thread before the worker starts. It is re-enabled
         ' through its dispatcher at the end, whatever the outcome.
         El.IsEnabled = False
-        Dim StartProcess As System.Threading.Thread = New Threading.Thread(AddressOf StartOnlineRemoteServiceAsync)
+        Dim StartProcess As System.Threading.Thread = New System.Threading.Thread(AddressOf StartOnlineRemoteServiceAsync)
         ' A background thread does not keep the application alive on exit.
         StartProcess.IsBackground = True
         StartProcess.Start(El)
@@ -59,7 +59,7 @@ Public Class StartRemoteProcess
                 El.Dispatcher.BeginInvoke(Sub()
                                               Application.Current.MainWindow.Cursor = Cursors.Wait
                                           End Sub)
-                Threading.Thread.Sleep(6000)
+                System.Threading.Thread.Sleep(6000)
                 El.Dispatcher.BeginInvoke(Sub()
                                               Application.Current.MainWindow.Cursor = Nothing
                                           End Sub)

@@ -167,7 +167,7 @@ Public Class MainWindow
         ShowSubmenu()
         RaisePropertyChanged("PanelIndex")
     End Sub
-    Private Sub hlbAbout_LinkClicked(sender As Object, e As RoutedEventArgs)
+    Private Sub hlbAbout_LinkClicked(sender As Object, e As RoutedEventArgs) Handles hlbAbout.LinkClicked
         Dim dlgAb As New Dialogues.dlgAbout()
         dlgAb.Owner = Me
         dlgAb.ShowDialog()
@@ -754,7 +754,7 @@ Public Class MainWindow
         End Set
     End Property
     Private _Show3DOverview As Boolean
-    Private Sub chkShow3D_CheckedChanged(sender As Controls.ucTitleCheckBox, NewValue As Boolean, Key As String)
+    Private Sub chkShow3D_CheckedChanged(sender As Controls.ucTitleCheckBox, NewValue As Boolean, Key As String) Handles chkShow3D.CheckedChanged
         Show3DOverview = NewValue
     End Sub
     Private Sub MainWindow_Closing1(sender As Object, e As CancelEventArgs) Handles Me.Closing
@@ -972,15 +972,24 @@ Public Class MainWindow
             Dim app = TimeSpan.FromDays(99)
             Dim CharAppSpec As String = dn.Subtract(app).Ticks.ToString
             AppSettings.StoreSetting("LastUpdateCheck", CharAppSpec)
-            Dim DownLink = "http://www.shop.example/shop/ProductView/index.aspx?sku=48"
+            Dim DownLink = ShopUrl("48")
             If clsMainGui.cLanguagePublic.SelectedLanguageItem.LanguageName = "de" Or clsMainGui.cLanguagePublic.SelectedLanguageItem.LanguageName = "de" Then
-                DownLink = "http://www.shop.example/shop/ProductView/index.aspx?sku=66"
+                DownLink = ShopUrl("66")
             End If
             Process.Start(DownLink)
         Catch ex As Exception
 
         End Try
     End Sub
+    ''' <summary>
+    ''' The shop page of a product (sku) for the update check and the update button. Its address is
+    ''' the setting "UpdateCheckUrl" (AppSettings); by default it points at this machine.
+    ''' </summary>
+    Private Shared Function ShopUrl(sku As String) As String
+        Dim baseUrl As String = "http://localhost/shop/ProductView/index.aspx"
+        AppSettings.TryToRestoreSetting("UpdateCheckUrl", baseUrl)
+        Return baseUrl & "?sku=" & sku
+    End Function
     Private Sub TmrCheckForUpdate_Tick(sender As Object, e As EventArgs) Handles TmrCheckForUpdate.Tick
         TmrCheckForUpdate.Stop()
         Dim LastChecked = ""
@@ -994,7 +1003,7 @@ Public Class MainWindow
 
         Dim wcUpdate As System.Net.WebClient = New System.Net.WebClient
         AddHandler wcUpdate.DownloadStringCompleted, AddressOf wcUpdate_DownloadStringCompleted
-        wcUpdate.DownloadStringAsync(New Uri("http://www.shop.example/shop/ProductView/index.aspx?sku=48", UriKind.Absolute))
+        wcUpdate.DownloadStringAsync(New Uri(ShopUrl("48"), UriKind.Absolute))
     End Sub
     ''' <summary>
     ''' This only runs after a successful download, so only success moves LastUpdateCheck forward. A

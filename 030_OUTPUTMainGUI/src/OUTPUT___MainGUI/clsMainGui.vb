@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Security.Permissions
-Imports MAINInterface.TB.Projects.PluginManager.IBase
 
 Imports System.Windows
 Imports System.Windows.Controls
@@ -643,7 +642,7 @@ Public Class clsMainGui : Inherits clsOutputTemplate
 
 #End Region
 
-    Public Overrides Function ReceiveMessage(sender As Object, Command As String, Param1 As Object, Param2 As Object,
+    Public Overrides Function ReceivingMessage(sender As Object, Command As String, Param1 As Object, Param2 As Object,
                                              ByRef Result As Object) As Integer
         If Command = "SETMAINWINDOWTITLE" Then
             ' Param1 and Param2 are stored as strings in the title dictionary. The window title is
@@ -657,7 +656,7 @@ Public Class clsMainGui : Inherits clsOutputTemplate
             Result = cTitle.GetTitle()
         End If
         ' Every command, including the title commands, is also passed to the base class.
-        Return MyBase.ReceiveMessage(sender, Command, Param1, Param2, Result)
+        Return MyBase.ReceivingMessage(sender, Command, Param1, Param2, Result)
     End Function
 
     Public Overrides Sub OnSendMessage(sender As Object, Command As String, Param1 As Object, Param2 As Object,

@@ -306,8 +306,8 @@ Namespace CALNELIA.Conversions
             End If
 
             ' Only the five named entities are decoded. Numeric references such as "&#60;" stay as
-            ' they are.
-            Return xml.Replace("&amp;", "&").Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'")
+            ' they are. "&amp;" is decoded last, so "&amp;lt;" gives back "&lt;", as EscapeXML made it.
+            Return xml.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
         End Function
 
         ''' <summary>

@@ -167,7 +167,7 @@ Public Class DynamicButtonHelper
 				AddHandler selector.UserClicked,AddressOf Button_UserClicked 'never do big changes like loading a project when changing selection on an optionbox, make a ok/cancel button for 
 				AddHandler selector.ValueChanged, AddressOf selectorButton_ValueChanged
 				bp.ButtonInstance = selector		
-				bp.ButtonInstance.VerticalAlignment = VerticalAlignment.Center
+				CType(bp.ButtonInstance, FrameworkElement).VerticalAlignment = VerticalAlignment.Center
 				
 			Case ButtonType.NummericUpDown                
 				Dim udBox = New UpDownBox()
@@ -203,25 +203,25 @@ Public Class DynamicButtonHelper
 		If o IsNot Nothing Then groupColor = CType(o,System.Windows.Media.Color)
 												
 		If location = DynamicButtonLocation.BottomMiddle OrElse location = DynamicButtonLocation.Bottom2 Then
-			bp.ButtonInstance.Margin = new Thickness(6, 0, 6, 0)			
+			CType(bp.ButtonInstance, FrameworkElement).Margin = new Thickness(6, 0, 6, 0)			
 			' Selectors were already centred when they were created.
-			If Not TypeOf bp.ButtonInstance Is SelectorButton Then bp.ButtonInstance.VerticalAlignment = VerticalAlignment.Center
-			bp.ButtonInstance.HorizontalAlignment = System.Windows.HorizontalAlignment.Left
+			If Not TypeOf bp.ButtonInstance Is SelectorButton Then CType(bp.ButtonInstance, FrameworkElement).VerticalAlignment = VerticalAlignment.Center
+			CType(bp.ButtonInstance, FrameworkElement).HorizontalAlignment = System.Windows.HorizontalAlignment.Left
 		End If
 		
 		If location = DynamicButtonLocation.Bottom1 Then
-			bp.ButtonInstance.Margin = new Thickness(6, 0, 6, 0)			
-			bp.ButtonInstance.VerticalAlignment = VerticalAlignment.Stretch
-			bp.ButtonInstance.HorizontalAlignment = System.Windows.HorizontalAlignment.Stretch
+			CType(bp.ButtonInstance, FrameworkElement).Margin = new Thickness(6, 0, 6, 0)			
+			CType(bp.ButtonInstance, FrameworkElement).VerticalAlignment = VerticalAlignment.Stretch
+			CType(bp.ButtonInstance, FrameworkElement).HorizontalAlignment = System.Windows.HorizontalAlignment.Stretch
 		End If
 		
 		If location = DynamicButtonLocation.Left OrElse location = DynamicButtonLocation.Right Then
-			bp.ButtonInstance.Margin = new thickness(0, 6, 0, 6)			
-			bp.ButtonInstance.VerticalAlignment = VerticalAlignment.Top
-			bp.ButtonInstance.HorizontalAlignment = System.Windows.HorizontalAlignment.Center
+			CType(bp.ButtonInstance, FrameworkElement).Margin = new thickness(0, 6, 0, 6)			
+			CType(bp.ButtonInstance, FrameworkElement).VerticalAlignment = VerticalAlignment.Top
+			CType(bp.ButtonInstance, FrameworkElement).HorizontalAlignment = System.Windows.HorizontalAlignment.Center
 		End If
 		
-		bp.ButtonInstance.Tag = bp
+		CType(bp.ButtonInstance, FrameworkElement).Tag = bp
 		bp.ButtonInstance.Color = groupColor
 
 		bp.ButtonInstance.LanguageObject = clsMainGui.cStatic.Language 

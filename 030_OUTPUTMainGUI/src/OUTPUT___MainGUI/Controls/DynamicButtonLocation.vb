@@ -9,5 +9,6 @@ Namespace OUTPUT___MainGUI.Controls
         Bottom2 = 3
         Left = 4
         TopToolbar = 5
+        BottomMiddle = 6
     End Enum
 End Namespace

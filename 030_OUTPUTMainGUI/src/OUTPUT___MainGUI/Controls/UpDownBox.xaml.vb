@@ -96,7 +96,7 @@ Namespace OUTPUT___MainGUI.Controls
                 nudButton.Minimum = value
             End Set
         End Property
-        Private Sub nudButton_ValueChanged(sender As Object, value As Double)
+        Private Sub nudButton_ValueChanged(sender As Object, value As Double) Handles nudButton.MainValueChanged
             ' Re-raised with this tile as the sender, so listeners see the UpDownBox rather than
             ' the inner control.
             RaiseEvent ValueChanged(Me, value)

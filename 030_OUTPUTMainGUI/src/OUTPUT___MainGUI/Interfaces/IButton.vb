@@ -19,6 +19,7 @@ Namespace OUTPUT___MainGUI.Interfaces
     End Interface
 End Namespace
 
+#If False Then ' InitializeEnum is built once, in 009 (MAINInterface.TB.Enumerations).
 Namespace TB.Enumerations
     Module modEnumeration
         ''' <summary>
@@ -32,3 +33,4 @@ Namespace TB.Enumerations
         End Enum
     End Module
 End Namespace
+#End If
