@@ -414,8 +414,8 @@ Partial Public Class MainWindow
         Next
 
         txtEditor.Text = sb.ToString
-        ' "hh" is the hours component only, so a total of 25 h shows as "01:00:00".
-        txtTotalTime.Text = timeTotal.ToString("hh\:mm\:ss")
+        ' Hours are total hours, so a total of 25 h shows as "25:00:00".
+        txtTotalTime.Text = System.Math.Floor(timeTotal.TotalHours).ToString("00") & timeTotal.ToString("\:mm\:ss")
 
         Try
             txtEditor.SelectionStart = cursorPos
@@ -495,7 +495,8 @@ Partial Public Class MainWindow
 
                     Select Case propertyName
                         Case "FREQUENCY" : item.Frequency = kHzMhzToHz(strLine)
-                        Case "AMPLITUDE" : item.PowerPercent = myTrim(myVal(strLine), 0, 100)
+                        ' "-" stands for items without an amplitude (not Mean/Peak): they keep theirs.
+                        Case "AMPLITUDE" : If strLine <> "-" Then item.PowerPercent = myTrim(myVal(strLine), 0, 100)
                         ' Only exactly "1" enables the envelope; anything else disables it.
                         Case "ENVELOPE" : item.EnvelopeActive = If(strLine = "1", True, False)
                         Case "WOBBLE" : item.WobblePercent = myTrim(myVal(strLine), 0, 100)
@@ -1108,10 +1109,9 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' Clearing the card selection runs ItemControl1_SelectionChanged, which clears IsSelected on
-    ''' visible items before the grid takes over. The grid is then rebound to the full list. Only
-    ''' Checked is handled.
+    ''' visible items before the grid takes over. The grid is then rebound to the full list.
     ''' </summary>
-    Private Sub btnShowAsList_Checked(sender As Object, e As RoutedEventArgs) Handles btnShowAsList.Checked
+    Private Sub btnShowAsList_Checked(sender As Object, e As RoutedEventArgs) Handles btnShowAsList.Checked, btnShowAsList.Unchecked
 
         Me.ItemControl1.SelectedIndex = -1
         Me.dgv1.ItemsSource = Me.FrequencyItemsAll

@@ -233,6 +233,7 @@ Partial Public Class WindowDemo
         ' Connect and Run are set before GuiInfoPanel is read.
         cFrequencyEditor.Connect = True
         cFrequencyEditor.Run = True
+        cFrequencyEditor.GuiInfoPanel = New MAINInterface.TB.Projects.PluginManager.clsGuiInfo
 
         ' The editor's panel and its current parent must both be Grids, or CType throws
         ' InvalidCastException.

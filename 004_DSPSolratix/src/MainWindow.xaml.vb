@@ -395,27 +395,26 @@ Partial Public Class MainWindow
 
         If ucChart1.FrequencyItems IsNot Nothing Then
             For Each Fs As FrequencySet In ucChart1.FrequencyItems
-                ' Integer, so a fractional stored percentage is cut to a whole number before
-                ' scaling.
-                Dim CurrentPercValue As Integer
-                ' The first pass stores each set's MeasureValuePercent under
-                ' "OriginalMeasureValuePercent"; later passes only read it.
+                Dim CurrentPercValue As Double
+                ' A pass stores each set's MeasureValuePercent under "OriginalMeasureValuePercent"
+                ' and the value it writes under "ZoomedMeasureValuePercent". While the set still
+                ' holds that written value the stored original is read; a value measured since
+                ' then becomes the new original.
                 If Fs.Notes.ContainsKey("OriginalMeasureValuePercent") AndAlso
-                        Fs.Notes("OriginalMeasureValuePercent") IsNot Nothing Then
-                    'Original MeasureValuePercent stored once by doubleclick in zoom control
+                        Fs.Notes("OriginalMeasureValuePercent") IsNot Nothing AndAlso
+                        Fs.Notes.ContainsKey("ZoomedMeasureValuePercent") AndAlso
+                        Object.Equals(Fs.Notes("ZoomedMeasureValuePercent"), Fs.MeasureValuePercent) Then
                     CurrentPercValue = Fs.Notes("OriginalMeasureValuePercent")
                 Else
                     'OriginalValue, user changes here from actual value
                     CurrentPercValue = Fs.MeasureValuePercent
-                    'This is a trick to record the original value 
-                    'Only the first time.
-                    Fs.Notes.Add("OriginalMeasureValuePercent", Fs.MeasureValuePercent)
+                    AddToDic(Fs.Notes, "OriginalMeasureValuePercent", Fs.MeasureValuePercent)
                 End If
 
-                ' Always scales from the value stored on the first zoom, not the current one, so
-                ' zooms don't compound. Example: stored 40 with slider 250 gives 40 / 100 * 250 =
-                ' 100.
+                ' Always scales from the stored original, not the zoomed value, so zooms don't
+                ' compound. Example: stored 40 with slider 250 gives 40 / 100 * 250 = 100.
                 Fs.MeasureValuePercent = CurrentPercValue / 100 * ScrollZoom1.Value
+                AddToDic(Fs.Notes, "ZoomedMeasureValuePercent", Fs.MeasureValuePercent)
             Next
         End If
 

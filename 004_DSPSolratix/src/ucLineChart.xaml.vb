@@ -321,7 +321,7 @@ Public Class ucLineChart
     Private Sub BwUpdate_DoWork(ByVal sender As Object,
   ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BwUpdate.DoWork
         'No work
-        Threading.Thread.Sleep(160)
+        System.Threading.Thread.Sleep(160)
     End Sub
 
     ' This event handler deals with the results of the

@@ -92,14 +92,13 @@ Public MustInherit Class clsNumericUpDownGeneric(Of T)
         GuiInfo.Title = Title
     End Sub
     ''' <summary>
-    ''' Goes through the GuiInfo property, which unhooks the old editor.
+    ''' Goes through the GuiInfo property, which unhooks the old editor and hooks the new one.
     ''' </summary>
     Public Sub InitGuiInfo()
         'Init guiinfo
         GuiInfo = New MAINInterface.TB.Projects.PluginManager.clsGuiInfo
         GuiInfo.ValueText = "0" 'Cause it doesn't always work otherwise
         GuiInfo.Title = String.Empty
-        AddHandler _GuiInfo.ValueChanged, AddressOf GuiInfoValueChanged
     End Sub
 
     ''' <summary>

@@ -9,7 +9,8 @@ Public Class clsNumericUpDownString
 
     Protected Overrides Function TrimValue(ByVal ValueToTrim As String) As String
         Dim vi As ValueInfoSingle = Nothing
-        ' Only a ValueInfoSingle trims the text; other value info leaves it untouched.
+        ' A ValueInfoString limits the length; a ValueInfoSingle trims the text as a number.
+        If TypeOf _ValueInfo Is ValueInfoString Then Return CType(_ValueInfo, ValueInfoString).Trimvalue(ValueToTrim)
         If TypeOf _ValueInfo Is ValueInfoSingle Then vi = CType(_ValueInfo, ValueInfoSingle)
         If vi Is Nothing Then Return ValueToTrim
         ' Read as a Single and written back, so "5.0" may return as "5".
