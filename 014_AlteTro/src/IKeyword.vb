@@ -8,8 +8,12 @@ Public Interface IKeyword
     Sub DataReceivedFromDevice(sender As Object, ByRef datas As clsQueueItems)
     Property Active As Boolean
     Property Title As String
-    Property Example As String
     Property Description As String
+    ''' <summary>Start and end marks of the keyword in the outgoing text (e.g. "[PAUSE=" and "]").</summary>
+    Property KeyStart As String
+    Property KeyEnd As String
+    ''' <summary>Progress of the running keyword in percent; 100 when idle.</summary>
+    Property Progress As Double
     ''' <summary>
     ''' AnyItemsFound is an output flag set by the parser. datas is ByRef and may be replaced.
     ''' </summary>

@@ -115,7 +115,6 @@ Public Class MotEraseSettings
     Public Sub New()
         InitializeComponent()
         dgvContent.ItemsSource = Data
-        Init()
     End Sub
 
     Private Sub Init()

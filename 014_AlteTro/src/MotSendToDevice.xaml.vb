@@ -39,7 +39,6 @@ Public Class MotSendToDevice
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()
         dgvContent.ItemsSource = Data
-        Init()
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
 
     End Sub
@@ -99,8 +98,7 @@ Public Class MotSendToDevice
         Else
             imgWait.Visibility = Windows.Visibility.Collapsed
             btnTransfer.IsEnabled = True
+            IsReady = True
         End If
-        ' Set whether or not the queue has drained.
-        IsReady = True
     End Sub
 End Class

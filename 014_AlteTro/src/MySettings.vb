@@ -284,4 +284,36 @@ Partial Friend NotInheritable Class MySettings
             Me("WindowState") = value
         End Set
     End Property
+
+    ''' <summary>
+    ''' The licence service the licence page registers with (query appended: username, password,
+    ''' application, version, computer, utcnow). Points at this machine by default.
+    ''' </summary>
+    <UserScopedSetting()>
+    <DebuggerNonUserCode()>
+    <DefaultSettingValue("http://127.0.0.1/licenser.aspx")>
+    Public Property LicenseServerUrl() As String
+        Get
+            Return CStr(Me("LicenseServerUrl"))
+        End Get
+        Set(value As String)
+            Me("LicenseServerUrl") = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The device server that stores and returns device titles and settings (query appended:
+    ''' deviceid, devicetitle, tick). Points at this machine by default.
+    ''' </summary>
+    <UserScopedSetting()>
+    <DebuggerNonUserCode()>
+    <DefaultSettingValue("http://127.0.0.1/apps/hyperterminal/GetDevice.aspx")>
+    Public Property DeviceServerUrl() As String
+        Get
+            Return CStr(Me("DeviceServerUrl"))
+        End Get
+        Set(value As String)
+            Me("DeviceServerUrl") = value
+        End Set
+    End Property
 End Class

@@ -90,8 +90,9 @@ Partial Public Class PageFileWriter
                                               If fi.Exists Then
                                                   Dim detectedEncoding = clsTextEncodingDetector.GetFileEncoding(fi)
                                                   Me.EncodingSelector1.Encoding = detectedEncoding
+                                              Else
+                                                  Me.EncodingSelector1.Encoding = System.Text.Encoding.Unicode
                                               End If
-                                              Me.EncodingSelector1.Encoding = System.Text.Encoding.Unicode
                                           End If
 
                                           Try
@@ -210,7 +211,7 @@ Partial Public Class PageFileWriter
     End Sub
 
     Public Sub OnDataReceivedFromUser(sender As Object, ByRef datas As clsQueueItems) Implements ITerminalDsp.OnDataReceivedFromUser
-        If Me.TagsActive Then
+        If Me.PluginActive Then
             'Add data to queue synchronized on single thread
             SyncLock SynEvent
                 Dim Q = datas.GetAllItems(InOutEnum.Unknown, False)
@@ -299,7 +300,8 @@ Partial Public Class PageFileWriter
             If Not _LastFile.Exists Then
                 ' Missing folders are created before anything is written to the file.
                 SELREREX.FileSystem.modFileSystem.CreateDirectories(_LastFile.Directory)
-                SaveFile(_LastFile, False, Nothing)
+                ' Appending below creates the file; it is not emptied again afterwards.
+                SaveFile(_LastFile, True, Nothing)
             End If
             Try
                 ' Append mode: each chunk is added to the end of the file.

@@ -187,7 +187,7 @@ Partial Public Class PageGlobalAbout
         Dim _Assembly As Assembly = Reflection.Assembly.GetExecutingAssembly()
 
         'Logo1
-        Dim _Bitmap As System.Drawing.Bitmap = ImageFromAssociatedFile(New FileInfo(System.Windows.Forms.Application.ExecutablePath))
+        Dim _Bitmap As System.Drawing.Bitmap = TB.Imaging.modImaging.ImageFromAssociatedFile(New FileInfo(System.Windows.Forms.Application.ExecutablePath))
         ' Drawing onto a white 24-bit bitmap removes the alpha channel, so transparent icon pixels
         ' show as white.
         Dim _OptimizedImage As New System.Drawing.Bitmap(_Bitmap.Width, _Bitmap.Height, System.Drawing.Imaging.PixelFormat.Format24bppRgb)

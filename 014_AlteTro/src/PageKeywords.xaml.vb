@@ -29,6 +29,9 @@ Partial Public Class PageKeywords
 
         ' Add any initialization after the InitializeComponent() call.
         TitleItem.chkActive.Visibility = Windows.Visibility.Collapsed
+        For Each uc As IKeyword In List1.Items
+            AddHandler uc.Parsed, AddressOf uc_Parsed
+        Next
 
     End Sub
 

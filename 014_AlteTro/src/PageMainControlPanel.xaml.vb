@@ -33,6 +33,8 @@ Partial Public Class PageMainControlPanel
         Dim ti As New TabItem
         Dim uc As New ucDevicePage
         Dim idx As Integer = 0
+        ' The program's own panels write the crash-recovery file the welcome page offers.
+        uc.UseRecover = True
         ti.Content = uc
         AddHandler uc.CloseRequest, AddressOf uc_CloseRequest
         AddHandler uc.ConnectionChanged, AddressOf ucCom_ConnectionChanged
@@ -260,7 +262,9 @@ Partial Public Class PageMainControlPanel
         Dim fi As New FileInfo(AppPath() & "Default.trm")
         Dim ItemIndex As Integer = 0
         Dim ti As TabItem = Nothing
-        ' The default file loads into the selected tab, or the last tab when none is selected.
+        ' The default file loads into the selected tab, or the last tab when none is selected
+        ' (a new one when there is no tab).
+        If PanelContent.Items.Count = 0 Then AddDevice()
         If PanelContent.SelectedIndex > -1 Then
             ti = DirectCast(PanelContent.Items(PanelContent.SelectedIndex), TabItem)
         Else

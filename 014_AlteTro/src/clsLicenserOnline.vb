@@ -117,7 +117,7 @@ Public Class clsLicenserOnline
 
             Select Case _License
                 Case LicenseEnum.Success, LicenseEnum.Demo
-                    _DaysLeft = 0.0
+                    _DaysLeft = GetDaysLeft()
                 Case Else
                     _DaysLeft = 0.0
             End Select
@@ -197,7 +197,7 @@ Public Class clsLicenserOnline
     Private Sub TmrWebsiteReader_Tick(sender As Object, e As EventArgs) Handles TmrWebsiteReader.Tick
         TmrWebsiteReader.Stop()
         If WC Is Nothing Then WC = New WebClient
-        Dim uriObject As New System.Uri("http://www.license-service.example/licenser.aspx?" _
+        Dim uriObject As New System.Uri(My.Settings.LicenseServerUrl & "?" _
                                         & "username=" & UserName &
                                         "&password=" & Password &
                                         "&application=" & ApplicationTitle() &

@@ -33,7 +33,7 @@ Public Class clsMotorola
                 newMotItem.RecordType = Convert.ToInt32(newIdent)
                 LineTemp = LineTemp.Substring(1)
 
-                If newMotItem.RecordType > 0 Then
+                If newMotItem.RecordType >= 1 AndAlso newMotItem.RecordType <= 3 Then
 
                     Dim ByteCountTempStr As String = LineTemp
                     ByteCountTempStr = ByteCountTempStr.Substring(0, ByteCountTempStr.Length - 2)
@@ -45,21 +45,9 @@ Public Class clsMotorola
                     newMotItem.ByteCountMot = newByteCountInt
 
 
-                    Dim newAddressStr As String = ""
-                    If newMotItem.RecordType = 2 Then
-                        newAddressStr = LineTemp.Substring(0, 6)
-                    ElseIf newMotItem.RecordType = 6 Then
-                        newAddressStr = LineTemp.Substring(0, 4)
-                    End If
-
-                    Dim newAddressInt As Integer
-                    If newMotItem.RecordType = 2 Then
-                        newAddressInt = Convert.ToInt32(newAddressStr, 16)
-                        LineTemp = LineTemp.Substring(6)
-                    ElseIf newMotItem.RecordType = 6 Then
-                        newAddressInt = Convert.ToInt32(newAddressStr, 16)
-                        LineTemp = LineTemp.Substring(4)
-                    End If
+                    Dim newAddressStr As String = LineTemp.Substring(0, AddressLength(newMotItem.RecordType))
+                    Dim newAddressInt As Integer = Convert.ToInt32(newAddressStr, 16)
+                    LineTemp = LineTemp.Substring(newAddressStr.Length)
 
                     'Data
                     newMotItem.AddressFile = newAddressInt
@@ -178,6 +166,12 @@ Public Class clsMotorola
             ComputedItemList.Add(ItemList(PrepareFinalList))
             FeedInterpreterBytesCount += ItemList(PrepareFinalList).ByteCountData
         Next
+        ' The last block is read back as well.
+        If FeedInterpreterBytesCount > 0 Then
+            ComputedItemList.Add(GetWaiterItem(1, 1))
+            ComputedItemList.Add(GetReadBackItem(LastTargetedAddress))
+            ComputedItemList.Add(GetWaiterItem(1, 256))
+        End If
 
         ItemList = ComputedItemList
 
@@ -232,7 +226,7 @@ Public Class clsMotorola
         Return newItem
     End Function
     Private Function GetAddresserItem(AddressToRead As Integer) As MotFileData
-        Dim AddressHex As String = modMath.ValueToHex(Convert.ToUInt16(AddressToRead), "-")
+        Dim AddressHex As String = AddressToHex(AddressToRead)
         Dim newItem As New MotFileData
         newItem.Ident = "ADDRESS"
         newItem.RecordType = -1
@@ -242,7 +236,7 @@ Public Class clsMotorola
         Return newItem
     End Function
     Private Function GetReadBackItem(AddressToRead As Integer) As MotFileData
-        Dim AddressHex As String = modMath.ValueToHex(Convert.ToUInt16(AddressToRead), "-")
+        Dim AddressHex As String = AddressToHex(AddressToRead)
         Dim newItem As New MotFileData
         newItem.Ident = "READBACK"
         newItem.RecordType = -1
@@ -297,8 +291,8 @@ Public Class clsMotorola
 
                 LineTemp = LineTemp.Substring(2)
 
-                Dim newAddressStr As String = LineTemp.Substring(0, 4)
-                LineTemp = LineTemp.Substring(4)
+                Dim newAddressStr As String = LineTemp.Substring(0, AddressLength(Convert.ToInt32(newIdent)))
+                LineTemp = LineTemp.Substring(newAddressStr.Length)
 
                 'Data
                 Dim DataStarLen As Integer = LineTemp.Length - 2
@@ -330,9 +324,25 @@ Public Class clsMotorola
             accum += accumInt
         Next
 
-        ret = accum.ToString("X")
+        ' The S-record checksum is the one's complement of the low byte of the sum.
+        ret = ((Not accum) And &HFF).ToString("X2")
 
         Return ret
+    End Function
+
+    ''' <summary>The address as hex bytes for the device commands: 2 bytes, or 3/4 above 0xFFFF/0xFFFFFF.</summary>
+    Private Shared Function AddressToHex(Address As Integer) As String
+        Return If(Address > &HFFFFFF, (Address >> 24 And &HFF).ToString("X") & "-", "") &
+               If(Address > &HFFFF, (Address >> 16 And &HFF).ToString("X") & "-", "") &
+               modMath.ValueToHex(Convert.ToUInt16(Address And &HFFFF), "-")
+    End Function
+    ''' <summary>Hex digits of the address field: 4 for S0/S1/S5/S9, 6 for S2/S6/S8, 8 for S3/S7.</summary>
+    Private Shared Function AddressLength(RecordType As Integer) As Integer
+        Select Case RecordType
+            Case 2, 6, 8 : Return 6
+            Case 3, 7 : Return 8
+            Case Else : Return 4
+        End Select
     End Function
 
 #End Region

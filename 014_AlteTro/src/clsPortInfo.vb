@@ -321,7 +321,7 @@ Public Class clsPortInfo
     Public Sub GetDeviceTitleOnline()
 
         ' The tick parameter makes every request URL distinct.
-        Dim Url As String = "http://www.serialtools.example/apps/hyperterminal/GetDevice.aspx?deviceid=" & DeviceUniqueIdByteString & "&tick=" & Date.UtcNow.Ticks.ToString
+        Dim Url As String = My.Settings.DeviceServerUrl & "?deviceid=" & DeviceUniqueIdByteString & "&tick=" & Date.UtcNow.Ticks.ToString
 
         ' The thread only starts an asynchronous download. The answer arrives through
         ' WC_Titles_DownloadStringCompleted and is passed on by the TitleFound event.
@@ -352,7 +352,7 @@ Public Class clsPortInfo
 
             If WC_Titles Is Nothing Then WC_Titles = New Net.WebClient
 
-            Dim Url As String = "http://www.serialtools.example/apps/hyperterminal/GetDevice.aspx?deviceid=" & DeviceUniqueIdByteString & "&devicetitle=" & str & "&tick=" & Date.UtcNow.Ticks.ToString
+            Dim Url As String = My.Settings.DeviceServerUrl & "?deviceid=" & DeviceUniqueIdByteString & "&devicetitle=" & str & "&tick=" & Date.UtcNow.Ticks.ToString
 
             Dim StartDate As Date = Date.Now
 

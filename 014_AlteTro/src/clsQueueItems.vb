@@ -13,7 +13,7 @@ Public Class clsQueueItems
 
     Public Event Changed(sender As clsQueueItems, Owner As Object)
     ''' <summary>
-    ''' With Remove True this queue is emptied, including items whose direction did not match.
+    ''' With Remove True the copied items are taken out of this queue; items of the other direction stay.
     ''' Copied items get new keys from the time of copying, while their DateOfEntry is kept.
     ''' </summary>
     Public Function Clone(Direction As InOutEnum, Remove As Boolean) As clsQueueItems
@@ -195,9 +195,11 @@ Public Class clsQueueItems
         If _L.Count > 0 Then
             R = MergeListToOneList(Direction, RemoveFromList)
             If RemoveFromList Then
-                ' Clears every item, not only those returned for the requested direction.
-                _L.Clear()
-                FireChanged = True
+                ' Only the items returned for the requested direction are taken out.
+                For Each k In _L.Where(Function(kv) R.Contains(kv.Value)).Select(Function(kv) kv.Key).ToList
+                    _L.Remove(k)
+                Next
+                FireChanged = R.Count > 0
             End If
         End If
 

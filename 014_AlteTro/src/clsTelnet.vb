@@ -115,7 +115,7 @@ Public Class clsTelnet : Inherits TelnetProtocolHandler
         Try
 
             ' The host is resolved to an address string and parsed. The socket is IPv4 only.
-            Dim Addr As IPAddress = IPAddress.Parse(modWeb.IpAddress(host, True))
+            Dim Addr As IPAddress = IPAddress.Parse(TB.Web.modWeb.IpAddress(host, True))
             Dim ipe As New IPEndPoint(Addr, portNumber)
             socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
             Hostname = host

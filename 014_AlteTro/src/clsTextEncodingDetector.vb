@@ -18,12 +18,14 @@ Class clsTextEncodingDetector
                 fs.Read(bom, 0, 4)
                 If bom(0) = &HEF AndAlso bom(1) = &HBB AndAlso bom(2) = &HBF Then
                     TextEncoding = Encoding.UTF8
+                ElseIf bom(0) = &HFF AndAlso bom(1) = &HFE AndAlso bom(2) = 0 AndAlso bom(3) = 0 Then
+                    TextEncoding = Encoding.UTF32
                 ElseIf bom(0) = &HFF AndAlso bom(1) = &HFE Then
                     TextEncoding = Encoding.Unicode
                 ElseIf bom(0) = &HFE AndAlso bom(1) = &HFF Then
                     TextEncoding = Encoding.BigEndianUnicode
                 ElseIf bom(0) = 0 AndAlso bom(1) = 0 AndAlso bom(2) = &HFE AndAlso bom(3) = &HFF Then
-                    TextEncoding = Encoding.UTF32
+                    TextEncoding = New UTF32Encoding(True, True)
                 Else
                     TextEncoding = Encoding.Default
                 End If

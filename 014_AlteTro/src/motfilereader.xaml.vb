@@ -114,7 +114,7 @@ Public Class MotFileReader
 
         HasChangedGrid.Visibility = Windows.Visibility.Collapsed
         txtReaderContent.Text = ""
-        txtFileRead.Text = My.Settings.InitFileLoad
+        txtFileRead.Text = My.Settings.InitFileMotLoad
         txtPressEnter.Visibility = Windows.Visibility.Collapsed
 
         Dim LastFile As String = ""

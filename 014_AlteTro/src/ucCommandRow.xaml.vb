@@ -399,6 +399,8 @@ Partial Public Class ucCommandRow
         RectExecute.Opacity = 0
         ' The feedback shapes start invisible so that they only show while their storyboards run.
         EllipseExecute.Opacity = 0
+        Storyboard.SetTarget(DirectCast(RectExecute.Resources("storyboardExecute"), Storyboard), RectExecute)
+        Storyboard.SetTarget(DirectCast(EllipseExecute.Resources("storyboardExecuteIfs"), Storyboard), EllipseExecute)
 
     End Sub
 

@@ -622,6 +622,7 @@ Public Class ucDeviceComProperties
                 End If
             Next
             ' Sort not free ports to the end
+            LPorts = LPorts.OrderBy(Function(lP) lP.PortName).OrderByDescending(Function(lP) lP.PortIsFree).ToList
 
             'Binden versuchen
             If cmbPort.ItemsSource Is LPorts = False Then
@@ -630,7 +631,6 @@ Public Class ucDeviceComProperties
                 End If
             End If
             cmbPort.Items.Refresh()
-            LPorts = LPorts.OrderBy(Function(lP) lP.PortName).OrderByDescending(Function(lP) lP.PortIsFree).ToList
             If cmbPort.Items.Contains(SelectedInfo) Then
                 cmbPort.SelectedItem = SelectedInfo
             End If
@@ -848,7 +848,7 @@ Public Class ucDeviceComProperties
                     SetPortProperties()
                     'Try to connect so the device is locked => prevents connection from other apps
                     Try
-                        Threading.Thread.Sleep(100)
+                        System.Threading.Thread.Sleep(100)
                         _com.Open()
                     Catch ex As Exception
                         X = ex
@@ -888,7 +888,7 @@ Public Class ucDeviceComProperties
                 Dim oArg As New TelnetArgs With {.Ip = Ip, .Port = Port, .Instance = cTelnet}
                 ' The Telnet connect runs on its own background thread. ConnectTelnetThread
                 ' swallows failures, so they never come back to this method.
-                Dim Th As New Threading.Thread(AddressOf ConnectTelnetThread)
+                Dim Th As New System.Threading.Thread(AddressOf ConnectTelnetThread)
                 Th.IsBackground = True
                 Th.Priority = ThreadPriority.BelowNormal
                 Th.Start(oArg)
@@ -910,7 +910,7 @@ Public Class ucDeviceComProperties
         ' One reader thread at a time. A new one starts only when none is alive.
         If ThUpdateState Is Nothing OrElse ThUpdateState.IsAlive = False Then
             Dim ts As New ThreadStart(AddressOf ReaderThreadProcess)
-            ThUpdateState = New Threading.Thread(ts)
+            ThUpdateState = New System.Threading.Thread(ts)
             ThUpdateState.Priority = ThreadPriority.BelowNormal
             ThUpdateState.IsBackground = True
             ThUpdateState.Name = "ThUpdateState_" & PortName
@@ -1033,13 +1033,11 @@ Public Class ucDeviceComProperties
                     'Devices can produce errors when the speed is faster than expected and reads more than one char per time => Add delay for each character for send data
                     For n = 0 To Current.Length - 1
                         If _IsTelnetMode Then
-                            Dim ssValue As String = EncSelector1.CurrentEncoding.GetString(Current)
-                            cTelnet.Send(ssValue, False) 'Do NOT add the optional #10 char
                             If cTelnet.Connected Then
                                 Dim cOnce(0) As Byte
                                 cOnce(0) = Current(n)
                                 Try
-                                    _com.Write(cOnce, 0, 1)
+                                    cTelnet.Send(EncSelector1.CurrentEncoding.GetString(cOnce), False) 'Do NOT add the optional #10 char
                                 Catch ex As Exception
                                     Exit For
                                 End Try
@@ -1111,7 +1109,7 @@ Public Class ucDeviceComProperties
     Public Sub GetPortProperties()
         RefreshComPorts()
         If _com Is Nothing Then Return
-        cmbPort.SelectedItem = _com.PortName
+        cmbPort.SelectedItem = LPorts.FirstOrDefault(Function(p) p.PortName = _com.PortName)
         cmbBits.SelectedItem = _com.BaudRate.ToString
         cmbDataBits.SelectedItem = _com.DataBits.ToString
         ' The combo lists filled in Init must keep the same order as the enum values. Handshake
@@ -1250,7 +1248,7 @@ Public Class ucDeviceComProperties
                             buf = ReadData()
                             'Just add data to the current stream => if not different direction, to make completely sure not to mix up input and output
                             If _StreamingAllowed = False And _InCount >= MaxBuffer Then
-                                readThreadDataInStream.AddRange(buf)
+                                If buf IsNot Nothing Then readThreadDataInStream.AddRange(buf)
                             Else
                                 If readThreadDataInStream.Count > 0 Then
                                     If buf IsNot Nothing Then readThreadDataInStream.AddRange(buf)

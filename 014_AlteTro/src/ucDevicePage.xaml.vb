@@ -116,7 +116,7 @@ Partial Public Class ucDevicePage
     End Sub
     Public _fiLastFileToLoaded As FileInfo
     Dim _fiNextFileToLoad As FileInfo
-    Private LoadSettingLocker As New Threading.ManualResetEvent(True)
+    Private LoadSettingLocker As New System.Threading.ManualResetEvent(True)
 
     Public Sub LoadSettingsNow(obj As Object)
         ' Off the UI thread, this blocks the calling thread for up to 10 seconds, polling every 50
@@ -127,7 +127,7 @@ Partial Public Class ucDevicePage
             Dim T As Date = Now
             While Date.Now.Subtract(T).TotalSeconds <= 10
                 If _Init = InitializeEnum.Initialized Then Exit While
-                Threading.Thread.Sleep(50)
+                System.Threading.Thread.Sleep(50)
             End While
             Me.Dispatcher.BeginInvoke(Func, obj)
         Else
@@ -432,6 +432,7 @@ Partial Public Class ucDevicePage
 
         TimerRecoverSetting = New DispatcherTimer
         TimerRecoverSetting.Interval = TimeSpan.FromMinutes(1)
+        TimerRecoverSetting.Start()
 
         GridSaved.Opacity = 0
         GridLoaded.Opacity = 0
@@ -474,6 +475,9 @@ Partial Public Class ucDevicePage
         AddPlugin(Rtb2)
         AddPlugin(New PageFileReader)
         AddPlugin(New PageScripter)
+        ' The S-record wizard sends records with keyword markers ([PAUSE], [WAITLOOP]): it sits
+        ' before the keyword processors.
+        AddPlugin(New PageMotorola)
         AddPlugin(New PageKeywords)
         AddPlugin(New PageBinaryView)
         AddPlugin(New PageFileWriter)
@@ -486,11 +490,11 @@ Partial Public Class ucDevicePage
         For Each t As ITerminalBase In LPlugins
             Dim ti As New TabItem
             If t.Grid IsNot Nothing Then
-                Dim pa As Grid = t.Grid.Parent
+                Dim pa As Object = t.Grid.Parent
                 t.Grid.DataContext = t
-                ' A plugin's Grid is taken from its own parent and moved into a new tab, because a
-                ' WPF element can have only one parent.
-                pa.Children.Remove(t.Grid)
+                ' A plugin's Grid is taken from its own parent (a panel, or the Page itself) and
+                ' moved into a new tab, because a WPF element can have only one parent.
+                If TypeOf pa Is Page Then DirectCast(pa, Page).Content = Nothing Else DirectCast(pa, Panel).Children.Remove(t.Grid)
             End If
             If t.PublicToolbar IsNot Nothing Then
                 Dim ti1 As TabItem = t.PublicToolbar
@@ -522,9 +526,8 @@ Partial Public Class ucDevicePage
                 AddHandler dsp.SendToDevice, AddressOf Plugin_SendToDevice
                 AddHandler dsp.SendToUser, AddressOf Plugin_SendToUser
             End If
-            ' Only plugins with a Grid get a tab. Tab index equals plugin index minus one only
-            ' when exactly one earlier plugin has no Grid; chkShowSettings relies on that for
-            ' ucCom.
+            ' Only plugins with a Grid get a tab, so tab and plugin indexes differ
+            ' (SettingsTabIndex finds ucCom's tab).
             If ti.Content IsNot Nothing Then
                 TabControlPlugins.Items.Add(ti)
             End If
@@ -630,8 +633,8 @@ Partial Public Class ucDevicePage
     End Sub
 #Region "Launch Programs"
 
-    Private _LastDeviceManagerProcess As Diagnostics.Process
-    Private _CalcProcess As Diagnostics.Process
+    Private _LastDeviceManagerProcess As System.Diagnostics.Process
+    Private _CalcProcess As System.Diagnostics.Process
     Private Sub btnDeviceManager_Click(sender As Object, e As RoutedEventArgs) Handles btnDeviceManager.Click
         Try
             If _LastDeviceManagerProcess Is Nothing OrElse _LastDeviceManagerProcess.HasExited Then
@@ -692,7 +695,7 @@ Partial Public Class ucDevicePage
             ' saved split.
             SetSplitterDistance(50, False)
             _LastTabIndexForSettings = TabControlPlugins.SelectedIndex
-            TabControlPlugins.SelectedIndex = ucCom.PluginIndex - 1
+            TabControlPlugins.SelectedIndex = SettingsTabIndex
         Else
             TabControlPlugins.SelectedIndex = _LastTabIndexForSettings
             RestoreSplitterDistance()
@@ -710,10 +713,10 @@ Partial Public Class ucDevicePage
         ' -1 means no tab was saved. _Init is still not Initialized here, so this selection is not
         ' saved back.
         If My.Settings.PluginTab > -1 Then TabControlPlugins.SelectedIndex = My.Settings.PluginTab
-        Dim Init As New Threading.ThreadStart(AddressOf AutoConnectOnStart)
-        Dim th As New Threading.Thread(Init)
+        Dim Init As New System.Threading.ThreadStart(AddressOf AutoConnectOnStart)
+        Dim th As New System.Threading.Thread(Init)
         th.IsBackground = True
-        th.Priority = Threading.ThreadPriority.Lowest
+        th.Priority = System.Threading.ThreadPriority.Lowest
         th.Name = "ucDevicePageFirstStart"
         th.Start()
         ' Set after the auto-connect thread starts. That thread sleeps 500 ms first, so loads and
@@ -723,7 +726,7 @@ Partial Public Class ucDevicePage
 
     End Sub
     Private Sub AutoConnectOnStart()
-        Threading.Thread.Sleep(500)
+        System.Threading.Thread.Sleep(500)
         If AutoConnectOnLoad Then ucCom.Connect()
         Rtb2.FocusControl()
     End Sub
@@ -775,8 +778,18 @@ Partial Public Class ucDevicePage
         My.Settings.PluginTab = TabControlPlugins.SelectedIndex
         My.Settings.Save()
         ' The Setting toggle tracks whether the port settings tab is selected.
-        chkShowSettings.IsChecked = TabControlPlugins.SelectedIndex = ucCom.PluginIndex - 1
+        chkShowSettings.IsChecked = TabControlPlugins.SelectedIndex = SettingsTabIndex
     End Sub
+    ''' <summary>The index of the tab that holds the port settings (ucCom's grid).</summary>
+    Private ReadOnly Property SettingsTabIndex As Integer
+        Get
+            For i As Integer = 0 To TabControlPlugins.Items.Count - 1
+                Dim ti As TabItem = TryCast(TabControlPlugins.Items(i), TabItem)
+                If ti IsNot Nothing AndAlso ti.Content Is ucCom.Grid Then Return i
+            Next
+            Return -1
+        End Get
+    End Property
     Private Sub btnShowPlugins_Click(sender As Object, e As RoutedEventArgs)
         RestoreSplitterDistance()
         btnShowPlugins.Visibility = Visibility.Hidden
@@ -853,7 +866,7 @@ Partial Public Class ucDevicePage
 
         End Try
         Try
-            Dim AllProcess() As Diagnostics.Process = Diagnostics.Process.GetProcesses
+            Dim AllProcess() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcesses
             For Each prc As Process In AllProcess
                 Try
                     ' MainModule throws for processes this one cannot open; the inner Catch skips
@@ -867,7 +880,7 @@ Partial Public Class ucDevicePage
 
                 End Try
             Next
-            _CalcProcess = Diagnostics.Process.Start("calc.exe")
+            _CalcProcess = System.Diagnostics.Process.Start("calc.exe")
         Catch ex As Exception
 
         End Try

@@ -10,12 +10,15 @@ Public Class ucHexReplacer
         Dim NewItems As New List(Of clsQueueItem)
 
         NewItems = datas.GetAllItems(InOutEnum.Unknown, True)
-        For i As Integer = 0 To NewItems.Count - 1
+        Dim i As Integer = 0
+        Do While i < NewItems.Count
             Dim line = NewItems.Item(i)
             Dim sCommand As String = line.Text
             If sCommand.Contains(Me.KeyStart) Then
+                ' The item is replaced in place by its pieces; i moves past each piece inserted.
+                NewItems.RemoveAt(i)
                 Do
-                    Dim iIndex As Integer
+                    Dim iIndex As Integer = 0
                     Dim Value As String = SELREREX.String.modString.ExtractStringFromString(sCommand, iIndex, Me.KeyStart, Me.KeyEnd, True)
 
                     ' Ends when no marker remains or the marker encloses nothing.
@@ -41,21 +44,22 @@ Public Class ucHexReplacer
                     Dim newHex As clsQueueItem = line.Clone()
                     newHex.Value = ByteValue
 
-                    Dim newAfter As clsQueueItem = line.Clone()
-                    newAfter.FromString(CommandAfter, line.Encoding)
-
-                    iIndex = iStart
-
-                    NewItems.RemoveAt(iIndex)
-                    If String.IsNullOrEmpty(CommandBefore) = False Then NewItems.Insert(iIndex, newBefore)
-                    NewItems.Insert(iIndex, newHex)
-                    If String.IsNullOrEmpty(CommandAfter) = False Then NewItems.Insert(iIndex, newAfter)
+                    If String.IsNullOrEmpty(CommandBefore) = False Then NewItems.Insert(i, newBefore) : i += 1
+                    NewItems.Insert(i, newHex) : i += 1
+                    ' The search goes on in the text after the marker.
+                    sCommand = CommandAfter
 
                     AnyItemsFound = True
                 Loop
-                line.FromString(sCommand, line.Encoding)
+                ' The text after the last marker stays as one item.
+                If String.IsNullOrEmpty(sCommand) = False Then
+                    line.FromString(sCommand, line.Encoding)
+                    NewItems.Insert(i, line) : i += 1
+                End If
+            Else
+                i += 1
             End If
-        Next
+        Loop
 
         ' The split items are appended to datas. They are not put in place of the originals.
         datas.AddRange(NewItems.ToArray)

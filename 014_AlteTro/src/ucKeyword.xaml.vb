@@ -30,7 +30,7 @@ Public Class ucKeyword
         Progress = 100
     End Sub
 
-    Public Property Progress As Double
+    Public Property Progress As Double Implements iKeyword.Progress
         Get
             Return _Progress
         End Get
@@ -75,7 +75,7 @@ Public Class ucKeyword
         End Set
     End Property
 
-    Public Property Example As String Implements iKeyword.Example
+    Public Property Example As String
         Get
             Return GetValue(ExampleProperty)
         End Get
@@ -83,7 +83,7 @@ Public Class ucKeyword
             SetValue(ExampleProperty, value)
         End Set
     End Property
-    Public Property KeyStart As String
+    Public Property KeyStart As String Implements iKeyword.KeyStart
         Get
             Return _KeyStart
         End Get
@@ -93,7 +93,7 @@ Public Class ucKeyword
             RaisePropertyChanged("KeyStart")
         End Set
     End Property
-    Public Property KeyEnd As String
+    Public Property KeyEnd As String Implements iKeyword.KeyEnd
         Get
             Return _KeyEnd
         End Get
@@ -153,6 +153,7 @@ Public Class ucKeyword
     End Sub
 
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
+        Clear()
     End Sub
 
 End Class

@@ -72,7 +72,7 @@ Public Class ucReplacer
         End Set
     End Property
 
-    Public Property Example As String Implements IKeyword.Example
+    Public Property Example As String
         Get
             Return Me.GetValue(ExampleProperty)
         End Get
@@ -80,6 +80,9 @@ Public Class ucReplacer
             Me.SetValue(ExampleProperty, value)
         End Set
     End Property
+    Public Property KeyStart As String Implements IKeyword.KeyStart
+    Public Property KeyEnd As String Implements IKeyword.KeyEnd
+    Public Property Progress As Double Implements IKeyword.Progress
 
     Public Sub New()
         Me.InitializeComponent()

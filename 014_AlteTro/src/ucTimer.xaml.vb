@@ -101,14 +101,14 @@ Public Class ucTimer
                                       Progressbar1.Value = i
                                   End Sub)
                 i = i + si
-                Threading.Thread.Sleep(sleeptime)
+                System.Threading.Thread.Sleep(sleeptime)
             End While
         Else
             Dispatcher.Invoke(Sub()
                                   Progressbar1.Value = Rnd() * 100
                               End Sub)
             ' Thread.Sleep rejects negative values other than -1.
-            Threading.Thread.Sleep(Math.Max(0, _Interval))
+            System.Threading.Thread.Sleep(Math.Max(0, _Interval))
         End If
     End Sub
 

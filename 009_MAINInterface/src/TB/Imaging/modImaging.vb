@@ -2173,5 +2173,13 @@ Namespace TB.Imaging
 
 #End Region
 
+		''' <summary>
+		''' Alpha is dropped, and each channel becomes two upper-case hex digits; Color.FromArgb(255,
+		''' 128, 0) gives "FF8000".
+		''' </summary>
+		Public Function ColorToHexConverter(ByVal col As Color) As String
+			Return col.R.ToString("X2") & col.G.ToString("X2") & col.B.ToString("X2")
+		End Function
+
 	End Module
 End Namespace
