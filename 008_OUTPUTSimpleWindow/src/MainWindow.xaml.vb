@@ -3,7 +3,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Media
 Imports System.Windows.Media.Imaging
 Imports System.Windows.Shapes
-Imports OUTPUT___SimpleWindow.IButton
 Imports MAINInterface.TB.Projects.PluginManager
 Imports TB_Language_Editor.TB.SystemMain.Language
 Partial Public Class MainWindow

@@ -182,14 +182,14 @@ Public Class MainWindow
 		Try
 			Dim ValueStr As String = "0"
 
-			ValueStr = IniFileReadSingleValue(InitFileInfo.FullName, "Application configuration", "ShowPluginManager", ValueStr)
+			ValueStr = IniFileReadSingleValue(InitFileInfo.FullName, "Admin", "ShowPluginManager", ValueStr)
 
 			' Only the exact text pluginmanager shows the manager; the default "0" keeps it
 			' hidden.
 			If ValueStr = "pluginmanager" Then _ShowManager = True
 
 			ValueStr = "1"
-			ValueStr = IniFileReadSingleValue(InitFileInfo.FullName, "Application configuration", "SingleInstance", ValueStr)
+			ValueStr = IniFileReadSingleValue(InitFileInfo.FullName, "Options", "SingleInstance", ValueStr)
 			SingleInstance = myVal(ValueStr)
 
 		Catch ex As Exception

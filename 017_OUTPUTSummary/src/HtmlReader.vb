@@ -158,6 +158,12 @@ Public Class HtmlReader
         For Each it In clsOutputSummary._ApplicationFrequencyItems
             ' Only selected and visible programs are listed, numbered from 1.
             If it.IsSelected And it.IsVisible Then
+                ' Outside HugeList the list stops after 10 entries; the "..." shows that more
+                ' would follow.
+                If iLangi > 10 And Not HugeList Then
+                    sb.AppendLine("<li>...</li>")
+                    Exit For
+                End If
                 sb.Append("<li>")
                 sb.Append(iLangi.ToString & ": ")
                 If Not it.IsProtected Then
@@ -173,7 +179,7 @@ Public Class HtmlReader
                 End If
                 ' Time is stored in ticks.
                 Dim ts As TimeSpan = TimeSpan.FromTicks(it.Time)
-                sb.Append(String.Format(", {0:00}:{1:00}", ts.TotalMinutes, ts.Seconds))
+                sb.Append(String.Format(", {0:00}:{1:00}", Int(ts.TotalMinutes), ts.Seconds))
                 If it.WobblePercent > 1 Then
                     sb.Append(" W ")
                 End If
@@ -191,13 +197,6 @@ Public Class HtmlReader
                 sb.AppendLine()
                 iLangi += 1
             End If
-            ' Outside HugeList the list stops after 10 entries. The "..." follows as soon as the
-            ' tenth is written.
-            If iLangi > 10 And Not HugeList Then
-                sb.AppendLine("<li>...</li>")
-                Exit For
-            End If
-
         Next
         ' Einfügen in das Template
         value = value.Replace("<%ProgramList%>", sb.ToString)
@@ -247,6 +246,11 @@ Public Class HtmlReader
         End If
         For Each it In clsOutputSummary._DatabaseFrequencyItems
             If (SelectNotExists = True Or it.IsSelected) And it.IsVisible Then
+                ' Outside HugeList at most 20 database entries are shown.
+                If iLangi > 20 And Not HugeList Then
+                    sb.AppendLine("<li>...</li>")
+                    Exit For
+                End If
                 sb.Append("<li>")
                 sb.Append(iLangi.ToString & ": ")
                 Dim txt As String
@@ -283,11 +287,6 @@ Public Class HtmlReader
                 sb.Append("</li>")
                 sb.AppendLine()
                 iLangi += 1
-            End If
-            ' Outside HugeList at most 20 database entries are shown.
-            If iLangi > 20 And Not HugeList Then
-                sb.AppendLine("<li>...</li>")
-                Exit For
             End If
         Next
 

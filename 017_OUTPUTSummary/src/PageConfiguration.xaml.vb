@@ -95,6 +95,10 @@ Public Class PageConfiguration
     End Sub
 
 
+    Private Sub cmbPrinter_SelectionChanged(sender As Object, e As RoutedEventArgs) Handles cmbPrinter.SelectionChanged
+        If cmbPrinter.SelectedItem IsNot Nothing Then Call StoreSetting("DefaultPrinter", CStr(cmbPrinter.SelectedItem))
+    End Sub
+
     ''' <summary>
     ''' Handles both events and stores at once, so Cancel does not undo this choice.
     ''' </summary>

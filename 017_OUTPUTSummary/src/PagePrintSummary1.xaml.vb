@@ -39,6 +39,8 @@ Public Class PagePrintSummary1
     Public Event DocumentReady()
 
 #Region "Print"
+    Private Declare Auto Function SetDefaultPrinter Lib "winspool.drv" (ByVal Name As String) As Boolean
+
     Public Sub PrintNow()
 
         Try
@@ -56,6 +58,12 @@ Public Class PagePrintSummary1
                 _setPrompt = False
             End If
 
+
+            ' The printer chosen on the configuration page becomes the default printer, which the
+            ' browser prints to (and preselects in its dialog).
+            Dim _printer As String = ""
+            AppSettings.TryToRestoreSetting("DefaultPrinter", _printer)
+            If Not String.IsNullOrEmpty(_printer) Then SetDefaultPrinter(_printer)
 
             ' Any failure, such as no loaded document, is swallowed and nothing is printed.
             CType(WebBrowser1.Document, IHTMLDocument2).execCommand("print", _setPrompt)
@@ -79,7 +87,7 @@ Public Class PagePrintSummary1
                 _setPrompt = False
             End If
 
-            FileTitle = TrimToChars(FileTitle, TrimToCharsEnum.FileNameSimple)
+            FileTitle = modString.TrimToChars(FileTitle, modString.TrimToCharsEnum.FileNameSimple)
             ' The tick count gives each save a new file name, so earlier saves are not
             ' overwritten.
             FileTitle = FileTitle & "_" & DateTime.Now.Ticks.ToString

@@ -31,7 +31,7 @@ Public Class PhotoKeyConverter
         ' This reserved key always shows the configuration icon and never looks at the photo
         ' folder.
         If PhotoKey = "[#SYSTEM#]" Then
-            Return New System.Windows.Media.Imaging.BitmapImage(TB.Web.WPF.modWeb.GetNavigationUri("/Images/Configuration.png"))
+            Return New System.Windows.Media.Imaging.BitmapImage(MAINInterface.TB.Web.WPF.modWeb.GetNavigationUri("/Images/Configuration.png"))
         Else
             Dim u As Uri
             Dim bi As System.Windows.Media.Imaging.BitmapImage = Nothing
@@ -40,9 +40,9 @@ Public Class PhotoKeyConverter
                 bi = TB.Imaging.WPF.modImaging.LoadImageWithoutLock(fi)
             Else
                 If IsMan Then
-                    u = TB.Web.WPF.modWeb.GetNavigationUri("/Images/User_Man.png")
+                    u = MAINInterface.TB.Web.WPF.modWeb.GetNavigationUri("/Images/User_Man.png")
                 Else
-                    u = TB.Web.WPF.modWeb.GetNavigationUri("/Images/User_Women.png")
+                    u = MAINInterface.TB.Web.WPF.modWeb.GetNavigationUri("/Images/User_Women.png")
                 End If
                 bi = New System.Windows.Media.Imaging.BitmapImage(u)
             End If

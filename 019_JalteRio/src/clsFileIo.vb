@@ -200,7 +200,7 @@ Public Class clsFileIo
             For Each PropInfo In GetType(clsPaintPlugin).GetProperties
                 If LNoSaveProperties.Contains(PropInfo.Name) Then
                 Else
-                    _cXml.Modify(fiDst_Tmp.FullName, "PluginManager", "Property_" & ij.ToString, PropInfo.Name, JalteRio.TB.Controls.modControls.TypeToString(PropInfo.GetValue(Plugin, Nothing)))
+                    _cXml.Modify(fiDst_Tmp.FullName, "PluginManager", "Property_" & ij.ToString, PropInfo.Name, MAINInterface.TB.Controls.modControls.TypeToString(PropInfo.GetValue(Plugin, Nothing)))
                     ChangesBefore = True
                 End If
             Next
@@ -229,7 +229,7 @@ Public Class clsFileIo
                     ' The value comes from cPiaPlugins, not from the stored dictionary. This
                     ' requires Plugin.Plugin to be set whenever PublicProperties is not Nothing.
                     Value = args.cPiaPlugins.GetPropertyValue(Plugin.Plugin.Guid, Key)
-                    _cXml.Modify(fiDst_Tmp.FullName, "PluginManager", "Property_" & ij.ToString, "PublicProperty_" & Key, JalteRio.TB.Controls.modControls.TypeToString(Value))
+                    _cXml.Modify(fiDst_Tmp.FullName, "PluginManager", "Property_" & ii.ToString, "PublicProperty_" & Key, MAINInterface.TB.Controls.modControls.TypeToString(Value))
                     ChangesBefore = True
                 Next
             End If
@@ -289,6 +289,9 @@ Public Class clsFileIo
         ' MoveTo fails when the target already exists.
         args.fiDst.Refresh()
         If args.fiDst.Exists Then args.fiDst.Delete()
+        ' Refreshed too: Mono's MoveTo tests the cached Exists, which was read before the file was
+        ' written.
+        fiDst_Tmp.Refresh()
         fiDst_Tmp.MoveTo(args.fiDst.FullName)
 
         SaveProgress(args.fiDst.Name & vbNewLine & "1: " & sw1.ElapsedMilliseconds & "ms" & vbNewLine &
@@ -380,13 +383,13 @@ Public Class clsFileIo
                 For Each PropInfo As PropertyInfo In GetType(clsPaintPlugin).GetProperties
                     If LNoSaveProperties.Contains(PropInfo.Name) = False Then
                         Dim cv As String = String.Empty
-                        cv = JalteRio.TB.Controls.modControls.TypeToString(PropInfo.GetValue(Plugin, Nothing))
+                        cv = MAINInterface.TB.Controls.modControls.TypeToString(PropInfo.GetValue(Plugin, Nothing))
                         _cXml.ReadSingleValue(fi.FullName, "PluginManager", "Property_" & ii.ToString, PropInfo.Name, ValueString, cv)
                         ValueObject = PropInfo.GetValue(Plugin, Nothing)
 
                         If ValueObject Is Nothing Then ValueObject = String.Empty
                         If ValueObject IsNot Nothing Then
-                            JalteRio.TB.Controls.modControls.StringToType(ValueString, ValueObject)
+                            MAINInterface.TB.Controls.modControls.StringToType(ValueString, ValueObject)
                             Try
                                 PropInfo.SetValue(Plugin, ValueObject, Nothing)
                             Catch ex As Exception
@@ -499,9 +502,9 @@ Public Class clsFileIo
 
                 ' Only values the reader reports as read are applied. The current value, converted
                 ' with TypeToString, serves as the default.
-                ChangesBefore = _cXml.ReadSingleValue(fi.FullName, "PluginManager", "Property_" & ii.ToString, "PublicProperty_" & Key, ValueString, JalteRio.TB.Controls.modControls.TypeToString(Value))
+                ChangesBefore = _cXml.ReadSingleValue(fi.FullName, "PluginManager", "Property_" & ii.ToString, "PublicProperty_" & Key, ValueString, MAINInterface.TB.Controls.modControls.TypeToString(Value))
                 If ChangesBefore Then
-                    Value = JalteRio.TB.Controls.modControls.StringToType(ValueString, Value)
+                    Value = MAINInterface.TB.Controls.modControls.StringToType(ValueString, Value)
                     If Key = "Icon64x64" And Value Is Nothing Then ChangesBefore = False
                     If Key = "ImageInfo" And Value Is Nothing Then ChangesBefore = False
 
@@ -551,7 +554,7 @@ Public Class clsFileIo
                                                     vbNewLine & ex.Message)
                         End Try
 
-                        Plugin.PublicProperties(Key) = JalteRio.TB.Controls.modControls.StringToType(ValueString, Value)
+                        Plugin.PublicProperties(Key) = MAINInterface.TB.Controls.modControls.StringToType(ValueString, Value)
                     End If
                 End If
             Next
@@ -620,9 +623,9 @@ Public Class clsFileIo
 
                     End Try
                     Try
-                        JalteRio.TB.FileSystem.modFileSystem.CreateDirectories(New IO.DirectoryInfo(JalteRio.TB.SystemMain.modSystem.DocumentPath))
+                        MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(New IO.DirectoryInfo(MAINInterface.TB.SystemMain.modSystem.DocumentPath))
                         ' The log is appended with a timestamp, never overwritten.
-                        My.Computer.FileSystem.WriteAllText(JalteRio.TB.SystemMain.modSystem.DocumentPath & "error_pluginmanager.log", Date.Now.ToString & ": " & text & vbNewLine & vbNewLine, True)
+                        My.Computer.FileSystem.WriteAllText(MAINInterface.TB.SystemMain.modSystem.DocumentPath & "error_pluginmanager.log", Date.Now.ToString & ": " & text & vbNewLine & vbNewLine, True)
                     Catch ex2 As Exception
 
                     End Try

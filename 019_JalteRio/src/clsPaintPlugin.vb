@@ -121,6 +121,15 @@ Public Class clsPaintPlugin
         End Set
     End Property
 
+    ''' <summary>
+    ''' The name the node is shown under: its Title, else its plugin class name. A function, so
+    ''' the .pip file does not save it as a node property.
+    ''' </summary>
+    Public Function ShowTitle() As String
+        If String.IsNullOrEmpty(_Title) Then Return PluginClassName
+        Return _Title
+    End Function
+
     Public Property PluginClassName As String
         Get
             ' This getter never returns Nothing. A missing value is replaced by an empty

@@ -16,7 +16,7 @@ Public Class clsPiaPlugins
     Private _LErrorPluginInfos As New Collections.Generic.SortedList(Of String, PluginInfoStructure)
     Private _LAvailablePluginInfos As New Collections.Generic.SortedList(Of String, PluginInfoStructure)
     Private _LOperatingPluginInfos As Collections.Generic.List(Of PluginInfoStructure)
-    Private _cLog As TB.SystemMain.clsLog
+    Private _cLog As MAINInterface.TB.SystemMain.clsLog
     Private fPlugins As frmPluginSelector
     Public Event SetPluginValue(ByVal ClassGuid As String, ByVal ClassName As String, ByVal PropName As String)
     Public Event OperatingPluginLoading(ByVal PluginInfo As PluginInfoStructure, ByVal OperatingCount As Integer, ByVal OperatingCountTotal As Integer, ByRef cancel As Boolean)
@@ -262,7 +262,7 @@ Public Class clsPiaPlugins
         PluginInfo.ClassName = Plugin.ClassName
         PluginInfo.Description = Plugin.ClassDescription
         PluginInfo.Icon48x48 = Plugin.Icon64x64
-        PluginInfo.File = New IO.FileInfo(New Uri(Reflection.Assembly.GetAssembly(GetType(IBase)).CodeBase).LocalPath)
+        PluginInfo.File = New IO.FileInfo(New Uri(Reflection.Assembly.GetAssembly(Plugin.GetType).CodeBase).LocalPath)
         PluginInfo.Version = System.Diagnostics.FileVersionInfo.GetVersionInfo(PluginInfo.File.FullName).FileVersion
     End Sub
 
@@ -380,6 +380,8 @@ Public Class clsPiaPlugins
                                         ''–> apply pluginInterface-name (since 22.04.2008)
                                         If PiaType <> PluginTypeEnum.None Then
                                             TimeStart = Now
+                                            ' Only a type whose instance was created here is listed.
+                                            Dim InfoRead As Boolean = False
                                             Try
                                                 If LNotLoadPlugins.Contains(Type.FullName) = False Then
                                                     ' A throwaway instance is created only to read its
@@ -388,6 +390,7 @@ Public Class clsPiaPlugins
                                                     RH = Activator.CreateInstanceFrom(Type.Assembly.CodeBase, Type.FullName)
                                                     Plugin = CType(RH.Unwrap, IBase)
                                                     Pluginstuctorer = New PluginInfoStructure
+                                                    InfoRead = True
                                                     Pluginstuctorer.PlugInType = PiaType
                                                     Pluginstuctorer.File = PiaFile '(Optional) parameter
                                                     Pluginstuctorer.Active = True   '(Optional) parameter
@@ -425,6 +428,7 @@ Public Class clsPiaPlugins
                                             ' SortedList.Add throws on a duplicate key, and that
                                             ' exception reaches the outer catch, which records the
                                             ' whole file as an error.
+                                            If InfoRead Then
                                             _LAvailablePluginInfos.Add(Pluginstuctorer.AsseblyFullName & "_" & Classorder.ToString, Pluginstuctorer)
                                             Try
                                                 RaiseEvent AvailablePluginLoaded(Pluginstuctorer, False)
@@ -433,6 +437,7 @@ Public Class clsPiaPlugins
                                             End Try
 
                                             Classorder += 1
+                                            End If
 
                                         End If
 
@@ -771,9 +776,9 @@ Public Class clsPiaPlugins
         Me._LAvailablePluginInfos = New System.Collections.Generic.SortedList(Of String, PluginInfoStructure)()
         Me._LErrorPluginInfos = New System.Collections.Generic.SortedList(Of String, PluginInfoStructure)()
         Me._LOperatingPluginInfos = New Collections.Generic.List(Of PluginInfoStructure)
-        PluginDirectory = New DirectoryInfo(TB.SystemMain.modSystem.AppPath & "plugins\")
+        PluginDirectory = New DirectoryInfo(MAINInterface.TB.SystemMain.modSystem.AppPath & "plugins\")
         If PluginDirectory.Exists = False Then
-            Dim Fi As New IO.DirectoryInfo(TB.SystemMain.modSystem.DocumentPath & "_sys\plugins\")
+            Dim Fi As New IO.DirectoryInfo(MAINInterface.TB.SystemMain.modSystem.DocumentPath & "_sys\plugins\")
             If Fi.Exists Then PluginDirectory = Fi
 
 
@@ -787,7 +792,7 @@ Public Class clsPiaPlugins
 
         ''–> create directories
         Try
-            Dim fi2 As New System.IO.FileInfo(TB.SystemMain.modSystem.AppPath & "application.ini")
+            Dim fi2 As New System.IO.FileInfo(MAINInterface.TB.SystemMain.modSystem.AppPath & "application.ini")
             Dim CreateDirs As String = "0"
 
             ' Directories are created only when the ini value is exactly "1". The default is "0".
@@ -799,7 +804,7 @@ Public Class clsPiaPlugins
         End Try
 
         Try
-            Dim fi2 As New System.IO.FileInfo(TB.SystemMain.modSystem.AppPath & "application.ini")
+            Dim fi2 As New System.IO.FileInfo(MAINInterface.TB.SystemMain.modSystem.AppPath & "application.ini")
 
             ' A non-numeric value throws here, and UseAdvancedEventCall is then not read, so it
             ' stays True. Values of zero or less keep the limit off.
@@ -810,7 +815,7 @@ Public Class clsPiaPlugins
         Catch ex As Exception
 
         End Try
-        Me._cLog = New TB.SystemMain.clsLog
+        Me._cLog = New MAINInterface.TB.SystemMain.clsLog
         fPlugins = New frmPluginSelector
     End Sub
 

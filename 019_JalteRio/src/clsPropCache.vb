@@ -46,9 +46,9 @@ Public Class clsPropCache
     ''' </summary>
     Sub New()
         Try
-            Dim I As New IO.FileInfo(TB.SystemMain.modSystem.AppPath & "application.ini")
+            Dim I As New IO.FileInfo(MAINInterface.TB.SystemMain.modSystem.AppPath & "application.ini")
             Dim CountValue As String = "0"
-            CountValue = TB.FileSystem.modFileSystem.IniFileReadSingleValue(I.FullName, "Performance", "PropertyCacheCount", CountValue)
+            CountValue = MAINInterface.TB.FileSystem.modFileSystem.IniFileReadSingleValue(I.FullName, "Performance", "PropertyCacheCount", CountValue)
             If String.IsNullOrEmpty(CountValue) = False Then
                 Dim iVal As Integer
                 If Integer.TryParse(CountValue, iVal) Then

@@ -56,7 +56,7 @@ Public Class frmConnections
     Private Sub IncreasePosition(Numbers As Integer)
         If Me.dgv.SelectedRows.Count = 0 Then Return
         Dim selectedIDx As Integer = CInt(myVal(CStr(Me.dgv.SelectedRows(0).Cells(dgvConnectionIndex.Index).Value)))
-        Dim newIdx As Integer = TB.Math.modMath.myTrim(selectedIDx + Numbers, 0, Me.dgv.Rows.Count - 1)
+        Dim newIdx As Integer = MAINInterface.TB.Math.modMath.myTrim(selectedIDx + Numbers, 0, Me.dgv.Rows.Count - 1)
         Me.dgv.ClearSelection()
         Dim A As PropertyConnection = _L(selectedIDx)
         Me._L.RemoveAt(selectedIDx)

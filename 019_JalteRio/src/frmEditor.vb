@@ -179,7 +179,7 @@ Public Class frmEditor
     Private Sub CheckInterfacePlugin()
         ' The file is deleted at every start. If that fails, the user is asked to remove it by
         ' hand.
-        Dim fi As New IO.FileInfo(TB.SystemMain.modSystem.AppPath() & "plugins\MAIN - Interface.exe")
+        Dim fi As New IO.FileInfo(MAINInterface.TB.SystemMain.modSystem.AppPath() & "plugins\MAIN - Interface.exe")
         If fi.Exists Then
             Try
                 fi.Delete()
@@ -434,7 +434,10 @@ Public Class frmEditor
         End Select
         If Me.InvokeRequired Then
             Dim i As New ReceivingDelegate(AddressOf UcEditor1_ReceivingMessage)
-            Me.Invoke(i, New Object() {sender, Command, Param1, Param2, Result})
+            Dim Args As Object() = New Object() {sender, Command, Param1, Param2, Result}
+            Me.Invoke(i, Args)
+            ' The answer comes back in the argument array.
+            Result = Args(4)
         Else
             Select Case Command
                 Case "#Error"
@@ -579,7 +582,7 @@ Public Class frmEditor
                     End If
 
                 Case "PluginManagerVisible"
-                    If Param1.ToString = "0" Then Show()
+                    If Param1.ToString = "0" Then Hide()
 
                     If Param1.ToString = "1" Then Show()
 
@@ -751,7 +754,7 @@ Public Class frmEditor
         Dim Value As String = cmbCanvasSize.Text
         ' Expects "width,height" inside the parentheses. "Normal canvas (1100,800)" gives 1100 x
         ' 800, and non-numeric parts make CInt throw.
-        Value = TB.String.modString.ExtractStringFromString(Value, 0, "(", ")")
+        Value = MAINInterface.TB.String.modString.ExtractStringFromString(Value, 0, "(", ")")
         Dim arr = Value.Split(",")
         UcEditor1.CanvasSize = New Size(CInt(arr(0)), CInt(arr(1)))
         UcEditor1.RefreshUserControl()

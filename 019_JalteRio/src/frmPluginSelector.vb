@@ -20,7 +20,7 @@ Public Class frmPluginSelector
     Public Sub ShowPlugInInfo(ByVal PlugInInfo As clsPiaPlugins.PluginInfoStructure)
         ' Updates plugin info area
         Dim SB As New StringBuilder
-        If PlugInInfo.Equals(Nothing) Then
+        If PlugInInfo.Equals(New clsPiaPlugins.PluginInfoStructure) Then
             lblKey.Text = ""
             lblVendor.Text = ""
             picIcon.Image = Nothing
@@ -45,13 +45,11 @@ Public Class frmPluginSelector
     End Sub
 
     Private Sub frmPlugins_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        ' Hiding the form before Application.Exit matters, because Exit raises FormClosing again
-        ' and the form is then not visible, so that close goes through. Setting ExitActive lets
-        ' the form close without ending the application.
+        ' Closing only hides the window, so it can be shown again. Setting ExitActive lets the
+        ' form really close.
         If Not ExitActive And Me.Visible Then
             e.Cancel = True
             Me.Visible = False
-            Application.Exit()
         End If
     End Sub
 

@@ -102,7 +102,7 @@ Partial Public Class ucEditor
                                             ' Any Boolean target goes through BooleanConverter,
                                             ' whatever the source type is. This branch must stay
                                             ' first.
-                                            val3 = BooleanConverter(val1)
+                                            val3 = MAINInterface.TB.Math.modMath.BooleanConverter(val1)
                                         ElseIf TypeOf val1 Is Boolean Then
                                             ' A Boolean source with a non-Boolean target is
                                             ' converted through its string form.
@@ -241,12 +241,6 @@ Partial Public Class ucEditor
             End If
         Next
     End Sub
-
-    ''' <summary>
-    ''' When True, every value written to a target property is also published through
-    ''' onMonitorValue.
-    ''' </summary>
-    Public Property UseMonitorProperty As Boolean
 
     Private Sub RaiseMonitor(Con As Editor.PropertyConnection, Value As Object)
         ' The monitor event is posted to the control's UI thread, and the transfer does not wait

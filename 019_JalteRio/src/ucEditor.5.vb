@@ -78,6 +78,8 @@ Partial Public Class ucEditor
     ''' three-letter "*.pip" pattern also matches longer extensions such as ".pipx".
     ''' </summary>
     Private Sub AddAllPipFileFromThisFolder(ByVal di As DirectoryInfo, ByRef L As List(Of FileInfo))
+        ' A models folder not yet created holds no models.
+        If Not di.Exists Then Exit Sub
         For Each SubFi As FileInfo In di.GetFiles("*.pip")
             L.Add(SubFi)
         Next

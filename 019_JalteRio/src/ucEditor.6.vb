@@ -147,8 +147,8 @@ Partial Public Class ucEditor
         If Me.InvokeRequired = True Then Return Point.Empty
         Dim Zm As Single = TrackBarZoomMain.Value / 100
         Dim Out As PointF
-        Out.X = (_CurrentMousePos.X / Zm) + HScrollBar1.Value
-        Out.Y = (_CurrentMousePos.Y / Zm) + VScrollBar1.Value
+        Out.X = (Pt.X / Zm) + HScrollBar1.Value
+        Out.Y = (Pt.Y / Zm) + VScrollBar1.Value
         Return Out
     End Function
     Private Sub ClearAction()

@@ -42,7 +42,7 @@ Partial Public Class ucEditor
             If _FntSmall Is Nothing Then
                 ' The size shrinks as zoom grows: 10 / (200 / 100) = 5 at 200%, passed to myTrim
                 ' with 2.5 and 10.
-                _FntSmall = New Font("Arial", TB.Math.modMath.myTrim(10 / (Me.TrackBarZoomMain.Value / 100), 2.5, 10), FontStyle.Regular, GraphicsUnit.Pixel)
+                _FntSmall = New Font("Arial", MAINInterface.TB.Math.modMath.myTrim(10 / (Me.TrackBarZoomMain.Value / 100), 2.5, 10), FontStyle.Regular, GraphicsUnit.Pixel)
             End If
             Me.FilterBasePropertyList(sFilterList, PaintProp.Plugin.Guid)
 
@@ -131,7 +131,7 @@ Partial Public Class ucEditor
                 ' Values are drawn on a full-quality pass, when within 100 pixels of the mouse on
                 ' both axes, or when AutoRefreshView is on.
                 If Me._DrawValues AndAlso ((Me.TimerRefreshHQ.Enabled = False) OrElse _
-                        (Math.Abs(SmallRect.Left - Me.CurrentMousePosScaled.X) < 100 And Math.Abs(SmallRect.Top - Me.CurrentMousePosScaled.Y) < 100) OrElse _
+                        (System.Math.Abs(SmallRect.Left - Me.CurrentMousePosScaled.X) < 100 And System.Math.Abs(SmallRect.Top - Me.CurrentMousePosScaled.Y) < 100) OrElse _
                         (Me.AutoRefreshView = True)) Then
                     If gr IsNot Nothing Then
                         Dim sValue As String = Nothing
@@ -142,13 +142,13 @@ Partial Public Class ucEditor
                             Else
                                 sValue = "0"
                             End If
-                        ElseIf TB.String.IsNumeric(oValue) Then
+                        ElseIf MAINInterface.TB.String.IsNumeric(oValue) Then
                             ' A fractional value keeps one decimal and is hidden beyond 5
                             ' characters: 3.14159 gives "3.1", while 12345.6 is hidden. Whole
                             ' values are hidden beyond 4 characters: 9999 is shown and 12345 is
                             ' not.
                             If TypeOf oValue Is Single Or TypeOf oValue Is Double Then
-                                If TB.Math.modMath.GetDecimals(Math.Abs(CSng(oValue))) > 0 Then
+                                If MAINInterface.TB.Math.modMath.GetDecimals(System.Math.Abs(CSng(oValue))) > 0 Then
                                     sValue = String.Format("{0:0.0}", oValue)
                                     If sValue.Length > 5 Then sValue = Nothing
                                 Else
@@ -372,7 +372,7 @@ Partial Public Class ucEditor
                             If Me.TimerRefreshHQ.Enabled = False Or Me._Quality = QualityStyle.GoodQuality Or Me._DrawLines Then
                                 Me._cArrow.Location = PosOfIndexTo
                                 ' The angle is converted from radians to degrees for Rotation.
-                                Me._cArrow.Rotation = TB.Math.modMath.GetAngle(PosOfIndexFrom, PosOfIndexTo) * 180 / Math.PI
+                                Me._cArrow.Rotation = MAINInterface.TB.Math.modMath.GetAngle(PosOfIndexFrom, PosOfIndexTo) * 180 / System.Math.PI
                                 Me._cArrow.Draw(gr, True)
                             End If
                         End If
@@ -650,6 +650,8 @@ Partial Public Class ucEditor
             Else
                 log.AppendLine("Deleting whole object: " & Me._LPaintPlugins(PluginIndex).ToString)
                 Me._LPaintPlugins.RemoveAt(PluginIndex)
+                ' The plugin itself stops too, so its connections no longer fire.
+                cPiaPlugins.RemoveOperatingPlugin(GuidToDelete)
             End If
         Catch ex As Exception
             ' Failures are reported through OnError rather than thrown.
@@ -693,6 +695,8 @@ Partial Public Class ucEditor
             'Recent files
             Dim LRecentFiles As String = My.MySettings.Default.RecentFiles
             Dim NewLRecentFiles As String = ""
+            Me.RecentToolStripMenuItem.DropDownItems.Clear()
+            Me.LRecent.Clear()
 
             Dim c As Integer = 0
             ' At most 31 entries are read. Empty entries still count toward the limit.
@@ -704,7 +708,7 @@ Partial Public Class ucEditor
 
                     ' The path is trimmed to two thirds of the screen width, for example 1280
                     ' pixels on a 1920-pixel screen.
-                    Dim sMenuItem As String = TB.FileSystem.TrimPath(FI, Nothing, My.Computer.Screen.Bounds.Width / 3 * 2)
+                    Dim sMenuItem As String = MAINInterface.TB.FileSystem.TrimPath(FI, Nothing, My.Computer.Screen.Bounds.Width / 3 * 2)
                     ' Missing files stay in the list, shown in parentheses.
                     If FI.Exists = False Then
                         sMenuItem = "(" & sMenuItem & ")"

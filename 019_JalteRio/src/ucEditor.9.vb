@@ -20,7 +20,7 @@ Partial Public Class ucEditor
                     ' The key is the text before the first colon and the value is everything after
                     ' it, so values may contain colons. A non-empty line without a colon throws
                     ' here, which abandons the whole paste.
-                    TB.Controls.AddToDic(DataPluginDic, line.Substring(0, line.IndexOf(":")), line.Substring(line.IndexOf(":") + 1))
+                    MAINInterface.TB.Controls.AddToDic(DataPluginDic, line.Substring(0, line.IndexOf(":")), line.Substring(line.IndexOf(":") + 1))
                 End If
             Next
 
@@ -47,7 +47,7 @@ Partial Public Class ucEditor
                             Try
                                 Dim s As String = DataPluginDic.Item(pi.Name)
                                 Dim buff As Object = pi.GetValue(SelPlugin, Nothing)
-                                buff = TB.Controls.StringToType(s, buff)
+                                buff = MAINInterface.TB.Controls.StringToType(s, buff)
                                 pi.SetValue(SelPlugin, buff, Nothing)
                             Catch ex As Exception
                             End Try
@@ -66,7 +66,7 @@ Partial Public Class ucEditor
                                 ' "[plugin]".
                                 Dim sTMP As String = DataPluginDic.Item("[plugin]" & pi.Name)
                                 Dim buffTmp As Object = pi.GetValue(SelPlugin.Plugin, Nothing)
-                                buffTmp = TB.Controls.StringToType(sTMP, buffTmp)
+                                buffTmp = MAINInterface.TB.Controls.StringToType(sTMP, buffTmp)
                                 ' A Nothing result leaves the property unchanged.
                                 If buffTmp IsNot Nothing Then pi.SetValue(SelPlugin.Plugin, buffTmp, Nothing)
                             Catch ex As Exception
@@ -133,9 +133,9 @@ Partial Public Class ucEditor
                 bmExport.Save(dlgbmSave.FileName, Imaging.ImageFormat.Bmp)
             End If
 
-            ' This restores the canvas to the ClientSize captured at the start. It is reached only
-            ' if nothing above threw.
-            CanvasSize = TMP
+            ' This restores the canvas size saved at the start. It is reached only if nothing above
+            ' threw.
+            CanvasSize = Alt
             Me.TrackBarZoomMain.Value = AltZoom
             pic.ClientSize = TMP
         Catch

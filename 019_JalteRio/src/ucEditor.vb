@@ -134,6 +134,8 @@ Partial Public Class ucEditor
     Public Event OperatingPluginLoaded As OperatingPluginLoadedEventHandler
     Public Event SelectedPublicPropertyChanged As SelectedPublicPropertyChangedEventHandler
     Public Event SelectedConnectionChanged As SelectedConnectionChangedEventHandler
+    ''' <summary>With UseMonitorProperty: every value a connection writes (from node, to node, value).</summary>
+    Public Event onMonitorValue(ByVal sender As Object, ByVal FromGuid As String, ByVal FromProperty As String, ByVal FromShowTitle As String, ByVal FromTitle As String, ByVal ToGuid As String, ByVal ToProperty As String, ByVal ToShowTitle As String, ByVal ToTitle As String, ByVal Value As Object)
 
 
     Private _ExtendedViewMode As Boolean

@@ -21,14 +21,14 @@ Public Class MainWindow
         cLorsatroDevice.Connect = True
         cLorsatroDevice.Run = True
 
-        cLorsatroDevice.CurrentProgrammFrequencyItems = New ObjectModel.ObservableCollection(Of FrequencyInterfaceLibrary.FrequencySet)
+        cLorsatroDevice.TransferProgrammFrequencyItems = New ObjectModel.ObservableCollection(Of FrequencyInterfaceLibrary.FrequencySet)
         For i As Integer = 1 To 40 Step 1
             Dim frq As New FrequencyInterfaceLibrary.FrequencySet()
 
             ' Index followed by a rounded five-digit random part: i = 3 and 1234.56 give
             ' "0301235", so 301235.
             frq.Frequency = CDbl(i.ToString("00") & (Rnd() * 9999).ToString("00000"))
-            cLorsatroDevice.CurrentProgrammFrequencyItems.Add(frq)
+            cLorsatroDevice.TransferProgrammFrequencyItems.Add(frq)
         Next
 
         dgvDeviceValues.ItemsSource = cLorsatroDevice.DeviceValues

@@ -560,11 +560,11 @@ Public Class clsLorsatroDeviceCompact20
                 Dim DocuboxTempFileActive As String = "1"
                 ' The setting defaults to "1", so the backup copy is written unless the
                 ' application ini turns it off. The load and save backups use different ini keys.
-                DocuboxTempFileActive = TB.FileSystem.modFileSystem.IniFileReadSingleValue(iniFileForApplication.FullName, "Error handling", "DocuboxTempFileActive", DocuboxTempFileActive)
+                DocuboxTempFileActive = MAINInterface.TB.FileSystem.modFileSystem.IniFileReadSingleValue(iniFileForApplication.FullName, "Error handling", "DocuboxTempFileActive", DocuboxTempFileActive)
 
                 If DocuboxTempFileActive = "1" Then
                     Dim DocuboxBackupFolder As New DirectoryInfo(DataBaseFolder & "com\")
-                    TB.FileSystem.modFileSystem.CreateDirectories(DocuboxBackupFolder)
+                    MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(DocuboxBackupFolder)
                     Dim saveBackupFile As New FileInfo(Path.Combine(DocuboxBackupFolder.FullName, "setting_load.dat"))
                     ' Overwrites the same backup file each time with the raw setting text. Any
                     ' failure is swallowed so loading continues.
@@ -698,11 +698,11 @@ Public Class clsLorsatroDeviceCompact20
         Try
             Dim iniFileForApplication As New FileInfo(AppPath() & "application.ini")
             Dim DocuboxTempFileActive As String = "1"
-            DocuboxTempFileActive = TB.FileSystem.modFileSystem.IniFileReadSingleValue(iniFileForApplication.FullName, "Error handling", "DeviceTempFileActive", DocuboxTempFileActive)
+            DocuboxTempFileActive = MAINInterface.TB.FileSystem.modFileSystem.IniFileReadSingleValue(iniFileForApplication.FullName, "Error handling", "DeviceTempFileActive", DocuboxTempFileActive)
 
             If DocuboxTempFileActive = "1" Then
                 Dim DocuboxBackupFolder As New DirectoryInfo(DataBaseFolder & "com\")
-                TB.FileSystem.modFileSystem.CreateDirectories(DocuboxBackupFolder)
+                MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(DocuboxBackupFolder)
                 Dim saveBackupFile As New FileInfo(Path.Combine(DocuboxBackupFolder.FullName, "setting_save.dat"))
                 My.Computer.FileSystem.WriteAllBytes(saveBackupFile.FullName, System.Text.Encoding.UTF8.GetBytes(DataHex), False)
             End If
@@ -797,6 +797,8 @@ Public Class clsLorsatroDeviceCompact20
                         If _LastReceivedStateIndex = GetStateIndex Then
                             _LastStateReceivedDate = DateTime.Now
                             StatusMessage = ""
+                            ' The next state reply must carry the next index.
+                            IncreaseStateIndex()
                         End If
 
                     Case "GET program run"

@@ -362,7 +362,7 @@ Public Class clsLorsatroDeviceFS2
             Do
                 If LExecuteScripts.Count = 0 Then Exit Do
                 If DateTime.Now.Subtract(Started).TotalSeconds > 10 Then Exit Do
-                Threading.Thread.Sleep(1)
+                System.Threading.Thread.Sleep(1)
                 ' DoEvents keeps the UI thread processing messages during this busy wait.
                 System.Windows.Forms.Application.DoEvents()
             Loop
@@ -370,7 +370,7 @@ Public Class clsLorsatroDeviceFS2
             Started = DateTime.Now
             Do
                 If DateTime.Now.Subtract(Started).TotalSeconds > 3 Then Exit Do
-                Threading.Thread.Sleep(1)
+                System.Threading.Thread.Sleep(1)
             Loop
             ' Dev exists here because commands are queued only when PageScripter exists, and Start
             ' creates PageScripter together with Dev.
@@ -797,10 +797,9 @@ Public Class clsLorsatroDeviceFS2
                         StatusMessage = "*Device type "
 
                     Case "GET state"
-                        ' The index that was sent is kept before it is advanced. GetStateIndex
-                        ' counts 1 to 99 and then wraps to 1.
+                        ' The index that was sent is kept, compared, and then advanced.
+                        ' GetStateIndex counts 1 to 99 and then wraps to 1.
                         _LastReceivedStateIndex = GetStateIndex
-                        IncreaseStateIndex()
                         If _InfoPanel IsNot Nothing Then
                             _InfoPanel.Dispatcher.BeginInvoke(Sub()
                                                                   _InfoPanel.txtStateCounter2.Text = _LastReceivedStateIndex.ToString("000")
@@ -810,6 +809,7 @@ Public Class clsLorsatroDeviceFS2
                             _LastStateReceivedDate = DateTime.Now
                             StatusMessage = ""
                         End If
+                        IncreaseStateIndex()
                     ' A SOLRATIX reply replaces the whole list. Each line longer than 8 characters is
                     ' trimmed and split on spaces into frequency and percent, e.g. "1000.5 42"
                     ' gives 1000.5 Hz at 42 %. Lines that fail to parse, or whose frequency is 0
@@ -878,7 +878,7 @@ Public Class clsLorsatroDeviceFS2
                 End If
             End If
         End If
-        Dim ShowBusy As Boolean = True
+        Dim ShowBusy As Boolean = False
         If _SwitchOnWhiteForStartupIndex > 0 Then
             ShowBusy = True
         End If

@@ -439,13 +439,13 @@ Partial Public Class ucConnectionInfo
                                       ' The wait runs on a background thread so the UI thread is
                                       ' not blocked, and the thread does not keep the process
                                       ' alive.
-                                      Dim th As New Threading.Thread(AddressOf EnableSetup)
+                                      Dim th As New System.Threading.Thread(AddressOf EnableSetup)
                                       th.IsBackground = True
                                       th.Start()
                                   End Sub)
     End Sub
     Private Sub EnableSetup()
-        Threading.Thread.Sleep(5000)
+        System.Threading.Thread.Sleep(5000)
         Me.Dispatcher.BeginInvoke(Sub()
                                       btnSetup.IsEnabled = True
                                   End Sub)

@@ -135,7 +135,7 @@ Partial Public Class ucLorsatroKeyword
 
     Public Sub LoadSetting(fi As IO.FileInfo) Implements AlteTro.IKeyword.LoadSetting
 
-        Dim x As New TB_Language_Editor.clsXmlBuilder
+        Dim x As New MAINInterface.clsXmlBuilder
         Dim strCheck As String = ""
         ' Looks up the entry under the type name and Title. Only "1" or "0" change Active, so a
         ' missing entry or any other text keeps the current value.
@@ -152,7 +152,7 @@ Partial Public Class ucLorsatroKeyword
 
     Public Sub SaveSetting(fi As IO.FileInfo) Implements AlteTro.IKeyword.SaveSetting
 
-        Dim x As New TB_Language_Editor.clsXmlBuilder
+        Dim x As New MAINInterface.clsXmlBuilder
         Dim strCheck As String = ""
 
         ' Always writes "1" or "0", the only values LoadSetting accepts.

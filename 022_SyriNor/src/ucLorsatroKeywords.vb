@@ -76,9 +76,9 @@ Public Class ucLorsatroKeywords
             If strCommandPart.Contains(KeyStart) Then
 
                 ' Each pass replaces the first remaining placeholder in strCommandPart. The
-                ' loop stops when extraction yields no key.
+                ' loop stops when extraction yields no key. Each item is searched from its start.
+                Dim KeyIndex As Integer = 0
                 Do
-                    Dim KeyIndex As Integer
                     Dim MsgTitle As String = modString.ExtractStringFromString(strCommandPart, KeyIndex, KeyStart, KeyEnd, True)
                     If KeyIndex < 0 Or String.IsNullOrEmpty(MsgTitle) Then Exit Do
 
@@ -171,12 +171,12 @@ Public Class ucLorsatroKeywords
 
     ''' <summary>
     ''' Builds a default entry. The Title is kept as given, and the Key is that title after
-    ''' TrimToChars with letters only.
+    ''' TrimToChars with letters and digits, as keys read from the file.
     ''' </summary>
     Private Function DefaultValueDescription(Title As String) As ValueDescription
         Dim Description As New ValueDescription
         Dim ShowInorderList As String = ""
-        Description.Key = modString.TrimToChars(Title, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ".ToCharArray)
+        Description.Key = modString.TrimToChars(Title, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789".ToCharArray)
         Description.Title = Title
         Dim InOutDirection As ValueDescription.DirectionEnum = ValueDescription.DirectionEnum.Inputonly
         If ShowInorderList.Contains("?") Then
@@ -216,7 +216,8 @@ Public Class ucLorsatroKeywords
 
             Dim index As Integer
             ShowInorderList = modString.ExtractStringFromString(Value, index, "[", "]")
-            If index > 0 Then Value = Value.Substring(0, index - 1)
+            ' The name is the text before "[" (index has moved past "]").
+            If index > 0 Then Value = Value.Substring(0, Value.IndexOf("["))
             Description = DefaultValueDescription(Value)
 
             ' "[?]" keeps the defaults. "0" is tested before "%", so "[0%]" is treated as a

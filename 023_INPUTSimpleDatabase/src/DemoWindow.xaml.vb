@@ -1,5 +1,4 @@
 Imports MAINInterface.TB.Projects.PluginManager
-Imports MAINInterface.TB.Projects.PluginManager.iBase
 Imports System.Windows
 
 Public Class DemoWindow

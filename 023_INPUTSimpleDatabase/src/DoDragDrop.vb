@@ -86,7 +86,7 @@ Public Class ucTreeview
             RenderOptions.SetBitmapScalingMode(imgNavigation, Media.BitmapScalingMode.HighQuality)
             imgNavigation.Width = 16
             imgNavigation.Height = 16
-            imgNavigation.Source = New BitmapImage(TB.Web.WPF.modWeb.GetNavigationUri("Images/Sinus.png"))
+            imgNavigation.Source = New BitmapImage(MAINInterface.TB.Web.WPF.modWeb.GetNavigationUri("Images/Sinus.png"))
             spNavigation.Children.Add(imgNavigation)
             Dim txtNavigation As New TextBlock()
             txtNavigation.Text = CurrentItem

@@ -519,7 +519,7 @@ Public Class PageDatabaseView2014
                                   ItemCount = CInt(SliderGen1.Value - 1.0)
                               End If
                           End Sub)
-        Threading.Thread.Sleep(5)
+        System.Threading.Thread.Sleep(5)
 
 
         If _CreateDemo Then
@@ -850,7 +850,7 @@ Public Class PageDatabaseView2014
 
         ' The database is written only if at least one selected row has a frequency list.
         If bHasMatch Then
-            Using xf As New XmlFactory(fiDatabase, True)
+            Using xf As New XmlFactory(fiDatabase, Overwrite:=Not IO.File.Exists(fiDatabase.FullName))
                 SimpleDataModel1.Save(fiDatabase, True, xf)
             End Using
         End If
@@ -953,7 +953,7 @@ Public Class PageDatabaseView2014
     Private Sub DownloadStatisticThread()
         ' Runs on a background thread that ends with the application. It waits 10 seconds before
         ' downloading.
-        Threading.Thread.Sleep(10000)
+        System.Threading.Thread.Sleep(10000)
         SimpleDataModel1.DownloadStatisticFromWeb(fiDatabase)
 
     End Sub
@@ -1434,7 +1434,7 @@ Public Class PageDatabaseView2014
             End Try
         End If
 
-        Threading.Thread.Sleep(100)
+        System.Threading.Thread.Sleep(100)
         btnCopyToClipboard.IsEnabled = True
 
 
@@ -1482,7 +1482,7 @@ Public Class PageDatabaseView2014
 
         Catch ex As Exception
         End Try
-        Threading.Thread.Sleep(100)
+        System.Threading.Thread.Sleep(100)
         btnCopyFromClipboard.IsEnabled = True
 
     End Sub

@@ -44,15 +44,15 @@ Partial Public Class PageSearchByText
 
     Private Sub PageSearchByText_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
-        If Diagnostics.Debugger.IsAttached Then
+        If System.Diagnostics.Debugger.IsAttached Then
             ' Under the debugger a default language object is created; otherwise LanguageItem must
             ' already be set, or the next line throws.
             If clsSimpleDatabase.LanguageItem Is Nothing Then clsSimpleDatabase.LanguageItem = New TB_Language_Editor.TB.SystemMain.Language.clsLanguage2011
         End If
 
         ' These reuse the start page's keyword tile keys, so the heading matches that tile.
-        clsSimpleDatabase.LanguageItem.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileKeyword) & "." & NameOf(PageSearchStart.TileKeyword.Title), txtTitle.Text)
-        clsSimpleDatabase.LanguageItem.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileKeyword) & "." & NameOf(PageSearchStart.TileKeyword.Description), txtDescription.Text)
+        clsSimpleDatabase.LanguageItem.GetWord("SimpleDatabase.PageSearchStart.TileKeyword.Title", txtTitle.Text)
+        clsSimpleDatabase.LanguageItem.GetWord("SimpleDatabase.PageSearchStart.TileKeyword.Description", txtDescription.Text)
 
     End Sub
 

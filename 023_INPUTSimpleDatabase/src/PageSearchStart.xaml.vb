@@ -47,7 +47,7 @@ Partial Public Class PageSearchStart
         ' time.
         TmrTileClicked.Interval = TimeSpan.FromMilliseconds(500)
 
-        cLanguage = LanguageItem
+        cLanguage = clsSimpleDatabase.LanguageItem
 
     End Sub
 
@@ -64,11 +64,11 @@ Partial Public Class PageSearchStart
         Dim SearchText As New System.Text.StringBuilder
 
 
-        If SearchFrequencyItemsPublic IsNot Nothing Then
-            For Each Item As FrequencySet In SearchFrequencyItemsPublic
+        If clsSimpleDatabase.SearchFrequencyItemsPublic IsNot Nothing Then
+            For Each Item As FrequencySet In clsSimpleDatabase.SearchFrequencyItemsPublic
                 If Item.Frequency = 0 Then Continue For
                 If Not Item.IsSelected Then Continue For
-                SearchText.Append(INPUT___SimpleDatabase.TB.Math.modMath.HzToKhzMhz(CSng(Item.Frequency), False))
+                SearchText.Append(MAINInterface.TB.Math.modMath.HzToKhzMhz(CSng(Item.Frequency), False))
                 If Item.MeasureValuePercent > 0 Then
                     SearchText.Append("(MV=" & Item.MeasureValuePercent.ToString("00") & ")")
                 End If
@@ -81,8 +81,8 @@ Partial Public Class PageSearchStart
     Private Sub PageSearchStart_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
         ' Languagecheck
-        If Not cLanguage Is LanguageItem Then
-            cLanguage = LanguageItem
+        If Not cLanguage Is clsSimpleDatabase.LanguageItem Then
+            cLanguage = clsSimpleDatabase.LanguageItem
         End If
         RefreshLanguage(False)
 
@@ -97,7 +97,7 @@ Partial Public Class PageSearchStart
     Sub CheckStartAnalyze()
         ' Simulates a click on the analyze tile, so it takes the same delayed navigation as a user
         ' click.
-        If _AnalyzeNow = True Then
+        If clsSimpleDatabase._AnalyzeNow = True Then
             ucTitleCheckBox_CheckedChanged(TileAnalyze, True)
         End If
     End Sub
@@ -124,26 +124,26 @@ Partial Public Class PageSearchStart
 
         If cLanguage Is Nothing Then Exit Sub
 
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileKeyword) & "." & NameOf(PageSearchStart.TileKeyword.Title), TileKeyword.Title, AutoGenerateIfNotAvailable)
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileKeyword) & "." & NameOf(PageSearchStart.TileKeyword.Description), TileKeyword.Description, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileKeyword.Title", TileKeyword.Title, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileKeyword.Description", TileKeyword.Description, AutoGenerateIfNotAvailable)
         ' Keeps only the text before the first period. For example, "Search by tags. Use commas"
         ' becomes "Search by tags". Text without a period is left unchanged.
         If TileKeyword.Description.Contains(".") Then TileKeyword.Description = TileKeyword.Description.Substring(0, TileKeyword.Description.IndexOf("."))
 
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileAnalyze) & "." & NameOf(PageSearchStart.TileAnalyze.Title), TileAnalyze.Title, AutoGenerateIfNotAvailable)
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileAnalyze) & "." & NameOf(PageSearchStart.TileAnalyze.Description), TileAnalyze.Description, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileAnalyze.Title", TileAnalyze.Title, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileAnalyze.Description", TileAnalyze.Description, AutoGenerateIfNotAvailable)
         If TileAnalyze.Description.Contains(".") Then TileAnalyze.Description = TileAnalyze.Description.Substring(0, TileAnalyze.Description.IndexOf("."))
 
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileFrequency) & "." & NameOf(PageSearchStart.TileFrequency.Title), TileFrequency.Title, AutoGenerateIfNotAvailable)
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileFrequency) & "." & NameOf(PageSearchStart.TileFrequency.Description), TileFrequency.Description, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileFrequency.Title", TileFrequency.Title, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileFrequency.Description", TileFrequency.Description, AutoGenerateIfNotAvailable)
         If TileFrequency.Description.Contains(".") Then TileFrequency.Description = TileFrequency.Description.Substring(0, TileFrequency.Description.IndexOf("."))
 
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileTag) & "." & NameOf(PageSearchStart.TileTag.Title), TileTag.Title, AutoGenerateIfNotAvailable)
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileTag) & "." & NameOf(PageSearchStart.TileTag.Description), TileTag.Description, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileTag.Title", TileTag.Title, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileTag.Description", TileTag.Description, AutoGenerateIfNotAvailable)
         If TileTag.Description.Contains(".") Then TileTag.Description = TileTag.Description.Substring(0, TileTag.Description.IndexOf("."))
 
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileFullView) & "." & NameOf(PageSearchStart.TileFullView.Title), TileFullView.Title, AutoGenerateIfNotAvailable)
-        cLanguage.GetWord(NameOf(SimpleDatabase) & "." & NameOf(PageSearchStart) & "." & NameOf(PageSearchStart.TileFullView) & "." & NameOf(PageSearchStart.TileFullView.Description), TileFullView.Description, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileFullView.Title", TileFullView.Title, AutoGenerateIfNotAvailable)
+        cLanguage.GetWord("SimpleDatabase.PageSearchStart.TileFullView.Description", TileFullView.Description, AutoGenerateIfNotAvailable)
         If TileFullView.Description.Contains(".") Then TileFullView.Description = TileFullView.Description.Substring(0, TileFullView.Description.IndexOf("."))
 
 
@@ -161,7 +161,7 @@ Partial Public Class PageSearchStart
         SearchDone = False
         ' Tag holds the target page name. TileFullView has no Tag, so it must use its own handler
         ' and never reach this path.
-        MainWindow.NavigationService.Navigate(INPUT___SimpleDatabase.TB.Web.WPF.modWeb.GetNavigationUri(TileTmp.Tag.ToString))
+        MainWindow.NavigationService.Navigate(MAINInterface.TB.Web.WPF.modWeb.GetNavigationUri(TileTmp.Tag.ToString))
     End Sub
 
     Private Sub ucTitleCheckBox_CheckedChanged(sender As ucTitleCheckBox, NewValue As Boolean, Optional Key As String = "")

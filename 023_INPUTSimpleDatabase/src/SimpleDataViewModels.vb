@@ -680,7 +680,7 @@ Public Class SimpleDataViewModels
         End Try
     End Sub
 
-    Sub Save(ByVal fi As IO.FileInfo, ByVal cXmlFactory As XmlFactory)
+    Sub Save(ByVal fi As IO.FileInfo, Optional ByVal cXmlFactory As XmlFactory = Nothing)
         Save(fi, False, cXmlFactory)
     End Sub
     ''' <summary>

@@ -6,7 +6,6 @@ Imports System.Windows
 Imports System.Windows.Data
 Imports System.Globalization
 Imports INPUT___SimpleDatabase.TB.SystemMain
-Imports TB_Language_Editor
 Imports MAINInterface.TB.Projects.PluginManager
 
 ''' <summary>
@@ -426,7 +425,7 @@ Public Class clsSimpleDatabase
         Call UpdateConnectAndRunNow()
     End Sub
 
-    Public Overrides Function ReceiveMessage(sender As Object, ByVal Command As String, ByVal Param1 As Object, ByVal Param2 As Object, ByRef Result As Object) As Integer
+    Public Overrides Function ReceivingMessage(sender As Object, ByVal Command As String, ByVal Param1 As Object, ByVal Param2 As Object, ByRef Result As Object) As Integer
         ' A "Clear" command with "1" only clears the search result. Every message, this one
         ' included, is still passed on to the base class.
         If Command = "SimpleDatabase" And Param1 = "Clear" And Param2 = "1" Then
@@ -435,7 +434,7 @@ Public Class clsSimpleDatabase
             End If
         End If
 
-        Return MyBase.ReceiveMessage(sender, Command, Param1, Param2, Result)
+        Return MyBase.ReceivingMessage(sender, Command, Param1, Param2, Result)
     End Function
 #End Region
 End Class
@@ -448,7 +447,7 @@ Public Class FrequencyToStringConverter
     Public Function Convert(ByVal value As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         ' A value that cannot be converted to Single gives Nothing instead of an exception.
         Try
-            Return INPUT___SimpleDatabase.TB.Math.modMath.HzToKhzMhz(CSng(value), False)
+            Return MAINInterface.TB.Math.modMath.HzToKhzMhz(CSng(value), False)
         Catch ex As Exception
             Return Nothing
         End Try

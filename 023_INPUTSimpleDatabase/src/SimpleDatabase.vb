@@ -94,7 +94,7 @@ Public Class BoolToVisConverter
         Dim IntValue As Long
         ' Numbers map to False for zero and True otherwise; for example 0 gives False and 3
         ' gives True. A Boolean is skipped so it is not parsed again.
-        If Not TypeOf (value) Is Boolean AndAlso IsNumeric(value) Then
+        If Not TypeOf (value) Is Boolean AndAlso Information.IsNumeric(value) Then
             Dim valInt As String = CStr(value)
 
 

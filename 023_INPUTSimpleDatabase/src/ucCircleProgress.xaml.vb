@@ -102,8 +102,8 @@ Partial Public Class ucCircleProgress
             Dim PG As New PathGeometry
             PG.Figures.Add(PF)
 
-            ' Grey falls from 255 at the first wedge to 0 at the end of the last.
-            Dim grad As New LinearGradientBrush(Color.FromArgb(255, 255 - 255 / N * i, 255 - 255 / N * i, 255 - 255 / N * i), Color.FromArgb(255, 255 - 255 / N * (i + 1), 255 - 255 / N * (i + 1), 255 - 255 / N * (i + 1)), Math.Atan2(dotRight.Y - dotLeft.Y, dotRight.X - dotLeft.X) * 180 / Math.PI)
+            ' The colour runs from StartColor at the first wedge to EndColor at the end of the last.
+            Dim grad As New LinearGradientBrush(ColorAt(i / N), ColorAt((i + 1) / N), Math.Atan2(dotRight.Y - dotLeft.Y, dotRight.X - dotLeft.X) * 180 / Math.PI)
             drawingContext.DrawGeometry(grad, Nothing, PG)
 
         Next
@@ -125,4 +125,21 @@ Partial Public Class ucCircleProgress
         End If
         Me.Progress = value
     End Sub
+    ''' <summary>Colour of the first wedge (white by default).</summary>
+    Public Property StartColor As Color = Colors.White
+    ''' <summary>Colour at the end of the last wedge (black by default).</summary>
+    Public Property EndColor As Color = Colors.Black
+    ''' <summary>Width and height of the circle.</summary>
+    Public Property Diameter As Double
+        Get
+            Return Width
+        End Get
+        Set(value As Double)
+            Width = value
+            Height = value
+        End Set
+    End Property
+    Private Function ColorAt(f As Double) As Color
+        Return Color.FromArgb(255, CByte(StartColor.R + (CInt(EndColor.R) - StartColor.R) * f), CByte(StartColor.G + (CInt(EndColor.G) - StartColor.G) * f), CByte(StartColor.B + (CInt(EndColor.B) - StartColor.B) * f))
+    End Function
 End Class

@@ -43,14 +43,14 @@ Public Class ucEditor : Inherits UserControl
     End Sub
     Private Sub RefreshLanguage(Optional ByVal AutoGenerateIfNotAvailable As Boolean = False)
         If Not cLanguage Is Nothing Then
-            Language.clsLanguageControlHelper.SetLanguageToControls("txtFilterText", cLanguage, txtTitleBackground, AutoGenerateIfNotAvailable)
-            Language.clsLanguageControlHelper.SetLanguageToControls("txtFilterFrequency", cLanguage, txtDescriptionBackground, AutoGenerateIfNotAvailable)
-            Language.clsLanguageControlHelper.SetLanguageToControls("txtFilterTag", cLanguage, txtTagBackground, AutoGenerateIfNotAvailable)
-            Language.clsLanguageControlHelper.SetLanguageToControls("txtSearchText", cLanguage, txtManufacturerBackground, AutoGenerateIfNotAvailable)
-            Language.clsLanguageControlHelper.SetLanguageToControls("txtLoadText", cLanguage, txtUrlBackground, AutoGenerateIfNotAvailable)
-            Language.clsLanguageControlHelper.SetLanguageToControls("dgvSimpleDatabase", cLanguage, txtProtectionHeader, AutoGenerateIfNotAvailable)
-            Language.clsLanguageControlHelper.SetLanguageToControls("txtTimeDatabaseText", cLanguage, txtProtectionKeyBackground, AutoGenerateIfNotAvailable)
-            Language.clsLanguageControlHelper.SetLanguageToControls("txtDatabaseItemsAllText", cLanguage, txtFrequencies, AutoGenerateIfNotAvailable)
+            SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtFilterText", cLanguage, txtTitleBackground, AutoGenerateIfNotAvailable)
+            SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtFilterFrequency", cLanguage, txtDescriptionBackground, AutoGenerateIfNotAvailable)
+            SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtFilterTag", cLanguage, txtTagBackground, AutoGenerateIfNotAvailable)
+            SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtSearchText", cLanguage, txtManufacturerBackground, AutoGenerateIfNotAvailable)
+            SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtLoadText", cLanguage, txtUrlBackground, AutoGenerateIfNotAvailable)
+            SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("dgvSimpleDatabase", cLanguage, txtProtectionHeader, AutoGenerateIfNotAvailable)
+            SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtTimeDatabaseText", cLanguage, txtProtectionKeyBackground, AutoGenerateIfNotAvailable)
+            SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtDatabaseItemsAllText", cLanguage, txtFrequencies, AutoGenerateIfNotAvailable)
         End If
     End Sub
 

@@ -149,4 +149,15 @@ Partial Public Class ucTile
         ' The event args are Nothing, so handlers must not read them.
         RaiseEvent Clicked(Me, Nothing)
     End Sub
+    ''' <summary>The turning storyboards are resources (x:Key) of Grid1 and Grid2, not fields.</summary>
+    Private ReadOnly Property st1 As Storyboard
+        Get
+            Return DirectCast(Grid1.FindResource("st1"), Storyboard)
+        End Get
+    End Property
+    Private ReadOnly Property st2 As Storyboard
+        Get
+            Return DirectCast(Grid2.FindResource("st2"), Storyboard)
+        End Get
+    End Property
 End Class

@@ -87,4 +87,14 @@ Partial Friend NotInheritable Class MySettings
             Me("LargeLicenseDate") = value
         End Set
     End Property
+    
+    ''' <summary>Address of the TBPM web service (WebUnlock's client); this machine unless configured.</summary>
+    <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("http://localhost:8733/ServiceTBPM.svc")>  _
+    Public ReadOnly Property ServiceTBPMAddress() As String
+        Get
+            Return CType(Me("ServiceTBPMAddress"),String)
+        End Get
+    End Property
 End Class

@@ -15,7 +15,7 @@ Partial Class WebUnlock
         Get
             If _Service Is Nothing Then
                 Try
-                    _Service = New ServiceTBPMClient()
+                    _Service = New ServiceTBPMClient(New System.ServiceModel.BasicHttpBinding, New System.ServiceModel.EndpointAddress(My.Settings.ServiceTBPMAddress))
                 Catch ex As Exception
 
                 End Try

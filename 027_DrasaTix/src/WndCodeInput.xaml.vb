@@ -40,7 +40,7 @@ Partial Class WndCodeInput
                 SN = SN & txtCode.Text
                 SN = StrReverse(SN)
 
-                xml.Modify(fiDatabaseInstance.FullName, "Device", txtDevice.Text, "FCODEX", SN)
+                xml.Modify(fiDatabaseInstance.FullName, "Device", txtDevice.Text.Replace(":", "_"), "FCODEX", SN)
             End If
 
 
@@ -83,7 +83,7 @@ Partial Class WndCodeInput
             Dim ct As String = ""
             Dim stored As String = ""
 
-            If xml.ReadSingleValue(fiDatabaseInstance.FullName, "Device", txtDevice.Text, "FCODEX", stored) Then
+            If xml.ReadSingleValue(fiDatabaseInstance.FullName, "Device", txtDevice.Text.Replace(":", "_"), "FCODEX", stored) Then
                 If Not String.IsNullOrEmpty(stored) Then
                     If stored.Length > 2 Then
 

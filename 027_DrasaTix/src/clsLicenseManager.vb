@@ -56,7 +56,7 @@ Public Class clsLicenseManager
         TB_Language_Editor.TB.SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtUnlockSoftwareLabel", cLanguage, WndCodeInputWeb.txtUnlockSoftwareLabel, AutoGenerateIfNotAvailable)
 
         Dim TextValue = WndCodeInputWeb.Title
-        cLanguage.GetWord("DSP - LIcenseManager:clsLIcense:WndCodeInputWnd:Title", TextValue, AutoGenerateIfNotAvailable)
+        If Not cLanguage.GetWord("DSP - LIcenseManager:clsLIcense:WndCodeInputWnd:Title", TextValue, AutoGenerateIfNotAvailable) Then TextValue = WndCodeInputWeb.Title
         WndCodeInputWeb.Title = TextValue
 
 
@@ -64,7 +64,7 @@ Public Class clsLicenseManager
         TB_Language_Editor.TB.SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("txtHardwareUnlockLabel", cLanguage, WndCodeInputDevice.txtHardwareUnlockLabel, AutoGenerateIfNotAvailable)
 
         TextValue = WndCodeInputDevice.Title
-        cLanguage.GetWord("DSP - LIcenseManager:clsLIcense:WndCodeInputDevice:Title", TextValue, AutoGenerateIfNotAvailable)
+        If Not cLanguage.GetWord("DSP - LIcenseManager:clsLIcense:WndCodeInputDevice:Title", TextValue, AutoGenerateIfNotAvailable) Then TextValue = WndCodeInputDevice.Title
         WndCodeInputDevice.Title = TextValue
 
     End Sub

@@ -181,5 +181,35 @@ Public Module modFileSystem
         Return True
     End Function
 
+    ''' <summary>The whole text of a file (UTF-8 unless a byte order mark says otherwise); "" when it does not exist.</summary>
+    Public Function LoadStringFromFile(ByVal FileName As String) As String
+        If Not File.Exists(FileName) Then Return ""
+        Using Reader As New StreamReader(FileName, System.Text.Encoding.UTF8, True)
+            Return Reader.ReadToEnd()
+        End Using
+    End Function
+
+    ''' <summary>Packs the folder SourceFolder (with its subfolders) into the zip file ZipFileName, replacing that file.</summary>
+    Public Sub ZipFile(ByVal SourceFolder As String, ByVal ZipFileName As String)
+        If File.Exists(ZipFileName) Then File.Delete(ZipFileName)
+        System.IO.Compression.ZipFile.CreateFromDirectory(SourceFolder, ZipFileName)
+    End Sub
+
+    ''' <summary>Unpacks the zip file ZipFileName into DestinationFolder; files already there are overwritten.</summary>
+    Public Sub UnZip(ByVal ZipFileName As String, ByVal DestinationFolder As String)
+        Dim Root As String = Path.GetFullPath(DestinationFolder)
+        Using Archive = System.IO.Compression.ZipFile.OpenRead(ZipFileName)
+            For Each Entry In Archive.Entries
+                Dim Target As String = Path.GetFullPath(Path.Combine(Root, Entry.FullName.Replace("\"c, "/"c).Replace("/"c, Path.DirectorySeparatorChar)))
+                If String.IsNullOrEmpty(Entry.Name) Then
+                    Directory.CreateDirectory(Target)
+                Else
+                    Directory.CreateDirectory(Path.GetDirectoryName(Target))
+                    System.IO.Compression.ZipFileExtensions.ExtractToFile(Entry, Target, True)
+                End If
+            Next
+        End Using
+    End Sub
+
 End Module
 End Namespace

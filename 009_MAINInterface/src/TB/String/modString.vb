@@ -187,5 +187,58 @@ Public Module modString
         Return Text
     End Function
 
+    Private ReadOnly LoremWords As String() = ("lorem ipsum dolor sit amet consectetur adipiscing elit sed do eiusmod tempor incididunt ut labore et dolore magna aliqua ut enim ad minim veniam quis nostrud exercitation ullamco laboris nisi ut aliquip ex ea commodo consequat").Split(" "c)
+    Private ReadOnly LoremRnd As New Random
+
+    ''' <summary>
+    ''' Placeholder text of random length between MinLength and MaxLength characters (whole words,
+    ''' first letter upper case), for demo data.
+    ''' </summary>
+    Public Function LoremIpsum(ByVal MinLength As Integer, ByVal MaxLength As Integer) As String
+        Dim Length As Integer
+        SyncLock LoremRnd
+            Length = LoremRnd.Next(System.Math.Max(0, MinLength), System.Math.Max(MinLength, MaxLength) + 1)
+        End SyncLock
+        Dim sb As New System.Text.StringBuilder
+        Do While sb.Length < Length
+            Dim w As String
+            SyncLock LoremRnd
+                w = LoremWords(LoremRnd.Next(LoremWords.Length))
+            End SyncLock
+            If sb.Length + w.Length + 1 > MaxLength AndAlso sb.Length >= MinLength Then Exit Do
+            If sb.Length > 0 Then sb.Append(" ")
+            sb.Append(w)
+        Loop
+        Dim Text As String = sb.ToString
+        If Text.Length > MaxLength Then Text = Text.Substring(0, MaxLength)
+        If Text.Length > 0 Then Text = Char.ToUpper(Text(0)) & Text.Substring(1)
+        Return Text
+    End Function
+
+    ''' <summary>
+    ''' How alike two texts are, in percent (0 to 100): 100 minus the edit distance (ignoring case)
+    ''' relative to the longer text. "Airport" and "Airports" give 87.5; two empty texts give 100.
+    ''' </summary>
+    Public Function MatchPercent(ByVal Text1 As String, ByVal Text2 As String) As Double
+        Dim a As String = If(Text1, "").ToLowerInvariant
+        Dim b As String = If(Text2, "").ToLowerInvariant
+        Dim MaxLen As Integer = System.Math.Max(a.Length, b.Length)
+        If MaxLen = 0 Then Return 100
+        Dim Prev(b.Length) As Integer
+        Dim Cur(b.Length) As Integer
+        For j As Integer = 0 To b.Length
+            Prev(j) = j
+        Next
+        For i As Integer = 1 To a.Length
+            Cur(0) = i
+            For j As Integer = 1 To b.Length
+                Dim Cost As Integer = If(a(i - 1) = b(j - 1), 0, 1)
+                Cur(j) = System.Math.Min(System.Math.Min(Prev(j) + 1, Cur(j - 1) + 1), Prev(j - 1) + Cost)
+            Next
+            Dim t = Prev : Prev = Cur : Cur = t
+        Next
+        Return (1.0 - Prev(b.Length) / MaxLen) * 100.0
+    End Function
+
 End Module
 End Namespace

@@ -549,5 +549,11 @@ Public Module modWeb
         Return IpAddress(True)
     End Function
 
+    ''' <summary>True when the text has the form of an e-mail address (name@domain.tld).</summary>
+    Public Function IsEmail(ByVal Text As String) As Boolean
+        If String.IsNullOrEmpty(Text) Then Return False
+        Return Regex.IsMatch(Text.Trim, "^[^@\s]+@[^@\s]+\.[^@\s]+$")
+    End Function
+
 End Module
 End Namespace

@@ -211,7 +211,7 @@ Namespace TB.SystemMain.Language
                         Value = l.Split("="c)(1)
 
                         If Key = "LAST USED" Then
-                            For Each Language In AvailableLanguages
+                            For Each Language As clsWordItems In AvailableLanguages
                                 ' The value is the file-name prefix written by SaveLanguageIni.
                                 ' For example, "de" selects the first file whose name starts with
                                 ' "de".
@@ -236,7 +236,7 @@ Namespace TB.SystemMain.Language
 
             If SelectedLanguageItem Is Nothing Then
                 'Noch ist nichts gesetzt, dann laden wir halt irgendeine default Sprache
-                For Each Language In AvailableLanguages
+                For Each Language As clsWordItems In AvailableLanguages
                     ' Title is the file name, so this matches files named "en...",
                     ' case-sensitively. The fallback is applied 15 s later by the timer, which
                     ' only the ini path stops.

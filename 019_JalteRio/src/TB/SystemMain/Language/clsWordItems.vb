@@ -130,7 +130,7 @@ Namespace TB.SystemMain.Language
                         ' A column that fails to convert keeps its default and the row is still
                         ' kept.
                         Try
-                            NewVal = TB.Controls.modControls.StringToType(s.Split(";")(sc), oldVal)
+                            NewVal = MAINInterface.TB.Controls.modControls.StringToType(s.Split(";")(sc), oldVal)
 
                             If oldVal IsNot Nothing Then
                                 If TypeOf (oldVal) Is DateTime Then
@@ -233,7 +233,7 @@ Namespace TB.SystemMain.Language
         End Sub
 
         Public Sub Save()
-            TB.FileSystem.modFileSystem.CreateDirectories(File.Directory)
+            MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(File.Directory)
 
             ' Rows go to a .tmp file first, and the original is removed only after the write
             ' completes.
@@ -258,7 +258,7 @@ Namespace TB.SystemMain.Language
             For Each wi In Me.WordCollection
                 sb = New System.Text.StringBuilder
                 For Each p In wi.GetType.GetProperties
-                    Dim tmp As String = TB.Controls.modControls.TypeToString(p.GetValue(wi, Nothing))
+                    Dim tmp As String = MAINInterface.TB.Controls.modControls.TypeToString(p.GetValue(wi, Nothing))
                     ' Values are not escaped, so a ';' inside a value shifts every later column on
                     ' Load.
                     If tmp Is Nothing Then
@@ -285,7 +285,7 @@ Namespace TB.SystemMain.Language
         Public Sub SaveResx()
             ' "de - German.lan" is written to "resx\de - German.resx" in the same folder.
             Dim fiResx As New IO.FileInfo(IO.Path.Combine(IO.Path.Combine(File.Directory.FullName, "resx"), IO.Path.GetFileNameWithoutExtension(File.Name) + ".resx"))
-            TB.FileSystem.modFileSystem.CreateDirectories(fiResx.Directory)
+            MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(fiResx.Directory)
 
             Dim RxOut As New Resources.ResXResourceWriter(fiResx.FullName)
 
@@ -295,7 +295,7 @@ Namespace TB.SystemMain.Language
                     ' not empty.
                     Dim Value As String = wi.TranslatedSuggestion
                     Dim Key As String = wi.Key
-                    Key = TB.String.modString.TrimToChars(Key, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789 -_".ToCharArray)
+                    Key = MAINInterface.TB.String.modString.TrimToChars(Key, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789 -_".ToCharArray)
 
                     If Not String.IsNullOrEmpty(wi.TranslatedLanguage) Then
                         Value = wi.TranslatedLanguage
@@ -333,6 +333,10 @@ Namespace TB.SystemMain.Language
             End Try
 
             Return False
+        End Function
+        ''' <summary>True when the key is present (ReadKeysFromRegisteredControls asks this).</summary>
+        Public Function GetWord(ByVal Key As String) As Boolean
+            Return Me.GetWord(Key, CType(Nothing, clsWordItem))
         End Function
         Public Function GetWord(ByVal Key As String, ByRef Value As String) As Boolean
             Dim WordItem As clsWordItem = Nothing
