@@ -1006,7 +1006,7 @@ Public Class PageDatabaseView2014
     End Sub
 
     Private Sub btnEditorModeUnlock_Click(sender As Object, e As RoutedEventArgs) Handles btnEditorModeUnlock.Click
-        MainWindow.NavigationService.Navigate(GetNavigationUri("/Pages/PageUnlockEditor.xaml"))
+        MainWindow.NavigationService.Navigate(GetNavigationUri("/PageUnlockEditor.xaml"))
 
     End Sub
 

@@ -56,6 +56,12 @@ Public Class SimpleDataViewModels
 
     Private _SaveNeeded As Boolean = False
 
+    ''' <summary>Colour of the "save needed" mark: red while unsaved changes exist, else transparent.</summary>
+    Public ReadOnly Property SaveNeededColor As System.Windows.Media.Brush
+        Get
+            Return If(_SaveNeeded, System.Windows.Media.Brushes.Red, System.Windows.Media.Brushes.Transparent)
+        End Get
+    End Property
     Public Property SaveNeeded As Boolean
         Set(ByVal value As Boolean)
             If _SaveNeeded <> value Then
@@ -63,6 +69,7 @@ Public Class SimpleDataViewModels
                 ' A change of save state also resets Progress to 0.
                 Progress = 0
                 RaisePropertyChanged("SaveNeeded")
+                RaisePropertyChanged("SaveNeededColor")
             End If
         End Set
         Get
@@ -584,6 +591,15 @@ Public Class SimpleDataViewModels
         End If
     End Sub
 
+    ''' <summary>Address of the statistics service: the stored setting "StatisticServerUrl", else this machine.</summary>
+    Public Shared ReadOnly Property StatisticServerUrl As String
+        Get
+            Dim Url As String = ""
+            If AppSettings.TryToRestoreSetting("StatisticServerUrl", Url) AndAlso Not String.IsNullOrEmpty(Url) Then Return Url
+            Return "http://localhost/lorsatro/Statistic.ashx"
+        End Get
+    End Property
+
     Public Sub SubmitStatisticToWeb(ByVal fi As IO.FileInfo)
         Dim fiH As New IO.FileInfo(fi.FullName & ".hsh")
         If Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable Then
@@ -608,7 +624,7 @@ Public Class SimpleDataViewModels
                 AppSettings.TryToRestoreSetting("txtEmailAddress", EmailT, True)
                 If Not String.IsNullOrEmpty(EmailT) Then Email = EmailT
 
-                Dim url As String = "http://stats.example/lorsatro/Statistic.ashx?ver=1&userid=" & Email & "&mode=putlist&datetime=" & DateTime.Now.Ticks.ToString
+                Dim url As String = StatisticServerUrl & "?ver=1&userid=" & Uri.EscapeDataString(Email) & "&mode=putlist&datetime=" & DateTime.Now.Ticks.ToString
                 Dim uriAddress As Uri = New Uri(url, UriKind.Absolute)
                 Dim wc As New Net.WebClient
                 wc.Encoding = System.Text.Encoding.UTF8
@@ -623,7 +639,7 @@ Public Class SimpleDataViewModels
             AppSettings.TryToRestoreSetting("txtEmailAddress", EmailT, True)
             If Not String.IsNullOrEmpty(EmailT) Then Email = EmailT
 
-            Dim url As String = "http://stats.example/lorsatro/Statistic.ashx?ver=1&userid=" & Email & "&mode=getlist&datetime=" & DateTime.Now.Ticks.ToString
+            Dim url As String = StatisticServerUrl & "?ver=1&userid=" & Uri.EscapeDataString(Email) & "&mode=getlist&datetime=" & DateTime.Now.Ticks.ToString
             Dim uriAddress As Uri = New Uri(url, UriKind.Absolute)
 
             Dim wc As New Net.WebClient

@@ -6,6 +6,7 @@ Module Extensions
     ''' Builds one node per result, holding a child per address component plus Lat and Lng nodes. An
     ''' empty array gives an empty array.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToTree(results As GeocodingResult()) As TreeViewItem()
         Dim arr As New List(Of TreeViewItem)()
 

@@ -189,7 +189,7 @@ Public Class PageOverview
         MyUser.LastName = "unnamed " & MyUser.Id.ToString
         MyUser.Save()
         cStatic.UserItemForDetailPage = MyUser
-        cStatic.NavigationService.Navigate(modWeb.GetNavigationUri("Pages/PageUserDetails.xaml?id=" & MyUser.Id.ToString))
+        cStatic.NavigationService.Navigate(modWeb.GetNavigationUri("PageUserDetails.xaml?id=" & MyUser.Id.ToString))
     End Sub
 
     Public Sub New()

@@ -105,6 +105,7 @@ Public Class PageUserDetails
         Dim r = MessageBox.Show(MsgBoxProceedWithoutSavingData, "", MessageBoxButton.OKCancel)
         If r = MessageBoxResult.Cancel Then
           e.Cancel = True
+          btnSave.IsEnabled = True
           Exit Sub
         End If
       End If
@@ -146,7 +147,7 @@ Public Class PageUserDetails
 
   Private Sub btnSearchOnline_Click(sender As Object, e As RoutedEventArgs) Handles btnSearchOnline.Click
     ' This navigation also passes through Navi_Navigating, so unsaved edits trigger the prompt.
-    cStatic.NavigationService.Navigate(Web.WPF.modWeb.GetNavigationUri("Pages/PageSearchUserOnline.xaml"))
+    cStatic.NavigationService.Navigate(MAINInterface.TB.Web.WPF.modWeb.GetNavigationUri("PageSearchUserOnline.xaml"))
   End Sub
 
   Private Sub ucUserDetails1_DataChanged() Handles ucUserDetails1.DataChanged

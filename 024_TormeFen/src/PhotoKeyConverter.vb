@@ -27,7 +27,7 @@ Public Class PhotoKeyConverter
         ' The system key always gets the configuration icon, even if a photo file with that name
         ' exists.
         If strKey = "[#SYSTEM#]" Then ' Special Key für das System
-            Return New BitmapImage(TB.Web.WPF.GetNavigationUri("/Images/Configuration.png"))
+            Return New BitmapImage(MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/Configuration.png"))
         Else
             Dim navUri As Uri
             Dim bmpImage As BitmapImage = Nothing
@@ -35,9 +35,9 @@ Public Class PhotoKeyConverter
                 bmpImage = TB.Imaging.WPF.LoadImageWithoutLock(UserPhotoFile)
             Else
                 If bMale Then
-                    navUri = TB.Web.WPF.GetNavigationUri("/Images/User_Man.png")
+                    navUri = MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/User_Man.png")
                 Else
-                    navUri = TB.Web.WPF.GetNavigationUri("/Images/User_Women.png")
+                    navUri = MAINInterface.TB.Web.WPF.GetNavigationUri("/Images/User_Women.png")
                 End If
                 bmpImage = New BitmapImage(navUri)
             End If

@@ -383,7 +383,7 @@ Public Class SimpleDataViewModels
                                             If Prop.Name.Contains("Frequency") Then Part4 = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Part4))
                                         Catch ex As Exception
                                         End Try
-                                        TmpVal = TB.Controls.WPF.modControls.StringToType(Part4, TmpVal)
+                                        TmpVal = TB_Language_Editor.TB.Controls.WPF.modControls.StringToType(Part4, TmpVal)
                                         Prop.SetValue(currentAddData, TmpVal, Nothing)
                                     Catch ex As Exception
                                         ' An unknown property name leaves Prop as Nothing. The
@@ -401,7 +401,7 @@ Public Class SimpleDataViewModels
                                             If Prop.Name.Contains("Frequency") Then Part4 = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Part4))
                                         Catch ex As Exception
                                         End Try
-                                        TmpVal = TB.Controls.WPF.modControls.StringToType(Part4, TmpVal)
+                                        TmpVal = TB_Language_Editor.TB.Controls.WPF.modControls.StringToType(Part4, TmpVal)
                                         Prop.SetValue(currentItem, TmpVal, Nothing)
                                     Catch ex As Exception
                                         ex = ex
@@ -627,7 +627,9 @@ Public Class SimpleDataViewModels
         Save(fi, False, cXmlFactory)
     End Sub
     Public Sub Save(fi As FileInfo, StatisticOnly As Boolean, cXmlFactory As XmlFactory)
-        If cXmlFactory Is Nothing Then cXmlFactory = New XmlFactory(fi, True)
+        ' A factory created here is disposed here (that writes the file); one passed in stays the caller's.
+        Dim OwnFactory As Boolean = cXmlFactory Is Nothing
+        If OwnFactory Then cXmlFactory = New XmlFactory(fi, True)
         Dim LastProgressChanged As DateTime = DateTime.Now
         Progress = 1
 
@@ -649,7 +651,7 @@ Public Class SimpleDataViewModels
                             For Each cProp In LoopItem.GetType.GetProperties
                                 Dim TmpVal = cProp.GetValue(LoopItem, Nothing)
 
-                                Dim value As String = TB.Controls.WPF.modControls.TypeToString(TmpVal)
+                                Dim value As String = TB_Language_Editor.TB.Controls.WPF.modControls.TypeToString(TmpVal)
                                 If cProp.Name.Contains("Frequency") Then
                                     If cProp.Name = "Frequency" Then
                                         If Not currentItem.IsProtected Then
@@ -672,7 +674,7 @@ Public Class SimpleDataViewModels
                         Next
                     Else
                         Dim rawValue As Object = currentProp.GetValue(currentItem, Nothing)
-                        Dim value As String = TB.Controls.WPF.modControls.TypeToString(rawValue)
+                        Dim value As String = TB_Language_Editor.TB.Controls.WPF.modControls.TypeToString(rawValue)
                         If currentProp.Name.Contains("Frequency") Then value = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(value))
                         cXmlFactory.Modify("SimpleDataViewModel" & i.ToString, "Main", currentProp.Name, value)
                     End If
@@ -697,6 +699,7 @@ Public Class SimpleDataViewModels
         Next
 
         cXmlFactory.Modify("MainInfo", "Database", "ItemCount", Items.Count.ToString)
+        If OwnFactory Then cXmlFactory.Dispose()
 
 
         Try

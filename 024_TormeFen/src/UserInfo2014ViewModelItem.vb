@@ -680,6 +680,8 @@ Public Class UserInfo2014ViewModelItem
             ' FileInfo caches Exists, so it is refreshed here before that test.
             fi.Refresh()
         End If
+        ' The frequency sets are read from the current file before it is removed or moved below.
+        Dim LoadedSets As SimpleDataViewModels = FrequencyModels
         Dim c As FileInfo = GetFi()
         ' On the first save there is no earlier file, so nothing is deleted.
         If fi Is Nothing Then
@@ -723,8 +725,9 @@ Public Class UserInfo2014ViewModelItem
             fi2.Refresh()
         End If
         ' fi must point at the new path before the Using line, because the FrequencyModels getter
-        ' in the loop loads from fi.
+        ' loads from fi; it is read here, before the XmlFactory moves the file aside.
         fi = fi2
+        Dim LoadedSets As SimpleDataViewModels = FrequencyModels
         ' Using disposes the XmlFactory even when the loop throws.
         Using sv As New XmlFactory(fi, True)
             If _FrequencyModels IsNot Nothing AndAlso _FrequencyModels.Items IsNot Nothing Then
@@ -740,8 +743,7 @@ Public Class UserInfo2014ViewModelItem
             Try
 
                 For Each pi As Reflection.PropertyInfo In Me.GetType().GetProperties
-                    ' Reading through the FrequencyModels property, not the field, runs its
-                    ' one-time load from fi first if nothing has read the list yet.
+                    ' The list was loaded from fi before the Using line.
                     If pi.Name = "FrequencyModels" Then
                         FrequencyModels.Save(fi, sv)
                         Continue For
@@ -769,8 +771,8 @@ Public Class UserInfo2014ViewModelItem
         Dim f As String = idText + " - " + LastName + " - " + FirstName
         ' With an empty FirstName the text before this call ends in " - ", for example "00042 -
         ' Smith - ".
-        f = TB.String.modString.TrimEnd(f, " - ", False)
-        f = TB.String.modString.TrimToChars(f, TB.String.modString.TrimToCharsEnum.FileNameSimple)
+        f = MAINInterface.TB.String.modString.TrimEnd(f, " - ", False)
+        f = MAINInterface.TB.String.modString.TrimToChars(f, MAINInterface.TB.String.modString.TrimToCharsEnum.FileNameSimple)
         Dim o As New FileInfo(Path.Combine(dir.FullName, f + ".ft3"))
         Return o
     End Function

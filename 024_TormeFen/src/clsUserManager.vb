@@ -641,7 +641,7 @@ Public Class clsUserManager
             End If
         End If
 
-        OnSendMessage(Me, "SETMAINWINDOWTITLE", "UserManager", wTitle)
+        OnSendMessage(Me, "SETMAINWINDOWTITLE", "UserManager", wTitle, Nothing)
 
         ' Removing first keeps exactly one subscription, however often the user changes.
         RemoveHandler cStatic.PageFrequencySets.GetSoftwareTitle, AddressOf PageFrequencySets_GetSoftwareTitle

@@ -35,7 +35,7 @@ Public Class ucUserDetail2014
 
     Public Shared Sub btnPhotoClick()
         SavePhoto(UserItemForDetailPage)
-        LoadEventHelper.OnPhotoChangedRequest()
+        cStatic.LoadEventHelper.OnPhotoChangedRequest()
     End Sub
 
     Public Shared Sub SavePhoto(Item As UserInfo2014ViewModelItem)
@@ -159,7 +159,7 @@ Public Class ucUserDetail2014
                         _TakeNextPhoto = False
                         _TakePhoto = False
                         Dim f As New IO.FileInfo(My.Computer.FileSystem.GetTempFileName & ".jpg")
-                        SaveJpg(f.FullName, b, 100)
+                        TB.Imaging.modImaging.SaveJpg(f.FullName, b, 100)
 
                         Database.SetPhotoKey(UserItemForDetailPage, f)
 
