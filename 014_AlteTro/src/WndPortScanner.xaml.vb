@@ -16,15 +16,7 @@ Public Class WndPortScanner
     Private Sub Scan()
         lstPorts.Items.Clear()
         For Each PortName As String In System.IO.Ports.SerialPort.GetPortNames.OrderBy(Function(p) p)
-            Dim State As String = "free"
-            Try
-                Using sp As New System.IO.Ports.SerialPort(PortName)
-                    sp.Open()
-                    sp.Close()
-                End Using
-            Catch ex As Exception
-                State = "in use"
-            End Try
+            Dim State As String = If(New clsPortInfo(PortName).PortIsFree, "free", "in use")
             lstPorts.Items.Add(PortName & ": " & State)
         Next
         If lstPorts.Items.Count = 0 Then lstPorts.Items.Add("No serial ports found")

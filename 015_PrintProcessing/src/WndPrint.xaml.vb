@@ -37,14 +37,14 @@ Partial Public Class WndPrint
                 _Parent = El.Parent
 
                 If _Parent IsNot Nothing Then
-                    If TypeOf _Parent Is Controls.Panel Then
+                    If TypeOf _Parent Is Controls.Grid Then
                         ' The index is saved so the element returns to the same slot among its
                         ' siblings.
+                        _PosIndex = CType(_Parent, Controls.Grid).Children.IndexOf(El)
+                        CType(_Parent, Controls.Grid).Children.Remove(El)
+                    ElseIf TypeOf _Parent Is Controls.Panel Then
                         _PosIndex = CType(_Parent, Controls.Panel).Children.IndexOf(El)
                         CType(_Parent, Controls.Panel).Children.Remove(El)
-                    ElseIf TypeOf _Parent Is Controls.StackPanel Then
-                        _PosIndex = CType(_Parent, Controls.StackPanel).Children.IndexOf(El)
-                        CType(_Parent, Controls.StackPanel).Children.Remove(El)
                     ElseIf TypeOf _Parent Is Controls.ContentControl Then
                         CType(_Parent, Controls.ContentControl).Content = Nothing
                     End If
@@ -109,10 +109,10 @@ Partial Public Class WndPrint
         If _El IsNot Nothing Then PrintLayout.Children.Remove(_El)
 
         If _Parent IsNot Nothing Then
-            If TypeOf _Parent Is Controls.Panel Then
+            If TypeOf _Parent Is Controls.Grid Then
+                CType(_Parent, Controls.Grid).Children.Insert(_PosIndex, _El)
+            ElseIf TypeOf _Parent Is Controls.Panel Then
                 CType(_Parent, Controls.Panel).Children.Insert(_PosIndex, _El)
-            ElseIf TypeOf _Parent Is Controls.StackPanel Then
-                CType(_Parent, Controls.StackPanel).Children.Insert(_PosIndex, _El)
             ElseIf TypeOf _Parent Is Controls.ContentControl Then
                 CType(_Parent, Controls.ContentControl).Content = _El
             End If

@@ -216,11 +216,9 @@ Public Class clsFileIo
         Next
         sw1.Stop()
         sw2.Start()
-        ij = 0
         'Then save public properties
         For ii = 0 To args.LPlugins.Count - 1
             Plugin = args.LPlugins(ii)
-            ChangesBefore = False
             '################
             'Save Public Properties
             'Saved in Editor.PluginX.Property_x.Z_xxxxx
@@ -230,14 +228,10 @@ Public Class clsFileIo
                     ' requires Plugin.Plugin to be set whenever PublicProperties is not Nothing.
                     Value = args.cPiaPlugins.GetPropertyValue(Plugin.Plugin.Guid, Key)
                     _cXml.Modify(fiDst_Tmp.FullName, "PluginManager", "Property_" & ii.ToString, "PublicProperty_" & Key, MAINInterface.TB.Controls.modControls.TypeToString(Value))
-                    ChangesBefore = True
                 Next
             End If
             '################
 
-            If ChangesBefore Then
-                ij += 1
-            End If
             SaveProgress(args.fiDst.Name & vbNewLine & Plugin.PluginClassName, 1, (ii / args.LPlugins.Count), 0, 0)
 
         Next

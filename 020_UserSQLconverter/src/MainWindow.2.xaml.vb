@@ -115,14 +115,7 @@ Class MainWindow
                 Dim SimpleItem As New SimpleDataViewModel
                 SimpleItem.FrequencyItems = UserConversion.ImportFrequencies(frequencyItem)
 
-                For Each prop In frequencyItem.GetType.GetProperties
-                    Try
-                        Dim value = prop.GetValue(frequencyItem, Nothing)
-                        Dim newProp = SimpleItem.GetType.GetProperty(prop.Name)
-                        newProp.SetValue(SimpleItem, value, Nothing)
-                    Catch ex As Exception
-                    End Try
-                Next
+                UserConversion.CopyByName(frequencyItem, SimpleItem)
                 ' Setups whose string imports to no items are left out.
                 If SimpleItem.FrequencyItems.Count > 0 Then
                     newUserInfoItemXml.FrequencyModels.Items.Add(SimpleItem)

@@ -9,9 +9,6 @@ Namespace Google.Api.Maps.Service
         Unknown
         Ok
         ZeroResults
-        OverQueryLimit
-        RequestDenied
-        InvalidRequest
     End Enum
 
     ''' <summary>A point on the map.</summary>
@@ -27,11 +24,9 @@ Namespace Google.Api.Maps.Service.Geocoding
     ''' <summary>Kinds of an address part.</summary>
     Public Enum AddressType
         Unknown
-        StreetAddress
         Route
         Locality
         AdministrativeAreaLevel1
-        AdministrativeAreaLevel2
         Country
         PostalCode
         StreetNumber
@@ -44,7 +39,6 @@ Namespace Google.Api.Maps.Service.Geocoding
 
     Public Class AddressComponent
         Public Property LongName As String
-        Public Property ShortName As String
         Public Property Types As AddressType() = {}
     End Class
 

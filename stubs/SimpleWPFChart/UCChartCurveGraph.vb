@@ -5,7 +5,6 @@
 ''' <summary>How a data series is drawn.</summary>
 Public Enum ChartLineType
     Lines
-    Points
 End Enum
 
 ''' <summary>One data series: colour, values, line type and title.</summary>
@@ -63,11 +62,7 @@ Public Class UCChartCurveGraph
             Dim Prev As Point = Nothing
             For i As Integer = 0 To r.Values.Count - 1
                 Dim p As New Point(LeftWidth + i * dx, TopWidth + h - r.Values(i) / Max * h)
-                If r.LineType = ChartLineType.Points Then
-                    dc.DrawEllipse(pen.Brush, Nothing, p, 1.5, 1.5)
-                ElseIf i > 0 Then
-                    dc.DrawLine(pen, Prev, p)
-                End If
+                If i > 0 Then dc.DrawLine(pen, Prev, p)
                 Prev = p
             Next
         Next

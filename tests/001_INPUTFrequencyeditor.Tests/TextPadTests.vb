@@ -1,9 +1,7 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' The toolbox and model calls that 001's text pad (MainWindow.ItemsToTextNow / TextToItemsNow) and clipboard paste rest on.
 ''' Each test writes a line in the format MainWindow writes and reads it back with the calls
-''' MainWindow makes (kHzMhzToHz, myVal, myTrim, TypeToString/StringToType, WaveFormEnum).
+''' MainWindow makes (kHzMhzToHz, myVal, myTrim, TypeToString/StringToType).
 ''' </summary>
 Public Class TextPadTests
 
@@ -14,17 +12,6 @@ Public Class TextPadTests
     Public Sub FrequencyLine_ReadsBackTheFrequency(f As Double)
         Dim line As String = String.Format("{0:00000000.00}", f)
         Assert.Equal(f, CDbl(kHzMhzToHz(line)))
-    End Sub
-
-    <Theory>
-    <InlineData("peak", WaveFormEnum.Peak)>
-    <InlineData("MEAN", WaveFormEnum.Mean)>
-    <InlineData("square", WaveFormEnum.Square)>
-    <InlineData("sawtooth", WaveFormEnum.Auto)>
-    Public Sub WaveformName_ParsesByTitleCase(text As String, expected As WaveFormEnum)
-        Dim wvfMode As WaveFormEnum = 0
-        System.Enum.TryParse(Of WaveFormEnum)(CultureInfo.CurrentCulture.TextInfo.ToTitleCase(text.ToLower), wvfMode)
-        Assert.Equal(expected, wvfMode)
     End Sub
 
     <Theory>

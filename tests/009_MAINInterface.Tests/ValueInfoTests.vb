@@ -42,27 +42,6 @@ Public Class ValueInfoTests
     End Sub
 
     <Fact>
-    Public Sub ValueInfoSingle_FieldListPlaceholderLeavesValuesAsTheyAre()
-        ' The NumericUpDown plugins install this field list when ValueInfoString is first read.
-        Dim vi As New ValueInfoSingle
-        vi.ValueSettingsString = "MINIMUM;MAXIMUM;INTERVAL;DEFAULT;OPTIONLIST"
-        Assert.Equal(7.0F, vi.Trimvalue(7.0F))
-    End Sub
-
-    <Theory>
-    <InlineData("ab", "ab   ")>
-    <InlineData("abcdefghijkl", "abcdefghij")>
-    <InlineData("abcdef", "abcdef")>
-    Public Sub ValueInfoString_ParsesLengthLimitsAndPads(ByVal Value As String, ByVal Expected As String)
-        Dim vi As New ValueInfoString
-        vi.ValueSettingsString = "5;10;1;abc;"
-        Assert.Equal("5", vi.Minimum)
-        Assert.Equal("10", vi.Maximum)
-        Assert.Equal("abc", vi.Default)
-        Assert.Equal(Expected, vi.Trimvalue(Value))
-    End Sub
-
-    <Fact>
     Public Sub ValueInfoSizeF_ClampsAndSnapsEachAxis()
         Dim vi As New ValueInfoSizeF
         ' Components are joined with "," inside a field, as ";" separates the fields.

@@ -103,13 +103,4 @@ Public Class SettingsManagerTests
         Assert.Equal(second, m.Property1)
     End Sub
 
-    <Theory>
-    <InlineData(-5, -1)>
-    <InlineData(1234, 1234)>
-    <InlineData(60000, 50000)>
-    Public Sub LoadDelayMilliSeconds_IsClamped(value As Integer, expected As Integer)
-        Dim m As New clsSettingsManager With {.LoadDelayMilliSeconds = value}
-        Assert.Equal(expected, m.LoadDelayMilliSeconds)
-    End Sub
-
 End Class

@@ -282,7 +282,7 @@ Public Module modWeb
         Dim start As DateTime = Now
         Try
 
-            bro.Navigate("http://www.webinfo.example/static/username.aspx")
+            bro.Navigate(My.Settings.WebInfoUrl & "static/username.aspx")
             System.Windows.Forms.Application.DoEvents()
             Do While True
                 If Now.Subtract(start).TotalSeconds > 5 Then Exit Do
@@ -304,7 +304,7 @@ Public Module modWeb
     End Function
 
     Public Function ReadBrowser() As String
-        Return ReadWebSite("http://www.webinfo.example/static/browser.aspx")
+        Return ReadWebSite(My.Settings.WebInfoUrl & "static/browser.aspx")
     End Function
 
 
@@ -314,9 +314,9 @@ Public Module modWeb
     ''' </summary>
     Public Function ReadExternalIp(StoreIpOnServer As Boolean, QueryText As String) As String
         If StoreIpOnServer = True Then
-            Return ReadWebSite("http://www.ipservice.example/static/site/ip.aspx?autorefresh=1&password=" & My.Computer.Name & "&q=" & QueryText)
+            Return ReadWebSite(My.Settings.IpServiceUrl & "static/site/ip.aspx?autorefresh=1&password=" & My.Computer.Name & "&q=" & QueryText)
         Else
-            Return ReadWebSite("http://www.ipservice.example/static/site/ip.aspx?autorefresh=0&password=" & My.Computer.Name & "&q=" & QueryText)
+            Return ReadWebSite(My.Settings.IpServiceUrl & "static/site/ip.aspx?autorefresh=0&password=" & My.Computer.Name & "&q=" & QueryText)
         End If
     End Function
 
