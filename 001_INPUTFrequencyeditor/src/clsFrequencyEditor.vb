@@ -171,7 +171,8 @@ Public Class clsFrequencyEditor
                 If Date.Now.Subtract(_dtLastBackSubmit).TotalSeconds > 5 Then
                     _dtLastBackSubmit = Date.Now
                     Dim all = _Window.FrequencyItemsAll
-                    Dim Empty = _FrequencyItems
+                    ' Without an upstream list the window's own list is handed on as the output.
+                    Dim Empty = If(_FrequencyItems, all)
                     ' The setter returns early for the same reference, so the field is cleared
                     ' first. Setting the same collection again then reruns UpdateConnectAndRun and
                     ' raises the change to the host.

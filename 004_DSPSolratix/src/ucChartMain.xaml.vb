@@ -445,7 +445,7 @@ Partial Public Class ucChartMain
         End If
         Return value
     End Function
-    Private Sub ucCliper1_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+    Private Sub ucCliper1_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles ucCliper1.PropertyChanged
         If e.PropertyName = "ClipPercent" Then
             If BwSelectClipItems.IsBusy = False Then BwSelectClipItems.RunWorkerAsync()
         End If

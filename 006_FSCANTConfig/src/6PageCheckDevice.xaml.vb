@@ -162,9 +162,8 @@ Partial Public Class _6PageCheckDevice
 
             For Each item As String In GetConnectedIpsV4()
 
-                If item.Contains(ip) Then
-                    ' Addresses containing the device default address go first, so index 0 picks
-                    ' them.
+                If item.Split(","c)(0).Trim = ip Then
+                    ' Entries of the device default address go first, so index 0 picks them.
                     Items.Insert(0, item)
                 Else
                     Items.Add(item)

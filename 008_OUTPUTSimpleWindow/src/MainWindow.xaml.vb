@@ -45,7 +45,7 @@ Partial Public Class MainWindow
 
     Private Sub btnTest_Click(sender As Object, e As RoutedEventArgs) Handles btnTest.Click
         Dim Img As New Image
-        Img.Source = New BitmapImage(New Uri("/Images/Idea sharing.png", UriKind.Relative))
+        Img.Source = New BitmapImage(New Uri("/OUTPUT%20-%20SimpleWindow;component/Images/Idea%20sharing.png", UriKind.Relative))
 
         Dim Gd As New Grid
         Gd.Children.Add(Img)
@@ -117,8 +117,8 @@ Partial Public Class MainWindow
             Dim i As IBase = DirectCast(_parent, IBase)
 
             ' The host fills this through the ByRef Result of GETGROUPCOLOR. If no handler sets
-            ' it, the button keeps the unset colour.
-            Dim DefaultColor As System.Windows.Media.Color
+            ' it, the button keeps the button's own default dark grey.
+            Dim DefaultColor As System.Windows.Media.Color = System.Windows.Media.Color.FromArgb(&HFF, 50, 50, 50)
             'Defaultwert 
             RaiseEvent SendMessage(Me, "GETGROUPCOLOR", gObject, Nothing, DefaultColor)
 

@@ -139,6 +139,24 @@ Public Class clsMainWindow
         End Set
     End Property
 
+    Private _Language As TB_Language_Editor.TB.SystemMain.Language.ILanguage
+    ''' <summary>
+    ''' Handed on to the window; the bar is rebuilt so buttons already shown get it too.
+    ''' </summary>
+    Public Property Language As TB_Language_Editor.TB.SystemMain.Language.ILanguage
+        Get
+            Return _Language
+        End Get
+        Set(value As TB_Language_Editor.TB.SystemMain.Language.ILanguage)
+            If value IsNot _Language Then
+                _Language = value
+                MainWindowInstance.LanguageSelected = value
+                RefreshButtons()
+                OnPropertyChanged(Guid)
+            End If
+        End Set
+    End Property
+
     Private WithEvents TmrRefreshButtons As DispatcherTimer
     Private _LGuiObjectButton As New List(Of MAINInterface.TB.Projects.PluginManager.clsGuiInfo)
     Property GuiObjectButton As Object

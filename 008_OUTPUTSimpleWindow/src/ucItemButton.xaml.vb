@@ -525,8 +525,7 @@ Public Class ucItemButton
                 TextTranslated = TextUntranslated
             End If
             Text = "GUI function button Tooltip " & TextUntranslated
-            ' If the tooltip entry exists but is empty, the tooltip is left unchanged. If there is
-            ' no entry, the caption is used as the tooltip.
+            ' If there is no entry, or the entry has no text, the caption is used as the tooltip.
             If cLanguage.GetWord(Text, TranslatedText, True) Then
                 If Not String.IsNullOrEmpty(TranslatedText) Then
                     ToolTipService.SetToolTip(Me, TranslatedText)

@@ -45,6 +45,9 @@ Public Class clsSnd
     Private Sub BwPlayer_DoWork(sender As Object, e As DoWorkEventArgs) Handles BwPlayer.DoWork
 
         If Not _Run Or _ForceReset Then StopPlay()
+        ' Cleared before the device is rebuilt, so a change that arrives during the rebuild sets it
+        ' again and RunWorkerCompleted starts another run.
+        _ForceReset = False
         If _Run Then
             ' A device is built only when none exists, so Frequency and AmplitudePercent are read
             ' only when it is created.
@@ -63,7 +66,10 @@ Public Class clsSnd
             waveOutDevice.Play()
 
         End If
-        _ForceReset = False
+    End Sub
+
+    Private Sub BwPlayer_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BwPlayer.RunWorkerCompleted
+        If _ForceReset Then RestartPlay(True)
     End Sub
 
     Private Sub StopPlay()
@@ -168,8 +174,8 @@ Public Class clsSnd
 
 
     Private Sub RestartPlay(ForceReset As Boolean)
-        ' The flag is left set for the worker to read, which clears it once the device is rebuilt. If
-        ' the worker is already busy, the request is dropped, not queued.
+        ' The flag is left set for the worker to read. If the worker is already busy, the flag stays
+        ' set and RunWorkerCompleted starts the worker again.
         If ForceReset Then _ForceReset = True
 
         If BwPlayer.IsBusy Then Exit Sub

@@ -94,9 +94,9 @@ Public Class PageRecord1
             Dim Ev As clsEventItem = lstEvents.SelectedItem
             sn.Title = Ev.Title
             ' Titles that already start with "#" are stored unchanged. All others get the
-            ' "#EVENT#" prefix.
+            ' "PluginKey|#EVENT#" prefix that playback needs.
             If Not Ev.Title.StartsWith("#") Then
-                sn.PropList.Add("#EVENT#" & Ev.Title & "=" & Ev.ValueString)
+                sn.PropList.Add(Ev.PluginKey & "|#EVENT#" & Ev.Title & "=" & Ev.ValueString)
             Else
                 sn.PropList.Add(Ev.Title & "=" & Ev.ValueString)
 

@@ -124,6 +124,7 @@ Partial Public Class PageMainControlPanel
 
             End Try
         End If
+        Me.Dispose()
     End Sub
 
     Private Sub App_Navigated(sender As Object, e As System.Windows.Navigation.NavigationEventArgs)

@@ -367,8 +367,10 @@ Public Class PageMotorola
         ' Auto advance needs auto start enabled, the current page reporting ready, and _IsReady
         ' from Progress.
         If Not MotWelcome.DoAutoStart Then Exit Sub
-        ' The Loaded handler sets a path without a leading slash, which is added here.
+        ' Reduced to "/Plugins/..." as in btnNext: pack URI prefix stripped, leading slash added.
         Dim _urlString As String = Frame1.Source.OriginalString
+        Dim _base As String = ";component/"
+        If _urlString.Contains(_base) Then _urlString = _urlString.Substring(_urlString.IndexOf(_base) + _base.Length)
         If Not _urlString.StartsWith("/") Then
             _urlString = "/" & _urlString
         End If

@@ -149,8 +149,8 @@ Public Class clsTelnet : Inherits TelnetProtocolHandler
 
         Try
 
-            ' ASCII encoding turns non-ASCII characters into "?".
-            Dim b As Byte() = System.Text.Encoding.ASCII.GetBytes(cmd)
+            ' ISO-8859-1: one byte per character, as on the serial side.
+            Dim b As Byte() = System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(cmd)
 
             ' True passes the bytes to the base handler's Transpose, and False writes them
             ' unchanged.
@@ -264,9 +264,9 @@ Public Class clsTelnet : Inherits TelnetProtocolHandler
             If (bytesRead > 0) Then
 
                 Me.InputFeed(state.Buffer, bytesRead)
-                Me.Negotiate(state.Buffer)
-                ' Raised on the socket thread with the ASCII text of the received bytes.
-                RaiseEvent DataAvailable(Me, New TelnetDataAvailableEventArgs(Encoding.ASCII.GetString(state.Buffer, 0, bytesRead)))
+                Dim n As Int32 = Me.Negotiate(state.Buffer)
+                ' Raised on the socket thread with the data bytes Negotiate left, one character per byte.
+                If n > 0 Then RaiseEvent DataAvailable(Me, New TelnetDataAvailableEventArgs(Encoding.GetEncoding("ISO-8859-1").GetString(state.Buffer, 0, n)))
                 ' Reuses the same state and buffer, so only one receive is ever outstanding.
                 client.BeginReceive(state.Buffer, 0, 256, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), state)
 

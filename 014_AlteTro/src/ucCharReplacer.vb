@@ -26,7 +26,7 @@ Public Class ucCharReplacer
 
                     Dim position As Integer
                     Do
-                        Dim result As String = ExtractStringFromString(sIn, position, KeyStart, KeyEnd, True)
+                        Dim result As String = ExtractStringFromString(sIn, position, KeyStart, KeyEnd, False)
                         If position < 0 Or String.IsNullOrEmpty(result) Then Exit Do
 
                         Dim c As Integer

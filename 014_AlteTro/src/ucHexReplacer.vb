@@ -19,7 +19,7 @@ Public Class ucHexReplacer
                 NewItems.RemoveAt(i)
                 Do
                     Dim iIndex As Integer = 0
-                    Dim Value As String = SELREREX.String.modString.ExtractStringFromString(sCommand, iIndex, Me.KeyStart, Me.KeyEnd, True)
+                    Dim Value As String = SELREREX.String.modString.ExtractStringFromString(sCommand, iIndex, Me.KeyStart, Me.KeyEnd, False)
 
                     ' Ends when no marker remains or the marker encloses nothing.
                     If iIndex < 0 Or String.IsNullOrEmpty(Value) Then Exit Do

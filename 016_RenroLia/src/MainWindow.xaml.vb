@@ -321,6 +321,10 @@ Partial Public Class MainWindow
         End Try
         LogAppliactionData()
         Me.Title = Application.ApplicationName & " Setup"
+        ucTitleMenu1.txtTitle.Text = Me.Title
+        ucTitleMenu1.txtApplicationVersion.Text = Application.ApplicationVersion
+        ucTitleMenu1.txtCompanyName.Text = Application.CompanyName
+        ucTitleMenu1.txtCompanyText.Text = Application.CompanyText
         ' This runs after logging, so the log shows InstallFolderName as read from the ini.
         Application.InstallFolderName = SELREREX.String.modString.TrimToChars(Application.InstallFolderName, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789.-_ ()".ToCharArray)
     End Sub

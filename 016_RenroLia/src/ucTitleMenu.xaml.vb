@@ -43,13 +43,6 @@ Public Class ucTitleMenu
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
-
-        txtTitle.Text = Application.ApplicationName & " Setup"
-        ' The named controls only exist after InitializeComponent, so these values are set after
-        ' it and read only once.
-        txtApplicationVersion.Text = Application.ApplicationVersion
-        txtCompanyName.Text = Application.CompanyName
-        txtCompanyText.Text = Application.CompanyText
     End Sub
 
 #End Region

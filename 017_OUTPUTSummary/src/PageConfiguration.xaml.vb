@@ -39,8 +39,8 @@ Public Class PageConfiguration
         fiCompanyLogo1 = New FileInfo(TB.SystemMain.modSystem.DocumentPath & "CompanyLogo1.png")
         fiCompanyLogo2 = New FileInfo(TB.SystemMain.modSystem.DocumentPath & "CompanyLogo2.png")
 
-        Icon1.Source = TB.Imaging.WPF.modImaging.LoadImageWithoutLock(fiCompanyLogo1)
-        Icon2.Source = TB.Imaging.WPF.modImaging.LoadImageWithoutLock(fiCompanyLogo2)
+        If fiCompanyLogo1.Exists Then Icon1.Source = TB.Imaging.WPF.modImaging.LoadImageWithoutLock(fiCompanyLogo1)
+        If fiCompanyLogo2.Exists Then Icon2.Source = TB.Imaging.WPF.modImaging.LoadImageWithoutLock(fiCompanyLogo2)
 
         '!! Sprache laden 
         cLanguage = clsOutputSummary.LanguageItem

@@ -309,6 +309,7 @@ Public Class clsFileIo
         Dim PublicProperties As List(Of String)
         Dim ValueString As String
         Dim ValueObject As Object
+        Dim Sections As New List(Of clsPaintPlugin)
 
         Dim xi As Integer = 0
         Dim dtStart As DateTime = Date.Now
@@ -416,6 +417,7 @@ Public Class clsFileIo
                     cPiaPlugins.AddNewOperatingPlugin(Plugin.PluginClassName, Plugin.RecommendedGuid, True, xi)
                 End If
             End If
+            Sections.Add(Plugin)
 
             ii += 1
         Loop
@@ -472,19 +474,18 @@ Public Class clsFileIo
         End If
 
         Debug.WriteLine("sw7: " & CStr(sw1.ElapsedMilliseconds) & "ms, file: " & fi.FullName)
-        ' Section Property_ii is read for LPlugins(ii), so the order of LPlugins must match the
-        ' order the sections were saved in.
+        ' Section Property_ii is read for the node the first pass matched or created for it.
         ii = 0
         Do
-            If ii > LPlugins.Count - 1 Then
+            If ii > Sections.Count - 1 Then
                 Exit Do
             Else
-                Plugin = LPlugins(ii)
+                Plugin = Sections(ii)
             End If
             ' The keys are copied first because PublicProperties(Key) is assigned further down,
             ' and changing a dictionary while enumerating its Keys throws.
             PublicProperties = New List(Of String)
-            If Plugin.PublicProperties IsNot Nothing Then
+            If Plugin IsNot Nothing AndAlso Plugin.PublicProperties IsNot Nothing Then
                 For Each Key In Plugin.PublicProperties.Keys
                     PublicProperties.Add(Key)
                 Next
@@ -552,9 +553,6 @@ Public Class clsFileIo
                     End If
                 End If
             Next
-            If ii <= LPlugins.Count - 1 Then
-                LPlugins(ii) = Plugin
-            End If
             ii += 1
         Loop
 

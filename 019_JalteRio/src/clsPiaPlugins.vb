@@ -46,6 +46,7 @@ Public Class clsPiaPlugins
     Dim UseAdvancedEventCall As Boolean = True
 
     Public Sub ShowPluginInfo(ByVal PluginInfo As PluginInfoStructure)
+        fPlugins.ListPlugins(New List(Of PluginInfoStructure)(LAvailablePluginInfos.Values))
         fPlugins.ShowPlugInInfo(PluginInfo)
         fPlugins.Show()
     End Sub

@@ -869,6 +869,10 @@ Public Class frmEditor
 
     End Sub
 
+    Private Sub UcEditor1_onMonitorValue(sender As Object, FromGuid As String, FromProperty As String, FromShowTitle As String, FromTitle As String, ToGuid As String, ToProperty As String, ToShowTitle As String, ToTitle As String, Value As Object) Handles UcEditor1.onMonitorValue
+        UcEditor1_OnError(sender, New Exception(String.Format("Monitoring: {0}.{1} > {2}.{3} = {4}", FromTitle, FromProperty, ToTitle, ToProperty, Value)))
+    End Sub
+
     Private Sub chkMonitorProperties_CheckedChanged(sender As Object, e As EventArgs) Handles chkMonitorProperties.CheckedChanged
         UcEditor1.UseMonitorProperty = chkMonitorProperties.Checked
 

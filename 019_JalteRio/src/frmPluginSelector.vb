@@ -5,12 +5,12 @@ Public Class frmPluginSelector
     Public Event SetDongle(ByVal PluginInfo As clsPiaPlugins.PluginInfoStructure)
     Public Property ExitActive As Boolean = False
 
-    Private Sub ListPlugins(ByVal L As List(Of clsPiaPlugins.PluginInfoStructure))
+    Public Sub ListPlugins(ByVal L As List(Of clsPiaPlugins.PluginInfoStructure))
         ' Load data to datagrid
         dgv.Rows.Clear()
         For Each P As clsPiaPlugins.PluginInfoStructure In L
             ' The values must follow the column order: N°, Active, Title, Description, Dongle.
-            dgv.Rows.Add(New Object() {P.OrderIndex, P.Active, P.ClassName, P.Description, P.Dongle.ToString})
+            dgv.Rows(dgv.Rows.Add(New Object() {P.OrderIndex, P.Active, P.ClassName, P.Description, P.Dongle.ToString})).Tag = P
         Next
         ' After a reload no row is selected, so the info panel is cleared.
         dgv.ClearSelection()
@@ -53,7 +53,7 @@ Public Class frmPluginSelector
         End If
     End Sub
 
-    Private Sub dgv_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgv.CellContentClick
-
+    Private Sub dgv_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgv.CellClick
+        If e.RowIndex > -1 Then ShowPlugInInfo(CType(dgv.Rows(e.RowIndex).Tag, clsPiaPlugins.PluginInfoStructure))
     End Sub
 End Class

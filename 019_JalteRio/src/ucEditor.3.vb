@@ -115,8 +115,8 @@ Partial Public Class ucEditor
         End Get
         Set(value As Boolean)
             If value Then
-                ' The form is created once and reused on later shows.
-                If fConnections Is Nothing Then fConnections = New frmConnections
+                ' The form is reused on later shows, and created anew after it was closed.
+                If fConnections Is Nothing OrElse fConnections.IsDisposed Then fConnections = New frmConnections
                 fConnections.Show()
                 ' The connection list is passed on every show, so a reopened form gets the current
                 ' list.
@@ -219,10 +219,9 @@ Partial Public Class ucEditor
                 End If
 
             Next tInfoItem
-            ' The DLL is loaded before the plugin is added as operating. The paint plugin is then
+            ' LoadPiaDll adds the main connector as operating plugin. The paint plugin is then
             ' looked up again because the lookup above ran before the add.
             LoadPiaDll(tInfo)
-            cPiaPlugins.AddNewOperatingPlugin(_strMainConnector, Nothing, False, -1)
             cplg = GetPaintPlugin(FindFlag.ClassName, _strMainConnector)
             If cplg IsNot Nothing Then
                 _MainConnector = cplg.Plugin

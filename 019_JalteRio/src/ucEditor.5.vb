@@ -236,6 +236,7 @@ Partial Public Class ucEditor
 
         'PluginReconnect (clsPlugins)
         clsFileIo.SortConnections(_LConnections) 'WICHTIG
+        If ShowConnections Then fConnections.SetConnectionList(_LConnections)
         ' The list was re-sorted just above, so this pass runs in sorted order. Do While re-reads
         ' Count on every step, so connections added by ConnectionChanged handlers are also
         ' visited.

@@ -599,10 +599,10 @@ Partial Public Class ucEditor
 
                 Try
                     For Each PI As Reflection.PropertyInfo In CurrP.GetType.GetProperties
-                        ' Names containing guid, path or plugin are skipped, so the new instance
-                        ' keeps its own identity and Plugin reference. Copy leaves out path and
-                        ' plugin names but still writes guid lines.
-                        If Not PI.Name.ToLower.Contains("guid") And Not PI.Name.ToLower.Contains("guid") And Not PI.Name.ToLower.Contains("path") And Not PI.Name.ToLower.Contains("plugin") Then
+                        ' Names containing guid, path or plugin, and PublicProperties, are skipped, so
+                        ' the new instance keeps its own identity, Plugin reference and property list.
+                        ' Copy leaves out path and plugin names but still writes guid lines.
+                        If Not PI.Name.ToLower.Contains("guid") And Not PI.Name.ToLower.Contains("guid") And Not PI.Name.ToLower.Contains("path") And Not PI.Name.ToLower.Contains("plugin") And PI.Name <> "PublicProperties" Then
                             Try
                                 ' A name missing from the clipboard throws KeyNotFoundException.
                                 ' The Catch around it skips just that property.

@@ -112,10 +112,7 @@ Class MainWindow
 
             Dim FrequencyItems = New List(Of fFrequencySets)(From Item In _Database.fFrequencySets Where Item.Id_User = user.Id Select Item)
             For Each frequencyItem As fFrequencySets In FrequencyItems
-                Dim SimpleItem As New SimpleDataViewModel
-                SimpleItem.FrequencyItems = UserConversion.ImportFrequencies(frequencyItem)
-
-                UserConversion.CopyByName(frequencyItem, SimpleItem)
+                Dim SimpleItem As SimpleDataViewModel = UserConversion.ConvertFrequencySet(frequencyItem)
                 ' Setups whose string imports to no items are left out.
                 If SimpleItem.FrequencyItems.Count > 0 Then
                     newUserInfoItemXml.FrequencyModels.Items.Add(SimpleItem)

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The mapping rules of MainWindow.Start, apart from the window and free of WPF types: which users
-''' are converted and how their database rows fill a profile.
+''' The mapping rules of MainWindow.Start, apart from the window: which users are converted and how
+''' their database rows fill a profile. Only ConvertFrequencySet needs WPF (SimpleDataViewModel).
 ''' </summary>
 Public Module UserConversion
 
@@ -37,11 +37,25 @@ Public Module UserConversion
     End Sub
 
     ''' <summary>
-    ''' The frequencies of one stored set. WasASolratix is an output of the import and is not used.
+    ''' The frequencies of one stored set; WasASolratix tells whether the import found SOLRATIX values.
     ''' </summary>
-    Public Function ImportFrequencies(row As fFrequencySets) As Collections.ObjectModel.ObservableCollection(Of FrequencyInterfaceLibrary.FrequencySet)
-        Dim WasASolratix As Boolean
+    Public Function ImportFrequencies(row As fFrequencySets, ByRef WasASolratix As Boolean) As Collections.ObjectModel.ObservableCollection(Of FrequencyInterfaceLibrary.FrequencySet)
         Return FrequencyInterfaceLibrary.Helper.ExportImportToString.ImportFromString(row.SettingsString, WasASolratix)
+    End Function
+
+    ''' <summary>
+    ''' One stored set as a profile set: its frequencies, the same-named columns, Comment as Title,
+    ''' Date as DateCreated (kept when NULL) and the tag "SOLRATIX" when the import marks a SOLRATIX set.
+    ''' </summary>
+    Public Function ConvertFrequencySet(row As fFrequencySets) As SimpleDataViewModel
+        Dim item As New SimpleDataViewModel
+        Dim WasASolratix As Boolean
+        item.FrequencyItems = ImportFrequencies(row, WasASolratix)
+        CopyByName(row, item)
+        item.Title = row.Comment
+        item.DateCreated = row.Date.GetValueOrDefault(item.DateCreated)
+        If WasASolratix Then item.AddTag("SOLRATIX")
+        Return item
     End Function
 
 End Module

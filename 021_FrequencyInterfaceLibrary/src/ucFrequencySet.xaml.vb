@@ -177,7 +177,6 @@ Public Class ucFrequencySet
     Private Sub Init()
         'Default Values:
         Scale1.ScaleY = 0
-        ScaleWaveSimulator.ScaleY = 0
 
         If FrequencySet IsNot Nothing OrElse TypeOf DataContext Is FrequencySet Then
             ' A card in an item template gets its set as DataContext only.

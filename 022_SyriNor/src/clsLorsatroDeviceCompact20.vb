@@ -539,6 +539,7 @@ Public Class clsLorsatroDeviceCompact20
 
 
         End If
+        SaveSettingToFile(fi, SettingData)
         StatusMessage = "*Device setting saved (9)"
 
         Return MyBase.SaveSetting(fi, OptionalMessage)
@@ -790,16 +791,18 @@ Public Class clsLorsatroDeviceCompact20
                         StatusMessage = "*Device type "
                     Case "GET state"
                         ' A state reply only counts as fresh when its index equals GetStateIndex.
-                        ' Any other index leaves _LastStateReceivedDate unchanged, which feeds the
-                        ' 30 s reset and the 60 s readiness timeout.
+                        ' Any other index leaves _LastStateReceivedDate unchanged, but the expected
+                        ' index is taken from the reply, so the next reply counts again.
                         _LastReceivedStateIndex = Math.Abs(myVal(Value))
 
                         If _LastReceivedStateIndex = GetStateIndex Then
                             _LastStateReceivedDate = DateTime.Now
                             StatusMessage = ""
-                            ' The next state reply must carry the next index.
-                            IncreaseStateIndex()
+                        Else
+                            _GetStateIndex = _LastReceivedStateIndex
                         End If
+                        ' The next state reply must carry the next index.
+                        IncreaseStateIndex()
 
                     Case "GET program run"
                         ProgramIndex = myVal(Value)

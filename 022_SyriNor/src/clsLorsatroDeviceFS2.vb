@@ -203,15 +203,16 @@ Public Class clsLorsatroDeviceFS2
 
     Private Sub RefreshLanguage(cLanguage As ILanguage, AutoGenerateIfNotAvailable As Boolean)
         If cLanguage IsNot Nothing And _InfoPanel IsNot Nothing Then
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtBusyCaption", _InfoPanel.txtBusyCaption.Text, AutoGenerateIfNotAvailable)
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtConnectedCaption", _InfoPanel.txtConnectedCaption.Text, AutoGenerateIfNotAvailable)
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtDisconnectedCaption", _InfoPanel.txtDisconnectedCaption.Text, AutoGenerateIfNotAvailable)
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtFrequencyCaption", _InfoPanel.txtFrequencyCaption.Text, AutoGenerateIfNotAvailable)
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtDeviceCaption", _InfoPanel.txtDeviceCaption.Text, AutoGenerateIfNotAvailable)
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtIdleCaption", _InfoPanel.txtIdleCaption.Text, AutoGenerateIfNotAvailable)
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtNotReadyCaption", _InfoPanel.txtNotReadyCaption.Text, AutoGenerateIfNotAvailable)
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtReadyCaption", _InfoPanel.txtReadyCaption.Text, AutoGenerateIfNotAvailable)
-            cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtTimeCaption", _InfoPanel.txtTimeCaption.Text, AutoGenerateIfNotAvailable)
+            Dim Word As String = Nothing
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtBusyCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtBusyCaption.Text = Word
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtConnectedCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtConnectedCaption.Text = Word
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtDisconnectedCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtDisconnectedCaption.Text = Word
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtFrequencyCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtFrequencyCaption.Text = Word
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtDeviceCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtDeviceCaption.Text = Word
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtIdleCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtIdleCaption.Text = Word
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtNotReadyCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtNotReadyCaption.Text = Word
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtReadyCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtReadyCaption.Text = Word
+            If cLanguage.GetWord("clsLorsatroDevice.ucConnectionInfo.txtTimeCaption", Word, AutoGenerateIfNotAvailable) Then _InfoPanel.txtTimeCaption.Text = Word
         End If
     End Sub
 

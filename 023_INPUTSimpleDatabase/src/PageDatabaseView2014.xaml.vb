@@ -997,10 +997,11 @@ Public Class PageDatabaseView2014
     End Sub
 
     ''' <summary>
-    ''' Clearing the selection raises SelectionChanged, which re-evaluates whether the editor is
-    ''' enabled.
+    ''' Shows or hides the editor column through EditModeActive. Clearing the selection raises
+    ''' SelectionChanged, which re-evaluates whether the editor is enabled.
     ''' </summary>
     Private Sub chkIsEditable_Click(sender As Object, e As RoutedEventArgs) Handles chkIsEditable.Click
+        CType(LayoutRoot.FindResource("DataModel1"), DataModel).EditModeActive = chkIsEditable.IsChecked
         dgv1.SelectedIndex = -1
 
     End Sub
@@ -1352,7 +1353,7 @@ Public Class PageDatabaseView2014
     Private Sub btnClearDevice_Click(sender As Object, e As RoutedEventArgs) Handles btnClearDevice.Click
         If MessageBox.Show(MsgKillDatabaseInTheDevice, "", MessageBoxButton.OKCancel) = MessageBoxResult.OK Then
 
-            ' The F-SCANT string is built from an empty item list.
+            ' The F-SCANT string is built from a single "EMPTY" item.
             Dim ETF As New ExportToLorsatroDevice
 
 
@@ -1361,6 +1362,7 @@ Public Class PageDatabaseView2014
             Dim K As New SimpleDataViewModel
             K.Title = "EMPTY"
             K.FrequencyItems.Add(New FrequencyInterfaceLibrary.FrequencySet)
+            DatabaseItems.Add(K)
             Dim s As String = ETF.GetLorsatroString(DatabaseItems)
             DatabaseStringForDevice = ""
             DatabaseStringForDevice = s

@@ -122,7 +122,7 @@ Public Class ucTitleCheckBox
     ''' <summary>
     ''' This default BitmapImage is one instance shared by every control that has no Icon set.
     ''' </summary>
-    Public Shared ReadOnly IconProperty As DependencyProperty = DependencyProperty.Register("Icon", GetType(ImageSource), GetType(ucTitleCheckBox), New FrameworkPropertyMetadata(New Media.Imaging.BitmapImage(New Uri("/Images/Home.png", UriKind.Relative))))
+    Public Shared ReadOnly IconProperty As DependencyProperty = DependencyProperty.Register("Icon", GetType(ImageSource), GetType(ucTitleCheckBox), New FrameworkPropertyMetadata(New Media.Imaging.BitmapImage(New Uri("/INPUT%20-%20SimpleDatabase;component/Images/Home.png", UriKind.Relative))))
     Public Property Icon As ImageSource
         Get
             Return CType(GetValue(IconProperty), ImageSource)

@@ -621,7 +621,7 @@ Public Class UserInfo2014ViewModelItem
         Get
             ' Loads only once. The flag is set before LoadNow, so a load that throws is not
             ' retried on the next get.
-            If Not _FrequencyModelsLoaded AndAlso _FrequencyModels IsNot Nothing Then
+            If Not _FrequencyModelsLoaded AndAlso _FrequencyModels IsNot Nothing AndAlso fi IsNot Nothing Then
                 _FrequencyModelsLoaded = True
                 _FrequencyModels.LoadNow(fi)
             End If

@@ -346,13 +346,13 @@ Public Class clsLicenseManager
     End Sub
 
     Private Sub CalcNow()
-        Dim WVOK As Integer
-        Dim WVSER As Integer
+        Dim WVOK As Long
+        Dim WVSER As Long
 
         Dim LOK As Boolean = False
 
         If String.IsNullOrEmpty(_DeviceSerial) Then
-            If Integer.TryParse(MySettings.Default.WebDeviceCode, WVOK) AndAlso Integer.TryParse(_WebUserCode, WVSER) Then
+            If Long.TryParse(MySettings.Default.WebDeviceCode, WVOK) AndAlso Long.TryParse(_WebUserCode, WVSER) Then
                 WVOK += 15
                 WVOK *= WVOK
                 LOK = WVSER = WVOK
@@ -363,7 +363,7 @@ Public Class clsLicenseManager
             For Each W As String In _DeviceUserCode.Split(";"c)
                 WVOK = 0
                 If Not String.IsNullOrEmpty(W) Then
-                    If Integer.TryParse(_DeviceSerial, WVOK) AndAlso Integer.TryParse(W, WVSER) Then
+                    If Long.TryParse(_DeviceSerial, WVOK) AndAlso Long.TryParse(W, WVSER) Then
                         Try
                             WVOK += 15
                             WVOK *= WVOK

@@ -65,9 +65,14 @@ Public Class clsWaveViewer
         End Get
         Set(ByVal value As FrequencySet)
             If Not _FrequencyItem Is value Then
-                ' WithEvents moves the handler from the old set to the new one; values already on
-                ' the new set are not pushed to the display, only later changes are.
+                ' WithEvents moves the handler from the old set to the new one; the values already on
+                ' the new set are pushed to the display here, later changes through the handler.
                 _FrequencyItem = value
+                If value IsNot Nothing Then
+                    WindowInstance.ucWaves1.Frequency = value.Frequency
+                    WindowInstance.ucWaves1.AmplitudePercent = value.PowerPercent
+                    WindowInstance.ucWaves1.WaveForm = value.WaveForm
+                End If
                 OnPropertyChanged(Guid)
             End If
         End Set

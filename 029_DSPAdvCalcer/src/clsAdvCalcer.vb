@@ -85,6 +85,7 @@ Public Class clsAdvCalcer
         Set(value As Double)
             If _SingleStepFrequency <> value Then
                 _SingleStepFrequency = value
+                Calc()
                 OnPropertyChanged(Me.Guid)
             End If
         End Set

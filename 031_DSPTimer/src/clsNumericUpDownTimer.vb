@@ -43,12 +43,8 @@ Public Class clsNumericUpDownTimer
             If Single.IsNaN(value) Then value = 0
             If Single.IsInfinity(value) Then value = 0
             'only value between minium and maximum shall be allowed
-            If _Interval >= 0 Then
-                ' With Minimum 0 and Maximum 2000, an input of 2500 is stored as 2000.
-                _NewValueDouble = Math.Max(Math.Min(_NewValueDouble, _Maximum), _Minimum)
-            Else
-                _NewValueDouble = Math.Min(Math.Max(_NewValueDouble, _Maximum), _Minimum)
-            End If
+            ' With Minimum 0 and Maximum 2000, an input of 2500 is stored as 2000.
+            _NewValueDouble = Math.Max(Math.Min(_NewValueDouble, Math.Max(_Minimum, _Maximum)), Math.Min(_Minimum, _Maximum))
             ' ValueInteger is updated before the equality check, so it follows every assignment.
             ValueInteger = _NewValueDouble
             If _Value = _NewValueDouble Then Exit Property
@@ -212,6 +208,9 @@ Public Class clsNumericUpDownTimer
                 End If
             End If
         End If
+        ' Wrap and bounce work between the lower and the higher bound, whichever order they are set in.
+        _min = Math.Min(_Minimum, _Maximum)
+        _max = Math.Max(_Minimum, _Maximum)
         If ResultValue > _max Then
             If _ForwardBackMode Then
                 ResultValue = _max
@@ -268,12 +267,12 @@ Public Class clsNumericUpDownTimer
     Private Sub BackgroundWorker_RunWorkerCompleted(ByVal sender As Object, _
      ByVal e As RunWorkerCompletedEventArgs) _
      Handles BackgroundWorker.RunWorkerCompleted
-        ' Run may have been cleared while waiting, so no step is taken then.
-        If _Run Then
+        ' Run or Connect may have been cleared while waiting, so no step is taken then.
+        If _Run And _Connect Then
             DoWork()
         End If
         ' Checked again because DoWork can end a one-shot run.
-        If _Run Then
+        If _Run And _Connect Then
             If Not BackgroundWorker.IsBusy Then BackgroundWorker.RunWorkerAsync()
         End If
     End Sub

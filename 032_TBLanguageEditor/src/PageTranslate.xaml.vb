@@ -227,6 +227,7 @@ Public Class PageTranslate
     End Sub
     Private Sub btnReadKeyWords_Click(sender As Object, e As RoutedEventArgs)
         cShared.cLang.ReadKeysFromRegisteredControls()
+        cShared._ContentChanged = True
 
         LanguageItem = cShared.cLang.SelectedLanguageItem
 
@@ -290,6 +291,7 @@ Public Class PageTranslate
                 cShared.cLang.SelectedLanguageItem.WordCollection.Add(NewWord)
             End If
         Next
+        cShared._ContentChanged = True
         UpdateData()
     End Sub
     Private Sub btnPaste_Click(sender As Object, e As RoutedEventArgs)
@@ -323,6 +325,7 @@ Public Class PageTranslate
                 End If
             Next
             LanguageItem = cShared.cLang.SelectedLanguageItem
+            cShared._ContentChanged = True
             UpdateData()
             ' This counts every clipboard item, whether it was added, replaced or merged.
             Dim ItemCount As Integer = cShared.ClipboardItems.WordCollection.Count
@@ -378,6 +381,7 @@ Public Class PageTranslate
 
         Catch ex As Exception
         End Try
+        cShared._ContentChanged = True
         UpdateData()
         MessageBox.Show("Merging completed: " & MergeCount.ToString & " items merged!")
 

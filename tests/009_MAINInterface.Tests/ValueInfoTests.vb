@@ -7,16 +7,17 @@ Imports System.Drawing
 Public Class ValueInfoTests
 
     <Theory>
-    <InlineData(5.0F, 4.0F)>
-    <InlineData(9.9F, 10.0F)>
-    <InlineData(12.0F, 10.0F)>
-    <InlineData(-3.0F, 0.0F)>
-    Public Sub ValueInfoSingle_ClampsThenSnapsToInterval(ByVal Value As Single, ByVal Expected As Single)
+    <InlineData(1.0F, 1.0F)>
+    <InlineData(9.0F, 9.0F)>
+    <InlineData(4.0F, 5.0F)>
+    <InlineData(12.0F, 9.0F)>
+    <InlineData(-3.0F, 1.0F)>
+    Public Sub ValueInfoSingle_SnapsFromMinimumWithinRange(ByVal Value As Single, ByVal Expected As Single)
         Dim vi As New ValueInfoSingle
-        vi.ValueSettingsString = "0;10;2;4;"
-        Assert.Equal(0.0F, vi.Minimum)
-        Assert.Equal(10.0F, vi.Maximum)
-        Assert.Equal(4.0F, vi.Default)
+        vi.ValueSettingsString = "1;9;4;5;"
+        Assert.Equal(1.0F, vi.Minimum)
+        Assert.Equal(9.0F, vi.Maximum)
+        Assert.Equal(5.0F, vi.Default)
         Assert.Equal(Expected, vi.Trimvalue(Value))
     End Sub
 

@@ -46,4 +46,21 @@ Public Class SoundGeneratorTests
         Assert.Equal(0.5 * System.Math.Sin(5 * System.Math.PI / 8), BitConverter.ToSingle(b, 4), 5)
     End Sub
 
+    ''' <summary>A Frequency change that arrives while the player's worker is busy gets a run of its own.</summary>
+    <Fact>
+    Public Sub FrequencyChange_WhileTheWorkerIsBusy_StartsAnotherRun()
+        Using snd As New clsSnd
+            Dim bw As ComponentModel.BackgroundWorker = GetType(clsSnd).GetField("_BwPlayer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(snd)
+            Dim runs As New Threading.SemaphoreSlim(0), go As New Threading.ManualResetEventSlim
+            AddHandler bw.DoWork, Sub()
+                                      runs.Release()
+                                      go.Wait()
+                                  End Sub
+            snd.Frequency = 440
+            Assert.True(runs.Wait(5000))
+            snd.Frequency = 880
+            go.Set()
+            Assert.True(runs.Wait(5000))
+        End Using
+    End Sub
 End Class

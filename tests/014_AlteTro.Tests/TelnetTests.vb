@@ -59,8 +59,38 @@ Public Class TelnetTests
                 s.Write(Encoding.ASCII.GetBytes("hello"), 0, 5)
                 Assert.True(gotHello.WaitOne(5000), "no data from the server")
 
+                ' One byte per character; Transpose doubles the IAC byte.
                 t.Send("ab" & ChrW(255), True)
-                Assert.Equal(Encoding.ASCII.GetBytes("ab?"), ReadExactly(s, 3))
+                Assert.Equal(New Byte() {97, 98, 255, 255}, ReadExactly(s, 4))
+            End Using
+        Finally
+            t.Disconnect()
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Telnet_NegotiationAndTextInOnePacket_OnlyTextArrives()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim received As New Text.StringBuilder
+        Dim gotText As New Threading.ManualResetEvent(False)
+        Dim t As New clsTelnet
+        AddHandler t.DataAvailable, Sub(sender, e)
+                                        SyncLock received
+                                            received.Append(e.Data)
+                                            If received.Length >= 7 Then gotText.Set()
+                                        End SyncLock
+                                    End Sub
+        Try
+            t.Connect("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
+            Using server As TcpClient = listener.AcceptTcpClient()
+                t.Receive()
+                ' IAC DO TERMINAL-TYPE, "login:" and 0xE9 (é) in one write
+                Dim b As Byte() = {255, 253, 24, 108, 111, 103, 105, 110, 58, 233}
+                server.GetStream.Write(b, 0, b.Length)
+                Assert.True(gotText.WaitOne(5000), "no data from the server")
+                Assert.Equal("login:" & ChrW(233), received.ToString)
             End Using
         Finally
             t.Disconnect()

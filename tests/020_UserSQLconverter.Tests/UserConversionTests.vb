@@ -51,10 +51,13 @@ Public Class UserConversionTests
         Dim row As New fFrequencySets With {.Id = 1, .Id_User = 3, .Comment = Nothing,
             .SettingsString = ExportImportToString.CompressString("<INDEX=0;FRE=1000;MV=50;>" & vbCrLf & "<INDEX=1;FRE=2500;>" & vbCrLf)}
 
-        Dim sets = UserConversion.ImportFrequencies(row)
+        Dim WasASolratix As Boolean
+        Dim sets = UserConversion.ImportFrequencies(row, WasASolratix)
 
         Assert.Equal(New Double() {1000, 2500}, sets.Select(Function(f) f.Frequency).ToArray)
         Assert.Equal(50, sets(0).MeasureValuePercent)
+        ' MV values mark a SOLRATIX set; ConvertFrequencySet tags it "SOLRATIX" for 024.
+        Assert.True(WasASolratix)
     End Sub
 
 End Class

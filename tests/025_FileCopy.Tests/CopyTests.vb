@@ -34,7 +34,6 @@ Public Class CopyTests
         AddHandler c.Failed, Sub(s, a, b) done.Set()
         c.StartNow()
         Assert.True(done.WaitOne(30000), "no Completed/Failed event")
-        Threading.Thread.Sleep(200) ' the attribute step runs after the event
         Return ok
     End Function
 
@@ -87,6 +86,25 @@ Public Class CopyTests
         File.SetLastWriteTimeUtc(dst, File.GetLastWriteTimeUtc(src).AddDays(daysNewer))
         Assert.True(RunCopy(src, dst))
         Assert.Equal(data, File.ReadAllBytes(dst))
+    End Sub
+
+    <Fact>
+    Public Sub Completed_IsRaisedAfterTheTimesAreSet()
+        Dim src = Path.Combine(dir, "src.bin")
+        Dim dst = Path.Combine(dir, "dst.bin")
+        File.WriteAllBytes(src, Bytes(10000, 6))
+        Dim t As New Date(2020, 1, 1, 0, 0, 0, DateTimeKind.Utc)
+        File.SetLastWriteTimeUtc(src, t)
+        Dim seen As Date
+        Dim done As New Threading.ManualResetEvent(False)
+        Dim c As New Copy(New FileInfo(src), New FileInfo(dst), False)
+        AddHandler c.Completed, Sub(s, a, b)
+                                    seen = File.GetLastWriteTimeUtc(dst) ' read while the event runs
+                                    done.Set()
+                                End Sub
+        c.StartNow()
+        Assert.True(done.WaitOne(30000), "no Completed event")
+        Assert.Equal(t, seen)
     End Sub
 
     <Theory>

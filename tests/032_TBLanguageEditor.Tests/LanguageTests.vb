@@ -105,7 +105,7 @@ Public Class LanguageTests
 
             Assert.False(Lang.GetWord("Main btnNew", Value, True))
             Assert.Equal("Main btnNew", Value)
-            Assert.True(Lang.GetWord("Main btnNew", Value, True))
+            Assert.False(Lang.GetWord("Main btnNew", Value, True))
             Assert.Equal(1, Lang.SelectedLanguageItem.WordCollection.Where(Function(w) w.Key = "Main btnNew").Count)
 
             Assert.False(Lang.GetWord("Main btnMissing", Value, False))
@@ -118,6 +118,43 @@ Public Class LanguageTests
             Assert.True(Lang.GetWord("Main btnCancel", Text))
             Assert.Equal("Abbrechen", Text)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetWord_UntranslatedRow_GivesEnglish_AndKeepsTextWhenAllEmpty()
+        Using Lang As New clsLanguage2011
+            Lang.AutoSave = False
+            Lang.SelectedLanguageItem = NewLanguageFile("de - German.lan", Word("Main btnOk", "OK", ""), Word("Main btnNew", "", ""))
+            Dim Text As String = "|OK"
+            Assert.True(Lang.GetWord("Main btnOk", Text))
+            Assert.Equal("OK", Text)
+            Text = "|New"
+            Assert.False(Lang.GetWord("Main btnNew", Text))
+            Assert.Equal("|New", Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ResxLanguage_SaveKeepsTheResx_AndBothReload()
+        Dim Resx As String = Path.Combine(Folder.FullName, "de - German.resx")
+        Dim Xml As String = "<root><data name=""k""><value>Ja</value><comment>Yes</comment></data></root>"
+        File.WriteAllText(Resx, Xml)
+        Dim Items As New clsWordItems
+        Items.File = New FileInfo(Resx)
+        Items.Load()
+        Items.WordCollection(0).TranslatedLanguage = "Jawohl"
+        Items.Save()
+        Assert.Equal(Xml, File.ReadAllText(Resx))
+
+        Dim Value As String = Nothing
+        Dim FromResx As New clsWordItems
+        FromResx.File = New FileInfo(Resx)
+        Assert.True(FromResx.GetWord("k", Value))
+        Assert.Equal("Ja", Value)
+        Dim FromLan As New clsWordItems
+        FromLan.File = New FileInfo(Path.Combine(Folder.FullName, "de - German.lan"))
+        Assert.True(FromLan.GetWord("k", Value))
+        Assert.Equal("Jawohl", Value)
     End Sub
 
     <Fact>

@@ -21,4 +21,11 @@ Public Class AdvCalcerTests
         Assert.Equal(diff, c.FrequencyDiff)
         Assert.Equal(stepSize, c.AutoSingleStepFrequency)
     End Sub
+
+    <Fact>
+    Public Sub ManualStepChange_WithRunOff_IsTakenOver()
+        Dim c As New clsAdvCalcer With {.Connect = True, .SingleStepFrequency = 7}
+        RunDispatcher(50)
+        Assert.Equal(7.0, c.AutoSingleStepFrequency)
+    End Sub
 End Class

@@ -18,16 +18,39 @@ Public Class TimerTests
         Assert.Equal(expectedInterval, t.Interval)
     End Sub
 
-    ''' <summary>One step of 031 (DoWork): step, wrap above Maximum, countdown between inverted bounds.</summary>
+    ''' <summary>One step of 031 (DoWork): step, wrap above Maximum, countdown between inverted bounds, wrap below the lower bound.</summary>
     <Theory>
     <InlineData(0, 2000, 10, 1, 11)>
     <InlineData(100, 200, 100, 250, 150)>
     <InlineData(10, 0, 10, -3, 7)>
-    <InlineData(10, 0, 1, -3, 0)>
+    <InlineData(10, 0, 1, -3, 8)>
     Public Sub Step031_WrapsAndCountsDown(min As Single, max As Single, start As Single, interval As Single, expected As Single)
         Dim t As New T031 With {.Minimum = min, .Maximum = max, .Interval = interval, .Value = start}
         CallPrivate(t, "DoWork")
         Assert.Equal(expected, t.Value)
+    End Sub
+
+    ''' <summary>031 bounce turns at either end and stays in the range, whichever order the bounds are set in.</summary>
+    <Theory>
+    <InlineData(0, 10, 8, 1, "9 10 10 9 8 7")>
+    <InlineData(10, 0, 4, -2, "2 0 0 2 4 6")>
+    Public Sub Bounce031_GoesUpAndBackDownInTheRange(min As Single, max As Single, start As Single, interval As Single, expected As String)
+        Dim t As New T031 With {.Minimum = min, .Maximum = max, .Interval = interval, .Value = start, .ForwardBackMode = True}
+        Dim seen As New List(Of Single)
+        For i = 1 To 6
+            CallPrivate(t, "DoWork")
+            seen.Add(t.Value)
+        Next
+        Assert.Equal(expected, String.Join(" ", seen))
+    End Sub
+
+    <Fact>
+    Public Sub Timer031_ConnectOff_MakesNoSteps()
+        Dim t As New T031 With {.IntervallMilliSeconds = 1000}
+        t.Run = True
+        Threading.Thread.Sleep(100)
+        t.Run = False
+        Assert.Equal(0F, t.Value)
     End Sub
 
     <Fact>

@@ -336,9 +336,6 @@ Class ProcessFileCopy
                 ' Set only after every byte is written. The Finally block passes it to
                 ' SetFileAttributes to decide whether the source attributes are copied.
                 bFileCompleted = True
-                ' FileCompleted is also raised on abort and interrupt, so it does not prove the
-                ' file was fully copied.
-                RaiseEvent FileCompleted(Me, fileToProcess)
             End If
 
         Catch ex As System.IO.IOException
@@ -395,6 +392,9 @@ Class ProcessFileCopy
             fileToProcess.ErrorStatus = ex.Message
             RaiseEvent EventfileErrorToProcess(Me, fileToProcess)
         End Try
+        ' Raised after the file is closed and its times and attributes are set. The abort and
+        ' interrupt handlers raise it too, so it does not prove the file was fully copied.
+        If bFileCompleted Then RaiseEvent FileCompleted(Me, fileToProcess)
     End Sub
 
 #End Region

@@ -51,7 +51,7 @@ Namespace My.Resources
         Friend ReadOnly Property CompanyLogo() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("CompanyLogo", resourceCulture)
-                Return CType(obj,System.Drawing.Bitmap)
+                Return New System.Drawing.Bitmap(New Global.System.IO.MemoryStream(CType(obj, Byte())))
             End Get
         End Property
         
@@ -61,7 +61,7 @@ Namespace My.Resources
         Friend ReadOnly Property Database2014() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("Database2014", resourceCulture)
-                Return CType(obj,System.Drawing.Bitmap)
+                Return New System.Drawing.Bitmap(New Global.System.IO.MemoryStream(CType(obj, Byte())))
             End Get
         End Property
         
@@ -71,7 +71,7 @@ Namespace My.Resources
         Friend ReadOnly Property Solratix() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("Solratix", resourceCulture)
-                Return CType(obj,System.Drawing.Bitmap)
+                Return New System.Drawing.Bitmap(New Global.System.IO.MemoryStream(CType(obj, Byte())))
             End Get
         End Property
         
@@ -81,7 +81,7 @@ Namespace My.Resources
         Friend ReadOnly Property Eap() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("Eap", resourceCulture)
-                Return CType(obj,System.Drawing.Bitmap)
+                Return New System.Drawing.Bitmap(New Global.System.IO.MemoryStream(CType(obj, Byte())))
             End Get
         End Property
         
@@ -91,7 +91,7 @@ Namespace My.Resources
         Friend ReadOnly Property Frequency() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("Frequency", resourceCulture)
-                Return CType(obj,System.Drawing.Bitmap)
+                Return New System.Drawing.Bitmap(New Global.System.IO.MemoryStream(CType(obj, Byte())))
             End Get
         End Property
         
@@ -101,7 +101,7 @@ Namespace My.Resources
         Friend ReadOnly Property Rotating_Spinner_44() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("Rotating_Spinner_44", resourceCulture)
-                Return CType(obj,System.Drawing.Bitmap)
+                Return New System.Drawing.Bitmap(New Global.System.IO.MemoryStream(CType(obj, Byte())))
             End Get
         End Property
         
@@ -120,7 +120,7 @@ Namespace My.Resources
         Friend ReadOnly Property User() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("User", resourceCulture)
-                Return CType(obj,System.Drawing.Bitmap)
+                Return New System.Drawing.Bitmap(New Global.System.IO.MemoryStream(CType(obj, Byte())))
             End Get
         End Property
     End Module

@@ -122,7 +122,7 @@ Partial Public Class ucTitleCheckBox
         End Set
     End Property
 
-    Public Shared ReadOnly IconProperty As DependencyProperty = DependencyProperty.Register("Icon", GetType(ImageSource), GetType(ucTitleCheckBox), New FrameworkPropertyMetadata(New Media.Imaging.BitmapImage(New Uri("/Images/Home.png", UriKind.Relative))))
+    Public Shared ReadOnly IconProperty As DependencyProperty = DependencyProperty.Register("Icon", GetType(ImageSource), GetType(ucTitleCheckBox), New FrameworkPropertyMetadata(New Media.Imaging.BitmapImage(New Uri("/OUTPUT%20-%20MainGUI;component/Images/Home.png", UriKind.Relative))))
 
     Private Sub ToggleButton_Checked(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Me.IsChecked = True

@@ -70,11 +70,10 @@ Namespace TB.Projects.PluginManager
         Public Overrides Function Trimvalue(ByVal Value As Single) As Single
             If Not SettingsAvailable Then Return Value
 
-            ' Clamp first, then snap, so the result is a multiple of Interval counted from zero,
-            ' not from Minimum.
-            Value = myTrim(Value, Minimum, Maximum)
-
+            ' Snap first, counted from Minimum, then clamp, so the result stays within the range.
             Value = SnapValueToIntervall(Value)
+
+            Value = myTrim(Value, Minimum, Maximum)
 
             ' LastValue is only updated when settings are available.
             LastValue = Value
@@ -83,9 +82,9 @@ Namespace TB.Projects.PluginManager
 
         Private Function SnapValueToIntervall(ByVal Value As Single) As Single
             ' For Single, Nothing is 0, so a zero interval turns snapping off. Math.Round uses
-            ' banker's rounding: with interval 2, 5 gives Round(2.5) = 2, so 4.
+            ' banker's rounding: with minimum 0 and interval 2, 5 gives Round(2.5) = 2, so 4.
             If Interval <> Nothing Then
-                Value = System.Math.Round((Value / Interval), 0) * Interval
+                Value = Minimum + System.Math.Round(((Value - Minimum) / Interval), 0) * Interval
             End If
             Return Value
         End Function

@@ -364,7 +364,7 @@ Namespace TB.SystemMain.Language
         End Function
         ''' <summary>
         ''' Value is set to Key before the lookup. Returns True only when the selected language has
-        ''' the key. A created entry has no translation and marks the data changed, so auto-save
+        ''' a text for the key. A created entry has no translation and marks the data changed, so auto-save
         ''' writes it.
         ''' </summary>
         Public Function GetWord(ByVal Key As String, ByRef Value As String, ByVal CreateIfNotAvailable As Boolean) As Boolean Implements ILanguage.GetWord
@@ -373,7 +373,7 @@ Namespace TB.SystemMain.Language
             GetWord = False
             If Not SelectedLanguageItem Is Nothing Then
                 If Not SelectedLanguageItem.GetWord(Key, Value) Then
-                    If CreateIfNotAvailable Then
+                    If CreateIfNotAvailable AndAlso Not SelectedLanguageItem.GetWord(Key, wi) Then
                         wi = New clsWordItem
                         wi.Key = Key
                         SelectedLanguageItem.WordCollection.Add(wi)
@@ -386,7 +386,7 @@ Namespace TB.SystemMain.Language
         End Function
         ''' <summary>
         ''' The three-argument lookup without creating the key. Value is only set when the selected
-        ''' language has the key, so a control text passed in stays as it is otherwise.
+        ''' language has a text for the key, so a control text passed in stays as it is otherwise.
         ''' </summary>
         Public Function GetWord(ByVal Key As String, ByRef Value As String) As Boolean Implements ILanguage.GetWord
             Dim Word As String = Nothing
@@ -421,7 +421,7 @@ Namespace TB.SystemMain.Language
                         ' Blank or whitespace-only keys are skipped, and keys already present are
                         ' left untouched.
                         If Not String.IsNullOrEmpty(WordKey) AndAlso WordKey.Trim.Length > 0 Then
-                            ItemAvailable = SelectedLanguageItem.GetWord(WordKey, "")
+                            ItemAvailable = SelectedLanguageItem.GetWord(WordKey, "") OrElse SelectedLanguageItem.GetWord(WordKey, NewWordItem)
                             If Not ItemAvailable Then
                                 NewWordItem = New clsWordItem
                                 NewWordItem.Key = WordKey

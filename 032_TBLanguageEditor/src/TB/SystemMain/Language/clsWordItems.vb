@@ -230,6 +230,8 @@ Public Class clsWordItems
     End Function
 
     Sub Save()
+        ' A language read from .resx is saved as the .lan beside it; the .resx stays as it is.
+        If Me.File.Extension.ToLower = ".resx" Then Me.File = New IO.FileInfo(IO.Path.ChangeExtension(Me.File.FullName, ".lan"))
         MAINInterface.TB.FileSystem.modFileSystem.CreateDirectories(Me.File.Directory)
         ' The list is written to a ".tmp" file and moved over the target only when complete, so a
         ' failed write leaves the old file in place.
@@ -328,8 +330,8 @@ Public Class clsWordItems
 
     End Function
     ''' <summary>
-    ''' Loads on first use; returns the translation, or the suggestion when the translation is
-    ''' empty.
+    ''' Loads on first use; returns the translation, else the suggestion, else English; False when
+    ''' all three are empty.
     ''' </summary>
     Function GetWord(ByVal Key As String,
                      ByRef Value As String) As Boolean
@@ -344,8 +346,12 @@ Public Class clsWordItems
             If _RetVal Then
                 If Not String.IsNullOrEmpty(_Item.TranslatedLanguage) Then
                     Value = _Item.TranslatedLanguage
-                Else
+                ElseIf Not String.IsNullOrEmpty(_Item.TranslatedSuggestion) Then
                     Value = _Item.TranslatedSuggestion
+                ElseIf Not String.IsNullOrEmpty(_Item.English) Then
+                    Value = _Item.English
+                Else
+                    _RetVal = False
                 End If
             End If
         End If
