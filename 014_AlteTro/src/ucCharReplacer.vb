@@ -24,7 +24,7 @@ Public Class ucCharReplacer
                 Dim sIn = .Text
                 If sIn.Contains(KeyStart) Then
 
-                    Dim position As Integer
+                    Dim position As Integer = 0
                     Do
                         Dim result As String = ExtractStringFromString(sIn, position, KeyStart, KeyEnd, False)
                         If position < 0 Or String.IsNullOrEmpty(result) Then Exit Do

@@ -43,11 +43,11 @@ Public Class ValueInfoTests
     End Sub
 
     <Fact>
-    Public Sub ValueInfoSizeF_ClampsAndSnapsEachAxis()
+    Public Sub ValueInfoSizeF_SnapsFromMinimumWithinRangeOnEachAxis()
         Dim vi As New ValueInfoSizeF
         ' Components are joined with "," inside a field, as ";" separates the fields.
-        vi.ValueSettingsString = "0,0;100,100;10,10;5,5"
-        Assert.Equal(New SizeF(100, 50), vi.Trimvalue(New SizeF(123, 47)))
+        vi.ValueSettingsString = "1,1;99,99;10,10;5,5"
+        Assert.Equal(New SizeF(99, 51), vi.Trimvalue(New SizeF(123, 47)))
     End Sub
 
 End Class

@@ -126,10 +126,11 @@ Namespace TB.Projects.PluginManager
         Public Overrides Function Trimvalue(ByVal Value As SizeF) As SizeF
             If Not SettingsAvailable Then Return Value
 
+            ' Snap first, counted from Minimum, then clamp, as the Single values do.
+            Value = SnapValueToIntervall(Value)
+
             Value.Width = myTrim(Value.Width, Minimum.Width, Maximum.Width)
             Value.Height = myTrim(Value.Height, Minimum.Height, Maximum.Height)
-
-            Value = SnapValueToIntervall(Value)
 
             LastValue = Value
             Return Value
@@ -137,8 +138,8 @@ Namespace TB.Projects.PluginManager
 
         Private Function SnapValueToIntervall(ByVal Value As SizeF) As SizeF
             ' Each axis snaps independently, and a zero step leaves that axis unchanged.
-            If Interval.Width <> Nothing Then Value.Width = System.Math.Round((Value.Width / Interval.Width), 0) * Interval.Width
-            If Interval.Height <> Nothing Then Value.Height = System.Math.Round((Value.Height / Interval.Height), 0) * Interval.Height
+            If Interval.Width <> Nothing Then Value.Width = Minimum.Width + System.Math.Round(((Value.Width - Minimum.Width) / Interval.Width), 0) * Interval.Width
+            If Interval.Height <> Nothing Then Value.Height = Minimum.Height + System.Math.Round(((Value.Height - Minimum.Height) / Interval.Height), 0) * Interval.Height
             Return Value
         End Function
 
@@ -193,8 +194,8 @@ Namespace TB.Projects.PluginManager
         Private Function SnapValueToIntervall(ByVal Value As RectangleF) As RectangleF
             If Interval.X <> Nothing Then Value.X = System.Math.Round((Value.X / Interval.X), 0) * Interval.X
             If Interval.Y <> Nothing Then Value.Y = System.Math.Round((Value.Y / Interval.Y), 0) * Interval.Y
-            If Interval.Width <> Nothing Then Value.Width = System.Math.Round((Value.Width / Interval.Width), 0) * Interval.Width
-            If Interval.Height <> Nothing Then Value.Height = System.Math.Round((Value.Height / Interval.Height), 0) * Interval.Height
+            If Interval.Width <> Nothing Then Value.Width = Minimum.Width + System.Math.Round(((Value.Width - Minimum.Width) / Interval.Width), 0) * Interval.Width
+            If Interval.Height <> Nothing Then Value.Height = Minimum.Height + System.Math.Round(((Value.Height - Minimum.Height) / Interval.Height), 0) * Interval.Height
             Return Value
         End Function
 
