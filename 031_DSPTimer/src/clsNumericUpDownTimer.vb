@@ -146,6 +146,19 @@ Public Class clsNumericUpDownTimer
         End Set
     End Property
 
+    Overrides Property Connect As Boolean
+        Get
+            Return MyBase.Connect
+        End Get
+        Set(ByVal value As Boolean)
+            MyBase.Connect = value
+            ' The worker only keeps going while connected, so connecting a running timer starts it.
+            If _Run And _Connect Then
+                If Not BackgroundWorker.IsBusy Then BackgroundWorker.RunWorkerAsync()
+            End If
+        End Set
+    End Property
+
     Private _ForwardBackMode As Boolean
 
     Property ForwardBackMode() As Boolean

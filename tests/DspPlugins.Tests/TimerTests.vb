@@ -45,12 +45,18 @@ Public Class TimerTests
     End Sub
 
     <Fact>
-    Public Sub Timer031_ConnectOff_MakesNoSteps()
-        Dim t As New T031 With {.IntervallMilliSeconds = 1000}
+    Public Sub Timer031_StepsOnlyWhileConnected()
+        Dim t As New T031 With {.IntervallMilliSeconds = 20}
         t.Run = True
         Threading.Thread.Sleep(100)
-        t.Run = False
         Assert.Equal(0F, t.Value)
+        t.Connect = True
+        Dim sw = Stopwatch.StartNew
+        While t.Value = 0 AndAlso sw.ElapsedMilliseconds < 3000
+            Threading.Thread.Sleep(10)
+        End While
+        t.Run = False
+        Assert.NotEqual(0F, t.Value)
     End Sub
 
     <Fact>
