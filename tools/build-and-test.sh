@@ -7,11 +7,13 @@ if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb xauth >/dev/null
 fi
 export MONO_IOMAP=all
+status=0
 dotnet build FSCANT3.sln -nologo -v q -clp:ErrorsOnly || { echo "build failed"; echo "0 passed, 1 failed"; exit 1; }
+# 016's install package (application\ and user\ beside RenroLia.exe) from the program folder
+dotnet msbuild 016_RenroLia/src/RenroLia.vbproj -t:MakeInstallPackage -nologo -v:q -clp:ErrorsOnly || status=1
 runner=$(ls ~/.nuget/packages/xunit.runner.console/*/tools/net48/xunit.console.exe | tail -1)
 mkdir -p bin/test-results
 rm -f bin/test-results/*.xml
-status=0
 for proj in $(dotnet sln FSCANT3.sln list | grep "^tests/"); do
   name=$(basename "$proj" .vbproj)
   dll=$(dirname "$proj")/bin/Debug/net48/$name.dll
