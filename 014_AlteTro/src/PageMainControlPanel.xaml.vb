@@ -113,6 +113,8 @@ Partial Public Class PageMainControlPanel
         ' cleanup run once per page instance.
         RemoveHandler TBHApplication.NavigationService.Navigating, AddressOf App_Navigating
         RemoveHandler TBHApplication.NavigationService.Navigated, AddressOf App_Navigated
+        ' The device pages save to LastFile when disposed, so they are closed before it is deleted.
+        Me.Dispose()
         ' Refresh is needed because FileInfo caches state; without it, Exists could be stale. A
         ' failed delete is ignored.
         TBHApplication.LastFile.Refresh()
@@ -124,7 +126,6 @@ Partial Public Class PageMainControlPanel
 
             End Try
         End If
-        Me.Dispose()
     End Sub
 
     Private Sub App_Navigated(sender As Object, e As System.Windows.Navigation.NavigationEventArgs)

@@ -12,4 +12,15 @@ Public Class clsMainConnector
         ClassDescription = "Starts and stops every plugin of the model (Connect and Run) through its Connect."
     End Sub
 
+    ' Set here, so the editor finds this plugin's Connect as the changed property and forwards it
+    ' over the Connect and Run links.
+    Overrides Property Connect As Boolean
+        Get
+            Return MyBase.Connect
+        End Get
+        Set(ByVal value As Boolean)
+            MyBase.Connect = value
+        End Set
+    End Property
+
 End Class

@@ -202,6 +202,20 @@ Public Class clsPiaPlugins
     End Function
 
     ''' <summary>
+    ''' A plugin's reference to another plugin's assembly resolves to that file in the plugin folder,
+    ''' loaded as LoadPlugin loads it (the one already loaded from there), so objects handed between
+    ''' plugins keep their types.
+    ''' </summary>
+    Private Function PluginAssemblyResolve(sender As Object, args As ResolveEventArgs) As Reflection.Assembly
+        Dim Name As String = New Reflection.AssemblyName(args.Name).Name
+        For Each Ext As String In {".dll", ".exe"}
+            Dim Fi As New FileInfo(Path.Combine(PluginDirectory.FullName, Name & Ext))
+            If Fi.Exists Then Return Reflection.Assembly.LoadFile(Fi.FullName)
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
     ''' Add the new operating plugin by its plugin info set
     ''' </summary>
     ''' <param name="PluginInfo"></param>
@@ -790,6 +804,7 @@ Public Class clsPiaPlugins
             If PluginDirectory.Parent.Exists Then PluginDirectory = PluginDirectory.Parent
 
         End If
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf PluginAssemblyResolve
 
         ''–> create directories
         Try

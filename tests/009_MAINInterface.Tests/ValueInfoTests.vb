@@ -43,11 +43,15 @@ Public Class ValueInfoTests
     End Sub
 
     <Fact>
-    Public Sub ValueInfoSizeF_SnapsFromMinimumWithinRangeOnEachAxis()
+    Public Sub ValueInfoSizeFAndRectangleF_SnapFromMinimumWithinRangeOnEachComponent()
         Dim vi As New ValueInfoSizeF
         ' Components are joined with "," inside a field, as ";" separates the fields.
         vi.ValueSettingsString = "1,1;99,99;10,10;5,5"
         Assert.Equal(New SizeF(99, 51), vi.Trimvalue(New SizeF(123, 47)))
+
+        Dim rect As New ValueInfoRectangleF
+        rect.ValueSettingsString = "1,1,1,1;8,8,8,8;4,4,4,4"
+        Assert.Equal(New RectangleF(5, 8, 8, 5), rect.Trimvalue(New RectangleF(4, 12, 8, 4)))
     End Sub
 
 End Class

@@ -34,4 +34,21 @@ Public Class EditorFileTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub MainConnect_StartsAndStopsEveryNode()
+        Dim Editor As New ucEditor
+        Dim Pia = CType(GetType(ucEditor).GetField("_cPiaPlugins", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Editor), clsPiaPlugins)
+        For Each P As IBase In New IBase() {New JalraBex.clsNumericUpDownSingle, New MAIN___Connector.clsMainConnector}
+            Pia.LAvailablePluginInfos.Add(P.ClassName, New clsPiaPlugins.PluginInfoStructure With {.ClassName = P.ClassName, .Plugin = P})
+        Next
+        Editor.AddPlugin("JalraBex.clsNumericUpDownSingle", "", False, 2)
+        Dim X = CType(Editor.GetPaintPlugin(0).Plugin, JalraBex.clsNumericUpDownSingle)
+        Editor.UseForwardProperty = True
+
+        Editor.MainConnect = True
+        Assert.True(X.Connect And X.Run)
+        Editor.MainConnect = False
+        Assert.False(X.Connect Or X.Run)
+    End Sub
+
 End Class

@@ -177,23 +177,23 @@ Namespace TB.Projects.PluginManager
         Public Overrides Function Trimvalue(ByVal Value As RectangleF) As RectangleF
             If Not SettingsAvailable Then Return Value
 
-            ' X, Y, Width and Height are each clamped on their own against the matching component
-            ' of Minimum and Maximum.
+            ' Snap first, counted from Minimum, then clamp X, Y, Width and Height each on its own
+            ' against the matching component of Minimum and Maximum, as the Single values do.
+            Value = SnapValueToIntervall(Value)
+
             Value.Width = myTrim(Value.Width, Minimum.Width, Maximum.Width)
             Value.Height = myTrim(Value.Height, Minimum.Height, Maximum.Height)
 
             Value.X = myTrim(Value.X, Minimum.X, Maximum.X)
             Value.Y = myTrim(Value.Y, Minimum.Y, Maximum.Y)
 
-            Value = SnapValueToIntervall(Value)
-
             LastValue = Value
             Return Value
         End Function
 
         Private Function SnapValueToIntervall(ByVal Value As RectangleF) As RectangleF
-            If Interval.X <> Nothing Then Value.X = System.Math.Round((Value.X / Interval.X), 0) * Interval.X
-            If Interval.Y <> Nothing Then Value.Y = System.Math.Round((Value.Y / Interval.Y), 0) * Interval.Y
+            If Interval.X <> Nothing Then Value.X = Minimum.X + System.Math.Round(((Value.X - Minimum.X) / Interval.X), 0) * Interval.X
+            If Interval.Y <> Nothing Then Value.Y = Minimum.Y + System.Math.Round(((Value.Y - Minimum.Y) / Interval.Y), 0) * Interval.Y
             If Interval.Width <> Nothing Then Value.Width = Minimum.Width + System.Math.Round(((Value.Width - Minimum.Width) / Interval.Width), 0) * Interval.Width
             If Interval.Height <> Nothing Then Value.Height = Minimum.Height + System.Math.Round(((Value.Height - Minimum.Height) / Interval.Height), 0) * Interval.Height
             Return Value

@@ -1,0 +1,36 @@
+''' <summary>
+''' Plugins in the plugin folder that use another plugin's assembly from that folder (clsPiaPlugins).
+''' </summary>
+Public Class PluginFolderTests
+
+    <Fact>
+    Public Sub LoadPlugin_ResolvesAnotherPluginsAssemblyFromThePluginFolder()
+        Dim Dir As New IO.DirectoryInfo(IO.Path.Combine(IO.Path.GetTempPath, "PluginFolderTests_" & System.Guid.NewGuid.ToString("N")))
+        Dir.Create()
+        Try
+            ' Two plugin assemblies: "TestA - Plugin" hands out an object of "TestB - Library".
+            Dim BPath As String = Compile(Dir, "TestB - Library", "public class B { }")
+            Dim APath As String = Compile(Dir, "TestA - Plugin", "public class A { public object Make() { return new B(); } }", BPath)
+            Dim Pia As New clsPiaPlugins
+            Pia.PluginDirectory = Dir
+
+            Dim A As Object = Pia.LoadPlugin(APath, "A")
+            ' A uses B before anything has loaded B; B is then the one LoadPlugin gives.
+            Dim Made As Object = A.Make()
+            Assert.Same(Pia.LoadPlugin(BPath, "B").GetType, Made.GetType)
+        Finally
+            Try
+                Dir.Delete(True)
+            Catch
+            End Try
+        End Try
+    End Sub
+
+    Private Shared Function Compile(ByVal Dir As IO.DirectoryInfo, ByVal Name As String, ByVal Source As String, ByVal ParamArray References() As String) As String
+        Dim Options As New CodeDom.Compiler.CompilerParameters(References, IO.Path.Combine(Dir.FullName, Name & ".dll"))
+        Dim Result = New Microsoft.CSharp.CSharpCodeProvider().CompileAssemblyFromSource(Options, Source)
+        Assert.False(Result.Errors.HasErrors)
+        Return Options.OutputAssembly
+    End Function
+
+End Class
