@@ -3,14 +3,19 @@
 ''' </summary>
 Public Class EditorFileTests
 
-    <Fact>
-    Public Sub SaveThenLoad_PutsEachValueOnItsOwnNodeWhenTheCanvasOrderChanges()
+    Private Shared Function NewEditor() As ucEditor
         Dim Editor As New ucEditor
         Dim Pia = CType(GetType(ucEditor).GetField("_cPiaPlugins", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Editor), clsPiaPlugins)
         ' The plugins the editor found in its folder: 036's NumericUpDownSingle and the main connector.
         For Each P As IBase In New IBase() {New JalraBex.clsNumericUpDownSingle, New MAIN___Connector.clsMainConnector}
             Pia.LAvailablePluginInfos.Add(P.ClassName, New clsPiaPlugins.PluginInfoStructure With {.ClassName = P.ClassName, .Plugin = P})
         Next
+        Return Editor
+    End Function
+
+    <Fact>
+    Public Sub SaveThenLoad_PutsEachValueOnItsOwnNodeWhenTheCanvasOrderChanges()
+        Dim Editor As ucEditor = NewEditor()
         ' Two nodes, then the main connector: the canvas after a load starts with the main connector.
         Editor.AddPlugin("JalraBex.clsNumericUpDownSingle", "", False, 2)
         Editor.AddPlugin("JalraBex.clsNumericUpDownSingle", "", False, 2)
@@ -36,11 +41,7 @@ Public Class EditorFileTests
 
     <Fact>
     Public Sub MainConnect_StartsAndStopsEveryNode()
-        Dim Editor As New ucEditor
-        Dim Pia = CType(GetType(ucEditor).GetField("_cPiaPlugins", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Editor), clsPiaPlugins)
-        For Each P As IBase In New IBase() {New JalraBex.clsNumericUpDownSingle, New MAIN___Connector.clsMainConnector}
-            Pia.LAvailablePluginInfos.Add(P.ClassName, New clsPiaPlugins.PluginInfoStructure With {.ClassName = P.ClassName, .Plugin = P})
-        Next
+        Dim Editor As ucEditor = NewEditor()
         Editor.AddPlugin("JalraBex.clsNumericUpDownSingle", "", False, 2)
         Dim X = CType(Editor.GetPaintPlugin(0).Plugin, JalraBex.clsNumericUpDownSingle)
         Editor.UseForwardProperty = True
