@@ -118,6 +118,13 @@ namespace OUTPUT___FrequencyVisualizer.Controls
 			DependencyObject parent = VTreeHelper.GetTopParent(this);
 			if (parent is Window)
 			{
+				// Show the dot containers
+				foreach (var item in LayoutRoot.Children)
+				{
+					if (item is Canvas)
+						((Canvas)item).Visibility = System.Windows.Visibility.Visible;
+				}
+
 				_storyboard.Begin();
 			}
 			else
