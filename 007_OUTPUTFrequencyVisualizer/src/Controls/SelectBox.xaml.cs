@@ -112,6 +112,11 @@ namespace OUTPUT___FrequencyVisualizer.Controls
             else
             {
                 ItemStack.Children.RemoveAt(index);
+                if (index < _selectedItem)
+                {
+                    _selectedItem--;
+                    SelectActiveIndex();
+                }
                 return true;
             }
         }
