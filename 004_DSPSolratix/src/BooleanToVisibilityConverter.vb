@@ -67,8 +67,8 @@ Public Class BoolToVisConverter : Implements IValueConverter
         ' Any numeric value other than zero counts as True, for example 5 gives True and 0 gives
         ' False.
         If Not TypeOf value Is Boolean AndAlso IsNumeric(value) Then  ' if not boolean, tries numeric
-            Dim i As Long
-            Integer.TryParse(value, i)
+            Dim i As Double
+            Double.TryParse(CStr(value), i)
             If i = 0 Then
                 value = False
             Else
