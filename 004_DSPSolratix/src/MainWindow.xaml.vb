@@ -81,6 +81,7 @@ Partial Public Class MainWindow
             Else
                 SetBackgroundBlack(False)
             End If
+            DirectCast(ucChart1.ContextMenu.Items(0), MenuItem).IsChecked = (DefaultValue = "1")
             chkMakeItBlack_Checked(ucChart1.ContextMenu.Items(0), Nothing)
 
             DefaultValue = "1"
