@@ -248,9 +248,11 @@ Public Class clsSolratix : Inherits clsDspTemplate
     Private Sub UpdateConnectAndRunNow()
         If _Connect And _Run Then
             WindowInstance.ucZoomHorizontal1.FrequencyItems = _FrequencyItems
+            WindowInstance.ucChart1.FrequencyItems = WindowInstance.ucZoomHorizontal1.FrequencyItemsFiltered
             WindowInstance.ucChart1.ClipperVisible = ClipperVisible
             ' Assigning the value to itself runs the setter, which pushes the range to the chart
             ' even when the value is unchanged.
+            MinimumGraphFrequency = MinimumGraphFrequency
             MaximumGraphFrequency = MaximumGraphFrequency
             SetSettingsPathForMainWindow()
             WindowInstance.Restore()
