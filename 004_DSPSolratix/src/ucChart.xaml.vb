@@ -144,6 +144,7 @@ Public Class ucChart
         End Set
     End Property
 
+    Private _HookedItems As New List(Of FrequencySet)
     WithEvents _FrequencyItems As New ObservableCollection(Of FrequencySet)
     Property FrequencyItems As ObservableCollection(Of FrequencySet)
         Get
@@ -151,6 +152,7 @@ Public Class ucChart
         End Get
         Set(value As ObservableCollection(Of FrequencySet))
             If _FrequencyItems IsNot value Then
+                DetachHookedItems()
                 _FrequencyItems = value
                 ' Passing Nothing as the event args makes the handler attach to every item of the
                 ' new collection. WithEvents already moves the CollectionChanged subscription to
@@ -164,24 +166,35 @@ Public Class ucChart
 
     Private Sub _FrequencyItems_CollectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs) Handles _FrequencyItems.CollectionChanged
         If e IsNot Nothing Then
+            If e.Action = Specialized.NotifyCollectionChangedAction.Reset Then DetachHookedItems()
             If e.OldItems IsNot Nothing Then
                 For Each item As FrequencySet In e.OldItems
                     RemoveHandler item.PropertyChanged, AddressOf Item_PropertyChanged
+                    _HookedItems.Remove(item)
                 Next
             End If
             If e.NewItems IsNot Nothing Then
                 For Each item As FrequencySet In e.NewItems
                     AddHandler item.PropertyChanged, AddressOf Item_PropertyChanged
+                    _HookedItems.Add(item)
                 Next
             End If
         Else
             If _FrequencyItems IsNot Nothing Then
                 For Each item As FrequencySet In _FrequencyItems
                     AddHandler item.PropertyChanged, AddressOf Item_PropertyChanged
+                    _HookedItems.Add(item)
                 Next
             End If
         End If
         UpdateGraph()
+    End Sub
+
+    Private Sub DetachHookedItems()
+        For Each item As FrequencySet In _HookedItems
+            RemoveHandler item.PropertyChanged, AddressOf Item_PropertyChanged
+        Next
+        _HookedItems.Clear()
     End Sub
 
     ''' <summary>
@@ -367,7 +380,7 @@ Public Class ucChart
             LineChartGrid.Visibility = Windows.Visibility.Hidden
             ChildGrid.Visibility = Windows.Visibility.Visible
 
-            ' The grid is first trimmed to ItemCount children and columns, then filled up. Each
+            ' The grid is first trimmed to ItemCount children and one column per child, then filled up. Each
             ' new bar's column is the child count before it is added, which keeps bar i in column
             ' i.
             Do
@@ -375,7 +388,7 @@ Public Class ucChart
                 ChildGrid.Children.RemoveAt(ChildGrid.Children.Count - 1)
             Loop
             Do
-                If ChildGrid.ColumnDefinitions.Count <= ItemCount Then Exit Do
+                If ChildGrid.ColumnDefinitions.Count <= ChildGrid.Children.Count Then Exit Do
                 ChildGrid.ColumnDefinitions.RemoveAt(ChildGrid.ColumnDefinitions.Count - 1)
             Loop
             Do
@@ -556,8 +569,8 @@ Public Class ucChart
     ''' </summary>
     Private Function PosToFrequencyItem(ByRef Pt As Point) As FrequencySet
         Dim F As Double = (ucLineChart.Maximum - ucLineChart.Minimum) / (ucLineChart.Pt1.RenderSize.Width) * Pt.X + ucLineChart.Minimum
-        ' Items more than 32767 away from the cursor's frequency are never matched.
-        Dim LastFound As Double = Int16.MaxValue
+        ' The nearest item is matched, however far it lies from the cursor's frequency.
+        Dim LastFound As Double = Double.MaxValue
         Dim FoundItem As FrequencySet = Nothing
         If ucLineChart.FrequencyItems IsNot Nothing Then
             For Each s As FrequencySet In ucLineChart.FrequencyItems
