@@ -274,7 +274,9 @@ Public Class ucChartBar
 
     Private Sub TmrSetupVisibilities2_Tick(sender As Object, e As EventArgs) Handles TmrSetupVisibilities2.Tick
         TmrSetupVisibilities2.Stop()
-        Me.SelectedGrid.Visibility = Visibility.Visible
+        If _FrequencySet IsNot Nothing AndAlso _FrequencySet.IsSelected Then
+            Me.SelectedGrid.Visibility = Visibility.Visible
+        End If
     End Sub
 
 End Class
