@@ -239,7 +239,10 @@ Partial Public Class ucChartMain
                     FrequencyItems = New ObjectModel.ObservableCollection(Of FrequencySet)()
                 End If
 
-                FrequencyItems.Clear()
+                ' Removed one by one, so every view sharing the list unhooks the old items.
+                Do While FrequencyItems.Count > 0
+                    FrequencyItems.RemoveAt(FrequencyItems.Count - 1)
+                Loop
 
                 For Each item As FrequencyInterfaceLibrary.FrequencySet In RanF
                     FrequencyItems.Add(item)
@@ -292,6 +295,11 @@ Partial Public Class ucChartMain
         End Get
         Set(ByVal value As System.Collections.ObjectModel.ObservableCollection(Of FrequencyInterfaceLibrary.FrequencySet))
             If _FrequencyItems Is value Then Return
+            If _FrequencyItems IsNot Nothing Then
+                For Each item As FrequencySet In _FrequencyItems
+                    RemoveHandler item.PropertyChanged, AddressOf Item_PropertyChanged
+                Next
+            End If
             _FrequencyItems = value
 
             ucChart1.FrequencyItems = _FrequencyItems
@@ -370,9 +378,8 @@ Partial Public Class ucChartMain
             FrequencyHelper.GetFreqencyRange(FrequencyItems, intMinFrequency, intMaxFrequency, intFrequencyRange)
 
 
-            ' The range is taken from FrequencyItems before pinned items widen min/max. The scroll
-            ' mapping below therefore spans the unpinned items only.
-            intFrequencyRange = intMaxFrequency - intMinFrequency
+            ' The range is taken after pinned items widen min/max. The scroll mapping below
+            ' therefore spans pinned and unpinned items.
             Try
                 If PinItems AndAlso ucChart1.PinnedItems IsNot Nothing Then
                     Dim fmin, fmax, frange As Double
@@ -383,6 +390,7 @@ Partial Public Class ucChartMain
             Catch ex As Exception
 
             End Try
+            intFrequencyRange = intMaxFrequency - intMinFrequency
 
 
             Dim Cw As Double = ScrollViewer1.ExtentWidth
@@ -504,11 +512,11 @@ Partial Public Class ucChartMain
 
     Private Sub LayoutRoot_PreviewMouseWheel(ByVal sender As Object, ByVal e As System.Windows.Input.MouseWheelEventArgs) Handles LayoutRoot.PreviewMouseWheel
 
-        ' One wheel notch is 120. The loop runs Abs(delta)+1 times, so one notch up raises 2
-        ' zoom-ins. A delta of 60 or less rounds to 0 and raises a single zoom-out.
+        ' One wheel notch is 120. The loop runs once per notch, and at least once, so a small
+        ' scroll raises a single zoom in its own direction.
         Dim delta As Integer = CInt(e.Delta / 120)
-        For i As Integer = 0 To Abs(delta)
-            RaiseEvent ZoomRequest(delta > 0, False)
+        For i As Integer = 1 To Max(1, Abs(delta))
+            RaiseEvent ZoomRequest(e.Delta > 0, False)
         Next
 
         Dim sb As Storyboard = ZoomBlinkerGrid.FindResource("ZoomBlinkStoryboard")
