@@ -35,6 +35,11 @@ Public Class ucLineChart
     Public Property FrequencyItems As ObservableCollection(Of FrequencySet)
         Set(ByVal Value As ObservableCollection(Of FrequencySet))
             If Object.ReferenceEquals(_FrequencyItems, Value) Then Exit Property
+            If Not _FrequencyItems Is Nothing Then
+                For Each Item As FrequencySet In _FrequencyItems
+                    RemoveHandler Item.PropertyChanged, AddressOf Item_PropertyChanged
+                Next
+            End If
             _FrequencyItems = Value
             ' Hooks PropertyChanged on every item of the new collection before the redraw is
             ' queued.
@@ -53,6 +58,7 @@ Public Class ucLineChart
     ''' </summary>
     Private Sub _FrequencyItems_CollectionChanged(sender As Object, e As Collections.Specialized.NotifyCollectionChangedEventArgs) Handles _FrequencyItems.CollectionChanged
         If Not e Is Nothing Then
+            If e.Action = Collections.Specialized.NotifyCollectionChangedAction.Reset Then UpdateGraph()
             If Not e.OldItems Is Nothing Then
                 For Each Item As FrequencySet In e.OldItems
                     RemoveHandler Item.PropertyChanged, AddressOf Item_PropertyChanged
