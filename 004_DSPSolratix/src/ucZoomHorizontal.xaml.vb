@@ -118,6 +118,11 @@ Class ucZoomHorizontal
 
     Private Sub ucZoomHoricontal_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
+        If El IsNot Nothing Then
+            RemoveHandler El.MouseMove, AddressOf Grid_MouseMove
+            RemoveHandler El.MouseLeftButtonUp, AddressOf Grid_MouseLeftButtonUp
+        End If
+
         El = Me
 
         ' El becomes the outermost logical parent, so the drag still tracks when the pointer
@@ -127,6 +132,13 @@ Class ucZoomHorizontal
         AddHandler El.MouseMove, AddressOf Grid_MouseMove
         AddHandler El.MouseLeftButtonUp, AddressOf Grid_MouseLeftButtonUp
 
+    End Sub
+
+    Private Sub ucZoomHoricontal_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        If El IsNot Nothing Then
+            RemoveHandler El.MouseMove, AddressOf Grid_MouseMove
+            RemoveHandler El.MouseLeftButtonUp, AddressOf Grid_MouseLeftButtonUp
+        End If
     End Sub
 
     Private Sub GetParent(ByRef El As FrameworkElement)
