@@ -103,7 +103,7 @@ Namespace TB.FileSystem.Shell32
         ''' PreserveSig returns the HRESULT as an Integer instead of throwing.
         ''' </summary>
         <PreserveSig>
-        Function GetTypeInfoCount() As Integer
+        Function GetTypeInfoCount(<Out> ByRef pctinfo As Integer) As Integer
         ''' <summary>
         ''' Without PreserveSig, a failing HRESULT here is raised as an exception.
         ''' </summary>
