@@ -65,9 +65,17 @@ Public Class ucItemButton
         Dim oParentObject = gObject.Parent
         If Not oParentObject Is Nothing Then
             Dim EnableChangedObject As PluginManager.IBase = oParentObject
+            RemoveHandler EnableChangedObject.PropertyChanged, AddressOf gObject_PropertyChanged
             AddHandler EnableChangedObject.PropertyChanged, AddressOf gObject_PropertyChanged
             SetConnect(EnableChangedObject.Connect)
             SetEnabled(EnableChangedObject.Run)
+        End If
+    End Sub
+    Private Sub RemoveEnableFlag(gObject As clsGuiInfo)
+        Dim oParentObject = gObject.Parent
+        If Not oParentObject Is Nothing Then
+            Dim EnableChangedObject As PluginManager.IBase = oParentObject
+            RemoveHandler EnableChangedObject.PropertyChanged, AddressOf gObject_PropertyChanged
         End If
     End Sub
     Private Sub SetEnabled(Value As Boolean)
@@ -319,9 +327,14 @@ Public Class ucItemButton
     End Property
 
     Private Sub UserControl_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
+        If _GuiInfoObject IsNot Nothing Then AddEnableFlag(_GuiInfoObject)
         RefreshLanguage()
         RefreshSize()
         InitializeTxtMeasure()
+    End Sub
+
+    Private Sub UserControl_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Unloaded
+        If _GuiInfoObject IsNot Nothing Then RemoveEnableFlag(_GuiInfoObject)
     End Sub
 
     Private _txtMeasure As TextBox
@@ -463,7 +476,10 @@ Public Class ucItemButton
             ' The right edge of the position after the last character gives the text width. For
             ' example, 80 px with XSizeFactor 1.5 gives 120. The result is limited to 15..9999 and
             ' only applied when it differs from Width by more than 1.
-            Dim xValue As Double = _txtMeasure.GetRectFromCharacterIndex(_txtMeasure.Text.Length).Right
+            _txtMeasure.UpdateLayout()
+            Dim measureRect As Rect = _txtMeasure.GetRectFromCharacterIndex(_txtMeasure.Text.Length)
+            If measureRect.IsEmpty Then Return
+            Dim xValue As Double = measureRect.Right
             xValue *= _XSizeFactor
             xValue = Math.Min(9999, xValue)
             xValue = Math.Max(15, xValue)
@@ -490,6 +506,7 @@ Public Class ucItemButton
             Return _GuiInfoObject
         End Get
         Set(ByVal value As clsGuiInfo)
+            If _GuiInfoObject IsNot Nothing Then RemoveEnableFlag(_GuiInfoObject)
             _GuiInfoObject = value
             If _GuiInfoObject IsNot Nothing AndAlso TypeOf _GuiInfoObject Is clsGuiInfo Then
                 AddEnableFlag(_GuiInfoObject)
