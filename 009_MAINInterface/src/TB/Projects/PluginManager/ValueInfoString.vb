@@ -50,9 +50,9 @@ Namespace TB.Projects.PluginManager
             ' Unless both limits are positive, the value is returned untouched, Nothing included.
             If MinLength > 0 And MaxLength > 0 Then
                 If String.IsNullOrEmpty(Value) Then Value = String.Empty
-                ' This appends MinLength spaces, not just the shortfall. "ab" with MinLength 5
-                ' becomes 7 characters, then it is cut to MaxLength.
-                If Value.Length < MinLength Then Value &= StrDup(MinLength, " ")
+                ' This appends only the shortfall in spaces. "ab" with MinLength 5
+                ' becomes 5 characters, then it is cut to MaxLength.
+                If Value.Length < MinLength Then Value &= StrDup(MinLength - Value.Length, " ")
                 If Value.Length > MaxLength Then Value = Value.Substring(0, MaxLength)
             End If
 
