@@ -240,12 +240,18 @@ Namespace TB.Projects.PluginManager
 
             Try
                 ' The file's shell icon is scaled to ImageSize, so a 32x32 icon becomes 64x64.
-                ret = CType(Drawing.Icon.ExtractAssociatedIcon(fi.FullName).ToBitmap.GetThumbnailImage(ImageSize.Width, ImageSize.Height, Nothing, IntPtr.Zero), Drawing.Bitmap)
+                Using ico As Drawing.Icon = Drawing.Icon.ExtractAssociatedIcon(fi.FullName), bmp As Drawing.Bitmap = ico.ToBitmap
+                    Dim thumb As Bitmap = CType(bmp.GetThumbnailImage(ImageSize.Width, ImageSize.Height, Nothing, IntPtr.Zero), Drawing.Bitmap)
+                    ret.Dispose()
+                    ret = thumb
+                End Using
             Catch ex As Exception
                 ' The fallback is a gray tile showing the file name in 6-pixel text.
                 Using g As Drawing.Graphics = Drawing.Graphics.FromImage(ret)
                     g.Clear(Color.Gray)
-                    g.DrawString(fi.Name, New Drawing.Font("Arial", 6, FontStyle.Regular, GraphicsUnit.Pixel), Brushes.Black, 0, 5)
+                    Using f As Drawing.Font = New Drawing.Font("Arial", 6, FontStyle.Regular, GraphicsUnit.Pixel)
+                        g.DrawString(fi.Name, f, Brushes.Black, 0, 5)
+                    End Using
                 End Using
             End Try
             Return ret
