@@ -57,6 +57,10 @@ Namespace TB.Projects.PluginManager
 						_Font.Dispose()
 						_Font = Nothing
 					End If
+					If _Brush IsNot Nothing Then
+						_Brush.Dispose()
+						_Brush = Nothing
+					End If
 
 				End If
 
