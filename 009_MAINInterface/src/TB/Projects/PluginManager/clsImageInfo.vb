@@ -165,7 +165,6 @@ Namespace TB.Projects.PluginManager
       Else
         _LastLockerUnlockObject = lastcaller
       End If
-      _CurrentOwner = lastcaller
       _PreviousOwner = _CurrentOwner
       _CurrentOwner = lastcaller
     End Sub
@@ -354,8 +353,10 @@ Namespace TB.Projects.PluginManager
         ' Waits at most _ImageInfoThreadErrorWaitTimeMs and then resets the event whether or not
         ' it was signalled. After a timeout the caller goes on as if it held the lock, so the
         ' timeout limits blocking but does not guarantee exclusion.
-        PauseFramesEventFromExternal.WaitOne(_ImageInfoThreadErrorWaitTimeMs)
-        PauseFramesEventFromExternal.Reset()
+        SyncLock SyncLockReadWrite
+          PauseFramesEventFromExternal.WaitOne(_ImageInfoThreadErrorWaitTimeMs)
+          PauseFramesEventFromExternal.Reset()
+        End SyncLock
         _LastLockerImageId = _ImageId
         Call GetLockerObject(True)
 
@@ -370,8 +371,10 @@ Namespace TB.Projects.PluginManager
       ' Same timed wait as Lock, but on a separate event. The internal and external locks do not
       ' block each other. This event is not reentrant, so a nested LockInternal on the same thread
       ' stalls for the full timeout.
-      PauseFramesEventFromInternal.WaitOne(_ImageInfoThreadErrorWaitTimeMs)
-      PauseFramesEventFromInternal.Reset()
+      SyncLock ImageSizeSyncerObject
+        PauseFramesEventFromInternal.WaitOne(_ImageInfoThreadErrorWaitTimeMs)
+        PauseFramesEventFromInternal.Reset()
+      End SyncLock
     End Sub
 
     Public Function LockWithGraphics() As Graphics
@@ -536,24 +539,31 @@ Namespace TB.Projects.PluginManager
         Else
           AImg = _Image
         End If
-        Dim Attributes As New ImageAttributes
-        Dim r As New Rectangle(0, 0, AImg.Width, AImg.Height)
-        Dim gh As Graphics = Graphics.FromImage(AImg)
-        ' Reuses the smoothing and interpolation modes of the cached Graphics when one exists.
-        If _gr IsNot Nothing Then
-          gh.SmoothingMode = _gr.SmoothingMode
-          gh.InterpolationMode = _gr.InterpolationMode
-        End If
-        If cm IsNot Nothing Then
-          Attributes.SetColorMatrix(cm)
-        End If
-        gh.DrawImage(_Image, r, 0, 0, _Image.Width, _Image.Height, GraphicsUnit.Pixel, Attributes)
-        gh.Dispose()
+        Try
+          Using Attributes As New ImageAttributes
+            Dim r As New Rectangle(0, 0, AImg.Width, AImg.Height)
+            Using gh As Graphics = Graphics.FromImage(AImg)
+              ' Reuses the smoothing and interpolation modes of the cached Graphics when one exists.
+              If _gr IsNot Nothing Then
+                gh.SmoothingMode = _gr.SmoothingMode
+                gh.InterpolationMode = _gr.InterpolationMode
+              End If
+              If cm IsNot Nothing Then
+                Attributes.SetColorMatrix(cm)
+              End If
+              gh.DrawImage(_Image, r, 0, 0, _Image.Width, _Image.Height, GraphicsUnit.Pixel, Attributes)
+            End Using
+          End Using
+        Catch
+          If Cloned = True Then AImg.Dispose()
+          Throw
+        End Try
         img = AImg
         stp.Stop()
         System.Diagnostics.Debug.WriteLine("Time for Matrix: " & stp.ElapsedMilliseconds.ToString("0.0") & "ms")
         Return True
       Catch ex As Exception
+        RaiseEvent OnError(Me, ex)
         Return False
       End Try
     End Function
@@ -638,6 +648,8 @@ Namespace TB.Projects.PluginManager
           ' After this, Lock and Unlock return immediately because disposedValue is set.
           If _PauseFramesEventFromExternal IsNot Nothing Then _PauseFramesEventFromExternal.Close()
           _PauseFramesEventFromExternal = Nothing
+          If _PauseFramesEventFromInternal IsNot Nothing Then _PauseFramesEventFromInternal.Close()
+          _PauseFramesEventFromInternal = Nothing
         End If
       End If
 
