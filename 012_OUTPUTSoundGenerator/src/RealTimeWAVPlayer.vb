@@ -20,7 +20,7 @@ Public Class RealTimeWAVPlayer
     End Sub
     Public Sub play(samples As Byte())
         Dim GB As List(Of Byte) = New List(Of Byte)
-        Dim WavHeader As Byte() = getWavHeader(samples.Length)
+        Dim WavHeader As Byte() = getWavHeader(samples.Length \ (numberOfChannels * CInt(IIf(AudioFormat = AudioFormatEnum.Signed16Bit, 2, 1))))
         GB.AddRange(WavHeader)
         GB.AddRange(samples)
         Try
