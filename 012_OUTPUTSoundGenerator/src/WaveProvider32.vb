@@ -83,6 +83,12 @@ Public Class SineWaveProvider32
     Private sample As Integer
 
     ''' <summary>
+    ''' Running phase in radians kept across Read calls, so consecutive buffers join without
+    ''' restarting the wave.
+    ''' </summary>
+    Private phase As Double
+
+    ''' <summary>
     ''' Generate tone frequency
     ''' </summary>
     ''' <value>Generate tone signal according to frequency. </value>
@@ -104,7 +110,8 @@ Public Class SineWaveProvider32
         For n As Integer = 0 To sampleCount - 1
             ' The phase is 2π·f·t with t = sample / sampleRate; at 16000 Hz and 1000 Hz each
             ' sample advances 1/16 of a cycle.
-            buffer(n + offset) = CSng(Amplitude * Math.Sin((2 * Math.PI * sample * Frequency) / sampleRate))
+            buffer(n + offset) = CSng(Amplitude * Math.Sin(phase))
+            phase = (phase + (2 * Math.PI * Frequency) / sampleRate) Mod (2 * Math.PI)
             sample += 1
 
             ' restart oscillate waveform .
