@@ -61,9 +61,9 @@ Public Class BoolToVisConverter
     If Not TypeOf (value) Is Boolean Then
       If IsNumeric(value) = True Then
         Dim z As String = CStr(value)
-        Dim x As Integer
-        Integer.TryParse(z, x)
-        Dim y As Long = CLng(x)
+        Dim x As Double
+        Double.TryParse(z, x)
+        Dim y As Double = x
         If y = 0 Then
           value = False
         Else
@@ -98,7 +98,7 @@ Public Class BoolToVisConverter
       End If
     End If
     If targetType Is GetType(Visibility) Then
-      If CBool(value) = True Then
+      If value IsNot Nothing AndAlso (Not TypeOf (value) Is Boolean OrElse CBool(value) = True) Then
         Return Visibility.Visible
       Else
         Return Visibility.Collapsed
