@@ -206,8 +206,10 @@ Partial Public Class MainWindow
         cStatic = Application.cStatic
 
 
-        TmrPlay = New System.Windows.Threading.DispatcherTimer
-        TmrPlay.Interval = TimeSpan.FromMilliseconds(500)
+        If TmrPlay Is Nothing Then
+            TmrPlay = New System.Windows.Threading.DispatcherTimer
+            TmrPlay.Interval = TimeSpan.FromMilliseconds(500)
+        End If
 
         ' The same collection is cleared and refilled rather than replaced, so the combo box and
         ' mini toolbar keep their reference across Refresh and language changes.
@@ -382,10 +384,10 @@ Partial Public Class MainWindow
             Dim sFilename As String = MAINInterface.TB.String.TrimToChars(cScriptToEdit.Title.Replace(":", "-") & "-" & DateTime.Now.Ticks.ToString, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ 0123456789-_.")
             Dim fInfo As New System.IO.FileInfo(System.IO.Path.Combine(diScripts.FullName, sFilename & ".scr"))
             cScriptToEdit.File = fInfo
-            cScriptToEdit.SaveToFile(cScriptToEdit.File)
+            If Not cScriptToEdit.SaveToFile(cScriptToEdit.File) Then MessageBox.Show("#Error saving script: " & cScriptToEdit.File.FullName)
 
         Catch ex As Exception
-
+            MessageBox.Show("#Error saving script: " & ex.Message)
         End Try
 
         If Application.cStatic.NavigationService.CanGoBack Then Application.cStatic.NavigationService.GoBack()
@@ -545,7 +547,7 @@ Partial Public Class MainWindow
 
             If Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).SaveNeeded Then
                 If MessageBox.Show("Not saved. Save now?", "Script " & Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).Title, MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
-                    Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).SaveToFile()
+                    If Not Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).SaveToFile() Then MessageBox.Show("#Error saving script")
                 End If
             End If
 
