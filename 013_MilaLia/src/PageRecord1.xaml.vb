@@ -70,7 +70,7 @@ Public Class PageRecord1
 
             End If
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -145,9 +145,9 @@ Public Class PageRecord1
 
     Private Sub btnSave_Click(sender As Object, e As RoutedEventArgs) Handles btnSave.Click
         Try
-            Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).SaveToFile()
+            If Not Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).SaveToFile() Then MessageBox.Show("#Error saving script")
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -319,9 +319,12 @@ Public Class PageRecord1
             ' as a Base64 PNG string.
             Do
                 If bmp.Width <= 256 And bmp.Height <= 256 Then Exit Do
-                bmp = modImaging.CreateReScaledImage(bmp, 50)
+                Dim scaled As System.Drawing.Bitmap = modImaging.CreateReScaledImage(bmp, 50)
+                bmp.Dispose()
+                bmp = scaled
             Loop
             Dim Bild As String = Convert.ToBase64String(modImaging.BitmapToArray(bmp, System.Drawing.Imaging.ImageFormat.Png))
+            bmp.Dispose()
             Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).IconString = Bild
         Else
             Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).IconString = ""
