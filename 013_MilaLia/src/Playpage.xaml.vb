@@ -216,10 +216,17 @@ Public Class PagePlay
         Try
             Dispatcher.BeginInvoke(
                 Sub()
-                    Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).SaveToFile()
-                    ' After saving, the button stays visible but disabled until the next edit.
-                    btnSave.Visibility = Windows.Visibility.Visible
-                    btnSave.IsEnabled = False
+                    Try
+                        If Application.cStatic.LScripts(Application.cStatic.SelectedScriptIndex).SaveToFile() Then
+                            ' After saving, the button stays visible but disabled until the next edit.
+                            btnSave.Visibility = Windows.Visibility.Visible
+                            btnSave.IsEnabled = False
+                        Else
+                            MessageBox.Show("#Error saving script")
+                        End If
+                    Catch ex As Exception
+
+                    End Try
                 End Sub)
         Catch ex As Exception
 
