@@ -193,7 +193,7 @@ Public Class Snapshot
             value = value.Replace(";;", ";")
         Loop
 
-        Dim line() As String = value.Split(";")
+        Dim line() As String = If(value, "").Split(";")
         For i As Integer = 0 To line.Length - 1
             Dim l As String = line(i).Replace("%3B", ";")
             ' Drops the empty piece after the trailing ";" and any whitespace-only entries.
