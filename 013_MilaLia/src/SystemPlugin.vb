@@ -164,6 +164,11 @@ Public Class SystemPlugin
 
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
+            If disposing AndAlso Me.fMessageBox IsNot Nothing Then
+                Me.fMessageBox.Close()
+                Me.fMessageBox.Dispose()
+                Me.fMessageBox = Nothing
+            End If
         End If
         Me.disposedValue = True
     End Sub
