@@ -49,6 +49,7 @@ Public Class clsXmlBuilder
     ''' "A.XML" get separate events.
     ''' </summary>
     Shared Function MutexWaiter(ByVal FileName As String) As System.Threading.ManualResetEvent
+        SyncLock GetType(clsXmlBuilder)
         If _LMutexItems Is Nothing Then
             _LMutexItems = New Dictionary(Of String, Threading.ManualResetEvent)
         End If
@@ -58,6 +59,7 @@ Public Class clsXmlBuilder
         End If
 
         Return _LMutexItems.Item(FileName)
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -242,8 +244,10 @@ Public Class clsXmlBuilder
     Public Function Modify(ByVal FileName As String, ByVal BaseKey As String, ByVal ControlName As String, ByVal AttributName As String, ByVal Value As String) As Boolean
         ' The wait result is not checked. After 30 s without a Set, the call goes on and resets
         ' the event itself.
-        MutexWaiter(FileName).WaitOne(MaximumLockerWaitTime)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(MaximumLockerWaitTime)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
         Dim RetValue As Boolean = False
         Try
             ' False means this call opened the file itself and must also save and close it at the
@@ -314,8 +318,10 @@ Public Class clsXmlBuilder
 
 
     Public Function GetFullFile(ByVal FileName As String, ByVal RemoveDoubleEntries As Boolean) As List(Of String)
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(10000)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
         Dim _RetVal As New List(Of String)
         Dim _DoubleAvoider As New Dictionary(Of String, Object)
         Try
@@ -410,8 +416,10 @@ Public Class clsXmlBuilder
     End Function
 
     Public Function ReadSingleValue(ByVal FileName As String, ByVal BaseKey As String, ByVal ControlName As String, ByVal AttributName As String, ByRef Value As String) As Boolean
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(10000)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
 
         Dim RetValue As Boolean = False
         Try
@@ -696,7 +704,7 @@ Public Class clsXmlBuilder
         Dim fInfo As New FileInfo(FileName)
         Dim DoSave As Boolean
         Dim i As Integer
-        If fInfo.Attributes <> FileAttributes.ReadOnly Then
+        If fInfo.Exists = False OrElse (fInfo.Attributes And FileAttributes.ReadOnly) <> FileAttributes.ReadOnly Then
             Dim startTime As DateTime = DateTime.Now
 
             ' Save is retried for up to 500 ms with 1 ms pauses, for a file briefly held
