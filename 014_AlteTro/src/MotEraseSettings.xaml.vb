@@ -93,6 +93,11 @@ Public Class MotEraseSettings
 
     Private Sub MotEraseSettings_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Init()
+        If (TmrWaitCheck IsNot Nothing) Then TmrWaitCheck.Start()
+    End Sub
+
+    Private Sub MotEraseSettings_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        If (TmrWaitCheck IsNot Nothing) Then TmrWaitCheck.Stop()
     End Sub
 
     Private Sub btnErase_Click(sender As Object, e As RoutedEventArgs) Handles btnErase.Click
@@ -131,7 +136,7 @@ Public Class MotEraseSettings
 
         End Try
         ' Auto-start queues the erase sequence without a click.
-        If (MotWelcome.DoAutoStart = True) Then btnErase_Click(Nothing, Nothing)
+        If (MotWelcome.DoAutoStart = True AndAlso btnErase.IsEnabled) Then btnErase_Click(Nothing, Nothing)
     End Sub
 
     Private Sub TmrWaitCheck_Tick(sender As Object, e As EventArgs) Handles TmrWaitCheck.Tick
@@ -145,6 +150,7 @@ Public Class MotEraseSettings
             imgWait.Visibility = Visibility.Hidden
             btnErase.IsEnabled = True
             MotEraseSettings.IsReady = True
+            TmrWaitCheck.Stop()
         End If
     End Sub
 End Class
