@@ -33,6 +33,10 @@ Public Class MotWelcome
         Init()
     End Sub
 
+    Private Sub MotWelcome_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        TmrReady.Stop()
+    End Sub
+
     Private Sub Init()
         IsReady = True
         chkAutoRunMot.IsChecked = DoAutoStart
