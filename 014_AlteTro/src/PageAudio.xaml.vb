@@ -130,8 +130,10 @@ Public Class PageAudio
     ''' and carries on.
     ''' </summary>
     Public Sub Lock()
-        _ManualEvent.WaitOne(_WaitTimeOut)
-        _ManualEvent.Reset()
+        SyncLock _ManualEvent
+            _ManualEvent.WaitOne(_WaitTimeOut)
+            _ManualEvent.Reset()
+        End SyncLock
     End Sub
 
     Public Sub UnLock()
@@ -235,15 +237,15 @@ Public Class PageAudio
     End Function
 
     Private Sub PlayNow(Data As Byte())
-        ' The gate is held for the whole playback, so Clear waits until the current sound ends.
+        ' The gate is held only while a player is chosen, so Clear can stop the current sound.
         Lock()
         With LPlayers(_PlayerIndex)
             ' Players are used in turn and wrap back to the first after the last.
             _PlayerIndex += 1
             If _PlayerIndex > LPlayers.Count - 1 Then _PlayerIndex = 0
+            UnLock()
             .play(Data)
         End With
-        UnLock()
     End Sub
 
     Private Sub BWQueueWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BWQueueWorker.DoWork
@@ -350,7 +352,7 @@ Public Class RealTimeWAVPlayer
         Dim samples As New List(Of Byte)()
 
         For sampleIndex As Integer = 0 To totalSampleLength - 1
-            Dim sampleValue = CByte(Math.Truncate(Byte.MaxValue \ 2 * Math.Sin(2 * (Math.PI / sampleRate) * frequency * (sampleIndex \ 2))))
+            Dim sampleValue = CByte(Math.Truncate(Byte.MaxValue \ 2 + (Byte.MaxValue \ 2) * Math.Sin(2 * (Math.PI / sampleRate) * frequency * (sampleIndex \ 2))))
             samples.Add(CByte(sampleValue))
         Next
 
