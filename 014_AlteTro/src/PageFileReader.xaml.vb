@@ -204,9 +204,14 @@ Public Class PageFileReader
             e.Handled = True
             Try
                 Dim fi = New FileInfo(txtFileRead.Text)
+                If Not fi.Exists Then
+                    MessageBox.Show("File not found: " & fi.FullName, PluginTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
+                    Exit Sub
+                End If
 
                 LoadFile(fi)
             Catch ex As Exception
+                MessageBox.Show(ex.Message, PluginTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
             End Try
         End If
     End Sub
