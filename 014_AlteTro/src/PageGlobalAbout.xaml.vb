@@ -158,6 +158,7 @@ Partial Public Class PageGlobalAbout
         ' keeps repeated screenshots from overwriting each other.
         Dim f As New FileInfo("Screenshot " + TBHApplication.Title + " - " + CStr(DateTime.Now.Ticks) + ".jpg")
         b.Save(f.FullName, System.Drawing.Imaging.ImageFormat.Jpeg)
+        b.Dispose()
 
         'Process
         Process.Start("explorer.exe", "/select,""" + f.FullName + """")
@@ -196,6 +197,8 @@ Partial Public Class PageGlobalAbout
             g.DrawImage(_Bitmap, 0, 0)
         End Using
         Me.ApplicationLogo = BitmapToWpfBitmapSource(_OptimizedImage, Me)
+        _OptimizedImage.Dispose()
+        _Bitmap.Dispose()
 
         ' A missing attribute leaves its TextBlock empty. If an attribute appears twice, the last
         ' one wins.
@@ -221,7 +224,7 @@ Partial Public Class PageGlobalAbout
         Dim u As String = Me.Email
         ' If Email already holds a ":" (for example a complete mailto: URI), it is used as is and
         ' no subject or body is added.
-        If Not u.Contains(":") Then u = "mailto:" + u + "?subject=" + TBHApplication.Title + "&body=" + txtData.Text
+        If Not u.Contains(":") Then u = "mailto:" + u + "?subject=" + Uri.EscapeDataString(TBHApplication.Title) + "&body=" + Uri.EscapeDataString(txtData.Text)
         System.Diagnostics.Process.Start(u)
     End Sub
 #End Region
