@@ -148,7 +148,7 @@ Partial Public Class PageKeywords
 
         Loop
 
-        If ListIndex = List1.Items.Count Then RaiseEvent SendToDevice(Me, datas)
+        If ListIndex = List1.Items.Count AndAlso datas.Count > 0 Then RaiseEvent SendToDevice(Me, datas)
 
     End Sub
 
