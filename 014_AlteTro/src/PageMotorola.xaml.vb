@@ -45,6 +45,10 @@ Public Class PageMotorola
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                If TmrSendToDevice IsNot Nothing Then TmrSendToDevice.Stop()
+                TmrAutoNextPage.Stop()
+                TmrEndIntermediateProgressbar.Stop()
+                If NotifyIcon IsNot Nothing Then NotifyIcon.Dispose()
             End If
         End If
         Me.disposedValue = True
@@ -313,12 +317,14 @@ Public Class PageMotorola
         If Not _CheckValid Then
         End If
         Dim v = items.GetAllItems(InOutEnum.FromDevice, False)
+        If v.Count = 0 OrElse _SendComparerIndex >= _SendComparerGroup.Count Then Exit Sub
         ' This needs at least one item from the device and an index inside the group. The first
         ' echo's encoding is applied to the expected item before its text is logged.
         _SendComparerGroup(_SendComparerIndex).Encoding = v(0).Encoding
         LogComparer("Waiting for item " & _SendComparerIndex.ToString("000") & ": " & ucRtb.StringNormalized(_SendComparerGroup(_SendComparerIndex).Text))
         LogComparer("Received from COM:    " & ucRtb.StringNormalized(v(0).Text))
         For i As Integer = 0 To v.Count - 1
+            If _SendComparerIndex >= _SendComparerGroup.Count Then Exit For
             If v(i).Value.Length > 100 Then
                 _SendComparerGroup(_SendComparerIndex).Encoding = v(i).Encoding
                 ' The echo only has to start with the expected text, so trailing bytes are
@@ -396,7 +402,8 @@ Public Class PageMotorola
                 End If
             Case "/Plugins/Motorola/MotPages/MotGraphic.xaml"
                 If MotGraphic.IsReady Then
-                    ' On the last page this fires on every tick while that page stays ready.
+                    ' On the last page this fires once, and the auto-advance timer is stopped.
+                    TmrAutoNextPage.Stop()
                     RaiseEvent AutoProgressFineshed(CheckValid)
 
                 End If
