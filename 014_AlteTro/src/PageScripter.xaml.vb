@@ -271,7 +271,7 @@ Partial Public Class PageScripter
         Dim itm As ucCommandRow = ListScripts.SelectedItem
         Dim index As Integer = ListScripts.SelectedIndex
         ListScripts.Items.Remove(itm)
-        ListScripts.Items.Insert(Math.Min(ListScripts.Items.Count - 1, index + 1), itm)
+        ListScripts.Items.Insert(Math.Min(ListScripts.Items.Count, index + 1), itm)
         ListScripts.SelectedItem = itm
     End Sub
 
@@ -487,6 +487,7 @@ Partial Public Class PageScripter
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                RemoveHandler Dispatcher.ShutdownStarted, AddressOf Me_HasShutDownStarted
                 ' Set AllowSaveSettingsOnDispose to False to keep the last list file unchanged on
                 ' shutdown.
                 If AllowSaveSettingsOnDispose Then
