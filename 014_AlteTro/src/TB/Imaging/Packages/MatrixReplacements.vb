@@ -39,7 +39,7 @@ Namespace TB.Imaging.Packages
                 nHeight = bm.Height
 
                 ' Get the BytesPerPixel format 
-                Dim nPixelSize As Integer = BytesInPixelFormat(bm)
+                Dim nPixelSize As Integer = Image.GetPixelFormatSize(PixelFormat.Format24bppRgb) \ 8
 
                 ' Get the stride 
                 Dim nSideStride As Integer
@@ -97,7 +97,7 @@ Namespace TB.Imaging.Packages
                 ' Get the width and height of the picture 
                 Dim nSideStride As Integer = bmData.Stride
                 Dim ptrFirstPixel As IntPtr = bmData.Scan0
-                Dim nPixelSize As Integer = BytesInPixelFormat(bm)
+                Dim nPixelSize As Integer = Image.GetPixelFormatSize(PixelFormat.Format24bppRgb) \ 8
                 nHeight = bm.Height
 
                 ' Calculate the padding for the side 
@@ -142,7 +142,7 @@ Namespace TB.Imaging.Packages
                 Dim nPixel As Integer = 0
                 Dim nOffset As Integer = 0
                 ' Get the BytesPerPixel format 
-                Dim nPixelSize As Integer = BytesInPixelFormat(bm)
+                Dim nPixelSize As Integer = Image.GetPixelFormatSize(PixelFormat.Format24bppRgb) \ 8
                 Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
 
                 ' Get the stride 
@@ -210,7 +210,7 @@ Namespace TB.Imaging.Packages
                 Dim R As Integer, G As Integer, B As Integer
                 Dim nPixel As Integer = 0
                 Dim nOffset As Integer = 0
-                Dim nPixelSize As Integer = BytesInPixelFormat(bm)
+                Dim nPixelSize As Integer = Image.GetPixelFormatSize(PixelFormat.Format24bppRgb) \ 8
 
                 Dim contrast__1 As Double = 0.0
                 ' The factor is ((100 + c) / 100) squared. c=0 gives 1, which leaves pixels
@@ -320,6 +320,7 @@ Namespace TB.Imaging.Packages
                 Next
 
                 Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
+                bm.UnlockBits(bmData)
                 Return False
             End Function
 
