@@ -21,6 +21,7 @@ Public Class XmlFactory : Implements IDisposable
     Public Property Overwrite() As Boolean
     Private XmlDoc As XmlDocument
     Public Property fiBackup() As FileInfo
+    Private TargetPath As String
     Private disposedValue As Boolean
 
 #End Region
@@ -61,6 +62,7 @@ Public Class XmlFactory : Implements IDisposable
             Me.XmlDoc.Load(fi.FullName)
         End If
 
+        Me.TargetPath = fi.FullName
         Me.BackupFile(fi)
         ' This stream stays open until Dispose, which writes the whole document into it.
         Me.FileStream = File.Open(fi.FullName, FileMode.OpenOrCreate)
@@ -193,7 +195,6 @@ Public Class XmlFactory : Implements IDisposable
 
         Try
             If Not Me.FileStream Is Nothing Then
-                Me.DeleteBackup()
                 Me.FileStream.Close()
                 Me.FileStream.Dispose()
                 Me.FileStream = Nothing
@@ -342,9 +343,12 @@ Public Class XmlFactory : Implements IDisposable
 
     Private Sub RecoverFromBackup()
         Try
-            ' File.Move throws if a file already exists at the destination, and that error is
-            ' swallowed here.
-            IO.File.Move(Me.fiBackup.FullName, Me.FileStream.Name)
+            ' The file written at the destination is removed first, since File.Move does not
+            ' overwrite. Any remaining error is swallowed here.
+            If IO.File.Exists(Me.fiBackup.FullName) Then
+                IO.File.Delete(Me.TargetPath)
+                IO.File.Move(Me.fiBackup.FullName, Me.TargetPath)
+            End If
         Catch ex As Exception
             ex = ex
         End Try
