@@ -88,6 +88,7 @@ Public Class clsHexRowData
                 ' Fill the display fields before listening, so the row already matches the new
                 ' item when its first SelectionChanged arrives.
                 UpdateDatas()
+                IsSelected = _Data.IsSelected
                 AddHandler _Data.SelectionChanged, AddressOf SelectionChanged
             End If
             RaisePropertyChanged("Data")
@@ -101,9 +102,9 @@ Public Class clsHexRowData
             Me.HexText = ToHex(_Data.Value, "-")
             ' A non-null Data needs a non-null Encoding here.
             Me.EncodingString = "Codepage: " & Data.Encoding.CodePage & ", Encoding name: " & Data.Encoding.EncodingName
-            ' This writes the field directly, so changing Data raises no PropertyChanged for
+            ' This goes through the property, so changing Data raises PropertyChanged for
             ' DateOfEntry.
-            Me._DateOfEntry = Me.Data.DateOfEntry
+            Me.DateOfEntry = Me.Data.DateOfEntry
             If _Data.Value Is Nothing Then
                 Me.DataInfo = "NOTHING"
                 Exit Sub
