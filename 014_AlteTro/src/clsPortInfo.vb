@@ -222,13 +222,16 @@ Public Class clsPortInfo
 
                         End If
 
+                        HKey_Details.Close()
                     Next
 
                 End If
+                HKey_ProductType.Close()
 
             Next
 
         End If
+        HKey_Device.Close()
 
     End Sub
 
