@@ -119,8 +119,8 @@ Public Class clsQueueItem
     ''' becomes ToDevice.
     ''' </summary>
     Public Sub FromString(text As String, Enc As System.Text.Encoding)
+        If Enc Is Nothing Then Enc = System.Text.Encoding.ASCII
         Encoding = Enc
-        If Encoding Is Nothing Then Encoding = System.Text.Encoding.ASCII
 
 
         Direction = InOutEnum.ToDevice
@@ -136,7 +136,7 @@ Public Class clsQueueItem
         RetVal.Direction = Direction
         RetVal.DateOfEntry = DateOfEntry
         ' Array.Clone copies the bytes, so the clone does not share its array with this item.
-        RetVal.Value = Value.Clone
+        If Value IsNot Nothing Then RetVal.Value = Value.Clone
         RetVal.IsSelected = IsSelected
         Return RetVal
 
