@@ -8,6 +8,7 @@ Public Class clsQueueItems
     ''' Starts signalled, so the first Lock does not wait.
     ''' </summary>
     Private _ManualEvent As New Threading.ManualResetEvent(True)
+    Private _LockSync As New Object
     Private _LocIndex As Integer = 0
     Private _WaitTimeOut As Integer = 60000
 
@@ -178,8 +179,10 @@ Public Class clsQueueItems
     ''' </summary>
     Public Sub Lock()
 
-        _ManualEvent.WaitOne(_WaitTimeOut)
-        _ManualEvent.Reset()
+        SyncLock _LockSync
+            _ManualEvent.WaitOne(_WaitTimeOut)
+            _ManualEvent.Reset()
+        End SyncLock
     End Sub
 
     Public Sub UnLock()
