@@ -121,6 +121,7 @@ Public Class clsTelnet : Inherits TelnetProtocolHandler
             Hostname = host
             Port = portNumber
 
+            connectDone.Reset()
             socket.BeginConnect(ipe, New AsyncCallback(AddressOf ConnectCallback), socket)
 
             ' Blocks the caller until ConnectCallback signals. A timeout closes the socket and
@@ -187,11 +188,14 @@ Public Class clsTelnet : Inherits TelnetProtocolHandler
             socket.Shutdown(SocketShutdown.Both)
             socket.Close()
             RaiseEvent Disconnected(Me, New EventArgs)
+        ElseIf Not (socket Is Nothing) Then
+            socket.Close()
         End If
     End Sub
 
     Protected Overrides Sub Write(ByVal b As Byte())
         If socket.Connected Then
+            sendDone.Reset()
             Me.Send(socket, b)
         End If
 
@@ -229,6 +233,7 @@ Public Class clsTelnet : Inherits TelnetProtocolHandler
             End Try
 
             RaiseEvent ErrorEvent(Me, New ApplicationException(MsgBoxText, ex))
+            connectDone.Set()
 
         End Try
 
@@ -295,7 +300,11 @@ Public Class clsTelnet : Inherits TelnetProtocolHandler
         Dim client As Socket = CType(ar.AsyncState, Socket)
 
         ' Complete sending the data to the remote device.
-        Dim bytesSent As Int32 = client.EndSend(ar)
+        Try
+            Dim bytesSent As Int32 = client.EndSend(ar)
+        Catch ex As Exception
+            RaiseEvent ErrorEvent(Me, New ApplicationException("#Error [1082] writing to socket.", ex))
+        End Try
         sendDone.Set()
 
     End Sub
