@@ -50,6 +50,7 @@ Public Class MotGraphic
         Dim LineNumber As Int32
         Dim X As Int32
         Dim Y As Int32
+        Dim PrevSpan As Int32 = 1
 
         Dim _MotorolaCommentDescription As New StringBuilder
         Dim _MotorolaCommentDescriptionMerge As Boolean = True
@@ -80,7 +81,7 @@ Public Class MotGraphic
                 ' fresh.
                 _MotorolaCommentDescription = New StringBuilder
                 _MotorolaCommentDescriptionMerge = False
-                X = X + 1
+                X = X + PrevSpan
             End If
 
             Dim GridData As New Grid
@@ -116,6 +117,7 @@ Public Class MotGraphic
             ' One 25-pixel cell per 32 bytes, truncated, at least one: 16 bytes gives 25 px, 64 or
             ' 95 bytes give 50 px.
             Dim span As Int32 = Math.Max(1, CInt(Math.Truncate(Dat.Data.Length / 32)))
+            If Dat.RecordType >= 0 Then PrevSpan = span Else PrevSpan = 1
             GridData.Width = 25 * span
             GridData.Height = 25
             Grid.SetColumn(GridData, X)
@@ -138,10 +140,10 @@ Public Class MotGraphic
                     GridIndexer.Children.Add(txtAddress)
                 End If
             End If
-            If X > GridDatas.ColumnDefinitions.Count Then
+            While X > GridDatas.ColumnDefinitions.Count - 1
                 Dim defcolumn As New ColumnDefinition With {.Width = New GridLength(25)}
                 GridDatas.ColumnDefinitions.Add(defcolumn)
-            End If
+            End While
 
             GridDatas.Children.Add(GridData)
 
