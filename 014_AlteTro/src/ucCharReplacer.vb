@@ -30,9 +30,9 @@ Public Class ucCharReplacer
                         If position < 0 Or String.IsNullOrEmpty(result) Then Exit Do
 
                         Dim c As Integer
-                        If Integer.TryParse(result, c) Then
+                        If Integer.TryParse(result, c) AndAlso c >= -32768 AndAlso c <= 65535 Then
                             ' rebuild string and parsing from it
-                            Dim p1 = sIn.ToLower.IndexOf(KeyStart.ToLower)
+                            Dim p1 = sIn.ToLower.IndexOf((KeyStart & result & KeyEnd).ToLower)
                             Dim p2 = sIn.ToLower.IndexOf(KeyEnd.ToLower, p1 + 1)
                             ' ChrW throws ArgumentException for numbers outside -32768 to 65535.
                             Dim newChar As String = ChrW(c)
