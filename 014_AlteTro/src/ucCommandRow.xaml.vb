@@ -98,7 +98,13 @@ Partial Public Class ucCommandRow
                     dataIndex += Me.ReceiveCommandStartHex.Length
                 End If
                 ' With only an end marker set, each chunk is parsed from its first character.
-                If String.IsNullOrEmpty(Me.ReceiveCommandStart) And Not String.IsNullOrEmpty(Me.ReceiveCommandEnd) Then dataIndex = 0
+                If String.IsNullOrEmpty(Me.ReceiveCommandStart) And Not String.IsNullOrEmpty(Me.ReceiveCommandEnd) Then
+                    ' -1 lets the end search include the first character, so an end marker that
+                    ' opens a chunk closes the reply collected so far.
+                    dataIndex = -1
+                    If Not ProcessingToEnd Then Me._ReceiveValueHexTemp = ""
+                    ProcessingToEnd = True
+                End If
                 If dataIndex < 0 AndAlso ProcessingToEnd = True Then dataIndex = -1
                 If ProcessingToEnd = True Then
                     Erased = True
@@ -141,13 +147,13 @@ Partial Public Class ucCommandRow
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(NewDataParsed) Then
-                txtLastTest.Text = Me.ReceiveValue
-            End If
-
             ' Erased forces the update even when the text is unchanged, so listeners still get
             ' ReceiveValueHexChanged for a fresh marker match.
             If Erased = True OrElse _ReceiveValueHex <> _ReceiveValueHexTemp Then Me.ReceiveValueHex = _ReceiveValueHexTemp
+
+            If Not String.IsNullOrEmpty(NewDataParsed) Then
+                txtLastTest.Text = Me.ReceiveValue
+            End If
         Loop While (Not String.IsNullOrEmpty(Me.ReceiveCommandStartHex)) AndAlso valueHex.IndexOf(Me.ReceiveCommandStartHex, ReceiveValueHexIndex + 1) >= 0
     End Sub
 
