@@ -135,7 +135,9 @@ Partial Public Class ucDevicePage
             ' at most 10 seconds.
             LoadSettingLocker.WaitOne(10000)
             LoadSettingLocker.Reset()
-            Dim fi As FileInfo = obj
+            Dim fi As FileInfo = Nothing
+            Try
+            fi = obj
             ' FileInfo caches Exists, Length and LastWriteTime; Refresh reads them again from
             ' disk.
             If _fiNextFileToLoad IsNot Nothing Then _fiNextFileToLoad.Refresh()
@@ -149,7 +151,9 @@ Partial Public Class ucDevicePage
                     End If
                 End If
             End If
-            DoLoadSetting = True
+            ' A file that exists is loaded again even when unchanged, so loading it drops unsaved
+            ' changes. Only a missing file is skipped.
+            If fi IsNot Nothing AndAlso fi.Exists Then DoLoadSetting = True
             If DoLoadSetting Then
                 If _fiNextFileToLoad IsNot Nothing Then fi = _fiNextFileToLoad
                 Mouse.OverrideCursor = Cursors.Wait
@@ -186,6 +190,12 @@ Partial Public Class ucDevicePage
                 chkConnect.IsChecked = True
                 Mouse.OverrideCursor = Nothing
             End If
+            _fiNextFileToLoad = Nothing
+            Catch
+                Mouse.OverrideCursor = Nothing
+                LoadSettingLocker.Set()
+                Throw
+            End Try
             LoadSettingLocker.Set()
             ' Raised even when nothing was loaded; fi may be Nothing here.
             RaiseEvent FileLoaded(Me, fi)
@@ -199,9 +209,9 @@ Partial Public Class ucDevicePage
 
         Mouse.OverrideCursor = Cursors.Wait
         Dim xml As New clsXmlBuilder
-        ' Writes "1" whenever the terminal column is wider than 1 star, which holds both after a
-        ' restore (at least 2) and after a hide (100). It never writes "-1".
-        xml.Modify(fi.FullName, "ucDevicePage", "Splitter", "Active", If(SplitterWidthPercent1.Width.Value > 1, "1", "0"))
+        ' Writes "1" whenever the plugin column has any width, and "0" after a hide, which leaves
+        ' it at 0. It never writes "-1".
+        xml.Modify(fi.FullName, "ucDevicePage", "Splitter", "Active", If(SplitterWidthPercent2.Width.Value > 0, "1", "0"))
         xml.TimeForModificationSeconds = 100
         ucCom.SaveSetting(fi)
         For Each Terminal As ITerminalBase In LPlugins
@@ -859,8 +869,9 @@ Partial Public Class ucDevicePage
     Private Sub btnStartCalculator_Click(sender As Object, e As RoutedEventArgs) Handles btnStartCalculator.Click
         Try
 
-            Dim sk As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Calc", True)
-            sk.SetValue("layout", 2)
+            Using sk As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Calc", True)
+                sk.SetValue("layout", 2)
+            End Using
 
         Catch ex As Exception
 
