@@ -29,7 +29,7 @@ Public Class ucDirection
     End Enum
 
 
-    Public Shared ReadOnly DirectionProperty As DependencyProperty = DependencyProperty.Register("Direction", GetType(DirectionAdvanced), GetType(DirectionAdvanced), New FrameworkPropertyMetadata(DirectionAdvanced.None, AddressOf OnDirectionChanged))
+    Public Shared ReadOnly DirectionProperty As DependencyProperty = DependencyProperty.Register("Direction", GetType(DirectionAdvanced), GetType(ucDirection), New FrameworkPropertyMetadata(DirectionAdvanced.None, AddressOf OnDirectionChanged))
 
     Public Property Direction As DirectionAdvanced
         Get
