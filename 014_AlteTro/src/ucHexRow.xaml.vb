@@ -13,6 +13,7 @@ Public Class ucHexRow
     Public Sub New()
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()
+        OnDirectionChanged(InOutEnum.Unknown, InOutEnum.Unknown)
     End Sub
 
 #Region "Dependency Properties"
@@ -76,6 +77,7 @@ Public Class ucHexRow
             Me.Text = newData.Text
             Me.Direction = newData.Direction
             Me.HexText = SELREREX.String.modString.ToHex(newData.Value, "-")
+            Me.IsSelected = newData.IsSelected
             AddHandler newData.SelectionChanged, AddressOf SelectionChanged
         End If
     End Sub
@@ -104,7 +106,7 @@ Public Class ucHexRow
     Protected Overridable Sub OnDirectionChanged(ByVal oldDirection As InOutEnum, ByVal newDirection As InOutEnum)
         ' Sent rows are light grey with dark text, received rows are dark blue with light text,
         ' and anything else is light red. Direction defaults to Unknown, so assigning Unknown
-        ' raises no callback and the row keeps the White/White defaults.
+        ' raises no callback; the constructor applies the Unknown colours.
         If newDirection = InOutEnum.ToDevice Then
             BackgroundColor = System.Windows.Media.Color.FromArgb(255, 220, 220, 220)
             ForegroundColor = System.Windows.Media.Color.FromArgb(255, 50, 50, 50)
@@ -251,11 +253,12 @@ Public Class ucHexRow
     End Sub
 
     ''' <summary>
-    ''' No resources are held, so the flag only records that Dispose has run.
+    ''' Detaches the handler from the current item and records that Dispose has run.
     ''' </summary>
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                If Me.Data IsNot Nothing Then RemoveHandler Me.Data.SelectionChanged, AddressOf SelectionChanged
             End If
         End If
         Me.disposedValue = True
