@@ -40,10 +40,14 @@ Public Class ucKeyword
             If value = _Progress Then Exit Property
             _Progress = value
             ' The setter can run on a background worker thread, so the grid is changed through the
-            ' dispatcher. This setter only ever shows the grid and never hides it.
+            ' dispatcher. Below 100 the grid is shown; otherwise it is hidden.
             If _Progress < 100 Then
                 Me.Dispatcher.BeginInvoke(Sub()
                                               ProgressGrid.Visibility = Windows.Visibility.Visible
+                                          End Sub)
+            Else
+                Me.Dispatcher.BeginInvoke(Sub()
+                                              ProgressGrid.Visibility = Windows.Visibility.Collapsed
                                           End Sub)
             End If
             RaisePropertyChanged("Progress")
