@@ -134,8 +134,10 @@ Public Class ucPause
     Public Sub Lock()
         ' After 60 s without a signal the wait gives up and continues as if the lock had been
         ' taken.
-        _ManualEvent.WaitOne(_WaitTimeOut)
-        _ManualEvent.Reset()
+        SyncLock _ManualEvent
+            _ManualEvent.WaitOne(_WaitTimeOut)
+            _ManualEvent.Reset()
+        End SyncLock
     End Sub
 
     Public Sub UnLock()
