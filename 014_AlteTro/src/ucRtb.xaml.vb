@@ -191,7 +191,7 @@ Partial Public Class ucRtb
         End If
 
 
-        _ProcessCounter += 1
+        Interlocked.Increment(_ProcessCounter)
         thr.Start(datas)
 
     End Sub
@@ -218,8 +218,8 @@ Partial Public Class ucRtb
 
             For Each data As clsQueueItem In datasToThread.GetAllItems(InOutEnum.Unknown, False)
 
-                Dim actTextRange As TextRange = rtb.Selection
-                ' The item replaces the current selection, and the range then spans just the new
+                Dim actTextRange As TextRange = New TextRange(rtb.Document.ContentEnd, rtb.Document.ContentEnd)
+                ' The item is inserted at the document end, and the range then spans just the new
                 ' text, so the colour and weight apply only to it.
                 actTextRange.Text = StringNormalized(data.Text, ReadWriteReturn)
                 If data.Direction = InOutEnum.FromDevice Then
@@ -236,7 +236,7 @@ Partial Public Class ucRtb
 
                 End If
 
-                ' Moving the caret to the end makes the next item's selection the document end.
+                ' Moving the caret to the end keeps it after the new text.
                 rtb.CaretPosition = rtb.Document.ContentEnd
 
             Next
@@ -246,7 +246,7 @@ Partial Public Class ucRtb
                 _TimerScrollToEnd.IsEnabled = True
             End If
 
-            _ProcessCounter -= 1
+            Interlocked.Decrement(_ProcessCounter)
             sw2.Stop()
 
         End If
@@ -394,7 +394,7 @@ Partial Public Class ucRtb
         If e.Key = Key.RightCtrl Then CtrlPressedRight = True
 
         '--- check for ctrl + v
-        If ((CtrlPressedLeft Or CtrlPressedRight) AndAlso e.Key = Key.V) Or ((CtrlPressedLeft Or CtrlPressedRight) AndAlso e.Key = Key.Insert AndAlso Clipboard.GetText.Length > 0) Then
+        If ((CtrlPressedLeft Or CtrlPressedRight) AndAlso e.Key = Key.V) Or (Keyboard.Modifiers = ModifierKeys.Shift AndAlso e.Key = Key.Insert AndAlso Clipboard.GetText.Length > 0) Then
             Try
                 Dim data As New clsQueueItem
                 data.FromString(Clipboard.GetText, Encoding)
@@ -404,6 +404,7 @@ Partial Public Class ucRtb
                 e.Handled = True
                 Exit Sub
             Catch ex As Exception
+                MessageBox.Show(ex.Message)
             End Try
         End If
 
@@ -414,7 +415,7 @@ Partial Public Class ucRtb
             Try
                 '--- convert to navigation key
                 Dim keyAsNavigationKey As System.Windows.Forms.Keys = key_c.ConvertFrom(charToSend)
-                If charToSend.Length > 1 Then
+                If charToSend.Length > 1 AndAlso (keyAsNavigationKey = System.Windows.Forms.Keys.Back OrElse keyAsNavigationKey = System.Windows.Forms.Keys.Tab OrElse keyAsNavigationKey = System.Windows.Forms.Keys.Return OrElse keyAsNavigationKey = System.Windows.Forms.Keys.Escape) Then
                     Dim charToSendAsInt32 As Int32 = keyAsNavigationKey
                     Dim charToSendAsString As String = ChrW(charToSendAsInt32)
                     ' Enter sends CR, and Ctrl+Enter sends LF instead.
@@ -489,6 +490,7 @@ Partial Public Class ucRtb
             theData.Add(data)
             RaiseEvent DataToSend(theData)
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
     Private Sub rtb_SelectionChanged(sender As Object, e As RoutedEventArgs) Handles rtb.SelectionChanged
