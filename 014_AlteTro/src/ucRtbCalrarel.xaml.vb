@@ -440,6 +440,7 @@ Public Class ucRtbCalrarel
         Do While PanelControl1.Children.Count >= HistoryDepth
             Dim arg As ucColoredDataItem = PanelControl1.Children(0)
             RemoveHandler arg.SelectionRequest, AddressOf SelectionRequest
+            _CharCounter -= ucRtb.StringNormalized(arg.Text, False, True).Length
             PanelControl1.Children.RemoveAt(0)
         Loop
 
@@ -477,8 +478,8 @@ Public Class ucRtbCalrarel
 
     ''' <summary>
     ''' Makes the newest item holding a line feed or carriage return the overwrite marker. If none
-    ''' is found, the oldest item becomes the marker. If the panel holds only the cursor, a
-    ''' zero-size carriage-return item is inserted at index 0 to act as the marker.
+    ''' is found, or the panel holds only the cursor, a zero-size carriage-return item is
+    ''' inserted at index 0 to act as the marker.
     ''' </summary>
     Private Sub RemoveLastRowForCarrageReturn()
         Dim k As Integer
@@ -490,7 +491,6 @@ Public Class ucRtbCalrarel
                 Boundry = k
                 Exit For
             End If
-            Boundry = k
         Next
         If Boundry < 0 Then
             Dim CarrageReturn As New ucColoredDataItem
@@ -819,10 +819,10 @@ Public Class ucRtbCalrarel
         Dim fullCharacter As Boolean = True
 
 
-        ' When i reaches 48 it jumps to 125. Characters 0–47 and 125–255 trigger the prompt, and
-        ' 48–124 do not.
+        ' When i reaches 32 it jumps to 125. Characters 0–31 and 125–255 trigger the prompt, and
+        ' 32–124 do not.
         For i As Integer = 0 To 255
-            If i = 48 Then i = 125 'Skip Numbers and big characters
+            If i = 32 Then i = 125 'Skip Numbers and big characters
             If txt.Contains(Chr(i)) Then
                 fullCharacter = False
             End If
@@ -869,7 +869,7 @@ Public Class ucRtbCalrarel
 
             End If
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, "Paste", MessageBoxButton.OK)
         End Try
 
     End Sub
