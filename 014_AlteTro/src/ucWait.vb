@@ -13,6 +13,7 @@ Public Class ucWait
     Dim _datas As New clsQueueItems
 
     Dim _WaitForInputDataCount As Int32
+    Private ReadOnly _WaitCountSync As New Object
     Dim _ManualEvent As New System.Threading.ManualResetEvent(True)
     Dim _WaitTimeOut As Int32 = 60000
     Private Delegate Sub ParseDelegate(ByRef Source As String, ListIndex As Int32, ByRef AnyItemsFound As Boolean)
@@ -69,6 +70,16 @@ Public Class ucWait
                 Dim tmp As String = SELREREX.String.modString.ExtractStringFromString(inputString, iIndex, KeyStart, KeyEnd, False)
                 If String.IsNullOrEmpty(tmp) = False Then
                     Dim StrAfter As String = inputString.Substring(0, inputString.IndexOf(KeyStart, 0))
+                    Dim waitfor As Int32 = SELREREX.Math.modMath.myVal(tmp, True)
+
+                    'safety
+                    waitfor = SELREREX.Math.modMath.myTrim(waitfor, 0, 99999)
+
+                    ' DataReceivedFromDevice counts this down as bytes arrive.
+                    SyncLock _WaitCountSync
+                        _WaitForInputDataCount = waitfor
+                    End SyncLock
+
                     Dim tmpList As New clsQueueItems
                     With tmpList
                         .Notes = _datas.Notes
@@ -79,13 +90,6 @@ Public Class ucWait
                         .Add(QueueItemCM)
                         MyBase.Parse(tmpList, _IKeyPluginIndex, True)
                     End With
-                    Dim waitfor As Int32 = SELREREX.Math.modMath.myVal(tmp, True)
-
-                    'safety
-                    waitfor = SELREREX.Math.modMath.myTrim(waitfor, 0, 99999)
-
-                    ' DataReceivedFromDevice counts this down as bytes arrive.
-                    _WaitForInputDataCount = waitfor
 
                     Dim t1 = Now
                     Do
@@ -128,8 +132,10 @@ Public Class ucWait
 
     Public Overrides Sub DataReceivedFromDevice(sender As Object, ByRef datas As clsQueueItems)
         For Each clsq In datas.GetAllItems(InOutEnum.FromDevice, False)
-            _WaitForInputDataCount -= clsq.Value.Length
-            If _WaitForInputDataCount < 0 Then _WaitForInputDataCount = 0
+            SyncLock _WaitCountSync
+                _WaitForInputDataCount -= clsq.Value.Length
+                If _WaitForInputDataCount < 0 Then _WaitForInputDataCount = 0
+            End SyncLock
         Next
         MyBase.DataReceivedFromDevice(sender, datas)
     End Sub
@@ -145,8 +151,10 @@ Public Class ucWait
     End Sub
 
     Public Sub Lock()
-        _ManualEvent.WaitOne(_WaitTimeOut)
-        _ManualEvent.Reset()
+        SyncLock _ManualEvent
+            _ManualEvent.WaitOne(_WaitTimeOut)
+            _ManualEvent.Reset()
+        End SyncLock
     End Sub
 
     Public Sub UnLock()
