@@ -12,6 +12,8 @@ Public Class ucWaitLoop
     Dim _datas As New clsQueueItems
 
     Dim _WaitForInputDataCount As Int32
+    Private ReadOnly _WaitCountSync As New Object
+    Private ReadOnly _LockGate As New Object
     ''' <summary>
     ''' Used as a lock. It starts signalled, Lock waits and then resets it, and UnLock sets it.
     ''' After _WaitTimeOut (60 s), WaitOne returns even if the event is still reset, and Lock
@@ -92,7 +94,9 @@ Public Class ucWaitLoop
 
                     ' Shared with DataReceivedFromDevice, which subtracts each received byte count
                     ' from it.
-                    _WaitForInputDataCount = waitfor
+                    SyncLock _WaitCountSync
+                        _WaitForInputDataCount = waitfor
+                    End SyncLock
 
                     Dim t1 = Now
                     ' Starting one day in the past makes the first repeat go out on the first
@@ -155,8 +159,10 @@ Public Class ucWaitLoop
     Public Overrides Sub DataReceivedFromDevice(sender As Object, ByRef datas As clsQueueItems)
         For Each clsq In datas.GetAllItems(InOutEnum.FromDevice, False)
             ' Each received block lowers the pending count by its length, down to a floor of 0.
-            _WaitForInputDataCount -= clsq.Value.Length
-            If _WaitForInputDataCount < 0 Then _WaitForInputDataCount = 0
+            SyncLock _WaitCountSync
+                _WaitForInputDataCount -= clsq.Value.Length
+                If _WaitForInputDataCount < 0 Then _WaitForInputDataCount = 0
+            End SyncLock
         Next
         MyBase.DataReceivedFromDevice(sender, datas)
     End Sub
@@ -171,8 +177,10 @@ Public Class ucWaitLoop
     End Sub
 
     Public Sub Lock()
-        _ManualEvent.WaitOne(_WaitTimeOut)
-        _ManualEvent.Reset()
+        SyncLock _LockGate
+            _ManualEvent.WaitOne(_WaitTimeOut)
+            _ManualEvent.Reset()
+        End SyncLock
     End Sub
 
     Public Sub UnLock()
