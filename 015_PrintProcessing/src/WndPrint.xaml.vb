@@ -47,6 +47,8 @@ Partial Public Class WndPrint
                         CType(_Parent, Controls.Panel).Children.Remove(El)
                     ElseIf TypeOf _Parent Is Controls.ContentControl Then
                         CType(_Parent, Controls.ContentControl).Content = Nothing
+                    ElseIf TypeOf _Parent Is Controls.Decorator Then
+                        CType(_Parent, Controls.Decorator).Child = Nothing
                     End If
                 End If
 
@@ -115,6 +117,8 @@ Partial Public Class WndPrint
                 CType(_Parent, Controls.Panel).Children.Insert(_PosIndex, _El)
             ElseIf TypeOf _Parent Is Controls.ContentControl Then
                 CType(_Parent, Controls.ContentControl).Content = _El
+            ElseIf TypeOf _Parent Is Controls.Decorator Then
+                CType(_Parent, Controls.Decorator).Child = _El
             End If
         End If
 
