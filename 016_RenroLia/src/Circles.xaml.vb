@@ -279,7 +279,7 @@ Partial Public Class Circles
 #Region "Event Handlers"
     Private Sub CircleProgressBar_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Starts the timer loop with no delay, so the first tick follows at once.
-        TimerNextBall.RunWorkerAsync(0)
+        If Not TimerNextBall.IsBusy Then TimerNextBall.RunWorkerAsync(0)
     End Sub
     Private Sub LoadingCircle_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles Me.SizeChanged
         ' The rebuild for the new size happens here, so a pending -1 is cleared to stop
@@ -320,7 +320,7 @@ Partial Public Class Circles
         ' The loop keeps cycling while Run is False and only skips advancing. DelayMs is read on
         ' each tick, so a new delay applies from the next cycle. Balls built earlier keep their
         ' old fade time until the next rebuild.
-        TimerNextBall.RunWorkerAsync(DelayMs)
+        If IsLoaded Then TimerNextBall.RunWorkerAsync(DelayMs)
     End Sub
 #End Region
 
