@@ -189,6 +189,8 @@ Partial Public Class Computer_permission
                                 StepResult = ProcessEnum.Failed
                             End If
                         Catch ex As Exception
+                            Log.SetLog("Computer_permission", "#Error in step " & _StepIndex.ToString & ", " & ex.Message)
+                            StepResult = ProcessEnum.Failed
                         End Try
 
                     Case 7
@@ -266,7 +268,7 @@ Partial Public Class Computer_permission
         Try
             ' SelectedIndex is zero-based while steps start at 1. The Catch keeps a rejected index
             ' from stopping the refresh.
-            dgv.SelectedIndex = _StepIndex
+            dgv.SelectedIndex = _StepIndex - 1
         Catch ex As Exception
         End Try
         dgv.Items.Refresh()
@@ -290,22 +292,28 @@ Partial Public Class Computer_permission
         ' OpenWrite does not truncate an existing Test.txt, so the read loop covers the longer of
         ' the old length and 1024 bytes.
         Dim fs As IO.FileStream = IO.File.OpenWrite(fi.FullName)
-        For i = 1 To WriteCount
-            ' Only the first byte of each two-byte UTF-16 character is written, so 1024 characters
-            ' produce 1024 bytes.
-            fs.Write(System.Text.Encoding.Unicode.GetBytes(ChrW(i)), 0, 1)
-        Next
-        fs.Close()
+        Try
+            For i = 1 To WriteCount
+                ' Only the first byte of each two-byte UTF-16 character is written, so 1024 characters
+                ' produce 1024 bytes.
+                fs.Write(System.Text.Encoding.Unicode.GetBytes(ChrW(i)), 0, 1)
+            Next
+        Finally
+            fs.Close()
+        End Try
         Log.SetLog("Computer_permission", "End writing.")
 
 
         Log.SetLog("Computer_permission", "Start reading " & WriteCount.ToString & " Characters...")
         Dim fs2 As IO.FileStream = IO.File.OpenRead(fi.FullName)
-        Dim bytes(0) As Byte
-        For pos = 0 To fs2.Length - 1
-            fs2.Read(bytes, 0, 1)
-        Next
-        fs2.Close()
+        Try
+            Dim bytes(0) As Byte
+            For pos = 0 To fs2.Length - 1
+                fs2.Read(bytes, 0, 1)
+            Next
+        Finally
+            fs2.Close()
+        End Try
         Log.SetLog("Computer_permission", "End reading.")
 
         ' Any exception in this method reaches the caller's Catch, which marks the step Failed.
