@@ -108,6 +108,10 @@ Public Class Computer_requirements
         If _Cancel Then
             _IsRunning = False
             TimerNextStep.Enabled = False
+            If fGraphic IsNot Nothing Then
+                fGraphic.Close()
+                fGraphic = Nothing
+            End If
             Exit Sub
         End If
 
@@ -426,7 +430,7 @@ Public Class Computer_requirements
         Try
             Dim d1 As Date = Date.Now
             Dim timeLimit As TimeSpan = TimeSpan.FromMilliseconds(5000)
-            Dim DestinationFile As String = "temp.txt"
+            Dim DestinationFile As String = Path.GetRandomFileName()
 
             Dim fInfo As FileInfo = New FileInfo(Path.Combine(drive.Name, DestinationFile))
             Try
