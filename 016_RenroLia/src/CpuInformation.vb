@@ -17,10 +17,11 @@ Public Class CpuInformation
 
         ' create a query searcher with the required query,
         ' query selects all for each processor
-        Dim q As Management.ManagementObjectSearcher = New Management.ManagementObjectSearcher("Select * from Win32_Processor")
+        Using q As Management.ManagementObjectSearcher = New Management.ManagementObjectSearcher("Select * from Win32_Processor")
 
         '' loop through all the processors
-        For Each mo As ManagementObject In q.Get
+        Using results As ManagementObjectCollection = q.Get
+        For Each mo As ManagementObject In results
             ' get the collection of all the property names
             ' in one Processor information
             Dim props As PropertyDataCollection = mo.Properties
@@ -29,13 +30,15 @@ Public Class CpuInformation
             For Each prop As PropertyData In props
 
                 If prop.Name = "NumberOfCores" Then
-                    hardCores = Integer.Parse(prop.Value.ToString)
+                    hardCores += Integer.Parse(prop.Value.ToString)
                 End If
 
 
             Next
 
         Next
+        End Using
+        End Using
         Console.WriteLine("Number Of Cores: {0}", hardCores)
         Return hardCores
 
