@@ -105,7 +105,7 @@ Partial Public Class MainWindow
                 oldPage.Cancel()
             End If
         Catch ex As Exception
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
         End Try
 
 
@@ -512,11 +512,14 @@ Partial Public Class MainWindow
             Dim ar As New List(Of String)
             ' A recursive scan of every folder named "install" can be slow, so it runs on a
             ' background thread at reduced priority.
-            ar.AddRange(My.Computer.FileSystem.GetDirectories(SELREREX.SystemMain.modSystem.AppPath, FileIO.SearchOption.SearchAllSubDirectories))
+            AddDirectories(SELREREX.SystemMain.modSystem.AppPath, ar)
             For Each p As String In ar
                 If p.ToLower.EndsWith("\install") Then
                     Dim arF As New List(Of String)
-                    arF.AddRange(My.Computer.FileSystem.GetFiles(p, FileIO.SearchOption.SearchTopLevelOnly))
+                    Try
+                        arF.AddRange(My.Computer.FileSystem.GetFiles(p, FileIO.SearchOption.SearchTopLevelOnly))
+                    Catch ex As Exception
+                    End Try
                     For Each f As String In arF
                         If f.ToLower.EndsWith("\install.ini") Then
                             aryInstall.Add(New IO.FileInfo(f))
@@ -543,6 +546,19 @@ Partial Public Class MainWindow
             Application.Log("ApplicationIniFile", aryInstall(0).FullName)
             _LoadingIniDirectory = 2
         End If
+    End Sub
+
+    Private Sub AddDirectories(ByVal path As String, ByVal list As List(Of String))
+        Dim subDirs() As String
+        Try
+            subDirs = IO.Directory.GetDirectories(path)
+        Catch ex As Exception
+            Return
+        End Try
+        For Each d As String In subDirs
+            list.Add(d)
+            AddDirectories(d, list)
+        Next
     End Sub
 
     Private Sub WindowInstallFile_ItemSelected(sender As Object, fi As System.IO.FileInfo) Handles WindowInstallFile.ItemSelected
