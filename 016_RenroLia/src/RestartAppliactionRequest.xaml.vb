@@ -24,11 +24,13 @@ Class RestartAppliactionRequest
     End Sub
 
     ''' <summary>
-    ''' Any close sets the answer to No and raises OnAnswer again, so listeners can get a second
-    ''' event after a button click.
+    ''' A close without a button press sets the answer to No and raises OnAnswer, so listeners
+    ''' get a single event.
     ''' </summary>
     Private Sub RestartAppliactionRequest_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        Answer = AnswerEnum.No
-        RaiseEvent OnAnswer(Answer)
+        If Answer = AnswerEnum.UnKnown Then
+            Answer = AnswerEnum.No
+            RaiseEvent OnAnswer(Answer)
+        End If
     End Sub
 End Class
