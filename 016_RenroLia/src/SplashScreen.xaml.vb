@@ -33,14 +33,16 @@ Partial Public Class SplashScreen
             ' Stretch None lets the window take the picture's own pixel size.
             Me.img1.Stretch = System.Windows.Media.Stretch.None
             Me.img1.Source = im
-            ' Only a local picture starts the resize timer; a downloaded one leaves the window
-            ' at the size set in New.
+            ' A local or a downloaded picture both start the resize timer, so the window
+            ' takes the picture's size.
             TmrIsDownloading.Start()
         Else
             Me.Tmr.Interval = TimeSpan.FromMilliseconds(2000)
             Dim im As New BitmapImage(SELREREX.Web.WPF.modWeb.GetNavigationUri("images/SELREREX-Installer.png"))
             AddHandler im.DownloadCompleted, AddressOf BitmapImage1_DownloadCompleted
+            Me.img1.Stretch = System.Windows.Media.Stretch.None
             Me.img1.Source = im
+            TmrIsDownloading.Start()
         End If
         Tmr.Start()
     End Sub
@@ -59,6 +61,7 @@ Partial Public Class SplashScreen
 
     Private Sub Tmr_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Tmr.Tick
         Tmr.Stop()
+        TmrIsDownloading.Stop()
         Me.Close()
     End Sub
 
