@@ -38,17 +38,20 @@ Public Class StartRemoteProcess
 
                 Try
 
-                    ' Kills every other process started from the same executable, so only the new
-                    ' client remains. Processes whose module cannot be read are skipped.
+                    ' Kills every other process with the same executable name, so only the new
+                    ' client remains. Processes that cannot be killed are skipped.
                     For Each prc As Process In Process.GetProcesses
                         Try
-                            If prc.MainModule.FileName = prcStart.MainModule.FileName And prc.Id <> prcStart.Id Then prc.Kill()
+                            If prc.ProcessName = Path.GetFileNameWithoutExtension(FiService.FullName) And prc.Id <> prcStart.Id Then prc.Kill()
                         Catch ex As Exception
+                        Finally
+                            prc.Dispose()
                         End Try
                     Next
 
                 Catch ex As Exception
                 End Try
+                If prcStart IsNot Nothing Then prcStart.Dispose()
 
                 Element.Dispatcher.BeginInvoke(Sub()
                                                    Application.Current.MainWindow.Cursor = System.Windows.Input.Cursors.Wait
