@@ -267,12 +267,13 @@ Public Class Uninstall
                 ' Files go to the Recycle Bin. If the user cancels the error dialog, the exception
                 ' is counted as a failure.
                 My.Computer.FileSystem.DeleteFile(_File, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
-                ' Removes the file's folder only if it is now empty. Otherwise it raises an error,
-                ' which also counts below.
-                My.Computer.FileSystem.DeleteDirectory(New FileInfo(_File).Directory.FullName, FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.DoNothing)
                 If Err.Number Then
                     _failcount += 1
                 End If
+                Err.Clear()
+                ' Removes the file's folder only if it is now empty. Otherwise it raises an error,
+                ' which is not counted as a failure.
+                My.Computer.FileSystem.DeleteDirectory(New FileInfo(_File).Directory.FullName, FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.DoNothing)
                 If _failcount > 10 Then
                     ' After a prompt answered No, -19 means the next prompt comes only after 30
                     ' more failures.
@@ -418,6 +419,10 @@ Public Class Uninstall
                 End If
             Catch ex As Exception
                 item.SetLog("Uninstall:ExecuteCommand:DeleteRegistryKey", "#ERROR: " & ex.Message)
+            Finally
+                If Hive IsNot Nothing Then
+                    Hive.Close()
+                End If
             End Try
         End If
     End Sub
