@@ -69,6 +69,7 @@ Partial Public Class WindowInstallFile
             If fi.Exists Then
                 ' The dongle class is reached only by reflection. Type, property, event and method
                 ' names must match it exactly.
+                ReleaseDongle()
                 objAsm = System.Reflection.Assembly.LoadFrom(fi.FullName)
                 classType = objAsm.GetType("DSP___Matrix_Dongle.clsMatrixDongle")
                 oMat = Activator.CreateInstance(classType)
@@ -98,6 +99,19 @@ Partial Public Class WindowInstallFile
     Dim objAsm As System.Reflection.Assembly
     Dim classType As Type
     Dim oMat
+    Private Sub ReleaseDongle()
+        If oMat Is Nothing Then Return
+        Try
+            Dim desiredEvent As System.Reflection.EventInfo = classType.GetEvent("PropertyChanged")
+            desiredEvent.RemoveEventHandler(oMat, [Delegate].CreateDelegate(desiredEvent.EventHandlerType, Me, "Mat_PropertyChanged"))
+            classType.GetProperty("Connect").SetValue(oMat, False, Nothing)
+            classType.GetProperty("Run").SetValue(oMat, False, Nothing)
+            classType.GetMethod("Dispose").Invoke(oMat, Nothing)
+        Catch ex As Exception
+
+        End Try
+        oMat = Nothing
+    End Sub
     Private Sub Mat_PropertyChanged(ClassGuid As String)
         Try
             Dim piDeviceConfiguration = classType.GetProperty("DongleConfiguration")
@@ -162,7 +176,6 @@ Partial Public Class WindowInstallFile
                 pi.SetValue(oMat, False, Nothing)
 
                 objAsm = Nothing
-                oMat = Nothing
             Catch ex As Exception
 
             End Try
@@ -170,6 +183,7 @@ Partial Public Class WindowInstallFile
                 Dim method As Reflection.MethodInfo = Nothing
                 method = classType.GetMethod("Dispose")
                 method.Invoke(oMat, Nothing)
+                oMat = Nothing
             Catch ex As Exception
 
             End Try
