@@ -93,7 +93,7 @@ Public Class clsFindAndKillProcess
                             'collect info
                             sb.AppendLine("Process is running and can lock installer: " & p.ProcessName & ", ")
                             'kill and close if allowed to do
-                            If CloseIfAvailable And (Not fi.FullName.ToLower = fiMe.FullName.ToLower) Then
+                            If CloseIfAvailable And (Not fi.FullName.ToLower = fiMe.FullName.ToLower) And (p.Id <> Process.GetCurrentProcess().Id) Then
                                 sb.AppendLine("Closing now file: " & fi.FullName & ", ")
                                 Try
                                     p.CloseMainWindow()
