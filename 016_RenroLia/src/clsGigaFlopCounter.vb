@@ -23,7 +23,7 @@ Public Class clsGigaFlopCounter
     Public ReadOnly Property IsRunning As Boolean
         Get
             ' After 30 seconds any threads still listed are dropped, so IsRunning turns False.
-            If StartTime.Elapsed.TotalSeconds > 30 Then
+            If StartTime IsNot Nothing AndAlso StartTime.Elapsed.TotalSeconds > 30 Then
                 LTh.Clear()
             End If
             Return StartingUp Or LTh.Count > 0
@@ -77,7 +77,7 @@ Public Class clsGigaFlopCounter
                     TesterValue *= DoMult
                 End If
                 DoMult = 1 / DoMult
-                _Flops += 3
+                Threading.Interlocked.Add(_Flops, 3L)
             Catch ex As Exception
                 Stop
             End Try
