@@ -57,8 +57,11 @@ Public Class clsUninstaller
                 Try
                     ' CreateSubKey also opens an existing key, so a reinstall overwrites the
                     ' values in place.
-                    regPath.CreateSubKey(strName)
+                    regPath.CreateSubKey(strName).Close()
                 Catch ex As Exception
+                    Throw
+                Finally
+                    regPath.Close()
                 End Try
                 RegSoftware = Registry.LocalMachine.OpenSubKey(strKey, True)
             End If
@@ -87,9 +90,10 @@ Public Class clsUninstaller
             Try
                 Application.Log("ucCopy", "fiSrc:" & fiMe.ToString & ", fiDst: " & fiFilePath.FullName)
                 ' Overwrite is on so a reinstall replaces an older Uninstall.exe. A failure here
-                ' is ignored, though the registry already points to that path.
+                ' is logged, though the registry already points to that path.
                 fiMe.CopyTo(fiFilePath.FullName, True)
             Catch ex As Exception
+                Application.Log("clsUninstaller", "#Error: " & ex.Message)
             End Try
 
             Try
