@@ -155,6 +155,8 @@ Public Class clsWindowsControl
                 fi.Delete()
             End If
             SaveFile(fi.FullName, HistoryText)
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+            Throw
         Catch ex As Exception
         End Try
     End Sub
