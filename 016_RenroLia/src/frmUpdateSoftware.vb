@@ -67,6 +67,7 @@ Public Class frmUpdateSoftware
                     If _fiTempTodayCheck.Exists = False OrElse Now.Subtract(_fiTempTodayCheck.LastWriteTime).TotalDays > 1 Then
                         StartCheck()
                     Else
+                        _UpdateCheckActive = False
                         RaiseEvent OnUpdateCheck(False)
                     End If
 
@@ -171,7 +172,7 @@ Public Class frmUpdateSoftware
 
     Private Sub Log(ByVal Wort As String)
         Dim Ziel As String = ""
-        Wort = Wort & Now.ToShortTimeString & "| " & Wort
+        Wort = Now.ToShortTimeString & "| " & Wort
         _liLog.Add(Wort)
 
         If _liLog.Count > 9999 Then _liLog.RemoveAt(0)
@@ -179,7 +180,7 @@ Public Class frmUpdateSoftware
         If chkLog.Checked = False Then Exit Sub
 
         For x As Integer = Math.Max(_liLog.Count - 1 - 8, 0) To _liLog.Count - 1
-            Ziel = Ziel & Now.ToShortTimeString & "| " & _liLog(x).Substring(_liLog(x).IndexOf("| ") + "| ".Length) & vbNewLine
+            Ziel = Ziel & _liLog(x) & vbNewLine
         Next
 
         rtbLog.SuspendLayout()
@@ -220,6 +221,7 @@ Public Class frmUpdateSoftware
         End If
 
         Try : My.Computer.FileSystem.WriteAllText(_fiTempTodayCheck.FullName, My.Application.Info.ProductName, False) : Catch ex As Exception : End Try
+        Try : _fiTempTodayCheck.Refresh() : Catch ex As Exception : End Try
 
     End Sub
 
@@ -498,7 +500,7 @@ Public Class frmUpdateSoftware
                                 _NewFileCount += 1
                             Else
                                 dgv.Rows(counter).Cells("dgv_use").Value = False
-                                ImgKeyName = "OkIcon.png"
+                                If OnlineLink.Length <= 0 OrElse OnlineFileSize <= 0 Then ImgKeyName = "NoInfoIcon.png" Else ImgKeyName = "OkIcon.png"
                             End If
 
                             dgv.Rows(counter).Cells("dgv_stateimage").Value = imgInfo.Images(ImgKeyName)
@@ -511,6 +513,9 @@ Public Class frmUpdateSoftware
                         WebBrowser1.Visible = True
                     End If
                 Catch ex As Exception
+                    Inhalt = "error"
+                    Log("Error while reading online information: " & ex.Message)
+                    Try : dgv.Rows(counter).Cells("dgv_stateimage").Value = imgInfo.Images("ErrorIcon.png") : Catch exx As Exception : End Try
                 End Try
 
                 counter += 1
@@ -734,6 +739,9 @@ Public Class frmUpdateSoftware
             End If
         End Using
 
+        sf.Dispose()
+        transBrush.Dispose()
+
         Return bmp
     End Function
 
@@ -821,11 +829,17 @@ Public Class frmUpdateSoftware
                 My.Computer.FileSystem.WriteAllBytes(fi.FullName, Data, False)
                 Hash = GetMD5Hash(fi)
                 dgv.Rows(i).Cells("dgv_downloadedhash").Value = Hash
+                If Not String.IsNullOrEmpty(CStr(dgv.Rows(i).Cells("dgv_onlinehash").Value)) AndAlso String.Equals(Hash, CStr(dgv.Rows(i).Cells("dgv_onlinehash").Value), StringComparison.OrdinalIgnoreCase) = False Then
+                    fi.Delete()
+                    Throw New IOException("Downloaded file does not match the server hash: " & fi.Name)
+                End If
                 dgv.Rows(i).Cells("dgv_stateimage").Value = imgInfo.Images("OkDownloadIcon.png")
                 dgv.Rows(i).Cells("dgv_progress").Value = ProgressImage(100)
                 Log("File successful downloaded: " & fi.Name)
                 _NewDownloadedCount += 1
             Catch ex As Exception
+                dgv.Rows(i).Cells("dgv_stateimage").Value = imgInfo.Images("ErrorIcon.png")
+                Log("Error while saving file: " & fi.Name & " " & ex.Message)
             End Try
 
         Catch ex As Exception
@@ -901,7 +915,8 @@ Public Class frmUpdateSoftware
             Process.Start(fiRename.FullName, Comment)
             RaiseEvent OnRestartRequest()
         Catch ex As Exception
-
+            Log("File renamer could not be started: " & ex.Message)
+            Msg("File renamer could not be started!" & vbNewLine & fiRename.FullName & vbNewLine & ex.Message)
         End Try
     End Sub
 
