@@ -73,6 +73,8 @@ Partial Public Class ucBatcher
             Log("ReadFile does not exist: " & fiBatch.FullName)
             _Successfully = TB.Enumerations.ProcessEnum.Successfully
             RaiseEvent Finished(Me, _Successfully)
+            UpdateDgv()
+            Exit Sub
         End If
         UpdateDgv()
         StepIndex = 0
@@ -168,6 +170,7 @@ Partial Public Class ucBatcher
         UpdateDgv()
     End Sub
     Private Sub btnSave_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnSave.Click
+        _Cancel = False
         WriteFile(fiBatch, LCommand)
         System.Windows.MessageBox.Show("Saved: " & fiBatch.FullName)
     End Sub
@@ -212,6 +215,7 @@ Partial Public Class ucBatcher
                         If _LastStartedProcess Is Nothing = False Then
                             Dim dtstart As Date = Now
                             Dim isTimeout As Boolean = False
+                            Dim isBroughtOnTop As Boolean = False
                             Do
                                 If Now.Subtract(dtstart).TotalMinutes > 15 Then
                                     isTimeout = True
@@ -221,7 +225,8 @@ Partial Public Class ucBatcher
                                     Exit Do
                                 Else
                                     Threading.Thread.Sleep(100)
-                                    If Now.Subtract(dtstart).TotalSeconds = 3 Then
+                                    If isBroughtOnTop = False AndAlso Now.Subtract(dtstart).TotalSeconds >= 3 Then
+                                        isBroughtOnTop = True
                                         Try
                                             BringWindowOnTop(_LastStartedProcess.MainWindowHandle())
                                         Catch ex As Exception
@@ -424,6 +429,7 @@ Partial Public Class ucBatcher
     Private Sub StackPanel2_MouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles StackPanel2.MouseLeftButtonDown
         ' Restarting the batch from the panel is limited to admin edit mode.
         If AdminEdit = False Then Exit Sub
+        If StoryboardStep.IsBusy = True Then Exit Sub
         Start()
     End Sub
 
