@@ -41,7 +41,12 @@ Class Application
     Private Sub AppendException(Ex As Object, ByRef W As String)
         Try
             If Ex Is Nothing Then Exit Sub
-            W &= Ex.ToString
+            If TypeOf Ex Is Exception Then
+                Dim _e As Exception = DirectCast(Ex, Exception)
+                W &= _e.GetType.FullName & ": " & _e.Message & Environment.NewLine & _e.StackTrace & Environment.NewLine
+            Else
+                W &= Ex.ToString & Environment.NewLine
+            End If
             If TypeOf Ex Is Exception Then
                 ' Walks the InnerException chain, appending each level's text.
                 AppendException(DirectCast(Ex, Exception).InnerException,
