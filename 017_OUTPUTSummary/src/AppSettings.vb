@@ -12,6 +12,8 @@ Public Class AppSettings
 
     Private Shared cXml As clsXmlBuilder = New clsXmlBuilder
 
+    Private Shared ReadOnly FileLock As New Object
+
     Private Shared ReadOnly Property TmrSaveBackup As Timers.Timer
         Get
             If _TmrSaveBackup Is Nothing Then
@@ -44,6 +46,7 @@ repeat:
             CreateDirectories(fiDocuments.Directory)
         End If
         Dim Success As Boolean
+        SyncLock FileLock
         Try
             Dim StoredValue As String = Value
             ' The value is stored as UTF-16 bytes in Base64. Nothing is stored as is.
@@ -69,6 +72,7 @@ repeat:
                 GoTo repeat
             End If
         End If
+        End SyncLock
 
         If Success Then
             ' Stopping before starting restarts the 100-second countdown, so the backup is written
@@ -92,6 +96,8 @@ repeat:
 
         ' The local copy is read only when it exists and the documents file is missing or shorter
         ' than 10 bytes.
+        fiLocal.Refresh()
+        fiDocuments.Refresh()
         If fiLocal.Exists And (Not fiDocuments.Exists OrElse fiDocuments.Length < 10) Then
             Document = fiLocal
         End If
@@ -125,7 +131,9 @@ repeat:
 
     Public Shared Sub StoreBackup()
         Try
-            My.Computer.FileSystem.CopyFile(fiDocuments.FullName, fiBackup.FullName, True)
+            SyncLock FileLock
+                My.Computer.FileSystem.CopyFile(fiDocuments.FullName, fiBackup.FullName, True)
+            End SyncLock
         Catch ex As Exception
 
         End Try
