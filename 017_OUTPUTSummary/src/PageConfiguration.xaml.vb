@@ -155,15 +155,19 @@ Public Class PageConfiguration
 
     Private Sub btnSave_Click(sender As Object, e As RoutedEventArgs) Handles btnSave.Click
 
-        ' A failure skips the remaining steps, and the page still closes.
+        ' A failure skips the remaining steps, is shown to the user, and the page stays open.
         Try
             ' Nothing means no new image was picked, and the existing logo file is kept.
             If fiIcon1 IsNot Nothing Then
                 ' Always written as PNG to the fixed logo path, whatever the source format.
-                TB.Imaging.modImaging.LoadBitmapWithoutLock(fiIcon1.FullName, True).Save(fiCompanyLogo1.FullName, Drawing.Imaging.ImageFormat.Png)
+                Using bmp As Drawing.Image = TB.Imaging.modImaging.LoadBitmapWithoutLock(fiIcon1.FullName, True)
+                    bmp.Save(fiCompanyLogo1.FullName, Drawing.Imaging.ImageFormat.Png)
+                End Using
             End If
             If fiIcon2 IsNot Nothing Then
-                TB.Imaging.modImaging.LoadBitmapWithoutLock(fiIcon2.FullName, True).Save(fiCompanyLogo2.FullName, Drawing.Imaging.ImageFormat.Png)
+                Using bmp As Drawing.Image = TB.Imaging.modImaging.LoadBitmapWithoutLock(fiIcon2.FullName, True)
+                    bmp.Save(fiCompanyLogo2.FullName, Drawing.Imaging.ImageFormat.Png)
+                End Using
             End If
 
 
@@ -171,7 +175,8 @@ Public Class PageConfiguration
             Call StoreSetting("CompanyDescription", txtCompanyDescription.Text, True)
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
+            Return
         End Try
 
         MainWindow.NavService.Navigate(Nothing)
