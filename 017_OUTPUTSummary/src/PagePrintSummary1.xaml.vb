@@ -181,16 +181,19 @@ Public Class PagePrintSummary1
                 '2. turn off the BLACK STRETCHING BACKGROUND !
                 If clsOutputSummary._GraphGrid Is Nothing Then Exit Select
 
+                Dim _Previous As UserControl = UserControlGraph
                 UserControlGraph = CType(clsOutputSummary._GraphGrid, UserControl)
 
                 If UserControlGraph Is Nothing Then Exit Select
 
                 ' Saved here and restored in SaveSolratixImage after the snapshot.
-                OldTag = UserControlGraph.Tag
-                OldHeight = UserControlGraph.Height
-                OldWidth = UserControlGraph.Width
-                OldHStretch = UserControlGraph.HorizontalAlignment
-                OldVStretch = UserControlGraph.VerticalAlignment
+                If UserControlGraph IsNot _Previous Then
+                    OldTag = UserControlGraph.Tag
+                    OldHeight = UserControlGraph.Height
+                    OldWidth = UserControlGraph.Width
+                    OldHStretch = UserControlGraph.HorizontalAlignment
+                    OldVStretch = UserControlGraph.VerticalAlignment
+                End If
 
                 ' The graph's parent must be a Grid, otherwise this cast throws.
                 Dim _Grid As Grid = CType(UserControlGraph.Parent, Grid)
@@ -303,6 +306,7 @@ Public Class PagePrintSummary1
         Next
 
         _Bitmap.Save(_fi.FullName, ImageFormat.Png)
+        _Bitmap.Dispose()
 
 
         ' Undoes the step 0 changes only after the snapshot, so the graph keeps its print layout
@@ -315,6 +319,7 @@ Public Class PagePrintSummary1
             UserControlGraph.VerticalAlignment = OldVStretch
             Dim _el As FrameworkElement = CType(UserControlGraph.FindName("BlackBackgroundGrid"), FrameworkElement)
             _el.Visibility = Visibility.Visible
+            UserControlGraph = Nothing
 
         End If
 
@@ -411,9 +416,9 @@ Public Class BoolToVisConverter
         End If
 
         If Not TypeOf value Is Boolean AndAlso IsNumeric(value) Then
-            Dim _iReturn As Long
+            Dim _iReturn As Double
             Dim _str As String = CStr(value)
-            Int32.TryParse(_str, _iReturn)
+            Double.TryParse(_str, _iReturn)
             If _iReturn = 0 Then
                 value = False
             Else
