@@ -164,6 +164,7 @@ Namespace TB.Controls.WPF
                             Dim d = CType(Src, Dictionary(Of String, Object))
                             For Each key In d.Keys
                                 Dim value = d(key)
+                                If value Is Nothing Then Continue For
                                 ' The type is stored by full name so the reader can rebuild each
                                 ' value with its own type.
                                 Dim tpe = value.GetType.ToString
@@ -342,7 +343,9 @@ Namespace TB.Controls.WPF
                     End If
 
                 Case GetType(IntPtr).Name
-                    DstObj = New IntPtr(CInt(myVal(Src) Mod Integer.MaxValue))
+                    Dim l As Long = 0
+                    If Not Long.TryParse(Src, l) Then l = CInt(myVal(Src) Mod Integer.MaxValue)
+                    DstObj = New IntPtr(l)
 
                 Case GetType(Windows.Media.Color).Name
                     If TypeOf DstObj Is Windows.Media.Color Then
@@ -426,83 +429,92 @@ Namespace TB.Controls.WPF
                     If TypeOf DstObj Is IList Then
                         If TypeOf DstObj Is List(Of Integer) Then
                             Dim l As New List(Of Integer)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As Integer
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Integer)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                         If TypeOf DstObj Is List(Of Windows.Point) Then
                             Dim l As New List(Of Windows.Point)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As Windows.Point
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Windows.Point)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                         If TypeOf DstObj Is List(Of Drawing.PointF) Then
                             Dim l As New List(Of Drawing.PointF)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As Drawing.PointF
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Drawing.PointF)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                         If TypeOf DstObj Is List(Of Single) Then
                             Dim l As New List(Of Single)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As Single
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Single)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                         If TypeOf DstObj Is List(Of Double) Then
                             Dim l As New List(Of Double)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As Double
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Double)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                         If TypeOf DstObj Is List(Of Drawing.Rectangle) Then
                             Dim l As New List(Of Drawing.Rectangle)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As New Drawing.Rectangle
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Drawing.Rectangle)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                         If TypeOf DstObj Is List(Of Drawing.RectangleF) Then
                             Dim l As New List(Of Drawing.RectangleF)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As Drawing.RectangleF
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Drawing.RectangleF)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                         If TypeOf DstObj Is List(Of Windows.Size) Then
                             Dim l As New List(Of Windows.Size)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As Windows.Size
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Windows.Size)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                         If TypeOf DstObj Is List(Of Drawing.SizeF) Then
                             Dim l As New List(Of Drawing.SizeF)
-                            For Each s In Src.Split("|"c)
+                            For Each s In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim value As Drawing.SizeF
-                                StringToType(s, CObj(value))
+                                value = CType(StringToType(s, CObj(value)), Drawing.SizeF)
                                 l.Add(value)
                             Next
+                            DstObj = l
                         End If
 
                     ElseIf TypeOf DstObj Is IDictionary Then
@@ -538,9 +550,8 @@ Namespace TB.Controls.WPF
                         Dim v As New Drawing.Pen(Drawing.Color.Empty)
                         With v
                             .Color = Drawing.Color.FromArgb(CInt(StringToType(Src.Split(";"c)(0), New Integer)))
-                            ' Width goes through the Integer branch, so a fractional width comes
-                            ' back as a whole number.
-                            .Width = CSng(StringToType(Src.Split(";"c)(1), New Integer))
+                            ' Width goes through the Single branch, so a fractional width is kept.
+                            .Width = CSng(StringToType(Src.Split(";"c)(1), New Single))
                             .DashStyle = CInt(StringToType(Src.Split(";"c)(2), New Integer))
                         End With
 
@@ -549,6 +560,7 @@ Namespace TB.Controls.WPF
                     ElseIf TypeOf DstObj Is Drawing.SolidBrush Then
                         Dim v As New Drawing.SolidBrush(Drawing.Color.Empty)
                         With v
+                            .Dispose()
                             v = New Drawing.SolidBrush(Drawing.Color.FromArgb(CInt(StringToType(Src, New Integer))))
                         End With
 
