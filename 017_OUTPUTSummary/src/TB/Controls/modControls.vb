@@ -47,6 +47,7 @@ Public Module modControls
         Dim Margin As Integer = 2
 
         Dim RowHeight As Single = 0.0F
+        Dim WordWidth As Single = 0.0F
 
         Dim Line As String
 
@@ -73,6 +74,7 @@ Public Module modControls
 
         ' A caller-supplied RtbDummy has its content replaced and keeps the wrapped text
         ' afterwards.
+        Dim OwnDummy As Boolean = RtbDummy Is Nothing
         If RtbDummy Is Nothing Then
             RtbDummy = New RichTextBox()
         End If
@@ -88,7 +90,7 @@ Public Module modControls
 
         'CrLf ersetzen
         For _breakAt = 0 To Rtb.TextLength - 1
-            If Rtb.Text.Substring(_breakAt) = vbCr Then
+            If _breakAt < Rtb.Text.Length AndAlso Rtb.Text.Substring(_breakAt, 1) = vbCr Then
                 Rtb.SelectionStart = _breakAt
                 Rtb.SelectionLength = 1
                 Rtb.SelectedText = String.Empty
@@ -97,6 +99,7 @@ Public Module modControls
             End If
         Next
 
+        sf.Dispose()
         sf = StringFormat.GenericTypographic
         sf.Trimming = StringTrimming.None
         ' Without MeasureTrailingSpaces a lone space measures as zero width under
@@ -141,6 +144,8 @@ Public Module modControls
                     AlignPoint = New PointF(xPos, yPos)
 
                     xPos2 = xPos
+                    WordWidth = 0.0F
+                    RowHeight = 0.0F
                     CheckCarrigeReturn = True
 
                     ' Each line is walked twice. The first round only measures, to find the line
@@ -189,24 +194,27 @@ Public Module modControls
                             If CheckCarrigeReturn = True And ApplyPrintAlignedString = False Then
 
                                 xPos2 = xPos2 + CharSize.Width
+                                WordWidth += CharSize.Width
 
                                 ' The right margin is kept clear as well as the left one.
                                 If xPos2 > bm.Width - 1 - Margin Then
                                     'Lastindexof
                                     RtbDummy.SelectionStart = index + StringOffset
                                     ' The break goes after the last space, backspace or carriage
-                                    ' return before the overflowing character. If none exists, the
+                                    ' return before the overflowing character in its line. If none exists, the
                                     ' line feed is inserted directly before the overflowing
                                     ' character.
                                     Dim tLspace As Integer = RtbDummy.Text.LastIndexOf(" "c, RtbDummy.SelectionStart - 1)
                                     lTabIndex = RtbDummy.Text.LastIndexOf(Chr(8), RtbDummy.SelectionStart - 1)
                                     lCrLfIndex = RtbDummy.Text.LastIndexOf(ControlChars.Cr, RtbDummy.SelectionStart - 1)
                                     _breakAt = System.Math.Max(tLspace, System.Math.Max(lTabIndex, lCrLfIndex))
+                                    If _breakAt <= RtbDummy.Text.LastIndexOf(ControlChars.Lf, RtbDummy.SelectionStart - 1) Then _breakAt = -1
 
                                     If _breakAt > -1 Then
                                         RtbDummy.SelectionStart = _breakAt + 1
                                     Else
                                         _breakAt = 0
+                                        WordWidth = CharSize.Width
                                     End If
 
                                     RtbDummy.SelectedText = ReplaceStringTemp
@@ -214,12 +222,14 @@ Public Module modControls
                                     ' inserted length.
                                     StringOffset += ReplaceStringTemp.Length
 
-                                    xPos2 = Margin + 1
+                                    xPos2 = Margin + 1 + WordWidth
 
                                 End If
 
                             End If
 
+
+                            If Text = " " OrElse Text = Chr(8) OrElse Text = ControlChars.Cr Then WordWidth = 0.0F
 
                             'RowHeight Calculaton
                             RowHeight = System.Math.Max(RowHeight, CharSize.Height)
@@ -264,7 +274,7 @@ Public Module modControls
                     index -= 1
 
                     'Next Slot
-                    RowHeight = CharSize.Height
+                    RowHeight = System.Math.Max(RowHeight, CharSize.Height)
 
                     xPos = Margin
                     yPos += RowHeight
@@ -291,6 +301,10 @@ Public Module modControls
 
 
         End Using
+
+        sb.Dispose()
+        Rtb.Dispose()
+        If OwnDummy Then RtbDummy.Dispose()
 
 
 
@@ -636,7 +650,9 @@ Public Module modControls
 
 
                     Case GetType(IntPtr).Name
-                        DstObj = New IntPtr(myVal(Src) Mod Int32.MaxValue)
+                        Dim t As Int64 = 0
+                        If Not Int64.TryParse(Src, t) Then t = CInt(myVal(Src) Mod Int32.MaxValue)
+                        DstObj = New IntPtr(t)
 
                     Case GetType(Color).Name
                         Dim _r As Integer
@@ -715,83 +731,92 @@ Public Module modControls
 
                             If TypeOf (DstObj) Is List(Of Integer) Then
                                 Dim foo As New List(Of Integer)
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, Signum)
                                     foo.Add(Signum)
                                 Next
+                                DstObj = foo
                             End If
 
                             If TypeOf (DstObj) Is List(Of Point) Then
                                 Dim foo As New List(Of Point)
                                 Dim DstPoint As Point
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, DstPoint)
                                     foo.Add(DstPoint)
                                 Next
+                                DstObj = foo
                             End If
 
                             If TypeOf (DstObj) Is List(Of PointF) Then
                                 Dim foo As New List(Of PointF)
                                 Dim DstPointF As PointF
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, DstPointF)
                                     foo.Add(DstPointF)
                                 Next
+                                DstObj = foo
                             End If
 
 
                             If TypeOf (DstObj) Is List(Of Single) Then
                                 Dim foo As New List(Of Single)
                                 Dim DstSingle As Single
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, DstSingle)
                                     foo.Add(DstSingle)
                                 Next
+                                DstObj = foo
                             End If
 
                             If TypeOf (DstObj) Is List(Of Double) Then
                                 Dim foo As New List(Of Double)
                                 Dim DstDouble As Double
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, DstDouble)
                                     foo.Add(DstDouble)
                                 Next
+                                DstObj = foo
                             End If
 
                             If TypeOf (DstObj) Is List(Of Rectangle) Then
                                 Dim foo As New List(Of Rectangle)
                                 Dim DstRect As Rectangle
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, DstRect)
                                     foo.Add(DstRect)
                                 Next
+                                DstObj = foo
                             End If
 
                             If TypeOf (DstObj) Is List(Of RectangleF) Then
                                 Dim foo As New List(Of RectangleF)
                                 Dim DstRectF As RectangleF
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, DstRectF)
                                     foo.Add(DstRectF)
                                 Next
+                                DstObj = foo
                             End If
 
                             If TypeOf (DstObj) Is List(Of Size) Then
                                 Dim foo As New List(Of Size)
                                 Dim DstSize As Size
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, DstSize)
                                     foo.Add(DstSize)
                                 Next
+                                DstObj = foo
                             End If
 
                             If TypeOf (DstObj) Is List(Of SizeF) Then
                                 Dim foo As New List(Of SizeF)
                                 Dim DstSizeF As SizeF
-                                For Each x As String In Src.Split("|"c)
+                                For Each x As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                     Call StringToType(x, DstSizeF)
                                     foo.Add(DstSizeF)
                                 Next
+                                DstObj = foo
                             End If
 
 
@@ -811,7 +836,7 @@ Public Module modControls
                                     For index = 0 To Src.Split("|"c).Length - 2 Step 2
                                         Dim key As String = Src.Split("|"c)(index)
                                         Dim value0 As String = Src.Split("|"c)(index + 1)
-                                        Dim value As Object = Nothing
+                                        Dim value As Object = String.Empty
 
                                         StringToType(value0, value)
 
@@ -835,10 +860,11 @@ Public Module modControls
 
                             Dim p As New Pen(Color.Empty)
                             Dim PenValue As Integer
+                            Dim PenWidth As Single
 
                             ' Expects "color;width;dashstyle", as written by TypeToString.
                             p.Color = StringToType(Src.Split(";"c)(0), Color.Empty)
-                            p.Width = StringToType(Src.Split(";"c)(1), PenValue)
+                            p.Width = StringToType(Src.Split(";"c)(1), PenWidth)
                             p.DashStyle = StringToType(Src.Split(";"c)(2), PenValue)
 
                             DstObj = p
