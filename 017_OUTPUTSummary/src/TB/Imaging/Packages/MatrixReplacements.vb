@@ -18,7 +18,7 @@ Public Module MatrixReplacements
             Dim R As Int32
             Dim G As Int32
             Dim B As Int32
-            Dim nPixelSize = modImaging.BytesInPixelFormat(bm)
+            Dim nPixelSize = 3
             Dim stride As Int32 = bmData.Stride
             Dim Scan0 As System.IntPtr = bmData.Scan0
             Dim nOffset As Int32 = stride - bm.Width * 3
@@ -55,7 +55,7 @@ Public Module MatrixReplacements
             Dim bmData As System.Drawing.Imaging.BitmapData = bm.LockBits(New System.Drawing.Rectangle(0, 0, bm.Width, bm.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             Dim stride As Int32 = bmData.Stride
             Dim Scan0 As System.IntPtr = bmData.Scan0
-            Dim nPixelSize = modImaging.BytesInPixelFormat(bm)
+            Dim nPixelSize = 3
             Dim nOffset As Int32 = stride - bm.Width * 3
             Dim nPos As Int32
             Dim nHeight As Int32 = bm.Height - 1
@@ -65,9 +65,9 @@ Public Module MatrixReplacements
             For y As Int32 = 0 To nHeight
                 For x As Int32 = 0 To nWidth
                     nPos = y * bmData.Stride + x * nPixelSize
-                    B = Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 2)
+                    B = Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 0)
                     G = Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 1)
-                    R = Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 0)
+                    R = Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 2)
                     ' The weights sum to 1.0, so the result stays within 0..255. For example,
                     ' (100,150,200) gives 29.9+88.05+22.8 = 140.75, which is truncated to 140.
                     Gr = CByte(Math.Truncate(0.299 * R + 0.587 * G + 0.114 * B))
@@ -92,7 +92,7 @@ Public Module MatrixReplacements
             If nBrightness < -255 OrElse nBrightness > 255 Then Return False
             Dim rTmp, gTmp, bTmp, nPos As Int32
 
-            Dim nPixelSize = modImaging.BytesInPixelFormat(bm)
+            Dim nPixelSize = 3
 
             Dim bmRea As System.Drawing.Imaging.BitmapData = bm.LockBits(New System.Drawing.Rectangle(0, 0, bm.Width, bm.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
 
@@ -140,7 +140,7 @@ Public Module MatrixReplacements
 
             Dim rTmp, gTmp, bTmp, nPos As Int32
 
-            Dim nPixelSize = modImaging.BytesInPixelFormat(bm)
+            Dim nPixelSize = 3
             Dim pixelcolor As Double
 
             ' The scale is ((100+c)/100) squared. For example, c=50 gives 2.25, c=0 gives 1 (no
