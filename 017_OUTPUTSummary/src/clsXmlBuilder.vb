@@ -58,13 +58,15 @@ Public Class clsXmlBuilder
     Public Shared _LMutexItems As System.Collections.Generic.Dictionary(Of String, Threading.ManualResetEvent) = Nothing
     Private Shared MaximumLockerWaitTime As Integer = 30000
     Public Shared Function MutexWaiter(ByVal FileName As String) As Threading.ManualResetEvent
-        If _LMutexItems Is Nothing Then _LMutexItems = New System.Collections.Generic.Dictionary(Of String, Threading.ManualResetEvent)
-        If Not _LMutexItems.ContainsKey(FileName) Then
-            ' The event is created signaled so the first caller does not wait.
-            Dim MutexItem As New Threading.ManualResetEvent(True)
-            _LMutexItems.Add(FileName, MutexItem)
-        End If
-        Return _LMutexItems(FileName)
+        SyncLock GetType(clsXmlBuilder)
+            If _LMutexItems Is Nothing Then _LMutexItems = New System.Collections.Generic.Dictionary(Of String, Threading.ManualResetEvent)
+            If Not _LMutexItems.ContainsKey(FileName) Then
+                ' The event is created signaled so the first caller does not wait.
+                Dim MutexItem As New Threading.ManualResetEvent(True)
+                _LMutexItems.Add(FileName, MutexItem)
+            End If
+            Return _LMutexItems(FileName)
+        End SyncLock
     End Function
 #End Region
     ''' <summary>
@@ -272,8 +274,11 @@ Public Class clsXmlBuilder
     Public Function Modify(ByVal FileName As String, ByVal BaseKey As String, ByVal ControlName As String, ByVal AttributName As String, ByVal Value As String) As Boolean
         ' The WaitOne result is not checked. After 30 s this call proceeds whether or not the
         ' event was set, then resets the event to hold off other callers on the same file name.
-        MutexWaiter(FileName).WaitOne(MaximumLockerWaitTime)
-        MutexWaiter(FileName).Reset()
+        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
+        SyncLock LWaiter
+            LWaiter.WaitOne(MaximumLockerWaitTime)
+            LWaiter.Reset()
+        End SyncLock
 
         Dim ChangeOk As Boolean = False
         Try
@@ -291,10 +296,11 @@ Public Class clsXmlBuilder
             End If
 
             ' An XML name cannot start with a digit, so names beginning with one get an "A"
-            ' prefix, and spaces become underscores. An empty BaseKey or ControlName makes
-            ' Substring throw; the outer Catch absorbs it and False is returned.
-            If SELREREX.String.modString.IsNumeric(BaseKey.Substring(0, 1)) Then BaseKey = "A" & BaseKey
-            If SELREREX.String.modString.IsNumeric(ControlName.Substring(0, 1)) Then ControlName = "A" & ControlName
+            ' prefix, and spaces become underscores. An empty BaseKey or ControlName gets no
+            ' prefix; the lookup or element creation then fails, the inner Catch absorbs it and
+            ' False is returned.
+            If BaseKey.Length > 0 AndAlso SELREREX.String.modString.IsNumeric(BaseKey.Substring(0, 1)) Then BaseKey = "A" & BaseKey
+            If ControlName.Length > 0 AndAlso SELREREX.String.modString.IsNumeric(ControlName.Substring(0, 1)) Then ControlName = "A" & ControlName
 
             BaseKey = BaseKey.Replace(" ", "_")
             ControlName = ControlName.Replace(" ", "_")
@@ -362,8 +368,11 @@ Public Class clsXmlBuilder
     End Function
 
     Public Function GetFullFile(ByVal FileName As String, ByVal RemoveDoubleEntries As Boolean) As List(Of String)
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
+        SyncLock LWaiter
+            LWaiter.WaitOne(10000)
+            LWaiter.Reset()
+        End SyncLock
 
         Dim LResult As New System.Collections.Generic.List(Of String)
         Dim LHash As New System.Collections.Generic.Dictionary(Of String, Object)
@@ -373,7 +382,12 @@ Public Class clsXmlBuilder
             If System.IO.File.Exists(FileName) = True Then
                 ' This replaces any document the instance holds. Unsaved edits from an open
                 ' session are lost, and EndLoadSettings below closes the session.
-                Call StartLoadSettings(FileName)
+                Try
+                    Call StartLoadSettings(FileName)
+                Catch
+                    XmlDoc = Nothing
+                    Throw
+                End Try
                 ' False refreshes only the Accessed stamps, and only when the interval has passed.
                 Call SetModifyedFlag(False)
 
@@ -395,6 +409,7 @@ Public Class clsXmlBuilder
 
                         If LBase IsNot Nothing AndAlso LBase.ChildNodes IsNot Nothing Then
                             For Each LAttributeElement As System.Xml.XmlNode In LBase.ChildNodes
+                                If LAttributeElement.Attributes Is Nothing Then Continue For
 
                                 LetzterAppName = LAttributeElement.ParentNode.Name
                                 LetzterBaseElement = LAttributeElement.Name
@@ -421,6 +436,7 @@ Public Class clsXmlBuilder
                         End If
 
 
+                        If LBase.Attributes Is Nothing Then Continue For
                         For Each LAttributeElement As System.Xml.XmlAttribute In LBase.Attributes
 
                             LetzterControlName = LAttributeElement.Name
@@ -487,8 +503,11 @@ Public Class clsXmlBuilder
     Public Function ReadSingleValue(ByVal FileName As String, ByVal BaseKey As String, ByVal ControlName As String, ByVal AttributName As String, ByRef Value As String) As Boolean
 
         ' The wait here is 10 s instead of the 30 s used by Modify.
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
+        SyncLock LWaiter
+            LWaiter.WaitOne(10000)
+            LWaiter.Reset()
+        End SyncLock
         Dim ValueFound As Boolean = False
         Try
 
@@ -499,11 +518,17 @@ Public Class clsXmlBuilder
 
                 If XmlDoc Is Nothing Then
                     haveToHopeForTheBest = False
-                    StartLoadSettings(FileName)
+                    Try
+                        StartLoadSettings(FileName)
+                    Catch
+                        XmlDoc = Nothing
+                        Throw
+                    End Try
                     Call SetModifyedFlag(False)
                 End If
-                ' Only BaseKey gets the digit prefix here.
+                ' BaseKey and ControlName get the same digit prefix as in Modify.
                 If SELREREX.String.modString.IsNumeric(BaseKey.Substring(0, 1)) Then BaseKey = "A" & BaseKey
+                If ControlName.Length > 0 AndAlso SELREREX.String.modString.IsNumeric(ControlName.Substring(0, 1)) Then ControlName = "A" & ControlName
 
 
                 BaseKey = BaseKey.Replace(" ", "_")
@@ -529,6 +554,7 @@ Public Class clsXmlBuilder
                             For i As Integer = 0 To 5
                                 txt.AppendLine(GetCallingMethodeString(i))
                             Next
+                            System.Windows.Forms.MessageBox.Show(ex.Message & txt.ToString)
                         End If
                     End Try
 
