@@ -105,6 +105,7 @@ Class MainWindow
         If dev.ImageInfo IsNot Nothing Then
 
             Dim bmpDev As System.Drawing.Bitmap = dev.ImageInfo.Image
+            Dim bmpSrc As System.Drawing.Bitmap = bmpDev
 
             If bmpDev IsNot Nothing Then
 
@@ -145,6 +146,8 @@ Class MainWindow
                 ' Bytes per pixel are shown as bits, e.g. 3 gives "(x24)". The size comes from the
                 ' possibly transformed bitmap.
                 txtImageDetails.Text = bmpDev.Width & " x " & bmpDev.Height & " (x" & dev.ImageInfo.BytesPerPixel * 8 & ")"
+
+                If bmpDev IsNot bmpSrc Then bmpDev.Dispose()
 
             End If
         End If
