@@ -132,6 +132,7 @@ Namespace TB.Controls.WPF
                             Dim Lst As Dictionary(Of String, Object) = CType(Src, Dictionary(Of String, Object))
                             For Each Key As String In Lst.Keys
                                 Dim itm As Object = Lst.Item(Key)
+                                If itm Is Nothing Then Continue For
                                 ' The full type name is stored so the reader can find the type
                                 ' with Type.GetType. Entries whose type it cannot find from this
                                 ' name are skipped on reading.
@@ -292,8 +293,16 @@ Namespace TB.Controls.WPF
                     If Long.TryParse(Src, l) Then DstObj = New Date(l) Else DstObj = New Date(0)
                 Case GetType(TimeSpan).Name
                     Dim l As Long = 0
-                    ' Read as a tick count. Text that is not a number gives a zero TimeSpan.
-                    If Long.TryParse(Src, l) Then DstObj = New TimeSpan(l) Else DstObj = New TimeSpan(0)
+                    ' Read as a tick count or as the clock-style text the writer produces. Other
+                    ' text gives a zero TimeSpan.
+                    Dim ts As TimeSpan
+                    If Long.TryParse(Src, l) Then
+                        DstObj = New TimeSpan(l)
+                    ElseIf TimeSpan.TryParse(Src, System.Globalization.CultureInfo.InvariantCulture, ts) Then
+                        DstObj = ts
+                    Else
+                        DstObj = New TimeSpan(0)
+                    End If
                 Case GetType(Char).Name
                     Dim tmp As Integer = CInt(myVal(Src, False) Mod Integer.MaxValue)
                     DstObj = ChrW(tmp)
@@ -315,73 +324,82 @@ Namespace TB.Controls.WPF
                         If TypeOf DstObj Is List(Of Integer) Then
                             Dim oVal As New List(Of Integer)
                             Dim stmp As Integer
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                         If TypeOf DstObj Is List(Of System.Windows.Point) Then
                             Dim oVal As New List(Of System.Windows.Point)
                             Dim stmp As System.Windows.Point
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                         If TypeOf DstObj Is List(Of PointF) Then
                             Dim oVal As New List(Of PointF)
                             Dim stmp As PointF
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                         If TypeOf DstObj Is List(Of Single) Then
                             Dim oVal As New List(Of Single)
                             Dim stmp As Single
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                         If TypeOf DstObj Is List(Of Double) Then
                             Dim oVal As New List(Of Double)
                             Dim stmp As Double
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                         If TypeOf DstObj Is List(Of Rectangle) Then
                             Dim oVal As New List(Of Rectangle)
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim stmp As New Rectangle : StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                         If TypeOf DstObj Is List(Of RectangleF) Then
                             Dim oVal As New List(Of RectangleF)
                             Dim stmp As New RectangleF
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                         If TypeOf DstObj Is List(Of System.Windows.Size) Then
                             Dim oVal As New List(Of System.Windows.Size)
                             Dim stmp As System.Windows.Size
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                         If TypeOf DstObj Is List(Of SizeF) Then
                             Dim oVal As New List(Of SizeF)
                             Dim stmp As SizeF
-                            For Each itm As String In Src.Split("|")
+                            For Each itm As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 StringToType(itm, stmp)
                                 oVal.Add(stmp)
                             Next
+                            DstObj = oVal
                         End If
                     ElseIf TypeOf DstObj Is System.Collections.IDictionary Then
                         If TypeOf DstObj Is Dictionary(Of String, Object) Then
@@ -400,7 +418,11 @@ Namespace TB.Controls.WPF
                                     Dim tp As Type = Type.GetType(TypeStr)
                                     ' Entries whose type name cannot be resolved are dropped.
                                     If tp IsNot Nothing Then
-                                        StringToType(Valu, Itm, tp)
+                                        If tp.IsEnum Then
+                                            Itm = System.Enum.ToObject(tp, StringToType(Valu, System.Enum.GetUnderlyingType(tp)))
+                                        Else
+                                            StringToType(Valu, Itm, tp)
+                                        End If
                                         ' If a key appears twice, the first value is kept.
                                         If Not Lst.ContainsKey(Key) Then
                                             Lst.Add(Key, Itm)
@@ -418,13 +440,13 @@ Namespace TB.Controls.WPF
                         ' The fields are read in the order the Pen writer produces: colour, width,
                         ' dash style.
                         Pn.Color = Color.FromArgb(CInt(StringToType(Src.Split(";")(0), c)))
-                        Pn.Width = CSng(StringToType(Src.Split(";")(1), c))
+                        Dim w As Single : Pn.Width = CSng(StringToType(Src.Split(";")(1), w))
                         Pn.DashStyle = CInt(StringToType(Src.Split(";")(2), c))
                         DstObj = Pn
                     ElseIf TypeOf DstObj Is SolidBrush Then
                         Dim Pn As SolidBrush = New SolidBrush(Color.Empty)
                         ' The whole text is one ARGB integer, as written by the SolidBrush case.
-                        Dim c As Integer : Pn = New SolidBrush(Color.FromArgb(CInt(StringToType(Src, c))))
+                        Dim c As Integer : Pn.Color = Color.FromArgb(CInt(StringToType(Src, c)))
                         DstObj = Pn
                     Else
                         If DstObj.GetType.IsEnum Then
