@@ -44,6 +44,7 @@ Namespace TB.Controls
 
             Dim sFormat As StringFormat = New StringFormat(StringFormat.GenericTypographic)
             Dim b As SolidBrush = New SolidBrush(Color.Empty)
+            Dim ownDummy As Boolean = RtbDummy Is Nothing
 
             Dim charRangeLen As Integer
             Dim charRangeNo As Integer
@@ -79,7 +80,7 @@ Namespace TB.Controls
             Dim cummulatedMove As Integer = 0
 
             For sar As Integer = 0 To RtbCopy.TextLength - 1
-                If RtbCopy.Text.Substring(sar) = vbCr Then
+                If sar < RtbCopy.TextLength AndAlso RtbCopy.Text.Substring(sar, 1) = vbCr Then
                     RtbCopy.SelectionStart = sar
                     RtbCopy.SelectionLength = 1
                     RtbCopy.SelectedText = String.Empty
@@ -87,6 +88,7 @@ Namespace TB.Controls
                 End If
             Next
 
+            sFormat.Dispose()
             sFormat = StringFormat.GenericTypographic
             sFormat.Trimming = StringTrimming.None
             ' MeasureTrailingSpaces gives a lone space its real width. GDI+ otherwise trims it,
@@ -117,6 +119,7 @@ again:
                     tline = String.Concat(lines(chLn), " ")
                     Translation = New PointF(x, y)
                     Dim xTmp As Single = x
+                    Dim wordW As Single = 0
                     Allign = False
                     ' char trvsl
 Nxt:
@@ -151,6 +154,7 @@ Nxt:
                         x += sizeOfText.Width
                         If Not Allign And Not ProcessCalcSize = True Then
                             xTmp += sizeOfText.Width
+                            wordW += sizeOfText.Width
                             ' The wrap limit keeps a right margin of OffSetX plus one. With a
                             ' 200-pixel bitmap, a line breaks once its running width passes 197.
                             If (xTmp > bm.Width - 1 - OffSetX) Then
@@ -161,20 +165,24 @@ Nxt:
                                 Dim s1 As Integer = RtbDummy.Text.LastIndexOf(" "c, RtbDummy.SelectionStart - 1)
                                 Dim s2 As Integer = RtbDummy.Text.LastIndexOf(Chr(8), RtbDummy.SelectionStart - 1)
                                 Dim s3 As Integer = RtbDummy.Text.LastIndexOf(ControlChars.Cr, RtbDummy.SelectionStart - 1)
-                                ' Wraps at the nearest earlier space, Chr(8) or carriage return,
-                                ' so a whole word moves to the next line. If none is found, the
-                                ' selection stays at the overflowing character and the break goes
-                                ' right before it.
+                                Dim s4 As Integer = RtbDummy.Text.LastIndexOf(ControlChars.Lf, RtbDummy.SelectionStart - 1)
+                                ' Wraps at the nearest earlier space, Chr(8) or carriage return
+                                ' on the same line, so a whole word moves to the next line. If
+                                ' none is found, the selection stays at the overflowing character
+                                ' and the break goes right before it.
                                 charIndex = System.Math.Max(s1, System.Math.Max(s2, s3))
+                                If charIndex < s4 Then charIndex = -1
                                 If (charIndex > -1) Then
                                     RtbDummy.SelectionStart = charIndex + 1
                                 Else
                                     charIndex = 0
+                                    wordW = sizeOfText.Width
                                 End If
                                 RtbDummy.SelectedText = crLf
                                 cummulatedMove += crLf.Length
-                                xTmp = OffSetX + 1
+                                xTmp = OffSetX + 1 + wordW
                             End If
+                            If texts = " " Then wordW = 0
                         End If
                         OffSetH = System.Math.Max(OffSetH, sizeOfText.Height)
                         chrIndex += 1
@@ -211,6 +219,9 @@ Nxt:
                     y += OffSetH
                 Next
                 If ProcessCalcSize Then
+                    b.Dispose()
+                    RtbCopy.Dispose()
+                    If ownDummy Then RtbDummy.Dispose()
                     Exit Sub
                 Else
 
@@ -653,83 +664,92 @@ Nxt:
                         Dim tmp As Type = System.ComponentModel.TypeDescriptor.GetReflectionType(DstObj)
                         If TypeOf DstObj Is Generic.List(Of Integer) Then
                             Dim Li As New List(Of Integer)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As Integer
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
 
                         If TypeOf DstObj Is Generic.List(Of Point) Then
                             Dim Li As New List(Of Point)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As Point
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
 
                         If TypeOf DstObj Is Generic.List(Of PointF) Then
                             Dim Li As New List(Of PointF)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As PointF
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
 
                         If TypeOf DstObj Is Generic.List(Of Single) Then
                             Dim Li As New List(Of Single)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As Single
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
 
                         If TypeOf DstObj Is Generic.List(Of Double) Then
                             Dim Li As New List(Of Double)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As Double
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
 
                         If TypeOf DstObj Is Generic.List(Of Rectangle) Then
                             Dim Li As New List(Of Rectangle)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As Rectangle
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
 
                         If TypeOf DstObj Is Generic.List(Of RectangleF) Then
                             Dim Li As New List(Of RectangleF)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As RectangleF
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
 
                         If TypeOf DstObj Is Generic.List(Of Size) Then
                             Dim Li As New List(Of Size)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As Size
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
 
                         If TypeOf DstObj Is Generic.List(Of SizeF) Then
                             Dim Li As New List(Of SizeF)
-                            For Each Sp As String In Src.Split("|")    'strings must be separated by |
+                            For Each Sp As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)    'strings must be separated by |
                                 Dim val As SizeF
                                 StringToType(Sp, val)
                                 Li.Add(val)
                             Next
+                            DstObj = Li
                         End If
                     ElseIf TypeOf DstObj Is IDictionary Then
 
@@ -743,7 +763,7 @@ Nxt:
 
                                     Dim key As String = Src.Split("|")(idx)
                                     Dim value1 As String = Src.Split("|")(idx + 1)
-                                    Dim value As Object = Nothing
+                                    Dim value As Object = String.Empty
                                     StringToType(value1, value)
                                     ' On a duplicate key the first value is kept.
                                     If Not Di.ContainsKey(key) Then Di.Add(key, value)
@@ -758,10 +778,11 @@ Nxt:
 
                         Dim p As New Pen(Color.Empty)
                         Dim iTmp As Integer
-                        ' Fields follow TypeToString's color;width;dashstyle order, and each one
-                        ' is read through the Integer conversion.
+                        Dim sTmp As Single
+                        ' Fields follow TypeToString's color;width;dashstyle order. The width is
+                        ' read through the Single conversion, the others through the Integer one.
                         p.Color = Color.FromArgb(CInt(StringToType(Src.Split(";")(0), iTmp)))
-                        p.Width = CSng(StringToType(Src.Split(";")(1), iTmp))
+                        p.Width = CSng(StringToType(Src.Split(";")(1), sTmp))
                         p.DashStyle = CInt(StringToType(Src.Split(";")(2), iTmp))
                         DstObj = p
 
@@ -769,7 +790,7 @@ Nxt:
 
                         Dim p As New SolidBrush(Color.Empty)
                         Dim iTmp As Integer
-                        p = New SolidBrush(Color.FromArgb(CInt(StringToType(Src, iTmp))))
+                        p.Color = Color.FromArgb(CInt(StringToType(Src, iTmp)))
                         DstObj = p
 
                     ElseIf DstObj.GetType.IsEnum Then
@@ -962,6 +983,7 @@ Nxt:
                         If ReturnAtFirstElement Then stopSearch = True
                     End If
                     If Not stopSearch Then MyGetControl(ctl, Key, L, False)
+                    If stopSearch Then Exit Do
                     idx += 1
                 Loop
             End If
