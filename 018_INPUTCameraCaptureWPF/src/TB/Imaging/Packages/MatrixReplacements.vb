@@ -16,7 +16,7 @@ Public Module MatrixReplacements
             ' Just for me that I know 
             Dim r, g, b As Integer
 
-            Dim bytesInPixel As Integer = modImaging.BytesInPixelFormat(bm)
+            Dim bytesInPixel As Integer = 3 ' the data is locked as Format24bppRgb
 
             Dim stride As Integer = bmData.Stride ' is an integer  // the width of the memory rectangle that holds the pixel data of the bitmap (does not have to be the same as the width of the image) 
             Dim Scan0 As System.IntPtr = bmData.Scan0 ' Gets the address of the first pixel data in the bitmap
@@ -71,8 +71,8 @@ Public Module MatrixReplacements
             Dim r, g, b, p As Integer
 
 
-            Dim bytesInPixel As Integer = modImaging.BytesInPixelFormat(bm)
-            ' bytesInPixel = 4 if Format Is Format32bppRGB Or Format32bppArgb
+            Dim bytesInPixel As Integer = 3
+            ' bytesInPixel = 3 because the data is locked as Format24bppRgb
 
             Dim nOffset As Integer = stride - bm.Width * 3
 
@@ -124,8 +124,8 @@ Public Module MatrixReplacements
 
             Dim r, g, b, p As Integer 'just for cache some byte location 
 
-            Dim bytesInPixel As Integer = modImaging.BytesInPixelFormat(bm)
-            ' bytesInPixel = 4 if Format Is Format32bppRGB Or Format32bppArgb
+            Dim bytesInPixel As Integer = 3
+            ' bytesInPixel = 3 because the data is locked as Format24bppRgb
             ' Get pixel's datas
             Dim bmData As System.Drawing.Imaging.BitmapData = bm.LockBits(New System.Drawing.Rectangle(0, 0, bm.Width, bm.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
 
@@ -182,8 +182,8 @@ Public Module MatrixReplacements
             If nContrast > 100 Then Return False
 
             Dim r, g, b, p As Integer 'just for cache some byte location 
-            Dim bytesInPixel As Integer = modImaging.BytesInPixelFormat(bm)
-            ' bytesInPixel = 4 if Format Is Format32bppRGB Or Format32bppArgb
+            Dim bytesInPixel As Integer = 3
+            ' bytesInPixel = 3 because the data is locked as Format24bppRgb
 
             Dim pixel As Double = 0
             ' Example: nContrast 50 gives 1.5, squared 2.25. With 0 the factor is 1 and the image
