@@ -98,14 +98,17 @@ Module modImaging
     Public Function LoadImageWithoutLock(ByVal fi As System.IO.FileInfo) As System.Windows.Media.Imaging.BitmapImage
       Dim ImgB As New System.Windows.Media.Imaging.BitmapImage
       Dim fs As System.IO.FileStream = System.IO.File.OpenRead(fi.FullName)
-      ImgB.BeginInit()
-      ' OnLoad must be set before EndInit so that all pixels are decoded during EndInit; only then
-      ' can the stream be closed below without leaving the file locked.
-      ImgB.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
-      ImgB.StreamSource = fs
-      ImgB.EndInit()
-      fs.Close()
-      fs.Dispose()
+      Try
+        ImgB.BeginInit()
+        ' OnLoad must be set before EndInit so that all pixels are decoded during EndInit; only then
+        ' can the stream be closed below without leaving the file locked.
+        ImgB.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
+        ImgB.StreamSource = fs
+        ImgB.EndInit()
+      Finally
+        fs.Close()
+        fs.Dispose()
+      End Try
       Return ImgB
     End Function
 
@@ -122,10 +125,12 @@ Module modImaging
           Dim DelegatBitmapToWPF As New BitmapToWpfBitmapSourceDelegate(AddressOf BitmapToWpfBitmapSource2012)
           ' The method runs again on the owning thread with a clone, so the caller keeps sole use
           ' of bm. The parameters passed must match BitmapToWpfBitmapSourceDelegate.
-          Return Control.Dispatcher.Invoke(
-                  DelegatBitmapToWPF, Priority,
-                  New Object() {bm.Clone(),
-                                Control, Priority})
+          Using bmClone As Bitmap = CType(bm.Clone(), Bitmap)
+            Return Control.Dispatcher.Invoke(
+                    DelegatBitmapToWPF, Priority,
+                    New Object() {bmClone,
+                                  Control, Priority})
+          End Using
         End If
       End If
 
@@ -206,7 +211,11 @@ Module modImaging
         bmSrc = CType(bmSrc.Clone, Bitmap)
         Using ms = New System.IO.MemoryStream()
           ' BMP is lossless, so the pixels reach WPF unchanged.
-          bmSrc.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
+          Try
+            bmSrc.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
+          Finally
+            bmSrc.Dispose()
+          End Try
           ms.Seek(0, System.IO.SeekOrigin.Begin)
 
           ' A stream built on this thread is copied, and the copy is decoded on the control's
@@ -334,7 +343,7 @@ Module modImaging
       'To avoid transcoding the WPF pixel format into the system pixel format, the source's pixel format is retrieved first.
       Dim sourceFormat As System.Windows.Media.PixelFormat = source.Format, pixelFormat As System.Drawing.Imaging.PixelFormat
 
-      ' Formats missing from this list leave pixelFormat at its default value.
+      ' Formats missing from this list are converted to Bgra32 first.
       Select Case sourceFormat
         Case PixelFormats.Bgr24
           pixelFormat = System.Drawing.Imaging.PixelFormat.Format24bppRgb
@@ -352,6 +361,9 @@ Module modImaging
           pixelFormat = System.Drawing.Imaging.PixelFormat.Format48bppRgb
         Case PixelFormats.Rgba64
           pixelFormat = System.Drawing.Imaging.PixelFormat.Format64bppArgb
+        Case Else
+          source = New FormatConvertedBitmap(source, PixelFormats.Bgra32, Nothing, 0)
+          pixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppArgb
       End Select
 
       Dim bmp As New Bitmap(source.PixelWidth, source.PixelHeight, pixelFormat)
