@@ -107,7 +107,7 @@ Public Module modMath
     Public Function ToPercent(value As Single, Min As Single, Max As Single) As Single
         Dim val As Single = (value - Min) / (Max - Min)
         ' Min equal to Max with value off Min gives infinity, reported as 0.
-        If Single.IsInfinity(val) Then val = 0
+        If Single.IsInfinity(val) OrElse Single.IsNaN(val) Then val = 0
         val *= 100
         Return val
     End Function
@@ -369,7 +369,7 @@ Public Module modMath
         End Function
 
         Public Function GetSquare() As Double
-            Return (GetHeight() * m_longBase) / 2
+            Return (GetHeight() * (m_longBase + m_shortBase)) / 2
         End Function
 
         Public Function GetLeftBaseRadianAngle() As Double
@@ -385,14 +385,15 @@ Public Module modMath
         End Function
 
         Public Function GetLeftBaseDegreeAngle() As Double
-            ' The radians are already rounded to two places, so 0.93 rad becomes 53.29°, not
-            ' 53.13°.
-            Dim degree As Double = GetLeftBaseRadianAngle() * 180 / System.Math.PI
+            ' Degrees come from the unrounded radians, so 3/5 gives 53.13°.
+            Dim degree As Double = System.Math.Asin(GetHeight() / m_leftLeg) * 180 / System.Math.PI
             Return System.Math.Round(degree, 2)
         End Function
 
         Public Function GetRightBaseDegreeAngle() As Double
-            Dim degree As Double = GetRightBaseRadianAngle() * 180 / System.Math.PI
+            Dim smallBase As Double = GetRightSmallBase()
+            Dim cosValue As Double = (m_rightLeg ^ 2 + smallBase ^ 2 - GetHeight() ^ 2) / (2 * smallBase * m_rightLeg)
+            Dim degree As Double = System.Math.Acos(cosValue) * 180 / System.Math.PI
             Return System.Math.Round(degree, 2)
         End Function
     End Class
@@ -547,9 +548,9 @@ Public Module modMath
             ' Without rounding, a step up is taken only when the value divides evenly: 2000
             ' becomes 2 kHz, 1500 stays in Hz.
             If AllowRound = False AndAlso GetDecimals(Val / 1000) > 0 Then Exit While
-            ' Floor drops the remainder at each step, so with rounding 1500 Hz is shown as
-            ' "1.0kHz".
-            Val = System.Math.Floor(Val / 1000)
+            ' The remainder is kept and rounded to Digits below, so with rounding and one digit
+            ' 1500 Hz is shown as "1.5kHz".
+            Val = Val / 1000
             exp = exp + 1
         End While
         ' From 1e21 Hz on, the index runs past "EHz". The error is caught below and the raw value
