@@ -38,7 +38,7 @@ Public Module modWeb
     Public Function PingOriginal(Host As String) As Boolean
         Dim ret As Boolean = False
         Try
-            Dim pingSender As New Net.NetworkInformation.Ping()
+            Using pingSender As New Net.NetworkInformation.Ping()
 
             ' Create a buffer of 32 bytes of data to be transmitted.
             Dim data = System.Text.Encoding.ASCII.GetBytes("aaaaaaaaaaaaaaaaaaaaaaaaaaaaaaaa")
@@ -53,6 +53,7 @@ Public Module modWeb
             If (reply.Status = Net.NetworkInformation.IPStatus.Success) Then
                 ret = True
             End If
+            End Using
 
         Catch ex As Exception
 
@@ -101,9 +102,11 @@ Public Module modWeb
         Dim regex As Regex = New Regex(reg)
 
         Dim ret As New List(Of String)
-        Dim web As New Net.WebClient
-        ' No Try here: a failed download throws to the caller and nothing is cached.
-        Dim content As String = web.DownloadString("http://www.proxy4free.com/list/webproxy_rating1.html")
+        Dim content As String
+        Using web As New Net.WebClient
+            ' No Try here: a failed download throws to the caller and nothing is cached.
+            content = web.DownloadString("http://www.proxy4free.com/list/webproxy_rating1.html")
+        End Using
         Dim matches As MatchCollection = regex.Matches(content)
         For Each m As Match In matches
             ' Only anchors containing ".", "http" and "href" are kept.
@@ -126,7 +129,7 @@ Public Module modWeb
         For Each Proxy In GetProxyNames()
             Try
                 Proxy = IpAddress(Proxy, True)
-                If String.IsNullOrEmpty(Proxy) = False Then
+                If String.IsNullOrEmpty(Proxy) = False AndAlso Proxy <> "127.0.0.1" Then
                     ret.Add(Proxy)
                 End If
             Catch ex As Exception
@@ -155,7 +158,9 @@ Public Module modWeb
 
             'gateways
             For Each item In properties.GatewayAddresses
-                ips.Add(New IpAddressInfoClass With {.Title = name & " [G]", .IpAddress = item.Address})
+                If item.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork Then
+                    ips.Add(New IpAddressInfoClass With {.Title = name & " [G]", .IpAddress = item.Address})
+                End If
             Next
             For Each ni As Net.NetworkInformation.UnicastIPAddressInformation In LocalIpAddresses
                 If ni.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork Then
@@ -182,7 +187,7 @@ Public Module modWeb
         Try
             Dim bytes As Byte() = Net.IPAddress.Parse(IpAddress).GetAddressBytes()
 
-            Dim ressult As UInt32 = BitConverter.ToUInt32(bytes, 0)
+            Dim ressult As UInt32 = (CUInt(bytes(0)) << 24) Or (CUInt(bytes(1)) << 16) Or (CUInt(bytes(2)) << 8) Or CUInt(bytes(3))
 
             Return ressult
         Catch ex As Exception
@@ -257,7 +262,6 @@ Public Module modWeb
     Public Function HtmlUrlDecode(s As String) As String
         Dim builder As New StringBuilder(s)
 
-        builder.Replace("&amp;", "&")
         builder.Replace("&lt;", "<")
         builder.Replace("&quot;", """")
         builder.Replace("&#39;", "'")
@@ -270,6 +274,7 @@ Public Module modWeb
         builder.Replace("&Uuml;", "Ü")
         builder.Replace("&Ouml;", "Ö")
         builder.Replace("&#8211;", "-")
+        builder.Replace("&amp;", "&")
         Return builder.ToString()
     End Function
 
@@ -294,6 +299,7 @@ Public Module modWeb
             Loop
 
         Catch ex As Exception
+            bro.Dispose()
             Return ""
         End Try
         Dim ret As String = bro.DocumentText
@@ -475,6 +481,8 @@ Public Module modWeb
     ''' </summary>
     Public Function ReadFileFromWebSite_Old(Url As String) As Byte()
         Dim l As New List(Of Char)
+        Dim response As WebResponse = Nothing
+        Dim reader As IO.StreamReader = Nothing
 
         Try
 
@@ -482,9 +490,9 @@ Public Module modWeb
 
             Dim wRequest As WebRequest = WebRequest.Create(Url)
 
-            Dim response As WebResponse = wRequest.GetResponse()
+            response = wRequest.GetResponse()
 
-            Dim reader As New IO.StreamReader(response.GetResponseStream(), Encoding.UTF8)
+            reader = New IO.StreamReader(response.GetResponseStream(), Encoding.UTF8)
 
             Dim c() As Char
             While Not reader.EndOfStream
@@ -503,6 +511,9 @@ Public Module modWeb
 
         Catch ex As Exception
 
+        Finally
+            If reader IsNot Nothing Then reader.Dispose()
+            If response IsNot Nothing Then response.Close()
         End Try
         Return Encoding.Default.GetBytes(l.ToArray())
 
