@@ -119,6 +119,8 @@ Namespace TB.SystemMain.Language
 #Region "Autoload"
 
         Private WithEvents TmrLoadDefaultEnglish As Timers.Timer
+        <NonSerialized>
+        Private _SyncContext As System.Threading.SynchronizationContext = System.Threading.SynchronizationContext.Current
 
         Private _AutoLoad As Boolean
         Public Property AutoLoad As Boolean
@@ -199,7 +201,7 @@ Namespace TB.SystemMain.Language
             Dim IniFile As New IO.FileInfo(GetIniFileNameFull)
             If IniFile.Exists Then
                 ' Read as UTF-16 to match SaveLanguageIni, which writes Encoding.Unicode.
-                Dim sr As New IO.StreamReader(IniFile.FullName, Encoding.Unicode)
+                Using sr As New IO.StreamReader(IniFile.FullName, Encoding.Unicode)
                 Dim l As String
                 Do Until sr.EndOfStream
                     l = sr.ReadLine()
@@ -231,15 +233,15 @@ Namespace TB.SystemMain.Language
                         End If
                     End If
                 Loop
-                sr.Close()
+                End Using
             End If
 
             If SelectedLanguageItem Is Nothing Then
                 'Noch ist nichts gesetzt, dann laden wir halt irgendeine default Sprache
                 For Each Language As clsWordItems In AvailableLanguages
                     ' Title is the file name, so this matches files named "en...",
-                    ' case-sensitively. The fallback is applied 15 s later by the timer, which
-                    ' only the ini path stops.
+                    ' case-sensitively. The fallback is applied 15 s later by the timer, and only
+                    ' if nothing has been selected by then.
                     If Language.Title.StartsWith("en") Then
                         DefaultEnglishItem = Language
                         TmrLoadDefaultEnglish.Stop()
@@ -479,8 +481,9 @@ Namespace TB.SystemMain.Language
                 Me.SelectedLanguageItem.WordCollection.Add(item)
                 _DataChanged = True
             End If
-            ' Changing an existing entry does not set _DataChanged.
+            ' Changing an existing entry also sets _DataChanged.
             item.TranslatedLanguage = Value
+            _DataChanged = True
 
             Return True
         End Function
@@ -554,6 +557,7 @@ Namespace TB.SystemMain.Language
             ' Pending edits are saved only on the first explicit Dispose.
             If Not Me.disposedValue Then
                 If disposing Then
+                    If TmrLoadDefaultEnglish IsNot Nothing Then TmrLoadDefaultEnglish.Dispose()
                     DoAutoSaveLanguageItems()
                 End If
             End If
@@ -606,7 +610,20 @@ Namespace TB.SystemMain.Language
         Private Sub TmrLoadDefaultEnglish_Tick(sender As Object, e As EventArgs) Handles TmrLoadDefaultEnglish.Elapsed
             ' Stopped first so the fallback is applied once; this timer repeats by default.
             TmrLoadDefaultEnglish.Stop()
-            Me.SelectedLanguageItem = DefaultEnglishItem
+            If _SyncContext IsNot Nothing Then
+                _SyncContext.Post(AddressOf ApplyDefaultLanguage, Nothing)
+            Else
+                ApplyDefaultLanguage(Nothing)
+            End If
+        End Sub
+
+        Private Sub ApplyDefaultLanguage(state As Object)
+            ' Applied only while nothing is selected, so a language chosen meanwhile is kept.
+            If disposedValue Then Exit Sub
+            If Me.SelectedLanguageItem Is Nothing AndAlso DefaultEnglishItem IsNot Nothing Then
+                Me.SelectedLanguageItem = DefaultEnglishItem
+                DefaultEnglishItem.Load()
+            End If
         End Sub
 
 #End Region
