@@ -40,10 +40,10 @@ Namespace TB.SystemMain.Language
             Get
                 If File IsNot Nothing Then
                     Dim tmp As String = File.Name
-                    ' From "de - German.lan" this gives "German". Without " - ", IndexOf returns
-                    ' -1 and the first two characters are dropped; a name without a dot makes
+                    ' From "de - German.lan" this gives "German". A name without " - " is kept
+                    ' whole up to its extension; a name without a dot makes
                     ' Substring throw.
-                    tmp = tmp.Substring(tmp.IndexOf(" - ") + " - ".Length)
+                    If tmp.Contains(" - ") Then tmp = tmp.Substring(tmp.IndexOf(" - ") + " - ".Length)
                     tmp = tmp.Substring(0, tmp.LastIndexOf("."))
                     Return tmp
                 End If
@@ -239,6 +239,7 @@ Namespace TB.SystemMain.Language
             ' completes.
             Dim fi As New IO.FileInfo(File.FullName + ".tmp")
             Dim sw As New IO.StreamWriter(fi.FullName, False, System.Text.Encoding.Unicode)
+            Try
 
             ' An unloaded list is loaded and then cleared, so saving it writes only the header and
             ' replaces every word the file held.
@@ -269,8 +270,11 @@ Namespace TB.SystemMain.Language
                 sw.WriteLine(sb.ToString)
             Next
 
-            sw.Close()
+            Finally
+                sw.Close()
+            End Try
 
+            File.Refresh()
             If File.Exists = True Then
                 Try
                     Me.File.Delete()
