@@ -12,7 +12,7 @@ Namespace TB.SystemMain
         End Sub
         Public Sub Log(ByVal Ex As Exception, ByVal LogLevel As Integer)
             Dim CallerStr As String = GetCallingMethodeString()
-            Log(Ex.Message, LogLevel)
+            Debug.WriteLine(Now.ToLongTimeString + "." + (Now.Ticks Mod 999).ToString + ": Caller: " + CallerStr + ": " + Ex.Message)
         End Sub
 
         Sub New()
