@@ -220,7 +220,11 @@ Public Class clsArrow
         _IsSmoothing = _SmoothModes.Contains(gr.SmoothingMode)
 
         ' The outline is filled after the body so the stroke covers the edge of the fill.
-        If _Pen IsNot Nothing Then gr.FillPath(_Pen.Brush, _pthWidenedLine)
+        If _Pen IsNot Nothing Then
+            Using br As Brush = _Pen.Brush
+                gr.FillPath(br, _pthWidenedLine)
+            End Using
+        End If
     End Sub
 
     ' This indexer allows you to use the "class(point)" syntax
