@@ -47,7 +47,7 @@ Public Class clsPropCache
     Sub New()
         Try
             Dim I As New IO.FileInfo(MAINInterface.TB.SystemMain.modSystem.AppPath & "application.ini")
-            Dim CountValue As String = "0"
+            Dim CountValue As String = Me._MaxSize.ToString()
             CountValue = MAINInterface.TB.FileSystem.modFileSystem.IniFileReadSingleValue(I.FullName, "Performance", "PropertyCacheCount", CountValue)
             If String.IsNullOrEmpty(CountValue) = False Then
                 Dim iVal As Integer
