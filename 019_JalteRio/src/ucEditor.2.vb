@@ -68,6 +68,7 @@ Partial Public Class ucEditor
                                 ' matches any non-empty PropName, so it stops firing instead of
                                 ' failing on every call.
                                 Con.PaintPluginFrom_SelectedPublicProperty = ""
+                                Continue For
                             End Try
                             Try
                                 val2 = PPe.Plugin.GetType.GetProperty(Con.PaintPluginTo_SelectedPublicProperty).GetValue(PPe.Plugin, Nothing)
@@ -168,6 +169,7 @@ Partial Public Class ucEditor
                                             val3 = val1
                                         End If
                                     Catch ex As Exception
+                                        val3 = Nothing
                                     End Try
                                 Else
                                     ' The target's current value is Nothing, so there is no type
@@ -228,7 +230,7 @@ Partial Public Class ucEditor
                             Catch exIOE As InvalidOperationException
                                 ' InvalidOperationException is reported with the type of the value
                                 ' that was being written.
-                                RaiseEvent OnError(Me, New Exception("Error in ucEditor:SetPropertyValue[674]: (System.InvalidOperationException) - TYPE: " & val3.GetType.ToString & " - MSG: " & exIOE.Message))
+                                RaiseEvent OnError(Me, New Exception("Error in ucEditor:SetPropertyValue[674]: (System.InvalidOperationException) - TYPE: " & If(val3 Is Nothing, "Nothing", val3.GetType.ToString) & " - MSG: " & exIOE.Message))
                             Catch ex As Exception
                                 RaiseEvent OnError(Me, New Exception("Error in ucEditor:SetPropertyValue[877]: " & ex.Message))
                             End Try
