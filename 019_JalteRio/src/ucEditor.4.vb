@@ -438,7 +438,7 @@ Partial Public Class ucEditor
         ' C:\a.pip.bak. The match is ordinal and case-sensitive, and a path already listed is
         ' neither moved nor added again.
         If t.Contains(";" & fi.FullName & ";") = False Then
-            My.MySettings.Default.RecentFiles = t & fi.FullName & ";"
+            My.MySettings.Default.RecentFiles = If(t.Trim(";"c) = String.Empty, String.Empty, t.Trim(";"c) & ";") & fi.FullName & ";"
             My.MySettings.Default.Save()
             Me.RefreshRecentLoadedFiles()
         End If
