@@ -197,10 +197,11 @@ Partial Public Class ucEditor
 
         ' RecentFiles is separated by ';'. Wrapping it in ';' makes Contains match whole entries
         ' only, so "a.pip" is not found inside "xa.pip". Starting from "", adding C:\x.pip gives
-        ' ";;C:\x.pip;".
+        ' "C:\x.pip;".
         Dim SettingList As String = ";" & My.MySettings.Default.RecentFiles & ";"
         If Not SettingList.Contains(";" & args.fi.FullName & ";") Then
-            My.MySettings.Default.RecentFiles = SettingList & args.fi.FullName & ";"
+            Dim ExistingList As String = ("" & My.MySettings.Default.RecentFiles).Trim(";"c)
+            My.MySettings.Default.RecentFiles = If(ExistingList = "", "", ExistingList & ";") & args.fi.FullName & ";"
             My.MySettings.Default.Save()
             RefreshRecentLoadedFiles()
         End If
