@@ -178,7 +178,9 @@ Partial Public Class ucEditor
         ' The bitmap is rebuilt whenever its size differs from CanvasSize. Setting pic.Image then
         ' repaints the box, so the partial invalidate below is skipped.
         If pic.Image Is Nothing OrElse pic.Image.Size <> pSize Then
+            Dim OldImage As Image = pic.Image
             pic.Image = New Bitmap(pSize.Width, pSize.Height, Imaging.PixelFormat.Format32bppArgb)
+            If OldImage IsNot Nothing Then OldImage.Dispose()
             FirstTime = True
         End If
         Dim Bm As Bitmap = pic.Image
@@ -364,6 +366,9 @@ Partial Public Class ucEditor
             gP.CloseFigure()
         Next
         gr.DrawPath(Pn, gP)
+        Pn.Dispose()
+        gP.Dispose()
+        MatScaleNew.Dispose()
 
     End Sub
     ''' <summary>
@@ -389,7 +394,9 @@ Partial Public Class ucEditor
                 grCol.FillRectangle(Brushes.LightGray, New Rectangle(XBox, XBox, XBox, XBox))
             End Using
 
+            Dim OldBackground As Image = pic.BackgroundImage
             pic.BackgroundImage = bmCol
+            If OldBackground IsNot Nothing Then OldBackground.Dispose()
             ' Clearing to transparent lets the checker background show wherever the fill below
             ' does not reach.
             gr.Clear(Color.Transparent)
@@ -470,6 +477,7 @@ Partial Public Class ucEditor
                 MyPathForShadow = pPaintProp.Path.Clone
                 MyPathForShadow.Transform(MatTranslateNewForShadow)
                 gr.FillPath(MyBrushShadow, MyPathForShadow)
+                MyPathForShadow.Dispose()
 
                 If pPaintProp.Plugin Is Nothing Then
                     'Message in case plugin not found (when loading project)
@@ -505,13 +513,16 @@ Partial Public Class ucEditor
 
 
                 gr.DrawPath(MyPenOut, MyPath)
+                MyPenOut.Dispose()
 
                 If DrawPropertyNames = True Then
                     txtSize = gr.MeasureString(pPaintProp.Title, _Fnt).ToSize
                     '(X,Y) location of text
                     Dim PointTxt As New Point(MyPath.GetBounds.Left + (MyPath.GetBounds.Width / 2) - (txtSize.Width / 2), MyPath.GetBounds.Top - txtSize.Height)
                     If I <> V Then
-                        gr.DrawString(pPaintProp.Title, _Fnt, New SolidBrush(Color.FromArgb(120, 255, 0, 0)), PointTxt)
+                        Using TitleBrush As New SolidBrush(Color.FromArgb(120, 255, 0, 0))
+                            gr.DrawString(pPaintProp.Title, _Fnt, TitleBrush, PointTxt)
+                        End Using
                     Else
                         gr.DrawString(pPaintProp.Title, _Fnt, Brushes.Red, PointTxt)
                     End If
@@ -521,8 +532,12 @@ Partial Public Class ucEditor
                 If ForPaint_DrawPublicProperties(bm, gr, pPaintProp) = True Then V = I
 
             End If
+            MyPath.Dispose()
 
         Next
+        MyBrushShadow.Dispose()
+        MatTranslateNew.Dispose()
+        MatTranslateNewForShadow.Dispose()
         'THIS WILL BE THE INDEX OF EXACT OBJECT WHERE USER CLICKED, EVEN IF PLLPAINTPROP WAS Reordered)
         SelectedPaintPluginIndex = V
 
