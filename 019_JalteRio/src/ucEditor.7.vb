@@ -113,7 +113,7 @@ Partial Public Class ucEditor
 
                     Else
                         If Me._SelectedPaintPluginIndex > -1 Then
-                            If Me._SelectedPaintPluginIndex <> i Then
+                            If Me._SelectedPaintPluginIndex >= Me._LPaintPlugins.Count OrElse Me._LPaintPlugins(Me._SelectedPaintPluginIndex) IsNot PaintProp Then
                                 cPen.Color = Color.FromArgb(90, cPen.Color.R, cPen.Color.G, cPen.Color.B)
                             End If
                         End If
@@ -164,20 +164,25 @@ Partial Public Class ucEditor
                             If Me._ShowImages Then
                                 If ci.Image IsNot Nothing Then
                                     ci.Lock()
+                                    Try
 
-                                    ' For a 60×40 image this gives 30 / 60 * 40 = 20. The
-                                    ' thumbnail is 40 wide.
-                                    Dim sngRatio As Single = 30 / ci.Image.Width * ci.Image.Height
+                                    ' For a 60×40 image this gives 40 / 60 * 40, about 27. The
+                                    ' thumbnail is 40 wide and at least 1 high.
+                                    Dim sngRatio As Single = System.Math.Max(1, 40 / ci.Image.Width * ci.Image.Height)
 
                                     ' Images with a side of one pixel or less get an orange box
                                     ' instead of a thumbnail. A missing image gets a red box.
                                     If ci.Image.Width > 1 And ci.Image.Height > 1 Then
-                                        gr.DrawImage(ci.Image.GetThumbnailImage(40, sngRatio, Nothing, IntPtr.Zero), SmallRect.Location)
+                                        Using thumb As Image = ci.Image.GetThumbnailImage(40, sngRatio, Nothing, IntPtr.Zero)
+                                            gr.DrawImage(thumb, SmallRect.Location)
+                                        End Using
                                     Else
                                         gr.FillRectangle(Brushes.Orange, SmallRect.Left, SmallRect.Top, 30, 22)
                                     End If
 
-                                    ci.Unlock()
+                                    Finally
+                                        ci.Unlock()
+                                    End Try
                                 Else
                                     gr.FillRectangle(Brushes.Red, SmallRect.Left, SmallRect.Top, 40, 22)
                                 End If
@@ -200,7 +205,7 @@ Partial Public Class ucEditor
                         Dim cSmallBrush As SolidBrush
 
                         If Me._SelectedPaintPluginIndex > -1 Then
-                            If Me._SelectedPaintPluginIndex <> i Then
+                            If Me._SelectedPaintPluginIndex >= Me._LPaintPlugins.Count OrElse Me._LPaintPlugins(Me._SelectedPaintPluginIndex) IsNot PaintProp Then
                                 cSmallBrush = PropBrush1
                             Else
                                 cSmallBrush = PropBrush2
@@ -227,6 +232,8 @@ Partial Public Class ucEditor
             ' properties, the previous path is kept.
             If GP.PointCount > 2 Then
                 PaintProp.Path = GP
+            Else
+                GP.Dispose()
             End If
 
 
@@ -570,12 +577,10 @@ Partial Public Class ucEditor
     End Sub
 
     Private Sub pic_KeyDown(sender As Object, e As KeyEventArgs)
-        If Me.Visible Then
-            ' The handler is attached to the parent form, so keys are ignored unless the mouse is
-            ' over the canvas.
-            If pic.Bounds.Contains(Me.PointToClient(Cursor.Position)) = False Then
-                Exit Sub
-            End If
+        ' The handler is attached to the parent form, so keys are ignored while the editor is
+        ' hidden or the mouse is not over the canvas.
+        If Me.Visible = False OrElse pic.Bounds.Contains(Me.PointToClient(Cursor.Position)) = False Then
+            Exit Sub
         End If
 
         Select Case e.KeyCode
@@ -596,11 +601,12 @@ Partial Public Class ucEditor
         If PluginIndex = -1 Or PluginIndex > Me._LPaintPlugins.Count - 1 Then Exit Sub
 
         Dim s As String
+        Dim blnRemoved As Boolean = False
         Dim log As New System.Text.StringBuilder
         log.AppendLine("Connections before: " & Me._LConnections.Count)
         Try
-            ' If the Guid cannot be read, the plugin is stopped and removed, and PluginIndex then
-            ' refers to the following entry.
+            ' If the Guid cannot be read, the plugin is stopped and removed, and nothing further
+            ' is done with PluginIndex.
             Try
                 GuidToDelete = Me._LPaintPlugins(PluginIndex).Plugin.Guid
             Catch ex As Exception
@@ -610,7 +616,9 @@ Partial Public Class ucEditor
                 End If
                 log.AppendLine("PluginIndex: " & PluginIndex & ", " & Me._LPaintPlugins(PluginIndex).ToString)
                 Me._LPaintPlugins.RemoveAt(PluginIndex)
+                blnRemoved = True
             End Try
+            If blnRemoved Then Exit Try
             s = Me._LPaintPlugins(PluginIndex).SelectedPublicProperty
             ' This hit test runs without drawing. If the mouse is over a property point of this
             ' plugin, only a connection on that property is unlinked. Otherwise the whole plugin
