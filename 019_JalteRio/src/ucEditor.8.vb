@@ -60,12 +60,16 @@ Partial Public Class ucEditor
 
         'remove all active plugins
         While cPiaPlugins.LOperatingPluginInfos.Count > 0
+            Dim CountBefore As Integer = cPiaPlugins.LOperatingPluginInfos.Count
             Try
                 Dim Guid As String = cPiaPlugins.LOperatingPluginInfos(0).Plugin.Guid
                 cPiaPlugins.RemoveOperatingPlugin(Guid)
             Catch ex As Exception
                 Debug.WriteLine("Error in JalteRio\Editor\ucEditor:ClearAllPlugins: " & ex.Message)
                 Thread.Sleep(50)
+                ' An entry the removal left in the list (no plugin, or its Guid cannot be read) is
+                ' dropped, so the loop goes on with the next one instead of retrying forever.
+                If cPiaPlugins.LOperatingPluginInfos.Count = CountBefore Then cPiaPlugins.LOperatingPluginInfos.RemoveAt(0)
             End Try
         End While
 
@@ -448,7 +452,7 @@ Partial Public Class ucEditor
         Cursor.Current = Cursors.WaitCursor
         Dim CurrP As clsPaintPlugin = GetPaintPlugin(_LastSelectedPluginIndex)
         Dim NewP As clsPaintPlugin = GetPaintPlugin(_LastSelectedPluginIndex)
-        If CurrP IsNot Nothing Then
+        If CurrP IsNot Nothing AndAlso CurrP.Plugin IsNot Nothing Then
             ' AddPlugin is given _LPaintPlugins.Count as position, and the new plugin is then
             ' fetched from the last index.
             AddPlugin(CurrP.Plugin.ClassName, "", False, _LPaintPlugins.Count)
@@ -639,9 +643,9 @@ Partial Public Class ucEditor
 
                 End Try
 
+                CurrP.Position = MousePosScaled(_OldMousePos)
             End If
 
-            CurrP.Position = MousePosScaled(_OldMousePos)
         Catch ex As Exception
 
         End Try
