@@ -63,7 +63,19 @@ Public Class SimpleDataViewModel
             ' Assigning through the WithEvents field moves the CollectionChanged handler to the
             ' new collection. If Nothing is assigned, the next read creates an empty collection.
             If Object.ReferenceEquals(Me.FrequencyItemsInstance, value) Then Return
+            For Each item As FrequencySet In Me.FrequencyItemsInstance
+                If item IsNot Nothing Then RemoveHandler item.PropertyChanged, AddressOf FrequencyItem_PropertyChanged
+            Next
             _FrequencyItems = value
+            If value IsNot Nothing Then
+                For Each item As FrequencySet In value
+                    If item IsNot Nothing Then AddHandler item.PropertyChanged, AddressOf FrequencyItem_PropertyChanged
+                Next
+            End If
+            _CalcRangeDate = Date.Now
+            If Me.BWCalcRange.IsBusy = False Then
+                Me.BWCalcRange.RunWorkerAsync()
+            End If
             RaisePropertyChanged("FrequencyItems")
         End Set
     End Property
