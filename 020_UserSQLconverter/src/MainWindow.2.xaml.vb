@@ -124,7 +124,13 @@ Class MainWindow
             If String.IsNullOrEmpty(newUserInfoItemXml.Nickname) = False Or String.IsNullOrEmpty(newUserInfoItemXml.LastName) = False Then
                 UserInfoXml.Add(newUserInfoItemXml)
 
-                UserInfoXml.Save(newUserInfoItemXml)
+                ' A profile that cannot be written is reported, and the next users are still
+                ' converted.
+                Try
+                    UserInfoXml.Save(newUserInfoItemXml)
+                Catch ex As Exception
+                    System.Windows.MessageBox.Show("#Error while saving user " & newUserInfoItemXml.Id & ": " & ex.Message)
+                End Try
             End If
 
 

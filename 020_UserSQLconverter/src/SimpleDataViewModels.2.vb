@@ -181,7 +181,9 @@ Public Class UserInfo2014ViewModelItems
             Dim SizeMax = New System.Drawing.Size(480, 480)
             ' Fits the photo inside 480x480 keeping its ratio; a 1920x1080 photo becomes 480x270.
             Dim bmp_Size As Size = TB.Imaging.modImaging.SizeInRectWithRatio(SizeMax, bmp_Photo.Size, False)
+            Dim bmp_Loaded As Bitmap = bmp_Photo
             bmp_Photo = TB.Imaging.modImaging.CreateReScaledImage(bmp_Photo, bmp_Size, True)
+            bmp_Loaded.Dispose()
 
             ' Id 7, "Smith", "Ann" gives "00007 - Smith-Ann". This uses a bare "-" between the
             ' names, unlike the " - " in GetFi, so photo and profile file names differ.
@@ -202,6 +204,7 @@ Public Class UserInfo2014ViewModelItems
                 ' and save the profile.
                 System.Windows.MessageBox.Show("#Error while saving new photo: " & ex.Message)
             End Try
+            bmp_Photo.Dispose()
 
 
             ' Stores the bare file name, without the folder or ".jpg".
@@ -211,8 +214,8 @@ Public Class UserInfo2014ViewModelItems
 
     End Sub
     ''' <summary>
-    ''' Each failing statement is skipped and the next one runs, so errors from Item.Save never
-    ''' reach the caller. Every save resets both dates to now, sets ActiveAdmin so the profile is
+    ''' Each failing statement before Item.Save is skipped and the next one runs, while errors from
+    ''' Item.Save reach the caller. Every save resets both dates to now, sets ActiveAdmin so the profile is
     ''' listed on the next load, and sets Title to "Private".
     ''' </summary>
     Public Sub Save(ByVal Item As UserInfo2014ViewModelItem)
@@ -222,6 +225,7 @@ Public Class UserInfo2014ViewModelItems
         Item.DateModified = Date.Now
         Item.Title = "Private"
 
+        On Error GoTo 0
         Item.Save()
 
     End Sub
