@@ -138,7 +138,7 @@ Public Class SimpleDataViewModels
                                        f = True
                                    End If
 
-                                   If Not String.IsNullOrEmpty(sKeyword) Then
+                                   If Not String.IsNullOrEmpty(sKeyword) AndAlso f Then
                                        f = False
                                        If CType(i, SimpleDataViewModel).Title.ToLower.Contains(sKeyword.ToLower) Then f = True
                                        If CType(i, SimpleDataViewModel).Description.ToLower.Contains(sKeyword.ToLower) Then f = True
@@ -211,6 +211,7 @@ Public Class SimpleDataViewModels
         t.Priority = System.Threading.ThreadPriority.BelowNormal
 
         fi.Refresh()
+        If Me.Dispatcher Is Nothing Then Me.Dispatcher = Threading.Dispatcher.CurrentDispatcher
         t.Start(fi)
         SaveNeeded = False
     End Sub
@@ -356,6 +357,7 @@ Public Class SimpleDataViewModels
                                                       Me._Items.Add(dIt2)
                                                   Next
                                                   UpdateTagList()
+                                                  SaveNeeded = False
                                                   RaiseEvent LoadFinished()
                                               End Sub)
                 Else
@@ -367,7 +369,7 @@ Public Class SimpleDataViewModels
                 End If
             End If
         Catch ex As Exception
-            Threading.Dispatcher.CurrentDispatcher.BeginInvoke(Sub()
+            Me.Dispatcher.BeginInvoke(Sub()
                                                                    Progress = 0
                                                                End Sub)
 
