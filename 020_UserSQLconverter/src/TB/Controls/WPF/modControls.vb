@@ -361,83 +361,92 @@ Friend Module modControls
                     'Für IntArrays
                     If TypeOf DstObj Is List(Of Integer) Then
                         Dim myIntList As New List(Of Integer)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim myTileSize As Integer
-                            StringToType(V, CObj(myTileSize))
+                            myTileSize = CInt(StringToType(V, CObj(myTileSize)))
                             myIntList.Add(myTileSize)
                         Next
+                        DstObj = myIntList
                     End If
 
                     If TypeOf DstObj Is List(Of Windows.Point) Then
                         Dim myPointList As New List(Of Windows.Point)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim myPoint As Windows.Point
-                            StringToType(V, CObj(myPoint))
+                            myPoint = CType(StringToType(V, CObj(myPoint)), Windows.Point)
                             myPointList.Add(myPoint)
                         Next
+                        DstObj = myPointList
                     End If
 
                     If TypeOf DstObj Is List(Of PointF) Then
                         Dim myPointList As New List(Of PointF)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim myPoint As PointF
-                            StringToType(V, CObj(myPoint))
+                            myPoint = CType(StringToType(V, CObj(myPoint)), PointF)
                             myPointList.Add(myPoint)
                         Next
+                        DstObj = myPointList
                     End If
 
                     If TypeOf DstObj Is List(Of Single) Then
                         Dim mySingleList As New List(Of Single)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim mySingle As Single
-                            StringToType(V, CObj(mySingle))
+                            mySingle = CSng(StringToType(V, CObj(mySingle)))
                             mySingleList.Add(mySingle)
                         Next
+                        DstObj = mySingleList
                     End If
 
                     If TypeOf DstObj Is List(Of Double) Then
                         Dim myDoubleList As New List(Of Double)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim myDouble As Double
-                            StringToType(V, CObj(myDouble))
+                            myDouble = CDbl(StringToType(V, CObj(myDouble)))
                             myDoubleList.Add(myDouble)
                         Next
+                        DstObj = myDoubleList
                     End If
 
                     If TypeOf DstObj Is List(Of Drawing.Rectangle) Then
                         Dim myRectangleList As New List(Of Drawing.Rectangle)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim myRectangle As New Drawing.Rectangle
-                            StringToType(V, CObj(myRectangle))
+                            myRectangle = CType(StringToType(V, CObj(myRectangle)), Drawing.Rectangle)
                             myRectangleList.Add(myRectangle)
                         Next
+                        DstObj = myRectangleList
                     End If
 
                     If TypeOf DstObj Is List(Of Drawing.RectangleF) Then
                         Dim myRectangleList As New List(Of Drawing.RectangleF)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim myRectangle As Drawing.RectangleF
-                            StringToType(V, CObj(myRectangle))
+                            myRectangle = CType(StringToType(V, CObj(myRectangle)), Drawing.RectangleF)
                             myRectangleList.Add(myRectangle)
                         Next
+                        DstObj = myRectangleList
                     End If
 
                     If TypeOf DstObj Is List(Of Windows.Size) Then
                         Dim mySizeList As New List(Of Windows.Size)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim mySize As Windows.Size
-                            StringToType(V, CObj(mySize))
+                            mySize = CType(StringToType(V, CObj(mySize)), Windows.Size)
                             mySizeList.Add(mySize)
                         Next
+                        DstObj = mySizeList
                     End If
 
                     If TypeOf DstObj Is List(Of Drawing.SizeF) Then
                         Dim mySizeList As New List(Of Drawing.SizeF)
-                        For Each V As String In Src.Split("|")
+                        For Each V As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim mySize As Drawing.SizeF
-                            StringToType(V, CObj(mySize))
+                            mySize = CType(StringToType(V, CObj(mySize)), Drawing.SizeF)
                             mySizeList.Add(mySize)
                         Next
+                        DstObj = mySizeList
                     End If
 
 
@@ -452,7 +461,7 @@ Friend Module modControls
                             For i As Integer = 0 To Src.Split("|").Length - 1 - 1 Step 2
                                 Dim key As String = Src.Split("|")(i)
                                 Dim strV As String = Src.Split("|")(i + 1)
-                                Dim v As Object = Nothing
+                                Dim v As Object = String.Empty
                                 StringToType(strV, v)
                                 ' On duplicate keys the first occurrence wins.
                                 If Not Dict.ContainsKey(key) Then
@@ -472,14 +481,14 @@ Friend Module modControls
                         ' Parts are colour;width;dash style, in the order TypeToString writes
                         ' them.
                         myPen.Color = CType(StringToType(Src.Split(";")(0), Drawing.Color.Empty), Drawing.Color)
-                        myPen.Width = CSng(StringToType(Src.Split(";")(1), CObj(0)))
+                        myPen.Width = CSng(StringToType(Src.Split(";")(1), CObj(0.0F)))
                         myPen.DashStyle = CType(CInt(StringToType(Src.Split(";")(2), CObj(0))), Drawing2D.DashStyle)
                         DstObj = myPen
 
                     ElseIf TypeOf DstObj Is SolidBrush Then
                         Dim myBrush As New SolidBrush(Drawing.Color.Empty)
                         ' The text is a single ARGB integer.
-                        myBrush = New SolidBrush(Drawing.Color.FromArgb(CInt(StringToType(Src, CObj(0)))))
+                        myBrush.Color = Drawing.Color.FromArgb(CInt(StringToType(Src, CObj(0))))
                         DstObj = myBrush
                     ElseIf DstObj.GetType.IsEnum Then
 
