@@ -35,6 +35,7 @@ Namespace TB.Controls
 			Dim isSecondRun As Boolean = False
 			Dim eoLString As String = vbLf
 			Dim rtbModify As RichTextBox = New RichTextBox()
+			Dim dummyOwned As Boolean = RtbDummy Is Nothing
 
 			' Works on a copy so RtbBase keeps its text and selection.
 			rtbModify.Rtf = RtbBase.Rtf
@@ -46,7 +47,7 @@ Namespace TB.Controls
 
 			Dim Bump As Integer = 0
 			For i As Integer = 0 To rtbModify.TextLength - 1
-				If rtbModify.Text.Substring(i) = vbCr Then
+				If i < rtbModify.TextLength AndAlso rtbModify.Text.Substring(i, 1) = vbCr Then
 					rtbModify.SelectionStart = i
 					rtbModify.SelectionLength = 1
 					rtbModify.SelectedText = String.Empty
@@ -54,6 +55,7 @@ Namespace TB.Controls
 				End If
 			Next
 
+			sf.Dispose()
 			sf = StringFormat.GenericTypographic
 			sf.Trimming = StringTrimming.None
 			' GenericTypographic leaves trailing spaces out of the measurement; without this flag
@@ -140,20 +142,28 @@ Namespace TB.Controls
 										Dim ix1 = RtbDummy.Text.LastIndexOf(" "c, RtbDummy.SelectionStart - 1)
 										Dim ix2 = RtbDummy.Text.LastIndexOf(ControlChars.Back, RtbDummy.SelectionStart - 1)
 										Dim ix3 = RtbDummy.Text.LastIndexOf(ControlChars.Cr, RtbDummy.SelectionStart - 1)
+										Dim ixLf = RtbDummy.Text.LastIndexOf(ControlChars.Lf, RtbDummy.SelectionStart - 1)
 										' The break goes right after the nearest earlier space,
-										' backspace or carriage return; when there is none,
-										' SelectionStart stays at the overflowing character and
-										' the word is cut there.
+										' backspace or carriage return in the same row; when
+										' there is none, SelectionStart stays at the overflowing
+										' character and the word is cut there.
 										Dim ix = System.Math.Max(ix1, System.Math.Max(ix2, ix3))
-										If ix > -1 Then
+										If ix > ixLf Then
 											RtbDummy.SelectionStart = ix + 1
 										Else
 											ix = 0
 										End If
 
+										Dim movedStart As Integer = RtbDummy.SelectionStart - Bump
 										RtbDummy.SelectedText = eoLString
 										Bump += eoLString.Length
 										LeftIndentOriginal = leftIndent + 1
+										' The characters moved to the new line keep their width in the row.
+										For k As Integer = movedStart To iTextPos
+											rtbModify.SelectionStart = k
+											rtbModify.SelectionLength = 1
+											LeftIndentOriginal += g.MeasureString(rtbModify.SelectedText, rtbModify.SelectionFont, bm.Size, sf).Width
+										Next
 									End If
 								End If
 
@@ -201,6 +211,9 @@ Namespace TB.Controls
 
 
 			End Using
+			sb.Dispose()
+			rtbModify.Dispose()
+			If dummyOwned Then RtbDummy.Dispose()
 		End Sub
 
 
@@ -443,7 +456,7 @@ Namespace TB.Controls
 					ElseIf (Src.Contains(",")) Then
 						DstObj = Color.FromArgb(CInt(myVal(Src.Split(","c)(0), True)), CInt(myVal(Src.Split(","c)(1), True)), CInt(myVal(Src.Split(","c)(2), True)), CInt(myVal(Src.Split(","c)(3), True)))
 					Else
-						DstObj = Color.FromArgb(CInt(CSng(myVal(Src, False) Mod Integer.MaxValue)))
+						DstObj = Color.FromArgb(CInt(myVal(Src, False) Mod Integer.MaxValue))
 					End If
 
 				Case GetType(Date).Name
@@ -477,84 +490,93 @@ Namespace TB.Controls
 
 						If TypeOf (DstObj) Is List(Of Integer) Then
 							Dim items As List(Of Integer) = New List(Of Integer)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As Integer
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 
 						If TypeOf (DstObj) Is List(Of Point) Then
 							Dim items As List(Of Point) = New List(Of Point)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As Point
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 						If TypeOf (DstObj) Is List(Of PointF) Then
 							Dim items As List(Of PointF) = New List(Of PointF)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As PointF
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 						If TypeOf (DstObj) Is List(Of Single) Then
 							Dim items As List(Of Single) = New List(Of Single)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As Single
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 						If TypeOf (DstObj) Is List(Of Double) Then
 							Dim items As List(Of Double) = New List(Of Double)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As Double
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 						If TypeOf (DstObj) Is List(Of Rectangle) Then
 							Dim items As List(Of Rectangle) = New List(Of Rectangle)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As Rectangle
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 						If TypeOf (DstObj) Is List(Of RectangleF) Then
 							Dim items As List(Of RectangleF) = New List(Of RectangleF)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As RectangleF
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 						If TypeOf (DstObj) Is List(Of Size) Then
 							Dim items As List(Of Size) = New List(Of Size)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As Size
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 						If TypeOf (DstObj) Is List(Of SizeF) Then
 							Dim items As List(Of SizeF) = New List(Of SizeF)
-							For Each elem In Src.Split("|"c)
+							For Each elem In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
 								Dim n As SizeF
 								StringToType(elem, n)
 								items.Add(n)
 							Next
+							DstObj = items
 						End If
 
 
@@ -565,10 +587,10 @@ Namespace TB.Controls
 							Dim di As Dictionary(Of String, Object), key As String, Elem As Object
 							di = New Dictionary(Of String, Object)
 							If Not String.IsNullOrEmpty(Src) Then
-								For i As Integer = 0 To Src.Split("|"c).Length - 1 Step 2
+								For i As Integer = 0 To Src.Split("|"c).Length - 2 Step 2
 									key = Src.Split("|"c)(i)
 									Dim Val = Src.Split("|"c)(i + 1)
-									Elem = Nothing
+									Elem = String.Empty
 									StringToType(Val, Elem)
 
 									If Not di.ContainsKey(key) Then
@@ -586,16 +608,17 @@ Namespace TB.Controls
 					ElseIf TypeOf (DstObj) Is Pen Then
 						Dim p = New Pen(Color.Empty)
 						Dim a As Integer
+						Dim w As Single
 						' Parts are colour, width and DashStyle number, in the order TypeToString
 						' writes them.
 						p.Color = Color.FromArgb(CInt(StringToType(Src.Split(";"c)(0), a)))
-						p.Width = StringToType(Src.Split(";"c)(1), a)
+						p.Width = StringToType(Src.Split(";"c)(1), w)
 						p.DashStyle = StringToType(Src.Split(";"c)(2), a)
 						DstObj = p
 					ElseIf TypeOf (DstObj) Is SolidBrush Then
 						Dim c As Integer
 						Dim sb As SolidBrush = New SolidBrush(Color.Empty)
-						sb = New SolidBrush(Color.FromArgb(CInt(StringToType(Src, c))))
+						sb.Color = Color.FromArgb(CInt(StringToType(Src, c)))
 						DstObj = sb
 					Else
 						' non identified 
@@ -777,14 +800,15 @@ Namespace TB.Controls
 						End If
 						If Add Then
 							L.Add(BaseControl.Controls(i))
-							' This stops only the recursion; later siblings at this level are
-							' still checked and added. Nested calls always pass False.
+							' The search ends here, so no later sibling is checked. Nested calls
+							' always pass False.
 							If ReturnAtFirstElement Then bReturn = True
 						End If
 
 						' effettua una ricerca ricorsiva anche dentro i controlli contenuti
 						If Not bReturn Then MyGetControl(BaseControl.Controls(i), Key, L, False)
 					End With
+					If bReturn Then Exit For
 				Next i
 			End If
 
