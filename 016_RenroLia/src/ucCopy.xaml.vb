@@ -266,7 +266,7 @@ Partial Public Class ucCopy
             ' A handler that throws must not escape the timer tick.
             RaiseEvent Finished(Me, Successfully)
         Catch ex As Exception
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
         End Try
     End Sub
 

@@ -41,7 +41,7 @@ Public Class ucPrevNext
         TimerAutoInstall = New System.ComponentModel.BackgroundWorker
     End Sub
     Private Sub ucPrevNext_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-        TimerAutoInstall.RunWorkerAsync()
+        If Not TimerAutoInstall.IsBusy Then TimerAutoInstall.RunWorkerAsync()
         If Application.IsUninstaller = 1 Then
             Me.txtInstallButton.Text = "UNINSTALL"
         End If
@@ -87,7 +87,7 @@ Public Class ucPrevNext
                 End If
             End If
         Catch ex As Exception
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End Try
         ' This sits outside the Try, so the cycle keeps going after errors.
         TimerAutoInstall.RunWorkerAsync()

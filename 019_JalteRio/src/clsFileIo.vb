@@ -388,7 +388,7 @@ Public Class clsFileIo
                             Try
                                 PropInfo.SetValue(Plugin, ValueObject, Nothing)
                             Catch ex As Exception
-                                Debugger.Break()
+                                If Debugger.IsAttached Then Debugger.Break()
                             End Try
                         End If
                     End If

@@ -144,7 +144,7 @@ Public Class PageAutoTranslation
       End If
     Catch ex As Exception
       _IsDownloading = False
-      Debugger.Break()
+      If Debugger.IsAttached Then Debugger.Break()
     End Try
     _Index += 1
     dgv.Items.Refresh()

@@ -57,7 +57,7 @@ Namespace TB.Projects.PluginManager
 
                 ' Parse errors are swallowed. Fields assigned before the failure keep their new
                 ' values.
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
 
             End Try
             _IsParsing = False
@@ -111,7 +111,7 @@ Namespace TB.Projects.PluginManager
 
             Catch ex As Exception
 
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
 
             End Try
             _IsParsing = False
@@ -163,7 +163,7 @@ Namespace TB.Projects.PluginManager
 
             Catch ex As Exception
 
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
 
             End Try
             _IsParsing = False
@@ -221,7 +221,7 @@ Namespace TB.Projects.PluginManager
 
             Catch ex As Exception
 
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
 
             End Try
             _IsParsing = False

@@ -132,7 +132,7 @@ Namespace TB.Projects.PluginManager
           lastcaller = cLog.GetCallingMethodeString(2, st)
         End If
       Catch ex As Exception
-        Debugger.Break()
+        If Debugger.IsAttached Then Debugger.Break()
       End Try
       If _FirstOwner Is Nothing And lastcaller IsNot Nothing Then _FirstOwner = lastcaller
       _PreviousOwner = _CurrentOwner
@@ -156,7 +156,7 @@ Namespace TB.Projects.PluginManager
           lastcaller = cLog.GetCallingMethodeString(2, st)
         End If
       Catch ex As Exception
-        Debugger.Break()
+        If Debugger.IsAttached Then Debugger.Break()
       End Try
 
       _LastLockerStack = st
