@@ -83,7 +83,9 @@ Public Module modFileSystem
 
     ''' <summary>The shell icon of a file as a bitmap.</summary>
     Public Function ImageFromAssociatedFile(ByVal Item As FileInfo) As Image
-        Return Icon.ExtractAssociatedIcon(Item.FullName).ToBitmap
+        Using ico As Icon = Icon.ExtractAssociatedIcon(Item.FullName)
+            Return ico.ToBitmap
+        End Using
     End Function
 
     ''' <summary>

@@ -1364,7 +1364,11 @@ Namespace TB.Imaging
 			Dim Back As New Bitmap(ImageSize.Width, ImageSize.Height)
 
 			Try
-				Back = CType(Icon.ExtractAssociatedIcon(fi.FullName).ToBitmap.GetThumbnailImage(ImageSize.Width, ImageSize.Height, Nothing, IntPtr.Zero), Bitmap)
+				Using ico As Icon = Icon.ExtractAssociatedIcon(fi.FullName), bm As Bitmap = ico.ToBitmap
+					Dim thumb As Bitmap = CType(bm.GetThumbnailImage(ImageSize.Width, ImageSize.Height, Nothing, IntPtr.Zero), Bitmap)
+					Back.Dispose()
+					Back = thumb
+				End Using
 			Catch ex As Exception
 			End Try
 			Return Back
