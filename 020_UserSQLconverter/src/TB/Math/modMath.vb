@@ -51,7 +51,7 @@ Public Module modMath
             Dim h As Double = Me.GetHeight()
             Dim square As Double
 
-            square = (h * Me.m_longBase) / 2
+            square = (h * (Me.m_longBase + Me.m_shortBase)) / 2
 
             Return square
         End Function
@@ -60,9 +60,8 @@ Public Module modMath
             Dim h As Double = Me.GetHeight()
             Dim radian As Double
             radian = h / Me.m_leftLeg
-            ' Asin only yields 0 to π/2. The value is rounded to 2 places in radians before the
-            ' degree overloads convert it: asin(4 / 5) = 0.9273 becomes 0.93, which is reported as
-            ' 53.29 degrees.
+            ' Asin only yields 0 to π/2. The value is rounded to 2 places in radians: asin(4 / 5) =
+            ' 0.9273 becomes 0.93. The degree overloads work from the unrounded angle, 53.13 degrees.
             radian = System.Math.Round(System.Math.Asin(radian), 2)
             Return radian
         End Function
@@ -83,14 +82,15 @@ Public Module modMath
 
         Public Function GetLeftBaseDegreeAngle() As Double
             Dim r As Double
-            r = Me.GetLeftBaseRadianAngle() * 180 / System.Math.PI
+            r = System.Math.Asin(Me.GetHeight() / Me.m_leftLeg) * 180 / System.Math.PI
             r = System.Math.Round(r, 2)
             Return r
         End Function
 
         Public Function GetRightBaseDegreeAngle() As Double
             Dim r As Double
-            r = Me.GetRightBaseRadianAngle() * 180 / System.Math.PI
+            Dim smallBase As Double = Me.GetRightSmallBase()
+            r = System.Math.Acos((System.Math.Pow(Me.m_rightLeg, 2) + System.Math.Pow(smallBase, 2) - System.Math.Pow(Me.GetHeight(), 2)) / (2 * smallBase * Me.m_rightLeg)) * 180 / System.Math.PI
             r = System.Math.Round(r, 2)
             Return r
         End Function
@@ -225,10 +225,9 @@ Public Module modMath
     ''' <returns>Prozentsatz</returns>
     Public Function ToPercent(ByVal value As Single, ByVal Min As Single, ByVal Max As Single) As Single
         Dim V As Single = (value - Min) / (Max - Min)
-        ' Only infinity is caught. If Max equals Min and value differs, the result is infinity and
-        ' becomes 0. If value also equals Min, the division is 0 / 0 and NaN is returned. Example:
-        ' 150 in 100..200 gives 0.5 × 100 = 50.
-        If Single.IsInfinity(V) Then V = 0
+        ' If Max equals Min, the result is infinity, or NaN when value also equals Min; both
+        ' become 0. Example: 150 in 100..200 gives 0.5 × 100 = 50.
+        If Single.IsInfinity(V) OrElse Single.IsNaN(V) Then V = 0
         V = V * 100
         Return V
     End Function
@@ -668,10 +667,10 @@ Public Module modMath
         V = Hertz
         Do Until V < Step1
             If Not AllowRound AndAlso GetDecimals(V / Step1) > 0 Then Exit Do
-            ' Floor, not rounding, is applied at each step, so 1500 Hz becomes 1 kHz. With
-            ' AllowRound False the loop stops before any step that would leave a fraction, so 1500
-            ' stays 1500 Hz. Negative values never enter the loop.
-            V = System.Math.Floor(V / Step1)
+            ' The fraction is kept and rounded to Digits below, so 1500 Hz with one digit becomes
+            ' 1.5 kHz. With AllowRound False the loop stops before any step that would leave a
+            ' fraction, so 1500 stays 1500 Hz. Negative values never enter the loop.
+            V = V / Step1
             Index = Index + 1
         Loop
         Try

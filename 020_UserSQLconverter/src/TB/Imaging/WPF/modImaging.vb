@@ -155,15 +155,17 @@ Module modImaging
         Dim bi As New BitmapImage
         Dim fs As FileStream = File.OpenRead(fi.FullName)
 
-        bi.BeginInit()
-        ' OnLoad decodes everything during EndInit, so the stream can be closed at once and the
-        ' file is not kept open. It must be set between BeginInit and EndInit.
-        bi.CacheOption = BitmapCacheOption.OnLoad
-        bi.StreamSource = fs
-        bi.EndInit()
-
-        fs.Close()
-        fs.Dispose()
+        Try
+            bi.BeginInit()
+            ' OnLoad decodes everything during EndInit, so the stream can be closed at once and the
+            ' file is not kept open. It must be set between BeginInit and EndInit.
+            bi.CacheOption = BitmapCacheOption.OnLoad
+            bi.StreamSource = fs
+            bi.EndInit()
+        Finally
+            fs.Close()
+            fs.Dispose()
+        End Try
 
         Return bi
 
@@ -220,7 +222,9 @@ Module modImaging
         ' a clone of bm.
         If Control IsNot Nothing Then
             If Not Control.Dispatcher.CheckAccess() Then
-                Return CType(Control.Dispatcher.Invoke(New BitmapToWpfBitmapSourceDelegate(AddressOf BitmapToWpfBitmapSource2012), Priority, bm.Clone(), Control, Priority), System.Windows.Media.Imaging.BitmapSource)
+                Using bmClone As System.Drawing.Bitmap = CType(bm.Clone(), System.Drawing.Bitmap)
+                    Return CType(Control.Dispatcher.Invoke(New BitmapToWpfBitmapSourceDelegate(AddressOf BitmapToWpfBitmapSource2012), Priority, bmClone, Control, Priority), System.Windows.Media.Imaging.BitmapSource)
+                End Using
             End If
         End If
 
@@ -301,7 +305,11 @@ Module modImaging
             bmSrc = CType(bmSrc.Clone(), System.Drawing.Bitmap)
 
             Using ms As New MemoryStream()
-                bmSrc.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
+                Try
+                    bmSrc.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
+                Finally
+                    bmSrc.Dispose()
+                End Try
                 ' Save leaves the position at the end, and the decoder reads from the current
                 ' position.
                 ms.Seek(0, SeekOrigin.Begin)
@@ -449,8 +457,7 @@ Module modImaging
         Dim pf As System.Drawing.Imaging.PixelFormat
 
         ' For the Bgr formats, WPF's byte order matches the GDI+ Rgb formats, so those copy
-        ' unchanged. Unlisted formats leave pf at its default, which the Bitmap constructor
-        ' rejects.
+        ' unchanged. Unlisted formats are converted to Bgra32 first.
         Select Case source.Format
             Case PixelFormats.Bgr24
                 pf = System.Drawing.Imaging.PixelFormat.Format24bppRgb
@@ -468,6 +475,9 @@ Module modImaging
                 pf = System.Drawing.Imaging.PixelFormat.Format48bppRgb
             Case PixelFormats.Rgba64
                 pf = System.Drawing.Imaging.PixelFormat.Format64bppArgb
+            Case Else
+                source = New FormatConvertedBitmap(source, PixelFormats.Bgra32, Nothing, 0)
+                pf = System.Drawing.Imaging.PixelFormat.Format32bppArgb
         End Select
 
 
