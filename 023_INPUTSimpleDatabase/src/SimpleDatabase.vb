@@ -207,6 +207,7 @@ Public Class XmlFactory
     Private XmlDoc As Xml.XmlDocument
 
     Public Property fiBackup As FileInfo
+    Private TargetPath As String
 
     Private disposedValue As Boolean
 
@@ -236,6 +237,7 @@ Public Class XmlFactory
         If Overwrite = False Then
             XmlDoc.Load(fi.FullName)
         End If
+        TargetPath = fi.FullName
         BackupFile(fi)
 
         ' The file has just been moved, so OpenOrCreate creates a fresh one and holds it open
@@ -344,7 +346,6 @@ Public Class XmlFactory
 
         Try
             If Me.FileStream IsNot Nothing Then
-                DeleteBackup()
                 Me.FileStream.Close()
                 Me.FileStream.Dispose()
                 Me.FileStream = Nothing
@@ -484,7 +485,10 @@ Public Class XmlFactory
     Private Sub RecoverFromBackup()
 
         Try
-            System.IO.File.Move(fiBackup.FullName, Me.FileStream.Name)
+            If System.IO.File.Exists(fiBackup.FullName) Then
+                System.IO.File.Delete(TargetPath)
+                System.IO.File.Move(fiBackup.FullName, TargetPath)
+            End If
         Catch ex As Exception
         End Try
 
