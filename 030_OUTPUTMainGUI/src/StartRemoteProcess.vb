@@ -46,10 +46,12 @@ Public Class StartRemoteProcess
                     For Each Pr As Process In processlist2
                         'with the help of try structure we handle the inaccessible path and unrecognized path buggy outputs issue!
                         Try
-                            ' The new copy is spared by Id. Reading MainModule throws for
-                            ' processes that cannot be inspected, hence the Try per process.
-                            If Pr.MainModule.FileName = p.MainModule.FileName And Pr.Id <> p.Id Then Pr.Kill()
+                            ' The new copy is spared by Id. Processes that cannot be killed
+                            ' are skipped, hence the Try per process.
+                            If Pr.ProcessName = Path.GetFileNameWithoutExtension(FInfo.FullName) And Pr.Id <> p.Id Then Pr.Kill()
                         Catch ex As Exception
+                        Finally
+                            Pr.Dispose()
                         End Try
                     Next
                 Catch ex As Exception
