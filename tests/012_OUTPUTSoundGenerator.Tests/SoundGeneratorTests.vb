@@ -63,4 +63,20 @@ Public Class SoundGeneratorTests
             Assert.True(runs.Wait(5000))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A fractional frequency continues its wave past the one-second mark: 1000.25 Hz at 16 kHz is at a
+    ''' quarter cycle after 16000 samples.
+    ''' </summary>
+    <Fact>
+    Public Sub SineWaveProvider_FractionalFrequency_ContinuesAcrossTheSecondMark()
+        Dim p As New SineWaveProvider32
+        p.SetWaveFormat(16000, 1)
+        p.Frequency = 1000.25F
+        p.Amplitude = 1.0F
+        Dim f(16001) As Single
+        Assert.Equal(16002, p.Read(f, 0, 16002))
+        Assert.Equal(1.0, f(16000), 3)
+        Assert.Equal(System.Math.Sin(2 * System.Math.PI * 1000.25 * 16001 / 16000), f(16001), 3)
+    End Sub
 End Class

@@ -27,4 +27,34 @@ Public Class QueueTests
         Assert.Equal({"out"}, items.GetAllItems(InOutEnum.ToDevice, False).Select(Function(i) i.Text).ToArray)
     End Sub
 
+    <Fact>
+    Public Sub QueueItem_FromStringWithoutEncoding_IsAscii()
+        Dim q As New clsQueueItem
+        q.FromString("AB", Nothing)
+        Assert.Equal(New Byte() {65, 66}, q.Value)
+        Assert.Equal(Encoding.ASCII.CodePage, q.Encoding.CodePage)
+    End Sub
+
+    <Fact>
+    Public Sub QueueItems_AddFromSeveralThreads_KeepsEveryItem()
+        Dim items As New clsQueueItems
+        Dim errors As Integer = 0
+        Dim threads As New List(Of Threading.Thread)
+        For t As Integer = 0 To 7
+            threads.Add(New Threading.Thread(Sub()
+                                                 Try
+                                                     For i As Integer = 1 To 2000
+                                                         items.Add(New Byte() {1}, InOutEnum.FromDevice, Encoding.ASCII)
+                                                     Next
+                                                 Catch
+                                                     Threading.Interlocked.Increment(errors)
+                                                 End Try
+                                             End Sub))
+        Next
+        threads.ForEach(Sub(th) th.Start())
+        threads.ForEach(Sub(th) th.Join())
+        Assert.Equal(0, errors)
+        Assert.Equal(16000, items.Count)
+    End Sub
+
 End Class

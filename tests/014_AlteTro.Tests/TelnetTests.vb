@@ -98,4 +98,32 @@ Public Class TelnetTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Telnet_ConnectRefused_ReturnsAtOnceWithoutTimeoutError()
+        ' A port that was just free: nothing listens there, so the connect is refused.
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Dim errors As New List(Of String)
+        Dim t As New clsTelnet
+        AddHandler t.ErrorEvent, Sub(sender, e)
+                                     SyncLock errors
+                                         errors.Add(e.Message)
+                                     End SyncLock
+                                 End Sub
+        Dim sw = Stopwatch.StartNew
+        Try
+            t.Connect("127.0.0.1", port)
+        Finally
+            t.Disconnect()
+        End Try
+        sw.Stop()
+        Assert.True(sw.ElapsedMilliseconds < 3000, "Connect blocked " & sw.ElapsedMilliseconds & " ms")
+        SyncLock errors
+            Assert.NotEmpty(errors)
+            Assert.DoesNotContain(errors, Function(m) m.Contains("[1001]"))
+        End SyncLock
+    End Sub
+
 End Class

@@ -1,0 +1,68 @@
+Imports JalteRio.TB.SystemMain.Language
+
+''' <summary>
+''' The language files of the editor (clsWordItems, clsLanguage2011): names, saving and autosave.
+''' </summary>
+Public Class LanguageTests
+
+    Private Shared Function NewFolder() As IO.DirectoryInfo
+        Dim Folder As New IO.DirectoryInfo(IO.Path.Combine(IO.Path.GetTempPath, "LanguageTests_" & System.Guid.NewGuid.ToString("N")))
+        Folder.Create()
+        Return Folder
+    End Function
+
+    <Fact>
+    Public Sub LanguageName_OfAFileWithoutSeparator_IsItsWholeName()
+        Dim En As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(IO.Path.GetTempPath, "English.lan"))}
+        Dim De As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(IO.Path.GetTempPath, "Deutsch.lan"))}
+        Assert.Equal("English", En.LanguageName)
+        Assert.True(En <> De)
+    End Sub
+
+    <Fact>
+    Public Sub Save_TwiceOnANewFile_ReplacesItAgain()
+        Dim Folder As IO.DirectoryInfo = NewFolder()
+        Try
+            Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
+                                                .WordCollection = New List(Of clsWordItem)}
+            Items.WordCollection.Add(New clsWordItem With {.Key = "Hello", .TranslatedLanguage = "Hallo"})
+            Items.Save()
+            Items.WordCollection(0).TranslatedLanguage = "Guten Tag"
+            Items.Save()
+
+            Dim Reread As New clsWordItems With {.File = New IO.FileInfo(Items.File.FullName)}
+            Dim Value As String = Nothing
+            Assert.True(Reread.GetWord("Hello", Value))
+            Assert.Equal("Guten Tag", Value)
+        Finally
+            Folder.Delete(True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SetWord_OnAnExistingKey_IsAutosaved()
+        Dim Folder As IO.DirectoryInfo = NewFolder()
+        Try
+            Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
+                                                .WordCollection = New List(Of clsWordItem)}
+            Items.WordCollection.Add(New clsWordItem With {.Key = "Hello", .TranslatedLanguage = "Hallo"})
+            Items.Save()
+
+            Dim Language As New clsLanguage2011
+            Language.DataBaseFolder = Folder.FullName
+            Language.IniFileName = IO.Path.Combine(Folder.FullName, "language.ini")
+            Language.LoadFromFile(Items.File.FullName)
+            Language.SelectedLanguageItem.Load()
+            Assert.True(Language.SetWord("Hello", "Guten Tag"))
+            Language.Dispose()
+
+            Dim Reread As New clsWordItems With {.File = New IO.FileInfo(Items.File.FullName)}
+            Dim Value As String = Nothing
+            Assert.True(Reread.GetWord("Hello", Value))
+            Assert.Equal("Guten Tag", Value)
+        Finally
+            Folder.Delete(True)
+        End Try
+    End Sub
+
+End Class
