@@ -162,7 +162,7 @@ InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
 Public Interface IDispatch
 
 	'Required by the COM interface
-	<PreserveSig()> Function GetTypeInfoCount() As Integer
+	<PreserveSig()> Function GetTypeInfoCount(<Out()> ByRef pctinfo As Integer) As Integer
 
 	''' <summary>
 	''' This method has no PreserveSig, so a failing HRESULT is thrown as an exception.
