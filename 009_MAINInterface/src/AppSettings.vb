@@ -28,6 +28,7 @@ Public Class AppSettings
         End Get
     End Property
     Private Shared cXml As New clsXmlBuilder
+    Private Shared ReadOnly FileLock As New Object
 
 
     Private Shared ReadOnly Property fiBackup As FileInfo
@@ -56,6 +57,7 @@ Public Class AppSettings
         Dim Worked As Boolean
 
         ' Runs at most twice: the second attempt follows recreating the file.
+        SyncLock FileLock
         Do
             If fiDocuments.Directory.Exists = False Then CreateDirectories(fiDocuments.Directory)
 
@@ -92,6 +94,7 @@ Public Class AppSettings
 
 
         Loop
+        End SyncLock
 
 
         If Worked Then
@@ -121,6 +124,8 @@ Public Class AppSettings
 
 
         ' The local file is used only when the documents file is missing or shorter than 10 bytes.
+        fiLocal.Refresh()
+        fiDocuments.Refresh()
         If fiLocal.Exists And (fiDocuments.Exists = False OrElse fiDocuments.Length < 10) Then
             fiSource = fiLocal
         End If
@@ -163,7 +168,9 @@ Public Class AppSettings
     Public Shared Sub StoreBackup()
         Try
             ' Overwrites any existing backup, and failures are ignored.
-            My.Computer.FileSystem.CopyFile(fiDocuments.FullName, fiBackup.FullName, True)
+            SyncLock FileLock
+                My.Computer.FileSystem.CopyFile(fiDocuments.FullName, fiBackup.FullName, True)
+            End SyncLock
 
         Catch ex As Exception
 

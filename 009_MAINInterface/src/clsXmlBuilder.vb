@@ -70,14 +70,16 @@ Public Class clsXmlBuilder
     Public Shared Function MutexWaiter(ByVal FileName As String) As Threading.ManualResetEvent
 
         ' Events start signaled, so the first caller for a file passes WaitOne at once.
-        If _LMutexItems Is Nothing Then
-            _LMutexItems = New Dictionary(Of String, Threading.ManualResetEvent)
-        End If
-        If _LMutexItems.ContainsKey(FileName) = False Then
-            Dim LMutex As New Threading.ManualResetEvent(True)
-            _LMutexItems.Add(FileName, LMutex)
-        End If
-        Return _LMutexItems.Item(FileName)
+        SyncLock GetType(clsXmlBuilder)
+            If _LMutexItems Is Nothing Then
+                _LMutexItems = New Dictionary(Of String, Threading.ManualResetEvent)
+            End If
+            If _LMutexItems.ContainsKey(FileName) = False Then
+                Dim LMutex As New Threading.ManualResetEvent(True)
+                _LMutexItems.Add(FileName, LMutex)
+            End If
+            Return _LMutexItems.Item(FileName)
+        End SyncLock
 
     End Function
 
@@ -383,8 +385,11 @@ Public Class clsXmlBuilder
         ' WaitOne followed by Reset takes the file, and the Set at the end releases it. A timeout
         ' does not abort: after 30 s the call continues either way. The body is wrapped in Try so
         ' that Set is always reached.
-        MutexWaiter(FileName).WaitOne(MaximumLockerWaitTime)
-        MutexWaiter(FileName).Reset()
+        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
+        SyncLock LWaiter
+            LWaiter.WaitOne(MaximumLockerWaitTime)
+            LWaiter.Reset()
+        End SyncLock
 
         ' Standardbehandlung
         Modify = False
@@ -402,11 +407,11 @@ Public Class clsXmlBuilder
             End If
 
             ' XML names cannot start with a digit, so "3D" is stored as "A3D". An empty BaseKey or
-            ' ControlName makes Substring throw; the outer Try catches it and Modify returns
-            ' False.
-            If TB.String.IsNumeric(BaseKey.Substring(0, 1)) Then BaseKey = "A" & BaseKey
+            ' ControlName gets no prefix; the lookup or the new element below then fails, the inner
+            ' Try catches it and Modify returns False.
+            If BaseKey.Length > 0 AndAlso TB.String.IsNumeric(BaseKey.Substring(0, 1)) Then BaseKey = "A" & BaseKey
 
-            If TB.String.IsNumeric(ControlName.Substring(0, 1)) Then ControlName = "A" & ControlName
+            If ControlName.Length > 0 AndAlso TB.String.IsNumeric(ControlName.Substring(0, 1)) Then ControlName = "A" & ControlName
 
             ' Spaces are not allowed in XML names, so "Main Form" becomes "Main_Form". Other
             ' invalid characters make CreateElement throw, which the inner Try turns into False.
@@ -493,8 +498,11 @@ Public Class clsXmlBuilder
     Public Function GetFullFile(ByVal FileName As String,
                                 ByVal RemoveDoubleEntries As Boolean) As List(Of String)
 
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
+        SyncLock LWaiter
+            LWaiter.WaitOne(10000)
+            LWaiter.Reset()
+        End SyncLock
 
         GetFullFile = New List(Of String)
         Dim LItem As String
@@ -507,7 +515,12 @@ Public Class clsXmlBuilder
 
             ' Always reloads from disk and replaces XmlDoc, so unsaved changes of an open session
             ' are not seen and are dropped.
-            StartLoadSettings(FileName)
+            Try
+                StartLoadSettings(FileName)
+            Catch
+                XmlDoc = Nothing
+                Throw
+            End Try
             ' False stamps only the Accessed values, at most once per TimeForModificationSeconds.
             SetModifyedFlag(False)
 
@@ -552,6 +565,7 @@ Public Class clsXmlBuilder
 
                                 ' wenn alle 3 Werte gefüllt sind
                                 ' dann diesen Eintrag zurückgeben
+                                If ChildNode2.Attributes Is Nothing Then Continue For
                                 For Each Attribut As XmlAttribute In ChildNode2.Attributes
 
                                     ' Parameter ermitteln
@@ -580,6 +594,7 @@ Public Class clsXmlBuilder
                             Next
                         End If
 
+                        If ChildNode.Attributes Is Nothing Then Continue For
                         For Each Attribut As XmlAttribute In ChildNode.Attributes
                             ' Parameter ermitteln
                             LParameter = Attribut.Name
@@ -668,8 +683,11 @@ Public Class clsXmlBuilder
 
 
         ' Same take/release pattern as Modify, with a 10 s wait that also does not abort.
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
+        SyncLock LWaiter
+            LWaiter.WaitOne(10000)
+            LWaiter.Reset()
+        End SyncLock
 
 
         ' Standardbehandlung
@@ -687,13 +705,18 @@ Public Class clsXmlBuilder
             If XmlDoc Is Nothing Then
                 OpenFlag = False
 
-                StartLoadSettings(FileName)
+                Try
+                    StartLoadSettings(FileName)
+                Catch
+                    XmlDoc = Nothing
+                    Throw
+                End Try
                 SetModifyedFlag(False)
             End If
 
             ' Matches the "A" prefix that Modify gives a BaseKey or ControlName starting with a digit.
-            If TB.String.IsNumeric(BaseKey.Substring(0, 1)) Then BaseKey = "A" & BaseKey
-            If TB.String.IsNumeric(ControlName.Substring(0, 1)) Then ControlName = "A" & ControlName
+            If BaseKey.Length > 0 AndAlso TB.String.IsNumeric(BaseKey.Substring(0, 1)) Then BaseKey = "A" & BaseKey
+            If ControlName.Length > 0 AndAlso TB.String.IsNumeric(ControlName.Substring(0, 1)) Then ControlName = "A" & ControlName
 
             BaseKey = BaseKey.Replace(" ", "_")
             ControlName = ControlName.Replace(" ", "_")
@@ -1044,9 +1067,8 @@ Public Class clsXmlBuilder
     ''' <remarks></remarks>
     Public Sub EndSaveSettings(ByVal FileName As String)
 
-        ' Only a file whose attributes are exactly ReadOnly is skipped; ReadOnly combined with
-        ' other flags still goes to Save.
-        If New FileInfo(FileName).Attributes <> FileAttributes.ReadOnly Then
+        ' A read-only file is skipped, whatever other flags it carries.
+        If File.Exists(FileName) = False OrElse (New FileInfo(FileName).Attributes And FileAttributes.ReadOnly) <> FileAttributes.ReadOnly Then
 
 
             Dim LSaveFlag As Boolean
@@ -1172,7 +1194,7 @@ Public Class clsXmlBuilder
         Dim Count As Integer = 0
 3:
         Try
-            If New FileInfo(FileName).Attributes <> FileAttributes.ReadOnly Then
+            If File.Exists(FileName) = False OrElse (New FileInfo(FileName).Attributes And FileAttributes.ReadOnly) <> FileAttributes.ReadOnly Then
                 If Count <= 1 Then
                     XmlDoc.Save(FileName)
                 End If
