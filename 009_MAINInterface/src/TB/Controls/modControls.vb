@@ -38,6 +38,7 @@ Namespace TB.Controls
       Dim AL As List(Of String) = New List(Of String)
       Dim IsRendering As Boolean = False
       Dim RtbTemp As New RichTextBox
+      Dim ownDummy As Boolean = RtbDummy Is Nothing
       ' RichTextBox.Text separates lines with a line feed only. The split and the inserted wrap
       ' breaks both use it.
       Dim NewLine$ = vbLf
@@ -52,9 +53,8 @@ Namespace TB.Controls
       ' BeautifyIt1
       Dim idx As Integer = 0
       For idx = 0 To RtbTemp.TextLength - 1
-        ' Substring(idx) runs to the end of the text, so this matches only when a carriage return
-        ' is the final character.
-        If RtbTemp.Text.Substring(idx) = vbCr Then
+        ' The bound is fixed when the loop starts, so idx can pass the shortened text.
+        If idx < RtbTemp.TextLength AndAlso RtbTemp.Text.Substring(idx, 1) = vbCr Then
           RtbTemp.SelectionStart = idx
           RtbTemp.SelectionLength = 1
           RtbTemp.SelectedText = String.Empty
@@ -63,6 +63,7 @@ Namespace TB.Controls
       Next
 
       ' Set rendering parameters.
+      sf.Dispose()
       sf = StringFormat.GenericTypographic
       sf.Trimming = StringTrimming.None ' very important
       ' Each character is measured on its own. Without MeasureTrailingSpaces a lone space measures
@@ -109,6 +110,7 @@ DrawLinesLoop:
           Dim lpos As New PointF(posx, posy)
           Dim lposx As Single = posx
           Dim LineBreak As Boolean = True
+          textheight = 0.0F
 
           ' Each line runs through this loop twice. The first iteration only measures, to get the
           ' line width for alignment. The second draws the same characters at the offset computed
@@ -170,24 +172,31 @@ DrawLinesLoop:
                   Dim lastspace As Integer = RtbDummy.Text.LastIndexOf(" "c, RtbDummy.SelectionStart - 1)
                   Dim firstspace As Integer = RtbDummy.Text.LastIndexOf(CChar(vbBack), RtbDummy.SelectionStart - 1)
                   Dim laststraightline As Integer = RtbDummy.Text.LastIndexOf(CChar(vbCr), RtbDummy.SelectionStart - 1)
+                  Dim lastlinefeed As Integer = RtbDummy.Text.LastIndexOf(CChar(vbLf), RtbDummy.SelectionStart - 1)
 
                   Dim EndIdx As Integer = System.Math.Max(lastspace, System.Math.Max(firstspace, laststraightline))
 
-                  ' With no such character the selection stays at the overflowing character, and
-                  ' the break splits the word there.
-                  If (EndIdx > -1) Then
+                  ' With no such character after the last line feed, the selection stays at the
+                  ' overflowing character, and the break splits the word there.
+                  If (EndIdx > lastlinefeed) Then
                     RtbDummy.SelectionStart = EndIdx + 1
                   Else
                     EndIdx = 0
                   End If
 
+                  Dim movedStart As Integer = RtbDummy.SelectionStart - RtbDummyDeltaLen
                   RtbDummy.SelectedText = NewLine
 
                   RtbDummyDeltaLen += NewLine.Length
 
                   ' After a break the measured width restarts one pixel past the line's starting
-                  ' x.
+                  ' x, plus the width of the characters moved to the new line.
                   lposx = topmargin + 1
+                  For k As Integer = movedStart To count
+                    RtbTemp.SelectionStart = k
+                    RtbTemp.SelectionLength = 1
+                    lposx += g.MeasureString(RtbTemp.SelectedText, RtbTemp.SelectionFont, bm.Size, sf).Width
+                  Next
 
                 End If
 
@@ -223,9 +232,7 @@ DrawLinesLoop:
           count += 1
           count -= 1
 
-          ' Line spacing comes from the height of the line's last measured character; the running
-          ' maximum kept above is replaced here.
-          textheight = sz.Height
+          ' Line spacing is the height of the line's tallest character, kept above.
           posx = topmargin
           posy += textheight
 
@@ -241,6 +248,9 @@ DrawLinesLoop:
         End If
 
       End Using
+      sbrush.Dispose()
+      RtbTemp.Dispose()
+      If ownDummy Then RtbDummy.Dispose()
 
     End Sub
 
@@ -576,7 +586,9 @@ DrawLinesLoop:
 
       ElseIf DestinationType.Name = GetType(IntPtr).Name Then
         '' =>IntPtr 
-        DstObj = New IntPtr(CInt([lib].myVal(Src, False) Mod &H7FFFFFFF))
+        Dim ip As Long = 0
+        If Not Long.TryParse(Src, ip) Then ip = CInt([lib].myVal(Src, False) Mod &H7FFFFFFF)
+        DstObj = New IntPtr(ip)
 
       ElseIf DestinationType.Name = GetType(System.Drawing.Color).Name Then
         '' =>Color
@@ -636,12 +648,13 @@ DrawLinesLoop:
 
           '' Integer
           Dim LI = New List(Of Integer)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim i As Integer
             StringToType(st1, i)
             LI.Add(i)
           Next
+          DstObj = LI
 
         End If
 
@@ -649,36 +662,39 @@ DrawLinesLoop:
 
           '' Punkte
           Dim LI = New List(Of Point)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim tmp2 As Point
             StringToType(st1, tmp2)
             LI.Add(tmp2)
           Next
+          DstObj = LI
 
         End If
 
         If TypeOf DstObj Is System.Collections.Generic.List(Of System.Drawing.PointF) Then
           '' Punkte Float (Kommata! -> Punkte in der XY-Funktionsebene, mit Strichpunkten -> Punkte in der Formebene)
           Dim LI = New List(Of PointF)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim tmp2 As PointF
             StringToType(st1, tmp2)
             LI.Add(tmp2)
           Next
+          DstObj = LI
         End If
 
         If TypeOf DstObj Is System.Collections.Generic.List(Of Single) Then
 
           '' Punkte Floats
           Dim LI = New List(Of Single)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim SS As Single
             StringToType(st1, SS)
             LI.Add(SS)
           Next
+          DstObj = LI
 
         End If
 
@@ -686,12 +702,13 @@ DrawLinesLoop:
 
           '' Punkte Double
           Dim LI = New List(Of Double)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim DD As Double
             StringToType(st1, DD)
             LI.Add(DD)
           Next
+          DstObj = LI
 
         End If
 
@@ -699,12 +716,13 @@ DrawLinesLoop:
 
           '' Rectangle
           Dim LI = New List(Of Rectangle)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim rec As Rectangle
             StringToType(st1, rec)
             LI.Add(rec)
           Next
+          DstObj = LI
 
         End If
 
@@ -712,12 +730,13 @@ DrawLinesLoop:
 
           '' RectangleF
           Dim LI = New List(Of RectangleF)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim rec As RectangleF
             StringToType(st1, rec)
             LI.Add(rec)
           Next
+          DstObj = LI
 
         End If
 
@@ -725,12 +744,13 @@ DrawLinesLoop:
 
           '' Size
           Dim LI = New List(Of Size)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim tmp2 As Size
             StringToType(st1, tmp2)
             LI.Add(tmp2)
           Next
+          DstObj = LI
 
         End If
 
@@ -739,12 +759,13 @@ DrawLinesLoop:
 
           '' SizeF
           Dim LI = New List(Of SizeF)
-          For Each r As String In Src.Split(CType("|", Char()))
+          For Each r As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim st1 As String = r
             Dim tmp2 As SizeF
             StringToType(st1, tmp2)
             LI.Add(tmp2)
           Next
+          DstObj = LI
 
         End If
 
@@ -766,11 +787,11 @@ DrawLinesLoop:
         Dim s As Pen = New Pen(Color.Empty)
         Dim cv As Color
         Dim iv As Integer
+        Dim sv As Single
         ' The parts follow TypeToString's order color;width;dashstyle.
         s.Color = CType(StringToType(Src.Split(CType(";", Char()))(0), cv), Color)
-        ' The width passes through the Integer branch, which floors it, so a fractional width does
-        ' not survive.
-        s.Width = CType(StringToType(Src.Split(CType(";", Char()))(1), iv), Single)
+        ' The width passes through the Single branch, so a fractional width survives.
+        s.Width = CType(StringToType(Src.Split(CType(";", Char()))(1), sv), Single)
         s.DashStyle = CType(StringToType(Src.Split(CType(";", Char()))(2), iv), Drawing2D.DashStyle)
         DstObj = s
 
@@ -780,7 +801,7 @@ DrawLinesLoop:
         Dim iv As Integer
         Dim b As Integer = CType(StringToType(Src, iv), Integer)
         s = New SolidBrush(Color.FromArgb(b))
-        ' DstObj = s here not allowed the brush is create new.
+        DstObj = s
 
       ElseIf DstObj.GetType.IsEnum Then
         ' The target is turned into its underlying number, and the result is that number, not an
@@ -1025,15 +1046,16 @@ DrawLinesLoop:
             If ReturnAtFirstElement Then foundit = True
           End If
 
-          ' After the first match with ReturnAtFirstElement, recursion stops for that child and
-          ' later ones, but later siblings are still tested directly. The recursive call does not
-          ' pass ReturnAtFirstElement, so nested searches collect every match.
+          ' After the first match with ReturnAtFirstElement the search ends, and later siblings
+          ' are not tested. The recursive call does not pass ReturnAtFirstElement, so nested
+          ' searches collect every match.
           If Not foundit Then
 
             ' Recurse the routine to find more Controls.
             MyGetControl(ctrl, Key, L)  ' Call recursivly
 
           End If
+          If foundit Then Exit For
 
         Next
 

@@ -46,7 +46,7 @@ Public Module modMath
 
         'Get trapezium square
         Function GetSquare() As Double
-            GetSquare = GetHeight() * m_LongBase / 2
+            GetSquare = GetHeight() * (m_LongBase + m_ShortBase) / 2
         End Function 'GetSquare
 
         'Get angle at left base
@@ -68,15 +68,15 @@ Public Module modMath
         End Function 'GetRightBaseRadianAngle
         'Convert angle to degree at left base
         Function GetLeftBaseDegreeAngle() As Double
-            ' The radians are already rounded to two decimals before conversion, so the error
-            ' carries over: 0.93 rad gives 53.29°, while the exact angle is 53.13°.
-            Dim AngleDegree As Double = GetLeftBaseRadianAngle() * 180 / System.Math.PI
+            ' Degrees come from the unrounded radians, so 4/5 gives 53.13°.
+            Dim AngleDegree As Double = System.Math.Asin(GetHeight() / m_LeftLeg) * 180 / System.Math.PI
             GetLeftBaseDegreeAngle = System.Math.Round(AngleDegree, 2)
         End Function 'GetLeftBaseDegreeAngle
 
         'Convert angle to degree at right base
         Function GetRightBaseDegreeAngle() As Double
-            Dim AngleDegree As Double = GetRightBaseRadianAngle() * 180 / System.Math.PI
+            Dim RightBase As Double = GetRightSmallBase()
+            Dim AngleDegree As Double = System.Math.Acos((System.Math.Pow(m_RightLeg, 2) + System.Math.Pow(RightBase, 2) - System.Math.Pow(GetHeight(), 2)) / (2 * RightBase * m_RightLeg)) * 180 / System.Math.PI
             GetRightBaseDegreeAngle = System.Math.Round(AngleDegree, 2)
         End Function 'GetRightBaseDegreeAngle
 
@@ -270,10 +270,9 @@ Public Module modMath
     ''' <remarks>Esempio:Il volume di un componente audio può essere impostato da 0 a 65535 (due byte). Ad esempio, sottoponendo lo stato a 348 otterrò il valore
     '''  di 0.5. Ciò permette di utilizzare senza problemi le funzioni 'FromPercent' e 'PercentToValue'</remarks>
     Public Function ToPercent(ByVal value As Single, ByVal Min As Single, ByVal Max As Single) As Single
-        ' Max = Min with value ≠ Min gives ±Infinity, which is mapped to 0. With value = Min as
-        ' well the result is 0/0 = NaN, which is not infinite and is returned as NaN.
+        ' Max = Min gives ±Infinity, or 0/0 = NaN when value = Min as well; both are mapped to 0.
         Dim RetPercent As Single = (value - Min) / (Max - Min)
-        If Single.IsInfinity(RetPercent) Then RetPercent = 0
+        If Single.IsInfinity(RetPercent) OrElse Single.IsNaN(RetPercent) Then RetPercent = 0
         RetPercent *= 100
         Return RetPercent
     End Function
@@ -961,9 +960,9 @@ Public Module modMath
             ' With AllowRound False, scaling stops before a unit that would have a fractional
             ' part, so 1500 stays "1500Hz".
             If Not AllowRound AndAlso modMath.GetDecimals(TempD / vMax) > 0 Then Exit While
-            ' Floor drops the remainder at each step: with AllowRound True, 1500 becomes 1 and
-            ' shows "1.0KHz".
-            TempD = CSng(System.Math.Floor(CDbl(TempD / vMax)))
+            ' The remainder is kept and rounded to Digits below: with AllowRound True and one
+            ' digit, 1500 shows "1.5KHz".
+            TempD = TempD / vMax
             i += 1
         End While
         Try
