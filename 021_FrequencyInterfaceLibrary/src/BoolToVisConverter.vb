@@ -64,11 +64,11 @@ Public Class BoolToVisConverter
                 value = False
             End If
         End If
-        Dim longValue As Long
-        ' A numeric value is True when it parses as a nonzero Integer.
+        Dim longValue As Double
+        ' A numeric value is True when it is nonzero, so 0.5 is True as well.
         If Not TypeOf value Is Boolean AndAlso IsNumeric(value) Then
             Dim stringValue = CStr(value)
-            Integer.TryParse(stringValue, longValue)
+            Double.TryParse(stringValue, longValue)
             If longValue = 0 Then
                 value = False
             Else

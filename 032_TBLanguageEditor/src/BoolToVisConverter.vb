@@ -86,11 +86,11 @@ Public Class BoolToVisConverter
             End If
         End If
 
-        ' Numbers become Booleans: 0 is False and any other whole number, such as 5, is True.
+        ' Numbers become Booleans: 0 is False and any other number, such as 5 or 0.5, is True.
         If Not TypeOf value Is Boolean AndAlso IsNumeric(value) Then
             Dim stringValue As String = CStr(value)
-            Dim numValue As Long
-            Integer.TryParse(stringValue, numValue)
+            Dim numValue As Double
+            Double.TryParse(stringValue, numValue)
 
             If numValue = 0 Then
                 value = False

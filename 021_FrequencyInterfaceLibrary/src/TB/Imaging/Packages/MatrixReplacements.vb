@@ -22,7 +22,7 @@ Public Module MatrixReplacements
             Dim B As Integer
             Dim i As Integer
 
-            Dim nOffset As Integer = BytesInPixelFormat(bm)
+            Dim nOffset As Integer = 3
 
             Dim stride As Integer = bmData.Stride
 
@@ -70,7 +70,7 @@ Public Module MatrixReplacements
             Dim B As Integer
             Dim nPixeloffset As Integer
 
-            Dim nOffset As Integer = BytesInPixelFormat(bm)
+            Dim nOffset As Integer = 3
 
             Dim I As Integer
             Dim nPadding As Integer = stride - bm.Width * 3
@@ -112,7 +112,7 @@ Public Module MatrixReplacements
             Dim B As Integer
             Dim nPixelOffset As Integer
 
-            Dim nBytes As Integer = BytesInPixelFormat(bm)
+            Dim nBytes As Integer = 3
 
             ' GDI+ still lies to us - the return format is BGR, NOT RGB.
             Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
@@ -171,7 +171,7 @@ Public Module MatrixReplacements
             Dim B As Integer
             Dim nPixelOffset As Integer
 
-            Dim nBytes As Integer = BytesInPixelFormat(bm)
+            Dim nBytes As Integer = 3
 
             Dim nPixel As Double = 0
 
