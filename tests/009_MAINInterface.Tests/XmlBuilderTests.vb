@@ -27,4 +27,26 @@ Public Class XmlBuilderTests
         Assert.False(Reader.ReadSingleValue(FileName, BaseKey, ControlName, "Missing", Value, "default"))
         Assert.Equal("default", Value)
     End Sub
+
+    ' A Modify with an empty key, or reading a file that holds a comment, must not leave the
+    ' document open: later Modify calls of the same instance must still reach the file.
+    <Fact>
+    Public Sub Modify_AfterEmptyKeyOrCommentInFile_StillWritesTheFile()
+        Dim Writer As New MAINInterface.clsXmlBuilder
+        Dim Value As String = Nothing
+        Assert.True(Writer.Modify(FileName, "frmMain", "txtName", "Text", "One"))
+        Assert.False(Writer.Modify(FileName, "", "txtName", "Text", "Two"))
+        Assert.True(Writer.Modify(FileName, "frmMain", "txtName", "Text", "Three"))
+        Assert.True(New MAINInterface.clsXmlBuilder().ReadSingleValue(FileName, "frmMain", "txtName", "Text", Value))
+        Assert.Equal("Three", Value)
+
+        Dim Doc As New Xml.XmlDocument
+        Doc.Load(FileName)
+        Doc.DocumentElement.AppendChild(Doc.CreateComment("note"))
+        Doc.Save(FileName)
+        Assert.Contains("frmMain;txtName;Text;Three", Writer.GetFullFile(FileName))
+        Assert.True(Writer.Modify(FileName, "frmMain", "txtName", "Text", "Four"))
+        Assert.True(New MAINInterface.clsXmlBuilder().ReadSingleValue(FileName, "frmMain", "txtName", "Text", Value))
+        Assert.Equal("Four", Value)
+    End Sub
 End Class
