@@ -84,6 +84,18 @@ Public Class clsXmlBuilder
     End Function
 
     ''' <summary>
+    ''' Takes the file's event: waits for it at most Timeout ms, then resets it. The wait and the
+    ''' reset are one step, so two callers cannot both pass before either resets.
+    ''' </summary>
+    Private Shared Sub TakeFile(ByVal FileName As String, ByVal Timeout As Integer)
+        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
+        SyncLock LWaiter
+            LWaiter.WaitOne(Timeout)
+            LWaiter.Reset()
+        End SyncLock
+    End Sub
+
+    ''' <summary>
     ''' Methode zum schreiben der Xml-Datei starten
     ''' </summary>
     ''' <returns></returns>
@@ -385,11 +397,7 @@ Public Class clsXmlBuilder
         ' WaitOne followed by Reset takes the file, and the Set at the end releases it. A timeout
         ' does not abort: after 30 s the call continues either way. The body is wrapped in Try so
         ' that Set is always reached.
-        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
-        SyncLock LWaiter
-            LWaiter.WaitOne(MaximumLockerWaitTime)
-            LWaiter.Reset()
-        End SyncLock
+        TakeFile(FileName, MaximumLockerWaitTime)
 
         ' Standardbehandlung
         Modify = False
@@ -498,11 +506,7 @@ Public Class clsXmlBuilder
     Public Function GetFullFile(ByVal FileName As String,
                                 ByVal RemoveDoubleEntries As Boolean) As List(Of String)
 
-        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
-        SyncLock LWaiter
-            LWaiter.WaitOne(10000)
-            LWaiter.Reset()
-        End SyncLock
+        TakeFile(FileName, 10000)
 
         GetFullFile = New List(Of String)
         Dim LItem As String
@@ -683,11 +687,7 @@ Public Class clsXmlBuilder
 
 
         ' Same take/release pattern as Modify, with a 10 s wait that also does not abort.
-        Dim LWaiter As Threading.ManualResetEvent = MutexWaiter(FileName)
-        SyncLock LWaiter
-            LWaiter.WaitOne(10000)
-            LWaiter.Reset()
-        End SyncLock
+        TakeFile(FileName, 10000)
 
 
         ' Standardbehandlung

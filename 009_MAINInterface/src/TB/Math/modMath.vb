@@ -53,30 +53,37 @@ Public Module modMath
         Function GetLeftBaseRadianAngle() As Double
             ' Asin only returns values from 0 to π/2, so this angle is always the acute one even
             ' when the left base angle is obtuse. In the example 4/5 gives 0.93 rad.
-            Dim AngleToChange As Double = GetHeight() / m_LeftLeg
-            GetLeftBaseRadianAngle = System.Math.Round(System.Math.Asin(AngleToChange), 2)
+            GetLeftBaseRadianAngle = System.Math.Round(LeftBaseAngle(), 2)
         End Function 'GetLeftBaseRadianAngle
 
         'get angle at right base
         Function GetRightBaseRadianAngle() As Double
+            GetRightBaseRadianAngle = System.Math.Round(RightBaseAngle(), 2)
+        End Function 'GetRightBaseRadianAngle
+
+        ' The unrounded angles, in radians; the radian and degree forms each round their own result.
+        Private Function LeftBaseAngle() As Double
+            Return System.Math.Asin(GetHeight() / m_LeftLeg)
+        End Function
+
+        Private Function RightBaseAngle() As Double
             Dim RightBase As Double = GetRightSmallBase()
             ' Law of cosines on the right-leg triangle. Because h² = d² − x², this reduces to x/d:
             ' 3/5 gives Acos(0.6) ≈ 0.93. A negative x gives an obtuse angle. x = 0 gives 0/0,
             ' which is NaN.
             Dim AngleToChange As Double = (System.Math.Pow(m_RightLeg, 2) + System.Math.Pow(RightBase, 2) - System.Math.Pow(GetHeight(), 2)) / (2 * RightBase * m_RightLeg)
-            GetRightBaseRadianAngle = System.Math.Round(System.Math.Acos(AngleToChange), 2)
-        End Function 'GetRightBaseRadianAngle
+            Return System.Math.Acos(AngleToChange)
+        End Function
         'Convert angle to degree at left base
         Function GetLeftBaseDegreeAngle() As Double
             ' Degrees come from the unrounded radians, so 4/5 gives 53.13°.
-            Dim AngleDegree As Double = System.Math.Asin(GetHeight() / m_LeftLeg) * 180 / System.Math.PI
+            Dim AngleDegree As Double = LeftBaseAngle() * 180 / System.Math.PI
             GetLeftBaseDegreeAngle = System.Math.Round(AngleDegree, 2)
         End Function 'GetLeftBaseDegreeAngle
 
         'Convert angle to degree at right base
         Function GetRightBaseDegreeAngle() As Double
-            Dim RightBase As Double = GetRightSmallBase()
-            Dim AngleDegree As Double = System.Math.Acos((System.Math.Pow(m_RightLeg, 2) + System.Math.Pow(RightBase, 2) - System.Math.Pow(GetHeight(), 2)) / (2 * RightBase * m_RightLeg)) * 180 / System.Math.PI
+            Dim AngleDegree As Double = RightBaseAngle() * 180 / System.Math.PI
             GetRightBaseDegreeAngle = System.Math.Round(AngleDegree, 2)
         End Function 'GetRightBaseDegreeAngle
 
