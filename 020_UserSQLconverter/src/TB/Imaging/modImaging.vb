@@ -35,6 +35,7 @@ Public Module modImaging
         ' All selection changes and edits happen on this copy, so the caller's RichTextBox keeps
         ' its selection and text.
         Rtb.Rtf = RtbBase.Rtf
+        Dim OwnsDummy As Boolean = RtbDummy Is Nothing
         If RtbDummy Is Nothing Then
             RtbDummy = New RichTextBox
             RtbDummy.Size = RtbBase.Size
@@ -48,7 +49,7 @@ Public Module modImaging
         Dim run As Integer
         Dim gph As Graphics
         For idx = 0 To Rtb.TextLength - 1
-            If Rtb.Text.Substring(idx) = vbCr Then
+            If idx < Rtb.TextLength AndAlso Rtb.Text.Substring(idx, 1) = vbCr Then
                 Rtb.SelectionStart = idx
                 Rtb.SelectionLength = 1
                 Rtb.SelectedText = String.Empty
@@ -179,6 +180,9 @@ Public Module modImaging
             End While
         Finally
             If gph IsNot Nothing Then gph.Dispose()
+            BrGraphic.Dispose()
+            Rtb.Dispose()
+            If OwnsDummy Then RtbDummy.Dispose()
         End Try
     End Sub
 
@@ -234,6 +238,7 @@ Public Module modImaging
             ia2.SetColorKey(System.Drawing.Color.Black, System.Drawing.Color.FromArgb(CInt(128), CInt(128), CInt(128)), Drawing.Imaging.ColorAdjustType.Bitmap)
 
             gph.DrawImage(bmMask, New Rectangle(0, 0, RetBmpx.Width, RetBmpx.Height), 0, 0, bmMask.Width, bmMask.Height, GraphicsUnit.Pixel, ia2)
+            ia2.Dispose()
         End Using
 
         ' Step 2: on white, any pixel with all channels in 1..255 is skipped. Only pixels with at
@@ -243,6 +248,7 @@ Public Module modImaging
             Dim ia3 As ImageAttributes = New ImageAttributes
             ia3.SetColorKey(System.Drawing.Color.FromArgb(CInt(1), CInt(1), CInt(1)), System.Drawing.Color.White, Drawing.Imaging.ColorAdjustType.Bitmap)
             gph.DrawImage(RetBmpx2, New Rectangle(0, 0, RetBmpx.Width, RetBmpx.Height), 0, 0, bmMask.Width, bmMask.Height, GraphicsUnit.Pixel, ia3)
+            ia3.Dispose()
         End Using
         ' Step 3: pure black in the source is lifted to (1,1,1). It then cannot be confused with
         ' the mask's black when black is remapped at the end.
@@ -253,16 +259,20 @@ Public Module modImaging
             cm(0).NewColor = Drawing.Color.FromArgb(CInt(1), CInt(1), CInt(1))
             ia.SetRemapTable(cm)
             gph.DrawImage(bmSrc, New Rectangle(0, 0, RetBmpx.Width, RetBmpx.Height), 0, 0, bmSrc.Width, bmSrc.Height, GraphicsUnit.Pixel, ia)
+            ia.Dispose()
             ' Every pixel whose channels are all 128 or more is keyed out, so only the dark parts
             ' of the step 2 image paint over the source.
             Dim ia1 As ImageAttributes = New ImageAttributes
             ia1.SetColorKey(System.Drawing.Color.FromArgb(CInt(128), CInt(128), CInt(128)), System.Drawing.Color.White, Drawing.Imaging.ColorAdjustType.Bitmap)
             gph.DrawImage(RetBmpx3, New Rectangle(0, 0, RetBmpx.Width, RetBmpx.Height), 0, 0, bmMask.Width, bmMask.Height, GraphicsUnit.Pixel, ia1)
+            ia1.Dispose()
         End Using
         ' Step 4: the composite is redrawn with pure black remapped to Color.Empty, which has
         ' alpha 0. Masked areas become transparent, while the source's own blacks, now (1,1,1),
         ' stay visible.
+        RetBmpx2.Dispose()
         RetBmpx2 = RetBmpx.Clone
+        RetBmpx.Dispose()
         RetBmpx = New Drawing.Bitmap(bmSrc.Width, bmSrc.Height, Drawing.Imaging.PixelFormat.Format32bppArgb)
         Using gph As Graphics = Graphics.FromImage(RetBmpx)
             Dim ia As ImageAttributes = New ImageAttributes
@@ -271,7 +281,11 @@ Public Module modImaging
             cm(0).NewColor = Drawing.Color.Empty
             ia.SetRemapTable(cm)
             gph.DrawImage(RetBmpx2, New Rectangle(0, 0, RetBmpx.Width, RetBmpx.Height), 0, 0, RetBmpx.Width, RetBmpx.Height, GraphicsUnit.Pixel, ia)
+            ia.Dispose()
         End Using
+        RetBmpx2.Dispose()
+        RetBmpx3.Dispose()
+        bmMask.Dispose()
         Return RetBmpx
     End Function
 
@@ -703,7 +717,7 @@ Public Module modImaging
             Next
 
             ' The next pass starts from this pass's output.
-            ImgArray1 = BufferArray
+            ImgArray1 = CType(BufferArray.Clone(), Byte())
         Next
         Return 0
     End Function
@@ -835,8 +849,8 @@ Public Module modImaging
     ''' Transform this <see cref="Bitmap">Bitmap</see> into a <see cref="ImageDataInfoStructure">ImageDataInfoStructure Type</see>
     ''' </summary>
     Public Function Bitmap_To_ImageDataInfoStructure(bm As Bitmap) As ImageDataInfoStructure
+        Dim IDI As New ImageDataInfoStructure With {.ErrorNumberOfFunction = 1}
         Try
-            Dim IDI As New ImageDataInfoStructure With {.ErrorNumberOfFunction = 1}
             If bm IsNot Nothing Then
                 Dim si = bm.Size
                 If si.IsEmpty = False Then
@@ -866,7 +880,7 @@ Public Module modImaging
         Catch ex As Exception
             MsgBox("Error in modImaging:Bitmap_To_ImageDataInfoStructure: " & ex.Message)
         End Try
-        Return Nothing
+        Return IDI
     End Function
     ''' <summary>
     ''' Converts a ImageDataInfoStructure into a Bitmap
@@ -911,7 +925,7 @@ Public Module modImaging
         Using grphicsNew As Graphics = Graphics.FromImage(bmSrc1)
             Dim rec As Rectangle = New Rectangle(0, 0, bmSrc2.Width, bmSrc2.Height)
             imgAttr.SetColorMatrix(clrMatrix)
-            grphicsNew.DrawImage(bmSrc2, rec, 0, 0, bmSrc1.Width, bmSrc1.Height, GraphicsUnit.Pixel, imgAttr)
+            grphicsNew.DrawImage(bmSrc2, rec, 0, 0, bmSrc2.Width, bmSrc2.Height, GraphicsUnit.Pixel, imgAttr)
         End Using
         imgAttr.Dispose()
         Return bmSrc1
@@ -1022,6 +1036,9 @@ Public Module modImaging
         <Runtime.InteropServices.DllImport("user32.dll")> _
         Public Shared Function LoadCursorFromFile(ByVal fileName As String) As IntPtr
         End Function
+        <Runtime.InteropServices.DllImport("user32.dll")> _
+        Public Shared Function DestroyIcon(hIcon As IntPtr) As Boolean
+        End Function
     End Class
 
     ''' <summary> Returns image of the whole screen </summary>
@@ -1031,6 +1048,7 @@ Public Module modImaging
     Public Sub CaptureScreen(handle As IntPtr, filename As String, format As Drawing.Imaging.ImageFormat)
         Dim img As Image = CaptureScreen(handle)
         img.Save(filename, format)
+        img.Dispose()
     End Sub
     ''' <summary> Returns image of the window handle. </summary>
     Public Function CaptureScreen(handle As IntPtr) As Image
@@ -1062,7 +1080,14 @@ Public Module modImaging
 
     Public Function IconFromBitmap(bm As Bitmap) As Icon
         Try
-            Return Icon.FromHandle(bm.GetHicon)
+            Dim hIcon As IntPtr = bm.GetHicon
+            Try
+                Using ico As Icon = Icon.FromHandle(hIcon)
+                    Return CType(ico.Clone(), Icon)
+                End Using
+            Finally
+                User32.DestroyIcon(hIcon)
+            End Try
         Catch ex As Exception : Return Nothing : End Try
     End Function
     Public Function IconFromBitmap(img As Image) As Icon
@@ -1118,8 +1143,8 @@ Public Module modImaging
         Try
             Try
                 ' A GDI+ bitmap built from a stream needs that stream for as long as it lives.
-                ' Only the redrawn copy made below stays independent of the file once the stream
-                ' is closed.
+                ' The redrawn copy made below, and the bitmap over the file's bytes in memory,
+                ' stay independent of the file once the stream is closed.
                 FileStreaming = New FileStream(FileName, FileMode.Open, System.IO.FileAccess.Read)
                 BitmapHotel = New Bitmap(FileStreaming)
                 If WithDrawingMethode Then
@@ -1139,7 +1164,8 @@ Public Module modImaging
                     End Using
                     BitmapHotel.Dispose()
                 Else
-                    bm = BitmapHotel
+                    BitmapHotel.Dispose()
+                    bm = ArrayToBitmap(IO.File.ReadAllBytes(FileName))
                 End If
             Catch ex As Exception
             End Try
@@ -1161,6 +1187,7 @@ Public Module modImaging
         ' Vertical gradient, with Col1 at the top and Col2 at the bottom.
         Dim Cop As New System.Drawing.Drawing2D.LinearGradientBrush(Rex, Color.FromArgb(Col1), Color.FromArgb(Col2), Drawing2D.LinearGradientMode.Vertical)
         GrObj.FillRectangle(Cop, Rex)
+        Cop.Dispose() : GrObj.Dispose()
         Return ObjBm
     End Function
 
@@ -1341,7 +1368,7 @@ Public Module modImaging
             .UnlockBits(bmData)
             ' Always positive. A bitmap built from the array must use this stride.
             DstStride = Stride
-            If DstBitmap IsNot Nothing Then DstBitmap = Nothing
+            If DstBitmap IsNot Nothing Then DstBitmap.Dispose()
             Return bytesArray
         End With
 
