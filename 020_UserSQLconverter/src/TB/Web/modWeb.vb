@@ -62,7 +62,7 @@ Public Module modWeb
 
             Try
                 s = IpAddress(s)
-                If String.IsNullOrEmpty(s) = False Then
+                If String.IsNullOrEmpty(s) = False AndAlso s <> "127.0.0.1" Then
                     GetProxyIps.Add(s)
                 End If
 
@@ -97,7 +97,7 @@ Public Module modWeb
 
             sMacAddress = ""
             For i As Integer = 0 To bytes.Length - 1
-                sMacAddress = sMacAddress & bytes(i).ToString("X")
+                sMacAddress = sMacAddress & bytes(i).ToString("X2")
             Next
 
             If String.IsNullOrEmpty(sMacAddress.Trim) = False Then
@@ -132,7 +132,6 @@ Public Module modWeb
     Function HtmlUrlDecode(ByVal s As String) As String
         Dim sb As New System.Text.StringBuilder(s)
 
-        sb.Replace("&amp;", "&")
         sb.Replace("&lt;", "<")
         sb.Replace("&quot;", """")
         sb.Replace("&#39;", "'")
@@ -146,6 +145,7 @@ Public Module modWeb
         sb.Replace("&Auml;", "Ä")
         sb.Replace("&Uuml;", "Ü")
         sb.Replace("&Ouml;", "Ö")
+        sb.Replace("&amp;", "&")
         Return sb.ToString()
     End Function
 
@@ -310,6 +310,7 @@ Public Module modWeb
             Dim fileUri As New Uri(URL)
 
             Dim localPath As String = fileUri.LocalPath
+            If File.Exists(localPath) Then Return ReadFileWithoutLock(localPath)
             Return ReadFileFromWebSite(localPath, URL)
         End If
 
@@ -359,19 +360,21 @@ Public Module modWeb
 
     Function ReadFileFromWebSite_Old(ByVal Url As String) As Byte()
         Dim ch As New List(Of Char)
+        Dim resp As WebResponse = Nothing
+        Dim sr As StreamReader = Nothing
         Try
             Dim cnt As Int32 = 1024
             Dim ba() As Char
 
             Dim wr As WebRequest = WebRequest.Create(Url)
-            Dim resp As WebResponse = wr.GetResponse()
-            Dim sr As StreamReader = New StreamReader(resp.GetResponseStream, Text.Encoding.UTF8)
+            resp = wr.GetResponse()
+            sr = New StreamReader(resp.GetResponseStream, Text.Encoding.UTF8)
 
             Do
                 If sr.EndOfStream = True Then Exit Do
-                ReDim ba(Math.Min(sr.Peek, cnt - 1))
-                sr.Read(ba, 0, ba.Length)
-                ch.AddRange(ba)
+                ReDim ba(cnt - 1)
+                Dim n As Integer = sr.Read(ba, 0, ba.Length)
+                ch.AddRange(ba.Take(n))
             Loop
 
             wr = Nothing
@@ -379,6 +382,9 @@ Public Module modWeb
             sr = Nothing
         Catch ex As Exception
 
+        Finally
+            If sr IsNot Nothing Then sr.Dispose()
+            If resp IsNot Nothing Then resp.Close()
         End Try
         Return System.Text.Encoding.Default.GetBytes(ch.ToArray)
     End Function
