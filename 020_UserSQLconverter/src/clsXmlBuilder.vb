@@ -24,11 +24,13 @@ Public Class clsXmlBuilder
     Public Shared Function MutexWaiter(FileName As String) As System.Threading.ManualResetEvent
         ' The event is created signalled, so the first caller for a file name does not block. Keys
         ' are the file name exactly as passed, so two spellings of one path get separate events.
-        If LMutexItems.ContainsKey(FileName) = False Then
-            Dim MEh As New Threading.ManualResetEvent(True)
-            LMutexItems.Add(FileName, MEh)
-        End If
-        Return LMutexItems(FileName)
+        SyncLock LMutexItems
+            If LMutexItems.ContainsKey(FileName) = False Then
+                Dim MEh As New Threading.ManualResetEvent(True)
+                LMutexItems.Add(FileName, MEh)
+            End If
+            Return LMutexItems(FileName)
+        End SyncLock
     End Function
 
     Private XmlDoc As XmlDocument
@@ -229,8 +231,10 @@ Public Class clsXmlBuilder
         ' The wait gives up after 10 seconds and its result is ignored, so the call then goes
         ' ahead anyway. Reset closes the gate for other callers on this file name until the Set at
         ' the end, which every path must reach.
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(10000)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
 
         Modify = False
         Try
@@ -318,10 +322,13 @@ Public Class clsXmlBuilder
 
     Public Function GetFullFile(FileName As String, RemoveDoubleEntries As Boolean) As List(Of String)
 
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(10000)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
 
         Dim LRet As New List(Of String)
+        Dim PendingDoc As XmlDocument = XmlDoc
 
 
         Try
@@ -415,6 +422,7 @@ Public Class clsXmlBuilder
         Catch ex As Exception
         End Try
 
+        XmlDoc = PendingDoc
         MutexWaiter(FileName).Set()
 
         Return LRet
@@ -430,8 +438,10 @@ Public Class clsXmlBuilder
     End Function
 
     Public Function ReadSingleValue(ByVal FileName As String, ByVal BaseKey As String, ByVal ControlName As String, ByVal AttributName As String, ByRef Value As String) As System.Boolean
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(10000)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
 
         ReadSingleValue = False
         Try
@@ -471,6 +481,7 @@ Public Class clsXmlBuilder
                                 sb.AppendLine(GetCallingMethodeString(index))
                                 index += 1
                             Loop Until index > 5
+                            System.Windows.Forms.MessageBox.Show("#Error:clsXmlBuilder:ReadSingleValue: " & ex.Message & sb.ToString)
 
 
                         End If
@@ -763,9 +774,9 @@ Public Class clsXmlBuilder
 
         ' We have to look wheter this file is ReadOnly so we cant save it
         Dim Info As New IO.FileInfo(FileName)
-        ' Only attributes exactly equal to ReadOnly skip the save. Whether or not it saves, XmlDoc
+        ' Only a file carrying the ReadOnly flag skips the save. Whether or not it saves, XmlDoc
         ' is cleared at the end, so the next call reloads the file.
-        If Not Info.Attributes = IO.FileAttributes.ReadOnly Then
+        If Not Info.Exists OrElse (Info.Attributes And IO.FileAttributes.ReadOnly) = 0 Then
             ' We have tried that we become not an access violation exception
             ' if we save that file in the next moment the other uer close it
             ' this is a source of many problems if 2 programms acces at that 
@@ -847,7 +858,7 @@ Retry:
         Try
             ' We have to look wheter this file is ReadOnly so we cant save it
             Dim Info As New IO.FileInfo(FileName)
-            If Not Info.Attributes = IO.FileAttributes.ReadOnly Then
+            If Not Info.Exists OrElse (Info.Attributes And IO.FileAttributes.ReadOnly) = 0 Then
                 If RetryCtr <= 1 Then
                     XmlDoc.Save(FileName)
                 End If
