@@ -48,7 +48,7 @@ Public Class BoolToVisConverter
                 End If
             End If
         End If
-        If TypeOf value Is Boolean? Then
+        If value Is Nothing OrElse TypeOf value Is Boolean? Then
             If value Is Nothing Then
                 value = False
             Else
