@@ -68,7 +68,7 @@ Public Class ucFrequencySet
             Return _TestObject
         End Get
         Set(value As Object)
-            If _TestObject <> value Then
+            If Not Object.Equals(_TestObject, value) Then
                 _TestObject = value
                 RaisePropertyChanged("TestObject")
             End If
