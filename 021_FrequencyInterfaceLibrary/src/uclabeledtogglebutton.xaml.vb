@@ -47,7 +47,7 @@ Partial Public Class ucLabeledToggleButton : Inherits UserControl : Implements I
                 End If
 
                 'update time/bool display
-                Me.Value = Me.Value
+                Me.OnValueChanged(Me.Value, Me.Value)
 
                 RaisePropertyChanged("UnitString")
             End If
