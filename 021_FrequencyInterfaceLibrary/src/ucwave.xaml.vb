@@ -21,11 +21,16 @@ Public Class ucWave : Implements INotifyPropertyChanged
             Return _Run
         End Get
         Set(value As Boolean)
-            ' Any change of Run, in either direction, calls GenerateSine, but only the first call
-            ' builds the grid and starts the timer.
+            ' Setting Run to True calls GenerateSine, but only the first call builds the grid.
+            ' The timer runs only while Run is True.
             If _Run = value Then Return
             _Run = value
-            GenerateSine()
+            If _Run Then
+                GenerateSine()
+                Tmr.Start()
+            Else
+                Tmr.Stop()
+            End If
             RaisePropertyChanged("Run")
         End Set
     End Property
