@@ -174,7 +174,7 @@ Public Class ucWaveGen : Implements INotifyPropertyChanged
                     ' and span 0 to the full width.
                     LineZero.X1 = 0
                     LineZero.X2 = x4
-                    LineZero.Y1 = ns.Height * 1
+                    LineZero.Y1 = ns.Height * 0.5
                     LineZero.Y2 = LineZero.Y1
 
                 Case WaveFormEnum.Off
