@@ -381,6 +381,12 @@ Public Class clsLorsatroDeviceCompact20
 
     Protected Overrides Sub Dispose(disposing As Boolean)
         DisposeDevice()
+        TmrStart.Stop()
+        TmrCheckIsReady.Stop()
+        TmrStateCheck.Stop()
+        TmrProgressWaiter.Stop()
+        TmrGuiControlsReady.Stop()
+        TmrExecute.Stop()
         MyBase.Dispose(disposing)
     End Sub
 
@@ -871,8 +877,8 @@ Public Class clsLorsatroDeviceCompact20
 
             End If
         End If
-        ' A memo reply ends an upload even when it arrives inside the hold-off window.
-        If Key = "Get Memo" And _UploadProgramToDevice = True Then
+        ' A memo or state reply ends an upload even when it arrives inside the hold-off window.
+        If (Key = "Get Memo" Or Key = "GET state") And _UploadProgramToDevice = True Then
             UploadProgramToDevice = False
         End If
 
@@ -930,6 +936,7 @@ Public Class clsLorsatroDeviceCompact20
             ' 24, wobble at 32 to 34, minutes at 38 to 39, seconds at 41 to 42. Minutes "02" and
             ' seconds "30" give a 2:30 TimeSpan, stored as ticks.
             SingleValue = SingleValue.Trim
+            If SingleValue.Length < 43 Then Continue For
             Dim s1 As String = SingleValue.Substring(3, 14)
             Dim s2 As String = SingleValue.Substring(22, 3)
             Dim s3 As String = SingleValue.Substring(32, 3)
@@ -1271,7 +1278,7 @@ Public Class clsLorsatroDeviceCompact20
     Private Sub TmrStateCheckInterval_Tick(sender As Object, e As EventArgs) Handles TmrProgressWaiter.Tick
         If Run = False Then
 
-            TmrStateCheck.Stop()
+            TmrProgressWaiter.Stop()
             Exit Sub
         End If
 
