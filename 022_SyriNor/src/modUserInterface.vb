@@ -41,9 +41,8 @@ Module modUserInterface
     Public Sub RemoveCommandFromList(PortNo As Integer, Index As Integer)
         Dim CommandAtIndex As String = ComCommand(PortNo, Index)
         Dim Commands As List(Of String) = ComPortCommands(PortNo).ToList
-        ' Remove drops the first entry equal to the command at Index, so with duplicates an
-        ' earlier copy goes.
-        Commands.Remove(CommandAtIndex)
+        ' RemoveAt drops the entry at Index, so with duplicates the requested copy goes.
+        Commands.RemoveAt(Index)
         If dicCom.ContainsKey(PortNo) Then
             dicCom.Remove(PortNo)
         End If
