@@ -99,6 +99,7 @@ Partial Public Class ucConnectionInfo
                 ' clipped there.
                 Dim f As New System.Drawing.Rectangle(i / valuesPercent.Count * bmpData.Width, (100 - v) / 100 * bmpData.Height, bmpData.Width / valuesPercent.Count, bmpData.Height)
                 g.FillRectangle(b, f)
+                b.Dispose()
                 i += 1
             Next
         End Using
@@ -114,7 +115,9 @@ Partial Public Class ucConnectionInfo
             ' shifted by (10, 10).
             g.DrawImage(bmpData, New System.Drawing.Rectangle(10, 10, bmpView.Width, bmpView.Height), New System.Drawing.Rectangle(0, 0, bmpView.Width, bmpView.Height), System.Drawing.GraphicsUnit.Pixel)
         End Using
+        bmpData.Dispose()
         Me.imgBatteryHistory1.Source = BitmapToWpfBitmapSource(bmpView, Me.imgBatteryHistory1)
+        bmpView.Dispose()
         ' Both images share one BitmapSource.
         Me.imgBatteryHistory2.Source = Me.imgBatteryHistory1.Source
     End Sub
