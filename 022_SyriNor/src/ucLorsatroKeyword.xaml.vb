@@ -38,6 +38,10 @@ Partial Public Class ucLorsatroKeyword
                     Me.Dispatcher.BeginInvoke(Sub()
                                                   Me.ProgressGrid.Visibility = Windows.Visibility.Visible
                                               End Sub)
+                Else
+                    Me.Dispatcher.BeginInvoke(Sub()
+                                                  Me.ProgressGrid.Visibility = Windows.Visibility.Collapsed
+                                              End Sub)
                 End If
 
                 RaisePropertyChanged("Progress")
