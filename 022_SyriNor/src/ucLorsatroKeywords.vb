@@ -132,6 +132,7 @@ Public Class ucLorsatroKeywords
                                 colItems.Insert(index + 1, newItem2)
                                 colItems.Insert(index + 2, newItem3)
                                 ItemsHaveBeenInserted = True
+                                AnyItemsFound = True
                                 ' Exit Do leaves the placeholder loop, not just the For Each.
                                 Exit Do
 
@@ -403,8 +404,8 @@ Public Class ucLorsatroKeywords
             Documentation.AppendLine()
             Documentation.AppendLine("*****************")
             Documentation.AppendLine("Keyword list end")
-            ' A grid named gdList found by FindName is removed before the new one is added.
-            Dim gdList As Grid = CType(LayoutRoot.FindName("gdList"), Grid)
+            ' A grid named gdList found among LayoutRoot's children is removed before the new one is added.
+            Dim gdList As Grid = LayoutRoot.Children.OfType(Of Grid)().FirstOrDefault(Function(g) g.Name = "gdList")
             If gdList IsNot Nothing Then
                 LayoutRoot.Children.Remove(gdList)
             End If
