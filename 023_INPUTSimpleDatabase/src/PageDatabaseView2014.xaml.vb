@@ -551,7 +551,7 @@ Public Class PageDatabaseView2014
                 If jLine Mod 100 = 0 Then
                     Forms.Application.DoEvents()
                 End If
-                Dispatcher.BeginInvoke(Sub() SimpleDataModel1.Items.Add(newViewModel))
+                Dispatcher.Invoke(Sub() SimpleDataModel1.Items.Add(newViewModel))
             Next
         End If
 
@@ -1508,7 +1508,7 @@ Public Class PageDatabaseView2014
     Private Sub btnSaveDatabase_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveDatabase.Click
         Cursor = Cursors.Wait
         Try
-            ' A failed delete does not stop the save below, and save errors are ignored.
+            ' A failed delete does not stop the save below, and save errors are reported.
             fiDatabase.Delete()
             fiDatabase.Refresh()
         Catch ex As Exception
@@ -1518,7 +1518,7 @@ Public Class PageDatabaseView2014
             SimpleDataModel1.Save(fiDatabase)
 
         Catch ex As Exception
-
+            MessageBox.Show("#Error while saving file: " & vbNewLine & ex.Message)
         End Try
 
         Cursor = Nothing
