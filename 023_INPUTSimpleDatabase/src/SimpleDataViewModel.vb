@@ -46,6 +46,18 @@ Public Class SimpleDataViewModel
 
 
     Private WithEvents _FrequencyItems As ObservableCollection(Of FrequencyInterfaceLibrary.FrequencySet)
+    Private ReadOnly _HookedItems As New List(Of FrequencyInterfaceLibrary.FrequencySet)
+    Private Sub HookItems()
+        For Each item In _HookedItems
+            RemoveHandler item.PropertyChanged, AddressOf FrequencyItem_PropertyChanged
+        Next
+        _HookedItems.Clear()
+        For Each item In FrequencyItemsInstance
+            If item Is Nothing Then Continue For
+            AddHandler item.PropertyChanged, AddressOf FrequencyItem_PropertyChanged
+            _HookedItems.Add(item)
+        Next
+    End Sub
     Private ReadOnly Property FrequencyItemsInstance As ObservableCollection(Of FrequencyInterfaceLibrary.FrequencySet)
         Get
             ' Created lazily, so the getter never returns Nothing.
@@ -62,9 +74,12 @@ Public Class SimpleDataViewModel
             ' exists yet.
             If FrequencyItemsInstance Is value Then Return
             ' Assigning the WithEvents field moves the CollectionChanged handler to the new
-            ' collection. Items already in it raise no CollectionChanged, so they are not hooked
-            ' and no recalculation is scheduled until the collection changes.
+            ' collection. Items already in it raise no CollectionChanged, so they are hooked here
+            ' and a recalculation is scheduled.
             _FrequencyItems = value
+            HookItems()
+            _CalcRangeDate = Date.Now
+            If BWCalcRange.IsBusy = False Then BWCalcRange.RunWorkerAsync()
             RaisePropertyChanged("FrequencyItems")
         End Set
     End Property
@@ -395,18 +410,22 @@ Public Class SimpleDataViewModel
         ' New items take on the list entry's current selection.
         UpdateSelectionToItems()
 
+        ' Reset carries no OldItems, so every hooked item is detached and the current ones hooked.
+        If e.Action = Specialized.NotifyCollectionChangedAction.Reset Then HookItems()
         ' Replace actions fill both OldItems and NewItems. Detaching first keeps an item that is
         ' in both lists attached once.
         If e.OldItems Is Nothing = False Then
             For Each _Item In e.OldItems
                 Dim item = CType(_Item, FrequencyInterfaceLibrary.FrequencySet)
                 RemoveHandler item.PropertyChanged, AddressOf FrequencyItem_PropertyChanged
+                _HookedItems.Remove(item)
             Next
         End If
         If e.NewItems Is Nothing = False Then
             For Each _Item In e.NewItems
                 Dim item = CType(_Item, FrequencyInterfaceLibrary.FrequencySet)
                 AddHandler item.PropertyChanged, AddressOf FrequencyItem_PropertyChanged
+                _HookedItems.Add(item)
             Next
         End If
     End Sub
