@@ -428,7 +428,7 @@ Public Class clsSimpleDatabase
     Public Overrides Function ReceivingMessage(sender As Object, ByVal Command As String, ByVal Param1 As Object, ByVal Param2 As Object, ByRef Result As Object) As Integer
         ' A "Clear" command with "1" only clears the search result. Every message, this one
         ' included, is still passed on to the base class.
-        If Command = "SimpleDatabase" And Param1 = "Clear" And Param2 = "1" Then
+        If Command = "SimpleDatabase" AndAlso TypeOf Param1 Is String AndAlso Param1 = "Clear" AndAlso Param2 = "1" Then
             If Not PageDatabaseView Is Nothing Then
                 PageDatabaseView.ClearSearchResult()
             End If
