@@ -23,7 +23,7 @@ Public Module MatrixReplacements
             Dim nG As Integer
             Dim nB As Integer
             Dim n As Integer
-            Dim pixelSize As Integer = BytesInPixelFormat(bm)
+            Dim pixelSize As Integer = 3
             Dim srcStride As Integer = srcData.Stride
             Dim srcScan0 As IntPtr = srcData.Scan0
             Dim nOffset As Integer = srcStride - bm.Width * 3
@@ -59,7 +59,7 @@ Public Module MatrixReplacements
             Dim nG As Integer
             Dim nB As Integer
             Dim n As Integer
-            Dim pixelSize As Integer = BytesInPixelFormat(bm)
+            Dim pixelSize As Integer = 3
             Dim gray As Integer
             Dim nOffset As Integer = srcStride - bm.Width * 3
             Dim R As Byte
@@ -97,7 +97,7 @@ Public Module MatrixReplacements
             Dim nG As Integer
             Dim nB As Integer
             Dim n As Integer
-            Dim pixelSize As Integer = BytesInPixelFormat(bm)
+            Dim pixelSize As Integer = 3
             Dim srcData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
             Dim srcStride As Integer = srcData.Stride
             Dim srcScan0 As IntPtr = srcData.Scan0
@@ -160,7 +160,7 @@ Public Module MatrixReplacements
             Dim nG As Integer
             Dim nB As Integer
             Dim n As Integer
-            Dim pixelSize As Integer = BytesInPixelFormat(bm)
+            Dim pixelSize As Integer = 3
             Dim c As Double = 0.0
             ' f = ((100 + nContrast) / 100) squared. For 50 it is 1.5 * 1.5 = 2.25; for 0 it is 1,
             ' leaving the image unchanged; for -100 it is 0.
