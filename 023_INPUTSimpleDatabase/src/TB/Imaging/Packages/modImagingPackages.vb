@@ -68,6 +68,7 @@ Public Module modImagingPackages
         bmSource = ArrayToBitmapData(backColorARGB, bmSource.Size, bmSource.PixelFormat)
 
         'INIT shadow colors
+        bmShadow.Dispose()
         bmShadow = bmSource
         'this bitmap will host the shadow
         bmSource = New Bitmap(bmSource.Width, bmSource.Height, PixelFormat.Format32bppArgb)
@@ -96,6 +97,8 @@ Public Module modImagingPackages
         End Using
 
         ImageAttributes.Dispose()
+        bmShadow.Dispose()
+        bmContour.Dispose()
         Return bmSource
 
     End Function
@@ -124,6 +127,7 @@ Public Module modImagingPackages
             Using graph As Graphics = Graphics.FromImage(bmp24)
                 graph.DrawImage(bmp, New Point(0, 0))
             End Using
+            bmp.Dispose()
             bmp = bmp24
         End If
 
