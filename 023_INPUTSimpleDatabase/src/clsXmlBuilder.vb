@@ -55,6 +55,7 @@ Public Class clsXmlBuilder
     ''' Used only by Modify. Reads and listings wait 10000 ms.
     ''' </summary>
     Private Shared MaximumLockerWaitTime As Integer = 30000
+    Private Shared ReadOnly _LMutexItemsLock As New Object
 
 
 #Region "MutexWaiter"
@@ -65,12 +66,32 @@ Public Class clsXmlBuilder
     ''' on it, reset it, work, then set it again.
     ''' </summary>
     Public Shared Function MutexWaiter(FileName As String) As ManualResetEvent
-        If _LMutexItems Is Nothing Then _LMutexItems = New Dictionary(Of String, ManualResetEvent)
-        If _LMutexItems.ContainsKey(FileName) = False Then
-            Dim newMRE As New ManualResetEvent(True)
-            _LMutexItems.Add(FileName, newMRE)
-        End If
-        Return _LMutexItems(FileName)
+        SyncLock _LMutexItemsLock
+            If _LMutexItems Is Nothing Then _LMutexItems = New Dictionary(Of String, ManualResetEvent)
+            If _LMutexItems.ContainsKey(FileName) = False Then
+                Dim newMRE As New ManualResetEvent(True)
+                _LMutexItems.Add(FileName, newMRE)
+            End If
+            Return _LMutexItems(FileName)
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Waits until the event is signalled and resets it in one step, so only one caller gets it.
+    ''' Returns False when the timeout runs out first.
+    ''' </summary>
+    Private Shared Function TakeWaiter(Waiter As ManualResetEvent, Timeout As Integer) As Boolean
+        Dim sw = Stopwatch.StartNew()
+        Do
+            Dim Remaining As Integer = Timeout - CInt(sw.ElapsedMilliseconds)
+            If Remaining < 0 OrElse Waiter.WaitOne(Remaining) = False Then Return False
+            SyncLock Waiter
+                If Waiter.WaitOne(0) Then
+                    Waiter.Reset()
+                    Return True
+                End If
+            End SyncLock
+        Loop
     End Function
 
 #End Region
@@ -153,8 +174,10 @@ Public Class clsXmlBuilder
         If IO.File.Exists(FileName) = False Then
             Return False
         Else
-            XmlDoc = New xmlDocument
-            XmlDoc.Load(FileName)
+            XmlDoc = Nothing
+            Dim LoadedDoc As New xmlDocument
+            LoadedDoc.Load(FileName)
+            XmlDoc = LoadedDoc
             Return True
         End If
     End Function
@@ -273,10 +296,9 @@ Public Class clsXmlBuilder
     ''' until EndSaveSettings.
     ''' </summary>
     Public Function Modify(FileName As String, BaseKey As String, ControlName As String, AttributName As String, Value As String) As Boolean
-        ' The result of the wait is not checked, so after the timeout the call proceeds as if
-        ' signalled.
-        MutexWaiter(FileName).WaitOne(MaximumLockerWaitTime)
-        MutexWaiter(FileName).Reset()
+        ' The event is claimed in one step. After the timeout the call returns False without
+        ' touching the file.
+        If TakeWaiter(MutexWaiter(FileName), MaximumLockerWaitTime) = False Then Return False
         Dim retVal As Boolean = False
         Try
             ' ist  eine xml Variable bereits offen?
@@ -769,7 +791,7 @@ Public Class clsXmlBuilder
         Dim ok As Boolean
         Dim LoopCount As Integer
 
-        If New IO.FileInfo(FileName).Attributes <> IO.FileAttributes.ReadOnly Then
+        If Not (IO.File.Exists(FileName) AndAlso New IO.FileInfo(FileName).IsReadOnly) Then
             Dim sckTime As DateTime = DateTime.Now
 
             Do
