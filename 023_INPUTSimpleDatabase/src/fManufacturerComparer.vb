@@ -26,7 +26,7 @@ Public Class fManufacturerComparer
         If obj Is Nothing Then
             Return 0
         Else
-            Return obj.Companyname.GetHashCode()
+            Return obj.Companyname.ToLower.GetHashCode()
         End If
     End Function
 
