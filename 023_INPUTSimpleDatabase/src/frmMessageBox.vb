@@ -16,6 +16,7 @@ Public Class frmMessageBox
     Dim MaxLabelSize As Size = Size.Empty
 
     Private _Message As String
+    Private _FileBitmap As Bitmap
 
     Private WithEvents BWShow As System.ComponentModel.BackgroundWorker
 
@@ -47,7 +48,7 @@ Public Class frmMessageBox
             ar.AsyncWaitHandle.WaitOne(1000)
             Dim iAnswer As String = ""
             Try
-                Dim Returnval As Object = d.EndInvoke(ar)
+                Dim Returnval As Object = Me.EndInvoke(ar)
                 If TypeOf Returnval Is String Then
                     iAnswer = Returnval
                 End If
@@ -140,6 +141,8 @@ Public Class frmMessageBox
                         TimerUnvisible.Enabled = True
 
                     End If
+                Else
+                    TimerUnvisible.Enabled = False
                 End If
 
 
@@ -232,7 +235,12 @@ Public Class frmMessageBox
         ' A missing file, or one that fails to load as a bitmap, is ignored silently.
         If FI.Exists = False Then Exit Sub
         Try
-            ShowPicture(New Bitmap(FI.FullName))
+            Dim OldBitmap As Bitmap = _FileBitmap
+            Using FileBmp As New Bitmap(FI.FullName)
+                _FileBitmap = New Bitmap(FileBmp)
+            End Using
+            ShowPicture(_FileBitmap)
+            If OldBitmap IsNot Nothing Then OldBitmap.Dispose()
         Catch ex As Exception
         End Try
     End Sub
