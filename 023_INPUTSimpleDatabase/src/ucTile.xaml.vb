@@ -9,7 +9,7 @@ Partial Public Class ucTile
     ''' <summary>
     ''' The seed is reduced to 0–7999 so the Long tick count fits Random's Integer seed.
     ''' </summary>
-    Private Rnd As New Random(Date.Now.Ticks Mod 8000)
+    Private Shared Rnd As New Random(Date.Now.Ticks Mod 8000)
     Public Event Clicked(sender As Object, e As EventArgs)
 
     Public Sub New()
