@@ -52,7 +52,7 @@ Public Class ConnectionStringHelper
                     ConfigurationManager.ConnectionStrings.Add(newItem)
 
                 Catch e As Exception
-                    e = e
+                    System.Windows.MessageBox.Show("#Error: Database connection could not be set" & vbCrLf & e.Message)
                 End Try
             End If
         Else
