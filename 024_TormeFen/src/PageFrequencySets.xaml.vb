@@ -109,8 +109,6 @@ Public Class PageFrequencySets
         Else
             Try
 
-                ' Disabled before saving, so Back no longer warns once a save has been started.
-                btnSave.IsEnabled = False
                 ' A failure while deleting the old file is ignored, so Save below still runs.
                 Try
                     If DeleteOld Then
@@ -123,6 +121,8 @@ Public Class PageFrequencySets
                 End Try
 
                 cStatic.UserItemForDetailPage.Save()
+                ' Disabled only after a successful save, so Back no longer warns once saved.
+                btnSave.IsEnabled = False
 
                 ' Stop then Begin restarts the 2 s fade from full opacity when saves happen
                 ' quickly one after another.
@@ -156,7 +156,7 @@ Public Class PageFrequencySets
                 i.FrequencyItems = FrequencyInterfaceLibrary.Helper.FrequencyHelper.CloneCollection(cStatic.FrequencyItemsSolratix)
 
                 i.DateCreated = DateTime.Now
-                i.Title = txtApplicationTitle.Text
+                i.Title = txtSolratixTitle.Text
                 ' LoadFrequencies and the Append button use this tag to send the set to the SOLRATIX
                 ' side.
                 i.AddTag("SOLRATIX")
@@ -305,6 +305,7 @@ Public Class PageFrequencySets
                     dgv.SelectedIndex = cStatic.UserItemForDetailPage.LastSelectedApplicationIndex
                 Else
                     dgv.SelectedIndex = dgv.Items.Count - 1
+                    _NextScrollToEnd = False
                 End If
 
                 If dgv.SelectedItem IsNot Nothing Then dgv.ScrollIntoView(dgv.SelectedItem)
