@@ -306,7 +306,13 @@ Public Class PageOverview
         If dlgFileSave.ShowDialog() = Forms.DialogResult.OK Then
             Me.Cursor = Input.Cursors.Wait
             Dim DB As System.IO.DirectoryInfo = UserInfo2014ViewModelItems.GetDatabaseDirectory()
-            TB.FileSystem.modFileSystem.ZipFile(DB.FullName, dlgFileSave.FileName)
+            Try
+                TB.FileSystem.modFileSystem.ZipFile(DB.FullName, dlgFileSave.FileName)
+            Catch ex As Exception
+                Me.Cursor = Nothing
+                MessageBox.Show(ex.Message)
+                Return
+            End Try
             Try
                 Process.Start("explorer.exe", "/e, /select," & dlgFileSave.FileName)
             Catch ex As Exception
