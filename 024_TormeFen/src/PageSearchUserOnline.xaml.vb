@@ -19,7 +19,7 @@ Partial Public Class PageSearchUserOnline
             ' the cast throws.
             Dim g As GeographicPosition = DirectCast(DirectCast(resultsTreeView.SelectedItem, TreeViewItem).Tag, GeographicPosition)
             Dim ogm = New Google.Api.Maps.Service.StaticMaps.StaticMap()
-            ogm.Center = g.Latitude.ToString() & "," & g.Longitude.ToString()
+            ogm.Center = g.Latitude.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & g.Longitude.ToString(System.Globalization.CultureInfo.InvariantCulture)
             ' The slider snaps to whole steps from 1 to 21, so this gives an integer zoom level
             ' such as "15".
             ogm.Zoom = zoomSlider.Value.ToString("0")
@@ -72,7 +72,7 @@ Partial Public Class PageSearchUserOnline
                     tvi.IsSelected = True
                 End If
             Catch ex As Exception
-
+                MessageBox.Show(ex.Message)
             End Try
             btnSearch.IsEnabled = True
         End Sub
