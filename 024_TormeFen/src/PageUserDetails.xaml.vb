@@ -30,6 +30,8 @@ Public Class PageUserDetails
       ' Navi is declared WithEvents, so this assignment attaches Navi_Navigating to the shared
       ' navigation service.
       Navi = cStatic.NavigationService
+      RemoveHandler cStatic.LoadEventHelper.PhotoChangedRequest, AddressOf LoadEventHelper_PhotoChangedRequest
+      AddHandler cStatic.LoadEventHelper.PhotoChangedRequest, AddressOf LoadEventHelper_PhotoChangedRequest
 
       If cStatic.Language IsNot Nothing Then
         TB_Language_Editor.TB.SystemMain.Language.clsLanguageControlHelper.SetLanguageToControls("btnCancel", cStatic.Language, btnBack, True)
@@ -74,6 +76,11 @@ Public Class PageUserDetails
       ToolTipService.SetToolTip(ucUserDetails1.txtFirstName, ucUserDetails1.txtFirstName.Text)
     End Try
 
+  End Sub
+
+  Private Sub PageUserDetails_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+    Navi = Nothing
+    RemoveHandler cStatic.LoadEventHelper.PhotoChangedRequest, AddressOf LoadEventHelper_PhotoChangedRequest
   End Sub
 
   Private Sub EnableSave()
