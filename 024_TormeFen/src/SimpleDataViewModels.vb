@@ -25,6 +25,17 @@ Public Class SimpleDataViewModels
 
     Public StatisticDownloadedFromWeb As DateTime = DateTime.MinValue
 
+    ' Items read by the last load and the file section number each one came from.
+    Private _LoadedItems As New List(Of SimpleDataViewModel)
+    Private _LoadedSections As New List(Of Integer)
+
+    Private Function SectionIndexOf(it As SimpleDataViewModel, defaultIndex As Integer) As Integer
+        For k As Integer = 0 To _LoadedItems.Count - 1
+            If _LoadedItems(k) Is it Then Return _LoadedSections(k)
+        Next
+        Return defaultIndex
+    End Function
+
     Property FilteredItems As ICollectionView
     Property IsDataLoaded As Boolean
 
@@ -315,6 +326,7 @@ Public Class SimpleDataViewModels
             Dim fi As FileInfo = DirectCast(ThObj, FileInfo)
             Dim cXmlReadFileChanged As DateTime = DateTime.Now
             Dim LocalItems As New List(Of SimpleDataViewModel)
+            Dim LocalSections As New List(Of Integer)
             Dim xml = New clsXmlBuilder
 
             If fi.Exists Then
@@ -355,6 +367,7 @@ Public Class SimpleDataViewModels
                                 ' drop as a duplicate.
                                 If tmp <> currentStaticLastSimpeDataViewModelId Then
                                     AddItem(LocalItems, currentItem, currentAddData)
+                                    If LocalSections.Count < LocalItems.Count Then LocalSections.Add(currentStaticLastSimpeDataViewModelId)
                                     currentAddData = Nothing
                                     currentItem = New SimpleDataViewModel
                                     currentItem.AddTag("FILE")
@@ -427,8 +440,11 @@ Public Class SimpleDataViewModels
                 ' Flushes the last record, which has no following section change to trigger
                 ' AddItem.
                 AddItem(LocalItems, currentItem, currentAddData)
+                If LocalSections.Count < LocalItems.Count Then LocalSections.Add(currentStaticLastSimpeDataViewModelId)
 
                 xml.EndLoadSettings(fi.FullName)
+                _LoadedItems = LocalItems
+                _LoadedSections = LocalSections
 
                 If Dispatcher IsNot Nothing Then
                     Dispatcher.Invoke(Sub()
@@ -555,7 +571,7 @@ Public Class SimpleDataViewModels
                 If Not String.IsNullOrEmpty(SavedSetting) Then UserName = SavedSetting
 
 
-                Dim StrUrl As String = "http://www.statistics.example/lorsatro/Statistic.ashx?ver=1&userid=" & UserName & "&mode=putlist&datetime=" & Date.Now.Ticks.ToString()
+                Dim StrUrl As String = "http://www.statistics.example/lorsatro/Statistic.ashx?ver=1&userid=" & Global.System.Uri.EscapeDataString(UserName) & "&mode=putlist&datetime=" & Date.Now.Ticks.ToString()
                 Dim Uri As Uri = New Uri(StrUrl, UriKind.Absolute)
                 Dim wc As New Net.WebClient
                 wc.Encoding = System.Text.Encoding.UTF8
@@ -573,7 +589,7 @@ Public Class SimpleDataViewModels
             If Not String.IsNullOrEmpty(SavedSetting) Then UserName = SavedSetting
 
 
-            Dim StrUrl As String = "http://www.statistics.example/lorsatro/Statistic.ashx?ver=1&userid=" & UserName & "&mode=getlist&datetime=" & Date.Now.Ticks.ToString()
+            Dim StrUrl As String = "http://www.statistics.example/lorsatro/Statistic.ashx?ver=1&userid=" & Global.System.Uri.EscapeDataString(UserName) & "&mode=getlist&datetime=" & Date.Now.Ticks.ToString()
             Dim Uri As Uri = New Uri(StrUrl, UriKind.Absolute)
             Dim wc As New Net.WebClient
             AddHandler wc.DownloadStringCompleted, AddressOf wcStatisticDownloaded_DownloadStringCompleted
@@ -609,10 +625,9 @@ Public Class SimpleDataViewModels
                         ' The displayed count is updated through the Dispatcher, while the file is
                         ' changed directly.
                         If Dispatcher IsNot Nothing Then Dispatcher.BeginInvoke(Sub() cItem.StatisticCountPublic = tval)
-                        ' Sections are addressed by the current index i, which matches the
-                        ' numbering used by Save. This is correct only when the file was saved in
-                        ' the current order of Items.
-                        xml.Modify(fi.FullName, "SimpleDataViewModel" & i.ToString, "Main", "StatisticCountPublic", tval.ToString("0"))
+                        ' Sections are addressed by the section number the item was loaded from,
+                        ' or by the current index i, which matches the numbering used by Save.
+                        xml.Modify(fi.FullName, "SimpleDataViewModel" & SectionIndexOf(cItem, i).ToString, "Main", "StatisticCountPublic", tval.ToString("0"))
                     End If
                 Next
                 xml.EndSaveSettings(fi.FullName)
@@ -686,7 +701,7 @@ Public Class SimpleDataViewModels
                 If currentItem.StatisticCountLocalChanged Then
                     currentItem.StatisticCountLocalChanged = False
                     HS &= currentItem.UniqueHash & ";"
-                    cXmlFactory.Modify("SimpleDataViewModel" & i.ToString, "Main", "StatisticCountLocal", currentItem.StatisticCountLocal.ToString("0"))
+                    cXmlFactory.Modify("SimpleDataViewModel" & SectionIndexOf(currentItem, i).ToString, "Main", "StatisticCountLocal", currentItem.StatisticCountLocal.ToString("0"))
                 End If
             End If
 
@@ -698,6 +713,7 @@ Public Class SimpleDataViewModels
             End If
         Next
 
+        If Not StatisticOnly Then _LoadedItems = New List(Of SimpleDataViewModel) : _LoadedSections = New List(Of Integer)
         cXmlFactory.Modify("MainInfo", "Database", "ItemCount", Items.Count.ToString)
         If OwnFactory Then cXmlFactory.Dispose()
 
