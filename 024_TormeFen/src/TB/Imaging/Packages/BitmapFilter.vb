@@ -22,7 +22,7 @@ Public Module MatrixReplacements
             ' they are addressed by Stride, not Width * 3. A 5-pixel row holds 15 bytes, but
             ' Stride is 16.
             Dim B As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
-            Dim nOffset As Integer = modImaging.BytesInPixelFormat(bm)
+            Dim nOffset As Integer = 3
 
             Dim R As Integer
             Dim G As Integer
@@ -69,7 +69,7 @@ Public Module MatrixReplacements
             Dim G As Integer
             Dim p As Integer
 
-            Dim nOffset As Integer = modImaging.BytesInPixelFormat(bm)
+            Dim nOffset As Integer = 3
 
             Dim nPixel As Integer
 
@@ -105,7 +105,7 @@ Public Module MatrixReplacements
             ' 20 = 270 is stored as 255.
             If nBrightness < -255 OrElse nBrightness > 255 Then Return False
 
-            Dim nOffset = modImaging.BytesInPixelFormat(bm)
+            Dim nOffset = 3
             Dim B As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
             Dim nWidth = B.Stride
             Dim scan0 = B.Scan0
@@ -157,7 +157,7 @@ Public Module MatrixReplacements
             If nContrast < -100 Then Return False
             If nContrast > 100 Then Return False
 
-            Dim nOffset As Integer = modImaging.BytesInPixelFormat(bm)
+            Dim nOffset As Integer = 3
 
             Dim R As Integer
             Dim G As Integer
@@ -249,6 +249,7 @@ Public Module MatrixReplacements
             Next
 
             Dim B As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
+            bm.UnlockBits(B)
 
             Return False
         End Function
