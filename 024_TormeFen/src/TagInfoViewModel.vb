@@ -12,7 +12,7 @@ Public Class TagInfoViewModel
     ''' is followed by ";", so tags "A" and "B" are stored as "A;B;", and an empty list stores "".
     ''' </summary>
     Public Shared Sub SaveTagList(TagList As ObservableCollection(Of TagInfoViewModel))
-        ' Any exception ends the save without reaching the caller.
+        ' Any exception ends the save and is shown in a message box.
         Try
             'Save TagList
             Dim TagListString As New Text.StringBuilder
@@ -28,7 +28,7 @@ Public Class TagInfoViewModel
                                                   "Info",
                                                   "TagList", TagListString.ToString)
         Catch ex As Exception
-
+            System.Windows.MessageBox.Show("#Error while saving tag list: " & ex.Message)
         End Try
     End Sub
 
