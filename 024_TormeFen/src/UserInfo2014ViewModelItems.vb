@@ -152,7 +152,9 @@ Public Class UserInfo2014ViewModelItems
         If fiPhoto.Exists Then
             Dim bmpPhoto = TB.Imaging.modImaging.LoadBitmapWithoutLock(fiPhoto.FullName, True)
             Dim siNewSize = TB.Imaging.modImaging.SizeInRectWithRatio(New System.Drawing.Size(480, 480), bmpPhoto.Size, False)
-            bmpPhoto = TB.Imaging.modImaging.CreateReScaledImage(bmpPhoto, siNewSize, True)
+            Dim bmpLoaded = bmpPhoto
+            bmpPhoto = TB.Imaging.modImaging.CreateReScaledImage(bmpLoaded, siNewSize, True)
+            bmpLoaded.Dispose()
             ' With Id 42 this gives "00042 - " followed by LastName, "-" and FirstName.
             Dim Title = Item.Id.ToString("00000") & " - " & Item.LastName & "-" & Item.FirstName
             Title = TB.String.modString.TrimToChars(Title, TB.String.modString.TrimToCharsEnum.FileNameSimple)
@@ -166,6 +168,7 @@ Public Class UserInfo2014ViewModelItems
             Catch ex As Exception
                 MessageBox.Show("#Error while saving new photo: " & ex.Message)
             End Try
+            bmpPhoto.Dispose()
 
             ' The key is set and saved even when writing the JPEG failed.
             Item.BitmapDataString1 = Title
@@ -185,7 +188,7 @@ Public Class UserInfo2014ViewModelItems
         Item.ActiveAdmin = True
 
 
-        Item.DateCreated = DateTime.Now()
+        If Item.DateCreated = Nothing Then Item.DateCreated = DateTime.Now()
 
         Item.DateModified = DateTime.Now
 
