@@ -95,7 +95,7 @@ Public Class clsUserManager
 
     ''' <summary>
     ''' Raised by the shared load helper and called directly by RestoreRecovery; SOLRATIX sets also push
-    ''' their derived range into the gated Requested properties.
+    ''' their derived range straight into the Requested values.
     ''' </summary>
     Private Sub LoadEventHelper_SettingLoadRequest(items As System.Collections.ObjectModel.ObservableCollection(Of FrequencySet), WasASolratix As Boolean)
         'SolratixFMin
@@ -109,9 +109,10 @@ Public Class clsUserManager
             Dim FDelta As Double
             Call GetFreqencyRange(items, FMin, FMax, FDelta)
 
-            FMinRequested = FMin
-            FMaxRequested = FMax
-            FDeltaRequested = FDelta
+            _FMinRequested = FMin
+            _FMaxRequested = FMax
+            _FDeltaRequested = FDelta
+            Call OnPropertyChanged(Guid)
         Else
             FrequencyItemsApplicationOut = items
         End If
@@ -570,6 +571,7 @@ Public Class clsUserManager
         End Try
 
 
+        Try
         Dim fRecover As UserInfo2014ViewModelItem = (From fU As UserInfo2014ViewModelItem In cStatic.Database.Users Where fU.LastName = "#Recover#").Select(Function(fU) fU).FirstOrDefault
 
         If fRecover IsNot Nothing Then
@@ -592,10 +594,12 @@ Public Class clsUserManager
             End If
         End If
 
+        Finally
         Try
             Application.Current.MainWindow.Cursor = Nothing
         Catch ex As Exception
 
+        End Try
         End Try
         Return hasItems
     End Function
