@@ -566,8 +566,11 @@ Public Class clsSettingsManager
     End Sub
     Private Sub SaveFileThread()
         ' Without both Connect and Run nothing is written and no reset thread is started. DoSave
-        ' then stays True, and a later DoSave = True does nothing until it is set False.
-        If Not (Connect = True And Run = True) Then Exit Sub
+        ' is then set False at once, so a later DoSave = True starts a new save.
+        If Not (Connect = True And Run = True) Then
+            DoSave = False
+            Exit Sub
+        End If
 
         cFileIo.Save(getfile, ThemeTitle, GetPlugins)
         Dim ts As New Threading.Thread(AddressOf SwitchSaveOffThread)
@@ -691,21 +694,24 @@ Public Class clsSettingsManager
 
     ''' <summary>
     ''' ThemeTitle is cleared for the call so that getfile uses the given file, then restored. Each
-    ''' switch raises a change. The result is 1 even when the save was skipped or failed. Errors
-    ''' only show a message box.
+    ''' switch raises a change. The result is 0 when the save was skipped or failed. Errors
+    ''' also show a message box.
     ''' </summary>
     Public Overrides Function SaveSetting(ByRef fi As FileInfo, ByRef OptionalMessage As String) As Integer
         Dim old = ThemeTitle
+        Dim result As Integer = 1
         ThemeTitle = ""
         FileName = fi.FullName
         Try
+            If Not (Connect = True And Run = True) Then result = 0
             SaveFileThread()
         Catch ex As Exception
             ex = ex
             System.Windows.MessageBox.Show("#Error in clsSettingsmanager: " & ex.Message)
+            result = 0
         End Try
         ThemeTitle = old
-        Return 1 'all ok
+        Return result
     End Function
 
     ''' <summary>
@@ -714,6 +720,7 @@ Public Class clsSettingsManager
     ''' </summary>
     Public Overrides Function LoadSetting(ByRef fi As FileInfo, ByRef OptionalMessage As String) As Integer
         Dim old = ThemeTitle
+        Dim result As Integer = 1
         ThemeTitle = ""
         FileName = fi.FullName
         Try
@@ -721,9 +728,10 @@ Public Class clsSettingsManager
         Catch ex As Exception
             ex = ex
             System.Windows.MessageBox.Show("#Error in clsSettingsmanager: " & ex.Message)
+            result = 0
         End Try
         ThemeTitle = old
-        Return 1 ' is all ok
+        Return result
     End Function
 
     Private Sub TmrSave_Tick(sender As Object, e As EventArgs) Handles TmrSave.Tick
