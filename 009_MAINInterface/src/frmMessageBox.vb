@@ -53,11 +53,11 @@ Public Class frmMessageBox
             Dim res As System.IAsyncResult = Me.BeginInvoke(MyD)
             System.Threading.Thread.Sleep(0)
             ' Waits at most 1000 ms; any failure returns an empty string.
-            res.AsyncWaitHandle.WaitOne(1000)
+            If res.AsyncWaitHandle.WaitOne(1000) = False Then Return ""
 
             Dim RetValue As String = ""
             Try
-                Dim objRetVal As Object = MyD.EndInvoke(res)
+                Dim objRetVal As Object = Me.EndInvoke(res)
                 If TypeOf (objRetVal) Is String Then RetValue = DirectCast(objRetVal, String)
             Catch ex As Exception
                 RetValue = ""
@@ -141,6 +141,7 @@ Public Class frmMessageBox
         ' Zero or negative seconds means no countdown and no abort button.
         Me.btnAbortClosing.Visible = AutoUnvisibleSeconds > 0
         Me.btnOK.Text = "&OK"
+        Me.TimerUnvisible.Enabled = False
         If AutoUnvisibleSeconds > 0 Then
             UnvisibleTime = AutoUnvisibleSeconds
             If AutoUnvisibleSeconds > -1 Then
@@ -237,11 +238,18 @@ Public Class frmMessageBox
         End If
     End Sub
 
+    Private _FileImage As System.Drawing.Image
+
     Public Sub ShowPicture(FileName As String)
         Dim fi As New System.IO.FileInfo(FileName)
         If fi.Exists = True Then
             Try
-                Me.ShowPicture(New System.Drawing.Bitmap(fi.FullName))
+                Dim oldImage As System.Drawing.Image = _FileImage
+                Using src As New System.Drawing.Bitmap(fi.FullName)
+                    _FileImage = New System.Drawing.Bitmap(src)
+                End Using
+                Me.ShowPicture(_FileImage)
+                If oldImage IsNot Nothing Then oldImage.Dispose()
             Catch ex As Exception
 
             End Try
