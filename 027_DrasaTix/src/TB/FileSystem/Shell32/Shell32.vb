@@ -171,10 +171,9 @@ Namespace TB.FileSystem.Shell32
        Runtime.InteropServices.ComInterfaceType.InterfaceIsIUnknown)>
     Public Interface IDispatch
         ''' <summary>
-        ''' PreserveSig returns the HRESULT as the Integer result instead of raising an exception,
-        ''' so callers must check it.
+        ''' Without PreserveSig, a failing HRESULT is raised as an exception, and the type info
+        ''' count becomes the Integer result.
         ''' </summary>
-        <Runtime.InteropServices.PreserveSig()>
         Function GetTypeInfoCount() As Integer
 
         ''' <summary>
@@ -190,11 +189,13 @@ Namespace TB.FileSystem.Shell32
         <Runtime.InteropServices.PreserveSig()>
         Function GetIDsOfNames(
         ByRef riid As System.Guid,
+        <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPArray, ArraySubType:=Runtime.InteropServices.UnmanagedType.LPWStr, SizeParamIndex:=2)>
         ByVal rgsNames() As String,
         <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.U4)>
         ByVal cNames As Integer,
         <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.U4)>
         ByVal lcid As Integer,
+        <Runtime.InteropServices.Out(), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPArray, SizeParamIndex:=2)>
         ByVal rgDispId() As Integer) As Integer
 
         ''' <summary>
@@ -210,10 +211,10 @@ Namespace TB.FileSystem.Shell32
         <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.U4)>
         ByVal dwFlags As Integer,
         ByRef pDispParams As Runtime.InteropServices.ComTypes.DISPPARAMS,
-            <Runtime.InteropServices.Out()>
+            <Runtime.InteropServices.Out(), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPArray, ArraySubType:=Runtime.InteropServices.UnmanagedType.Struct)>
         ByVal pVarResult() As Object,
         ByRef pExcepInfo As Runtime.InteropServices.ComTypes.EXCEPINFO,
-            <Runtime.InteropServices.Out()>
+            <Runtime.InteropServices.Out(), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPArray)>
         ByVal pArgErr() As IntPtr) As Integer
     End Interface
 
