@@ -49,7 +49,6 @@ Public Class clsLicenseManager
 
         If cLanguage Is Nothing Then Exit Sub
         If Not _Connect Then Exit Sub
-        If Not AutoGenerateIfNotAvailable Then Exit Sub
 
 
         If WndCodeInputWeb Is Nothing Then WndCodeInputWeb = New WebUnlock
