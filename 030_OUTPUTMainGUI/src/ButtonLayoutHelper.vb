@@ -43,9 +43,9 @@ Public Class ButtonLayoutHelper
         If dic.ContainsKey(K) Then
             Return dic(K)
         Else
-            ' A missing key is written to the file and the cache as an empty value, so the next
-            ' read finds it.
-            SetItem(MainKey, SubKey, "")
+            ' When CreateIfNotAvailable is set, a missing key is written to the file and the cache
+            ' as an empty value, so the next read finds it.
+            If CreateIfNotAvailable Then SetItem(MainKey, SubKey, "")
             Return ""
         End If
     End Function
