@@ -25,6 +25,7 @@ Public Class GridWith2Tags
     Private Sub Tmr_Tick(sender As Object, e As EventArgs) Handles Tmr.Tick
 
         ' Becomes True on the first tick, about 100 ms after Loaded.
+        Tmr.Stop()
         PublicLayoutUpdated = True
     End Sub
 
