@@ -161,6 +161,8 @@ Public Class DynamicButtonHelper
 			Case ButtonType.OptionList
 				Dim selector = New SelectorButton()
 				selector.AddList(vp.OptionList)
+				Dim iSelected = 0
+				If Integer.TryParse(gObject.ValueText, iSelected) Then selector.SelectedIndex = iSelected
 				selector.Title = gObject.Title
 				gObject.FrameWorkElementTarget = selector
 												
@@ -257,8 +259,9 @@ Public Class DynamicButtonHelper
 				
 	            ' A missing icon gets a blank 64x64 transparent PNG in its place, so the file
 	            ' exists on the next call. Files of 10 bytes or less give no icon.
-	            Dim bmp = New Bitmap(64,64,System.Drawing.Imaging.PixelFormat.Format32bppArgb)
-	            bmp.Save(FiButtonFile.FullName,System.Drawing.Imaging.ImageFormat.Png)
+	            Using bmp = New Bitmap(64,64,System.Drawing.Imaging.PixelFormat.Format32bppArgb)
+	            	bmp.Save(FiButtonFile.FullName,System.Drawing.Imaging.ImageFormat.Png)
+	            End Using
 	            Return Nothing
 	            
 			Catch ex As Exception
@@ -397,8 +400,8 @@ Public Class DynamicButtonHelper
 			If Single.TryParse(NewValue,s) Then DirectCast(Gi.FrameWorkElementTarget,LedSegment).Value = s						
 		
 		Case ButtonType.NummericUpDown
-			Dim ud As Single = 0
-			If Single.TryParse(NewValue,ud) Then DirectCast(Gi.FrameWorkElementTarget,UpDownBox).Value = ud		
+			Dim ud As Double = 0
+			If Double.TryParse(NewValue,ud) Then DirectCast(Gi.FrameWorkElementTarget,UpDownBox).Value = ud		
 			
 		Case ButtonType.OptionList
 			Dim iList = 0

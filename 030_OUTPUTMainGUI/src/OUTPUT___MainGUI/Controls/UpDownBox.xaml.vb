@@ -61,11 +61,11 @@ Namespace OUTPUT___MainGUI.Controls
         End Property
         Dim _FavoriteSelected As Boolean
 
-        Property Value As Single
+        Property Value As Double
             Get
                 Return nudButton.Value
             End Get
-            Set(value As Single)
+            Set(value As Double)
                 nudButton.Value = value
             End Set
         End Property
