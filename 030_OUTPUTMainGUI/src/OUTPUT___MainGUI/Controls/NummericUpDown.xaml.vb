@@ -293,6 +293,8 @@ Namespace OUTPUT___MainGUI.Controls
             ' cycle ends after one round.
             If Not Value = valET Then
                 Value = valET
+            ElseIf Not valX = valET Then
+                txtValue.Text = valET.ToString
             End If
         End Sub
 
