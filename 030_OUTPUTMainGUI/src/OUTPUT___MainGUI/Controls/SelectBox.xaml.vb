@@ -139,6 +139,10 @@ Namespace OUTPUT___MainGUI.Controls
             Else
                 'The item is not currently selected
                 Me.ItemStack.Children.RemoveAt(index)
+                If index < _selectedItem Then
+                    _selectedItem -= 1
+                    SelectActiveIndex()
+                End If
                 Return True
             End If
         End Function
@@ -293,8 +297,8 @@ Namespace OUTPUT___MainGUI.Controls
                 ' Setting the same index raises no event.
                 If _selectedItem = value Then Exit Property
 
-                ' Indexes beyond the last item are ignored.
-                If value > Me.ItemStack.Children.Count - 1 Then Exit Property
+                ' Indexes below zero or beyond the last item are ignored.
+                If value < 0 OrElse value > Me.ItemStack.Children.Count - 1 Then Exit Property
 
                 _selectedItem = value
 
