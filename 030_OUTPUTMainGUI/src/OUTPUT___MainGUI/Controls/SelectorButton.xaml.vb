@@ -34,10 +34,10 @@ Namespace OUTPUT___MainGUI.Controls
 
 
         ''' <summary>
-        ''' This selects the first item, while the reset button selects DefaultValue.
+        ''' This selects DefaultValue, like the reset button.
         ''' </summary>
         Public Sub ResetValue() Implements IButton.ResetValue
-            Me.sbButton.SelectedIndex = 0
+            Me.sbButton.SelectedIndex = Me.DefaultValue
         End Sub
         Private _FavoriteSelected As Boolean
         Public Property FavoriteSelected As Boolean Implements IButton.FavoriteSelected
