@@ -105,7 +105,8 @@ Partial Public Class ucPasswordProtector
                 TmrIsProtected.Stop()
             End If
         Catch ex As Exception
-            PwText = ""
+            'keep the last known password and read the file again on the next tick
+            _dtLastCheckFromFile = Date.MinValue
         End Try
     End Sub
 
