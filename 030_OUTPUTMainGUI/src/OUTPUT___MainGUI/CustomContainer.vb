@@ -51,7 +51,8 @@ Public Class CustomContainer
         ' DragContainerItem), or the conversion throws.
         Dim dropStuff As List(Of DragContainerItem) = item.DataContext
         Dim dragStuff As List(Of DragContainerItem) = DragElement.DataContext
-        Dim itemIndex = dragStuff.IndexOf(DragElement.DataContext)
+        Dim dragCtrl As DragContainerItem = dragStuff.Find(Function(c) c.Element Is DragElement)
+        Dim itemIndex = dragStuff.IndexOf(dragCtrl)
         ' Read before either write below, so the displaced entry is kept for the swap.
         Dim dropCtrl As DragContainerItem = dropStuff(itemIndex)
         ' The ghost is hidden and taken off the layer before the swap, so it does not linger after
@@ -60,7 +61,7 @@ Public Class CustomContainer
         GhostAdornder.Ghost.RemoveHandler(UIElement.MouseMoveEvent, New MouseEventHandler(AddressOf HandleMouseMove))
         ghostLayer.Remove(GhostAdornder)
         dragStuff(itemIndex) = dropCtrl
-        dropStuff(itemIndex) = DragElement.DataContext
+        dropStuff(itemIndex) = dragCtrl
     End Sub
 
     ''' <summary>
@@ -93,7 +94,9 @@ Public Class CustomContainer
         RemoveHandler GhostAdornder.Ghost.PreviewMouseMove, AddressOf HandleMouseMove
         GhostAdornder.Visibility = Visibility.Hidden
         GhostAdornder.Ghost.RemoveHandler(UIElement.MouseMoveEvent, New MouseEventHandler(AddressOf HandleMouseMove))
-        ghostLayer.Remove(GhostAdornder)
+        If ghostLayer IsNot Nothing Then
+            ghostLayer.Remove(GhostAdornder)
+        End If
     End Sub
 
     ''' <summary>
