@@ -89,7 +89,7 @@ Public Class MainWindow
         LeftPropertyScroller.ScrollToVerticalOffset(LeftPropertyScroller.VerticalOffset - 10)
     End Sub
     Private Sub LeftPropertyIncrease_Click(sender As Object, e As RoutedEventArgs)
-        If LeftPropertyScroller.VerticalOffset < LeftPropertyScroller.ActualHeight - CType(LeftPropertyScroller.Content, FrameworkElement).ActualHeight Then
+        If LeftPropertyScroller.VerticalOffset < CType(LeftPropertyScroller.Content, FrameworkElement).ActualHeight - LeftPropertyScroller.ActualHeight Then
             LeftPropertyScroller.ScrollToVerticalOffset(LeftPropertyScroller.VerticalOffset + 10)
         End If
     End Sub
@@ -97,7 +97,7 @@ Public Class MainWindow
         RightPropertyScroller.ScrollToVerticalOffset(RightPropertyScroller.VerticalOffset - 10)
     End Sub
     Private Sub RightPropertyIncrease_Click(sender As Object, e As RoutedEventArgs)
-        If RightPropertyScroller.VerticalOffset < RightPropertyScroller.ActualHeight - CType(RightPropertyScroller.Content, FrameworkElement).ActualHeight Then
+        If RightPropertyScroller.VerticalOffset < CType(RightPropertyScroller.Content, FrameworkElement).ActualHeight - RightPropertyScroller.ActualHeight Then
             RightPropertyScroller.ScrollToVerticalOffset(RightPropertyScroller.VerticalOffset + 10)
         End If
     End Sub
@@ -1053,6 +1053,7 @@ Public Class MainWindow
         End If
         Dim s As String = InputBox("Type new password:" & vbCrLf & "(Leave blank to remove password)", "Protector", old)
 
+        If s = old Then s = pw
         ucPasswordProtector1.Generate(s)
         ucPasswordProtector1.txtPassword.Password = ""
         ucPasswordProtector1.IsProtected = True
