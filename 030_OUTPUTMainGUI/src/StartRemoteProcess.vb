@@ -26,7 +26,7 @@ Public Class StartRemoteProcess
             Dim filelocation As String = TB.SystemMain.modSystem.AppPath()
 
             ' Every subfolder is searched and the first match is used. With no match, Item(0)
-            ' throws and the outer Catch ends the attempt without a message.
+            ' throws and the outer Catch ends the attempt with a message box.
             Dim Files = My.Computer.FileSystem.GetFiles(filelocation, FileIO.SearchOption.SearchAllSubDirectories, "TBRD_Client.exe")
             Dim location As String = Files.Item(0)
 
@@ -57,6 +57,7 @@ Public Class StartRemoteProcess
                 Catch ex As Exception
 
                 End Try
+                If p IsNot Nothing Then p.Dispose()
 
                 El.Dispatcher.BeginInvoke(Sub()
                                               Application.Current.MainWindow.Cursor = Cursors.Wait
@@ -71,7 +72,7 @@ Public Class StartRemoteProcess
 
 
         Catch ex As Exception
-            ex = ex
+            MessageBox.Show(ex.Message)
 
 
         End Try
