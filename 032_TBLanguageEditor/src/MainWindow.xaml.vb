@@ -12,13 +12,13 @@ Public Class MainWindow
     Private WithEvents TmrUpdateComboBox As Windows.Threading.DispatcherTimer
 
     Private Sub btnSaveFile_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        cShared._ContentChanged = False
         If cShared.cLang.SelectedLanguageItem Is Nothing Then
             MessageBox.Show("no language selected to save")
             Exit Sub
         End If
         cShared.cLang.SelectedLanguageItem.Save()
         cShared.cLang.SelectedLanguageItem.SaveResx()
+        cShared._ContentChanged = False
     End Sub
 
     Private Sub btnNewLanguage_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
@@ -187,6 +187,7 @@ Public Class MainWindow
     Private Sub TmrUpdateComboBox_Tick(sender As Object, e As EventArgs) Handles TmrUpdateComboBox.Tick
         ' Stopping first makes each restart produce exactly one tick.
         TmrUpdateComboBox.Stop()
+        If cShared.cLang Is Nothing Then Exit Sub
         UpdateLanguageComboboxNow()
     End Sub
 
