@@ -117,12 +117,15 @@ Public Module modImaging
     Public Function LoadImageWithoutLock(fi As FileInfo) As BitmapImage
         LoadImageWithoutLock = New System.Windows.Media.Imaging.BitmapImage
         Dim fs = System.IO.File.OpenRead(fi.FullName)
-        LoadImageWithoutLock.BeginInit()
-        LoadImageWithoutLock.CacheOption = BitmapCacheOption.OnLoad
-        LoadImageWithoutLock.StreamSource = fs
-        LoadImageWithoutLock.EndInit()
-        fs.Close()
-        fs.Dispose()
+        Try
+            LoadImageWithoutLock.BeginInit()
+            LoadImageWithoutLock.CacheOption = BitmapCacheOption.OnLoad
+            LoadImageWithoutLock.StreamSource = fs
+            LoadImageWithoutLock.EndInit()
+        Finally
+            fs.Close()
+            fs.Dispose()
+        End Try
 
     End Function
 #End Region
@@ -166,7 +169,9 @@ Public Module modImaging
         If Control IsNot Nothing AndAlso Not Control.Dispatcher.CheckAccess Then
             ' Off the control's thread, the call is re-run synchronously on its dispatcher with a
             ' clone, so that thread works on its own copy of bm.
-            Return Control.Dispatcher.Invoke(New BitmapToWpfBitmapSourceDelegate(AddressOf BitmapToWpfBitmapSource2012), Priority, bm.Clone, Control, Priority)
+            Using bmClone As System.Drawing.Bitmap = bm.Clone
+                Return Control.Dispatcher.Invoke(New BitmapToWpfBitmapSourceDelegate(AddressOf BitmapToWpfBitmapSource2012), Priority, bmClone, Control, Priority)
+            End Using
         End If
         Dim Result As System.Windows.Media.Imaging.WriteableBitmap = Nothing
 
@@ -216,6 +221,7 @@ Public Module modImaging
         Try
             If bmSrc Is Nothing Then Return Nothing
             bmSrc = bmSrc.Clone
+            Using bmSrc
             Using stream = New System.IO.MemoryStream()
                 ' Save to a memory stream...
                 bmSrc.Save(stream,
@@ -251,6 +257,7 @@ Public Module modImaging
                 ' FreezeAsync moves to the bitmap's own dispatcher when needed, so this works
                 ' whichever branch created the bitmap.
                 FreezeAsync(Result)
+            End Using
             End Using
         Catch ex As Exception
         End Try
@@ -392,12 +399,31 @@ Public Module modImaging
         ' each row to 4 bytes, so 100 rows of a 30-pixel Bgr24 image use a stride of 92 (90
         ' rounded up) and 9200 bytes.
         source.CopyPixels(Windows.Int32Rect.Empty, DataB.Scan0, DataB.Height * DataB.Stride, DataB.Stride)
+        If PxFormat = System.Drawing.Imaging.PixelFormat.Format48bppRgb Then SwapRedBlue16(DataB, 6)
+        If PxFormat = System.Drawing.Imaging.PixelFormat.Format64bppArgb Then SwapRedBlue16(DataB, 8)
         ' The bits must be unlocked before the bitmap is drawn, saved or locked again.
         Result.UnlockBits(DataB)
 
         Return Result
 
     End Function
+
+    ''' <summary>
+    ''' Swaps the first and third 16-bit channels of each pixel in place.
+    ''' </summary>
+    Private Sub SwapRedBlue16(DataB As System.Drawing.Imaging.BitmapData, PixelBytes As Integer)
+        Dim Row(DataB.Stride - 1) As Byte
+        Dim T As Byte
+        For Y As Integer = 0 To DataB.Height - 1
+            Dim RowPtr As IntPtr = IntPtr.Add(DataB.Scan0, Y * DataB.Stride)
+            System.Runtime.InteropServices.Marshal.Copy(RowPtr, Row, 0, Row.Length)
+            For P As Integer = 0 To DataB.Width * PixelBytes - 1 Step PixelBytes
+                T = Row(P) : Row(P) = Row(P + 4) : Row(P + 4) = T
+                T = Row(P + 1) : Row(P + 1) = Row(P + 5) : Row(P + 5) = T
+            Next
+            System.Runtime.InteropServices.Marshal.Copy(Row, 0, RowPtr, Row.Length)
+        Next
+    End Sub
 #End Region
 
 End Module
