@@ -43,6 +43,7 @@ Namespace TB.Imaging
 
 			' Without a box from the caller a hidden one is made. It only carries the text while
 			' breaks are inserted.
+			Dim OwnDummy As Boolean = RtbDummy Is Nothing
 			If RtbDummy Is Nothing Then
 				RtbDummy = New RichTextBox
 				RtbDummy.Size = RtbBase.Size
@@ -99,6 +100,7 @@ Namespace TB.Imaging
 						Dim rowEntry As String = rows(row) & " "
 						Dim beginPosition As New PointF(rowLeft, rowTop)
 						Dim lastLeft As Single = rowLeft
+						Dim sepLeft As Single = rowLeft
 						Dim LastWordRow As Boolean = True
 
 						' Each row is read twice. The first round (LastWordRow True) only sums
@@ -153,19 +155,28 @@ Namespace TB.Imaging
 										Dim St1 As Integer = RtbDummy.Text.LastIndexOf(" "c, RtbDummy.SelectionStart - 1)
 										Dim St2 As Integer = RtbDummy.Text.LastIndexOf(ControlChars.Back, RtbDummy.SelectionStart - 1)
 										Dim St3 As Integer = RtbDummy.Text.LastIndexOf(ControlChars.Cr, RtbDummy.SelectionStart - 1)
+										Dim St4 As Integer = RtbDummy.Text.LastIndexOf(ControlChars.Lf, RtbDummy.SelectionStart - 1)
 
 										' The break goes after the latest space, backspace or CR
 										' before the overflowing character; -1 means none was
-										' found.
+										' found on the current row.
 										CharPos = System.Math.Max(St1, System.Math.Max(St2, St3))
+										' A line feed after the latest separator starts the current
+										' row, so the word is split instead.
+										If St4 > CharPos Then
+											CharPos = -1
+										End If
 
 
 										' With a separator the break goes right after it, so the
 										' separator ends the upper row. Without one the selection
 										' stays on the overflowing character and the word is split
 										' there.
+										Dim carriedLeft As Single = 0
 										If CharPos > -1 Then
 											RtbDummy.SelectionStart = CharPos + 1
+											' Characters after the separator move to the new row.
+											carriedLeft = lastLeft - sepLeft
 										Else
 											CharPos = 0
 										End If
@@ -173,7 +184,11 @@ Namespace TB.Imaging
 										RtbDummy.SelectedText = newLine
 										' Keeps later RtbWork indexes in step with RtbDummy.
 										PosOffset += newLine.Length
-										lastLeft = LeftOffset + 1
+										lastLeft = LeftOffset + 1 + carriedLeft
+									End If
+
+									If wordText = " " OrElse wordText = ControlChars.Back OrElse wordText = ControlChars.Cr Then
+										sepLeft = lastLeft
 									End If
 								End If
 
@@ -225,6 +240,11 @@ Namespace TB.Imaging
 					End If
 				Loop
 			End Using
+
+			RtbWork.Dispose()
+			If OwnDummy Then
+				RtbDummy.Dispose()
+			End If
 		End Sub
 
 #End Region
@@ -338,6 +358,7 @@ Namespace TB.Imaging
 
 			Using grph2 As Graphics = Graphics.FromImage(bmpDst1)
 				' 3. draw original image.
+				imgAttr.Dispose()
 				imgAttr = New ImageAttributes
 				' Real black in the source becomes (1,1,1). Step 5 turns pure black transparent,
 				' so it only clears the masked area.
@@ -350,6 +371,7 @@ Namespace TB.Imaging
 				grph2.DrawImage(bmSrc, New Rectangle(0, 0, bmpDst1.Width, bmpDst1.Height), 0, 0, bmSrc.Width, bmSrc.Height, GraphicsUnit.Pixel, imgAttr)
 
 				' 4. draw messageImage where messageImage is black, imgMaskOutvert' from step 2 is "white" and messageImage is white, imgMaskOutvert' from step 2 is 1,1,1. This so there is no color bleeding between the background image and the "landscape image"
+				imgAttr.Dispose()
 				imgAttr = New ImageAttributes
 				' Keying out gray 128 to white leaves only the black mask area, which is painted
 				' over the source.
@@ -358,10 +380,13 @@ Namespace TB.Imaging
 			End Using ' grph2
 
 			' 5. new image to produce transparent effect
+			bmpDst2.Dispose()
 			bmpDst2 = CType(bmpDst1.Clone(), Bitmap)
+			bmpDst1.Dispose()
 			bmpDst1 = New Bitmap(bmSrc.Width, bmSrc.Height, PixelFormat.Format32bppArgb)
 
 			Using grph As Graphics = Graphics.FromImage(bmpDst1)
+				imgAttr.Dispose()
 				imgAttr = New ImageAttributes
 				Dim myColorMap As New ColorMap
 				myColorMap.OldColor = Color.Black
@@ -370,6 +395,11 @@ Namespace TB.Imaging
 				imgAttr.SetRemapTable(map)
 				grph.DrawImage(bmpDst2, New Rectangle(0, 0, bmpDst1.Width, bmpDst1.Height), 0, 0, bmpDst1.Width, bmpDst1.Height, GraphicsUnit.Pixel, imgAttr)
 			End Using ' grph
+
+			imgAttr.Dispose()
+			bmpDst2.Dispose()
+			bmpDst3.Dispose()
+			bmMask.Dispose()
 
 			Return bmpDst1
 		End Function
@@ -398,8 +428,8 @@ Namespace TB.Imaging
 
 			' Example: a 400 x 200 container (2.0) with a 100 x 100 object (1.0) gives 200 x 200
 			' from the height. A 200 x 400 container (0.5) gives 200 x 200 from the width.
-			If OBC > OBS Then
-				' In case the bounding regtangle is wider than the original bitmap
+			If (OBC > OBS) Xor FitFull Then
+				' In case the bounding regtangle is wider than the original bitmap (narrower with FitFull)
 				' Use the original bitmap height as the height, and multiply that by
 				' the original aspect to compute a new width.
 				Back = New Drawing.Size(SContainer.Height * OBS, SContainer.Height)
@@ -874,7 +904,7 @@ Namespace TB.Imaging
 				Next i
 				' ImgArray1 is ByRef: the caller gets the new array, and the next pass reads the
 				' result of this one.
-				ImgArray1 = NewRawArray
+				ImgArray1 = CType(NewRawArray.Clone(), Byte())
 
 			Next Pass
 
@@ -968,7 +998,7 @@ Namespace TB.Imaging
 				For i As Integer = 0 To bmDst.Width - 1
 					Pos = j * bmData.Stride + i * bpp
 
-					Runtime.InteropServices.Marshal.WriteByte(bmData.Scan0, Pos + 0, NewValue)
+					Runtime.InteropServices.Marshal.WriteByte(bmData.Scan0, Pos + 3, NewValue)
 				Next
 			Next
 
@@ -1293,7 +1323,15 @@ Namespace TB.Imaging
 		Public Function IconFromBitmap(ByVal bm As Bitmap) As Icon
 			Try
 				' Any failure, including bm being Nothing, returns Nothing.
-				Return Icon.FromHandle(bm.GetHicon)
+				Dim hIcon As IntPtr = bm.GetHicon
+				Try
+					' The clone owns its own handle, so the one from GetHicon can be destroyed.
+					Using ico As Icon = Icon.FromHandle(hIcon)
+						Return CType(ico.Clone(), Icon)
+					End Using
+				Finally
+					User32.DestroyIcon(hIcon)
+				End Try
 			Catch ex As Exception
 				Return Nothing
 			End Try
@@ -1437,7 +1475,9 @@ Namespace TB.Imaging
 
 					ImageFromDisk.Dispose()
 				Else
-					newImage = ImageFromDisk
+					' The copy holds its own pixels, so the stream can be closed.
+					newImage = New Bitmap(ImageFromDisk)
+					ImageFromDisk.Dispose()
 				End If
 			Catch ex As Exception
 
@@ -1481,6 +1521,8 @@ Namespace TB.Imaging
 																LinearGradientMode.Vertical)
 
 			g1.FillRectangle(VerlaufBrush, ZielRechteck)
+			VerlaufBrush.Dispose()
+			g1.Dispose()
 			Return bm1
 		End Function
 
@@ -1777,6 +1819,7 @@ Namespace TB.Imaging
 			DstStride = NewStride
 
 			If Not NewBm Is Nothing Then
+				NewBm.Dispose()
 				NewBm = Nothing
 			End If
 
@@ -2161,6 +2204,10 @@ Namespace TB.Imaging
 
 			<DllImport("user32.dll")> _
 			Public Shared Function ReleaseDC(ByVal hWnd As IntPtr, ByVal hDC As IntPtr) As IntPtr
+			End Function
+
+			<DllImport("user32.dll")> _
+			Public Shared Function DestroyIcon(ByVal hIcon As IntPtr) As Boolean
 			End Function
 
 
