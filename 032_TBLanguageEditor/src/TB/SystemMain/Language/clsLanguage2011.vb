@@ -11,6 +11,7 @@ Namespace TB.SystemMain.Language
         Implements ILanguage
 
         Dim WithEvents TmrLoadDefaultEnglish As Timers.Timer
+        <NonSerialized()> Dim _SyncContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
         Dim DefaultEnglishItem As clsWordItems
         Dim _DataChanged As Boolean
 
@@ -74,6 +75,7 @@ Namespace TB.SystemMain.Language
                         If Not LangItem.File Is Nothing Then
                             If LangItem.File.FullName = SearchName Or LangItem.File.Name = SearchName Then
                                 SelectedLanguageItem = LangItem
+                                LangItem.Load()
                                 Exit For
                             End If
                         End If
@@ -84,6 +86,10 @@ Namespace TB.SystemMain.Language
 
 
         Private Sub Initialize()
+            If Not TmrLoadDefaultEnglish Is Nothing Then
+                TmrLoadDefaultEnglish.Stop()
+                TmrLoadDefaultEnglish.Dispose()
+            End If
             TmrLoadDefaultEnglish = New Timers.Timer
             ' 15000 ms gives 15 s before the fallback is selected. Initialize also clears the
             ' selection through its setter.
@@ -134,7 +140,7 @@ Namespace TB.SystemMain.Language
             ' A value whose last four characters hold no dot is treated as a folder. "C:\data\"
             ' becomes "C:\data\language.ini", and an empty value becomes "language.ini" relative
             ' to the current directory.
-            If value.Length < 4 OrElse Not value.Substring(value.Length - 4).Contains(".") Then value &= "language.ini"
+            If value.Length < 4 OrElse Not value.Substring(value.Length - 4).Contains(".") Then value = Path.Combine(value, "language.ini")
 
             fi = New FileInfo(value)
             ' Unless some part of the directory path contains "lang", a "language" subfolder is
@@ -350,7 +356,7 @@ Namespace TB.SystemMain.Language
 
             FileName &= ".lan"
             Langitem = New clsWordItems
-            Langitem.File = New FileInfo(Path.Combine(DataBaseFolder, FileName))
+            Langitem.File = New FileInfo(Path.Combine(If(String.IsNullOrEmpty(DataBaseFolder), AppPath(Nothing) & "language\", DataBaseFolder), FileName))
             ' An existing file keeps its words: Save on a list never loaded writes the header only.
             If Not Langitem.File.Exists Then Langitem.Save()
 
@@ -407,6 +413,7 @@ Namespace TB.SystemMain.Language
                 _DataChanged = True
             End If
             wi.TranslatedLanguage = Value
+            _DataChanged = True
             Return True
         End Function
 
@@ -426,6 +433,7 @@ Namespace TB.SystemMain.Language
                                 NewWordItem = New clsWordItem
                                 NewWordItem.Key = WordKey
                                 SelectedLanguageItem.WordCollection.Add(NewWordItem)
+                                _DataChanged = True
                             End If
                         End If
                     Next WordKey
@@ -467,6 +475,10 @@ Namespace TB.SystemMain.Language
             If Not Me.disposedValue Then
                 If disposing Then
                     DoAutoSaveLanguageItems()
+                    TmrLoadDefaultEnglish.Stop()
+                    TmrLoadDefaultEnglish.Dispose()
+                    If Not BW_Load Is Nothing Then BW_Load.Dispose()
+                    BW_SelectedLanguageEvent.Dispose()
                 End If
             End If
             Me.disposedValue = True
@@ -516,7 +528,14 @@ Namespace TB.SystemMain.Language
             With TmrLoadDefaultEnglish
                 .Stop()
             End With
-            SelectedLanguageItem = DefaultEnglishItem
+            If _SyncContext Is Nothing Then
+                ApplyDefaultLanguage(Nothing)
+            Else
+                _SyncContext.Post(AddressOf ApplyDefaultLanguage, Nothing)
+            End If
+        End Sub
+        Private Sub ApplyDefaultLanguage(ByVal state As Object)
+            If SelectedLanguageItem Is Nothing Then SelectedLanguageItem = DefaultEnglishItem
         End Sub
 
     End Class
