@@ -78,7 +78,7 @@ Namespace TB.SystemMain.Language
 
           'DataGrid
         ElseIf TypeOf ctl Is Windows.Forms.DataGridView Then
-          For Each Col As Windows.Forms.DataGridViewTextBoxColumn In CType(ctl, Windows.Forms.DataGridView).Columns
+          For Each Col As Windows.Forms.DataGridViewColumn In CType(ctl, Windows.Forms.DataGridView).Columns
             ' Grid columns use their own key form, for example "Main DataGrid colName". The tag
             ' goes on the grid, and only when at least one header was found.
             sLanguageTextKey = Keyword & " DataGrid " & Col.Name
@@ -92,13 +92,13 @@ Namespace TB.SystemMain.Language
         ElseIf TypeOf ctl Is Windows.Forms.MenuStrip Then
           ' Only top-level items and their direct drop-down items are translated. Sub-items are
           ' visited only if the parent item's own text was found.
-          For Each Item As Windows.Forms.ToolStripMenuItem In CType(ctl, Windows.Forms.MenuStrip).Items
+          For Each Item As Windows.Forms.ToolStripItem In CType(ctl, Windows.Forms.MenuStrip).Items
             sLanguageTextKey = Keyword & " MenuItem " & Item.Name
             If cLanguage.GetWord(sLanguageTextKey, sLanguageText, AutoGenerateIfNotAvailable) Then
               Item.Text = sLanguageText
               If TypeOf Item Is Windows.Forms.ToolStripMenuItem Then
                 'Einträge durchlaufen
-                For Each Entrie In Item.DropDownItems
+                For Each Entrie In CType(Item, Windows.Forms.ToolStripMenuItem).DropDownItems
                   If TypeOf Entrie Is Windows.Forms.ToolStripMenuItem Then
                     Dim subItem As Windows.Forms.ToolStripMenuItem = CType(Entrie, Windows.Forms.ToolStripMenuItem)
                     sLanguageTextKey = Keyword & " MenuItem " & subItem.Name
