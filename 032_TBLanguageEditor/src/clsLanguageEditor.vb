@@ -202,7 +202,7 @@ Public Class UpdateConverter
 
     Public Function ConvertBack(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
         Dim sBrush As System.Windows.Media.SolidColorBrush = DirectCast(value, System.Windows.Media.SolidColorBrush)
-        If sBrush.Color = System.Windows.Media.Colors.Lime Then
+        If sBrush.Color = System.Windows.Media.Color.FromArgb(255, 128, 255, 128) Then
             Return Nothing
         Else
             Return ""
