@@ -13,11 +13,13 @@ Public Class clsXmlBuilder
     ''' so two spellings of the same path get separate events.
     ''' </summary>
     Public Shared Function MutexWaiter(ByVal FileName As String) As System.Threading.ManualResetEvent
-        If LMutexItems.ContainsKey(FileName) = False Then
-            Dim M As New System.Threading.ManualResetEvent(True)
-            LMutexItems.Add(FileName, M)
-        End If
-        Return LMutexItems(FileName)
+        SyncLock LMutexItems
+            If LMutexItems.ContainsKey(FileName) = False Then
+                Dim M As New System.Threading.ManualResetEvent(True)
+                LMutexItems.Add(FileName, M)
+            End If
+            Return LMutexItems(FileName)
+        End SyncLock
     End Function
 
     Private XmlDoc As XmlDocument
@@ -153,8 +155,10 @@ Public Class clsXmlBuilder
         ' Waits up to 10 000 ms for other callers on this file, then resets the event so later
         ' callers wait until the Set at the end. The WaitOne result is not checked, so after the
         ' timeout the call goes on anyway.
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(10000)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
         Dim Result As Boolean = False
         Try
             Dim OpenFlag = True
@@ -219,16 +223,18 @@ Public Class clsXmlBuilder
     End Function
 
     Public Function GetFullFile(ByVal FileName As String, ByVal RemoveDoubleEntries As Boolean) As List(Of String)
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(10000)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
         Dim AllFileEntries As New List(Of String)
         Try
             If IO.File.Exists(FileName) = True Then
-                StartLoadSettings(FileName)
+                Dim OpenFlag As Boolean = XmlDoc IsNot Nothing
+                If OpenFlag = False Then StartLoadSettings(FileName)
                 ' Only Accessed is refreshed, but EndLoadSettings writes the document back, so
-                ' listing a file also rewrites it.
+                ' listing a file that this call opened also rewrites it.
                 SetModifyedFlag(False)
-                Dim OpenFlag As Boolean = False
 
                 Dim BaseKey As String = ""
                 Dim ControlName As String = ""
@@ -289,7 +295,7 @@ Public Class clsXmlBuilder
 
                     Next
                 End With
-                EndLoadSettings(FileName)
+                If OpenFlag = False Then EndLoadSettings(FileName)
             End If
         Catch ex As Exception
 
@@ -311,8 +317,10 @@ Public Class clsXmlBuilder
     End Function
 
     Public Function ReadSingleValue(ByVal FileName As String, ByVal BaseKey As String, ByVal ControlName As String, ByVal AttributName As String, ByRef Value As String) As Boolean
-        MutexWaiter(FileName).WaitOne(10000)
-        MutexWaiter(FileName).Reset()
+        SyncLock MutexWaiter(FileName)
+            MutexWaiter(FileName).WaitOne(10000)
+            MutexWaiter(FileName).Reset()
+        End SyncLock
         Dim Result As Boolean = False
         Try
             Dim OpenFlag As Boolean = True
@@ -325,6 +333,7 @@ Public Class clsXmlBuilder
                     SetModifyedFlag(False)
                 End If
                 If SELREREX.String.modString.IsNumeric(BaseKey.Substring(0, 1)) = True Then BaseKey = "A" & BaseKey
+                If SELREREX.String.modString.IsNumeric(ControlName.Substring(0, 1)) = True Then ControlName = "A" & ControlName
                 BaseKey = BaseKey.Replace(" ", "_")
                 ControlName = ControlName.Replace(" ", "_")
                 AttributName = AttributName.Replace(" ", "_")
@@ -347,6 +356,7 @@ Public Class clsXmlBuilder
                             For i As Integer = 0 To 5
                                 SELREREX.AppendLine(Me.GetCallingMethodeString(i))
                             Next
+                            Windows.Forms.MessageBox.Show(SELREREX.ToString)
                         End If
                     End Try
                 End With
@@ -564,7 +574,7 @@ Public Class clsXmlBuilder
     Public Sub EndSaveSettings(ByVal FileName As String)
         Dim IsSaved As Boolean
         Dim FI = New System.IO.FileInfo(FileName)
-        If FI.Attributes <> IO.FileAttributes.ReadOnly Then
+        If FI.Exists = False OrElse (FI.Attributes And IO.FileAttributes.ReadOnly) <> IO.FileAttributes.ReadOnly Then
             Dim T = Date.Now
             Dim N As Integer
             Do
