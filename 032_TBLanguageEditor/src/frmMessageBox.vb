@@ -50,7 +50,7 @@ Public Class frmMessageBox
             Dim Ret As String = ""
             ' A failed or non-string result returns an empty string.
             Try
-                Dim Res As Object = d.EndInvoke(IaR)
+                Dim Res As Object = Me.EndInvoke(IaR)
                 If TypeOf Res Is String Then
                     Ret = CType(Res, String)
                 End If
@@ -136,6 +136,8 @@ Public Class frmMessageBox
                         TimerUnvisible.Enabled = False
                         TimerUnvisible.Enabled = True
                     End If
+                Else
+                    TimerUnvisible.Enabled = False
                 End If
                 CalcFormSizeNow()
                 CenterForm()
@@ -183,7 +185,7 @@ Public Class frmMessageBox
         Height = lblMessageSizeHelper.Height + PH + GroupBoxButtons.Height + (Me.Height - Me.ClientSize.Height) + 50
 
 
-        Height = myTrim(_MinimumSize.Height, Height, _MaximumSize.Height)
+        Height = myTrim(Height, _MinimumSize.Height, _MaximumSize.Height)
         Me.Height = Height
         ' Sizing runs once more after the timer interval, and the tick switches the timer off
         ' again.
