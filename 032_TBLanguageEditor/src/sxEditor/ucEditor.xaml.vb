@@ -76,10 +76,11 @@ Partial Public Class ucsxEditor
         ' Any error opening or parsing the file is swallowed, so the caller gets no signal that
         ' nothing was loaded.
         Try
-            Dim fstream As New FileStream(fi.FullName, FileMode.Open, FileAccess.Read)
+            Using fstream As New FileStream(fi.FullName, FileMode.Open, FileAccess.Read)
             ' The range spans the whole document, so the loaded RTF replaces all existing content.
             range.Load(fstream, System.Windows.DataFormats.Rtf)
             fstream.Close()
+            End Using
         Catch ex As Exception
             ' No valid Rtf
         End Try
