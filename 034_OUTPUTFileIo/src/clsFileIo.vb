@@ -48,7 +48,7 @@ Public Class clsFileIo
             fInfo = New IO.FileInfo(IO.Path.Combine(fInfo.Directory.FullName, filename & ".txt"))
             My.Computer.FileSystem.WriteAllText(fInfo.FullName, s.ToString, False, Encoding.ASCII)
         Catch ex As Exception
-
+            System.Windows.Forms.MessageBox.Show("#Error: " & ex.Message)
         End Try
     End Sub
     Private _FrequencySet As System.Collections.ObjectModel.ObservableCollection(Of FrequencySet)
@@ -210,7 +210,7 @@ Public Class clsFileIo
             End If
             My.Computer.FileSystem.WriteAllText(fi.FullName, sbHeader.ToString, False, Encoding.ASCII)
         Catch ex As Exception
-
+            System.Windows.Forms.MessageBox.Show("#Error: " & ex.Message)
         End Try
     End Sub
 
