@@ -24,6 +24,10 @@ Partial Public Class MainPage
 
     Private Sub Service_DefaultSimpleItemSetCompleted(ByVal sender As Object, ByVal e As DefaultSimpleItemSetCompletedEventArgs) Handles Service.DefaultSimpleItemSetCompleted
 
+        If (e.Error IsNot Nothing) Then
+            Exit Sub
+        End If
+
         Dim item = e.Result
         ' The item starts from the service default and is then given a fixed title.
         item.Title = "Hallo Welt"
