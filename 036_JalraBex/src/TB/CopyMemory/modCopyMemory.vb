@@ -9,7 +9,7 @@ Public Module modCopyMemory
     ''' <param name="InType">Typ der Structure</param>
     ''' <returns>Übersetzter Text als Struktur</returns>
     Private Function StringToStruct(ByVal InString As String, ByVal InType As System.Type) As Object
-        Dim MyEncoder As System.Text.Encoding = New System.Text.ASCIIEncoding()
+        Dim MyEncoder As System.Text.Encoding = System.Text.Encoding.Default
         Dim ByteString() As System.Byte = MyEncoder.GetBytes(InString)
 
         Return ByteToStruct(ByteString, InType)
@@ -22,7 +22,7 @@ Public Module modCopyMemory
     ''' <returns>Ausgabe-Text</returns>
     Private Function StructToString(ByVal Struct As Object) As String
         Dim ByteString() As System.Byte = StructToByte(Struct)
-        Dim UniEncode As System.Text.Encoding = New System.Text.ASCIIEncoding()
+        Dim UniEncode As System.Text.Encoding = System.Text.Encoding.Default
         Dim OutString As String = UniEncode.GetString(ByteString)
         ' Padding and unused fixed-length fields marshal as NUL bytes; turning them into spaces
         ' keeps the text as long as Marshal.SizeOf(Struct).
