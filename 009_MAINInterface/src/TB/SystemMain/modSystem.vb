@@ -105,7 +105,7 @@ Public Module modSystem
     Public Function IsDebug(ByVal assembly As Assembly) As Boolean
         Dim attr As Object()
         attr = assembly.GetCustomAttributes(GetType(DebuggableAttribute), True)
-        If attr Is Nothing OrElse attr.Length = 0 Then Return True
+        If attr Is Nothing OrElse attr.Length = 0 Then Return False
 
         Dim dbg As Object = CType(attr(0), DebuggableAttribute)
         ' Debug builds turn on JIT tracking in the DebuggableAttribute.
@@ -201,9 +201,9 @@ Public Module modSystem
                 tKey = tKey.TrimStart(New Char() {"/"})
             End If
             ' After lowering or trimming, two different arguments can map to the same key, and
-            ' Dictionary.Add throws on a duplicate key.
+            ' the last of them wins.
             If SetKeyToLowerCase Then tKey = tKey.ToLower
-            Ret.Add(tKey, tdin(S))
+            Ret(tKey) = tdin(S)
         Next
         Return Ret
     End Function
@@ -339,15 +339,15 @@ Public Module modSystem
     ''' <remarks>Key: Software\Microsoft\Windows\CurrentVersion\Run - Value: EXEname (ohne Path)</remarks>
     Public Function GetAutoStartApplication() As Boolean
         Try
-            Dim Reg As RegistryKey
             ' Any failure, including a missing Run key that leaves Reg as Nothing, ends in the
             ' Catch and returns False.
-            Reg = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
+            Using Reg As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
             ' The value name is the exe file name without its path, so executables with the same
             ' name in different folders share one entry.
             If Not Reg.GetValue(New IO.FileInfo(Application.ExecutablePath).Name) Is Nothing Then
                 Return True
             End If
+            End Using
         Catch ex As Exception
         End Try
         Return False
@@ -360,8 +360,7 @@ Public Module modSystem
     ''' <remarks>Key: Software\Microsoft\Windows\CurrentVersion\Run - Value: EXEname (ohne Path)</remarks>
     Public Function SetAutoStartApplication(ByVal Active As Boolean) As Integer
         Try
-            Dim Reg As RegistryKey
-            Reg = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
+            Using Reg As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
             Dim RegValue As String = "0"
             If Active Then
                 ' The path is quoted so that spaces survive. GetCommandLineArgs later reads
@@ -374,6 +373,7 @@ Public Module modSystem
                 ' still counts as success.
                 Reg.DeleteValue(New IO.FileInfo(Application.ExecutablePath).Name, False)
             End If
+            End Using
         Catch ex As Exception
             ' Return codes follow the VB boolean convention: 0 means failure and -1 means success.
             Return 0
