@@ -41,7 +41,6 @@ Public Module modWeb
     ''' </summary>
     Public Function HtmlUrlDecode(ByVal s As String) As String
         Dim ret As New System.Text.StringBuilder(s)
-        ret = ret.Replace("&amp;", "&")
         ret = ret.Replace("&lt;", "<")
         ret = ret.Replace("&quot;", """")
         ret = ret.Replace("&#39;", "'")
@@ -53,6 +52,7 @@ Public Module modWeb
         ret = ret.Replace("&Auml;", "Ä")
         ret = ret.Replace("&Uuml;", "Ü")
         ret = ret.Replace("&Ouml;", "Ö")
+        ret = ret.Replace("&amp;", "&")
         Return ret.ToString
     End Function
 
@@ -241,11 +241,12 @@ Public Module modWeb
     ''' <param name="URL">Pfad oder Url der Datei</param>
     ''' <returns>ByteArray der Datei</returns>
     Public Function ReadFileFromWebSite(ByVal URL As String) As Byte()
-        ' Taken for file URIs and for strings that contain a backslash but no forward slash. The
-        ' URL itself is then passed as Content to the overload above, so the local file is
-        ' overwritten with it.
+        ' Taken for file URIs and for strings that contain a backslash but no forward slash. An
+        ' existing local file is read without locking it; otherwise the URL itself is passed as
+        ' Content to the overload above.
         If URL.StartsWith(System.Uri.UriSchemeFile) OrElse (URL.Contains("/") OrElse Not URL.Contains("\")) = False Then
             Dim localpath As String = New System.Uri(URL).LocalPath
+            If IO.File.Exists(localpath) Then Return ReadFileWithoutLock(localpath)
             Return ReadFileFromWebSite(localpath, URL)
         End If
         Dim httpRequest As HttpWebRequest
@@ -284,17 +285,21 @@ Public Module modWeb
 
     Public Function ReadFileFromWebSite_Old(ByVal Url As String) As Byte()
         Dim ret As New List(Of Char)
+        Dim response As WebResponse = Nothing
+        Dim reader As StreamReader = Nothing
         Try
             Dim BufferLength = 1024
             Dim request As WebRequest = WebRequest.Create(Url)
-            Dim response As WebResponse = request.GetResponse
-            Dim reader As New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
+            response = request.GetResponse
+            reader = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
 
             While True
                 If reader.EndOfStream Then Exit While
-                Dim buffer(Math.Min(reader.Peek, BufferLength - 1)) As Char
-                reader.Read(buffer, 0, buffer.Length)
-                ret.AddRange(buffer)
+                Dim buffer(BufferLength - 1) As Char
+                Dim count As Integer = reader.Read(buffer, 0, buffer.Length)
+                For i = 0 To count - 1
+                    ret.Add(buffer(i))
+                Next
             End While
 
             request = Nothing
@@ -302,6 +307,9 @@ Public Module modWeb
             reader = Nothing
         Catch ex As Exception
             Debug.WriteLine("error in modTB:ReadWebSite: " & ex.Message & " url=" & Url)
+        Finally
+            If reader IsNot Nothing Then reader.Dispose()
+            If response IsNot Nothing Then response.Close()
         End Try
         ' On failure this returns an empty array, not Nothing.
         Dim enc = System.Text.Encoding.Default
@@ -323,9 +331,9 @@ Public Module modWeb
             Dim bys() As Byte = p.GetAddressBytes
             Dim strMac As String = ""
             For i = 0 To bys.Length - 1
-                ' "X" does not pad with zeros, so bytes 00 1A 2B give "01A2B"; different addresses
-                ' can therefore produce the same string.
-                strMac &= bys(i).ToString("X")
+                ' "X2" pads each byte to two digits, so bytes 00 1A 2B give "001A2B" and different
+                ' addresses produce different strings.
+                strMac &= bys(i).ToString("X2")
             Next
             If Not String.IsNullOrEmpty(strMac.Trim) Then
                 LastMacAddress = strMac
@@ -364,7 +372,7 @@ Public Module modWeb
         For Each proxy In GetProxyNames()
             Try
                 proxy = IpAddress(proxy)
-                If (Not String.IsNullOrEmpty(proxy)) Then ret.Add(proxy)
+                If (Not String.IsNullOrEmpty(proxy)) AndAlso proxy <> "127.0.0.1" Then ret.Add(proxy)
             Catch ex As Exception
 
             End Try
