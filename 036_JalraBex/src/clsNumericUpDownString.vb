@@ -14,7 +14,11 @@ Public Class clsNumericUpDownString
         If TypeOf _ValueInfo Is ValueInfoSingle Then vi = CType(_ValueInfo, ValueInfoSingle)
         If vi Is Nothing Then Return ValueToTrim
         ' Read as a Single and written back, so "5.0" may return as "5".
-        Return CStr(vi.Trimvalue(CSng(ValueToTrim)))
+        Try
+            Return CStr(vi.Trimvalue(CSng(ValueToTrim)))
+        Catch ex As InvalidCastException
+            Return ValueToTrim
+        End Try
     End Function
 
     Protected Overrides Function ValueToString(ByVal Value As String) As String
