@@ -91,15 +91,15 @@ Public Class BoolToVisConverter
             End If
         End If
 
-        Dim IntValue As Long
+        Dim NumValue As Double
         ' Numbers map to False for zero and True otherwise; for example 0 gives False and 3
         ' gives True. A Boolean is skipped so it is not parsed again.
         If Not TypeOf (value) Is Boolean AndAlso Information.IsNumeric(value) Then
             Dim valInt As String = CStr(value)
 
 
-            Integer.TryParse(valInt, IntValue)
-            If IntValue = 0 Then
+            Double.TryParse(valInt, NumValue)
+            If NumValue = 0 Then
                 value = False
             Else
                 value = True
