@@ -257,7 +257,7 @@ Module modImaging
                 Case 4 'With Alpha
 
                     If (bm.PixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppArgb) Then
-                        Writebmp = New WriteableBitmap(rect.Width, rect.Height, 96.0, 96.0, PixelFormats.Pbgra32, Nothing)
+                        Writebmp = New WriteableBitmap(rect.Width, rect.Height, 96.0, 96.0, PixelFormats.Bgra32, Nothing)
                     ElseIf (bm.PixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppPArgb) Then
                         Writebmp = New WriteableBitmap(rect.Width, rect.Height, 96.0, 96.0, PixelFormats.Pbgra32, Nothing)
                     Else
@@ -496,12 +496,37 @@ Module modImaging
         ' copy the Wpf ImageData into our Bitmap
         source.CopyPixels(System.Windows.Int32Rect.Empty, ptr, bmpData.Height * bmpData.Stride, bmpData.Stride)
 
+        ' Rgb48 and Rgba64 store R first; GDI+ stores B first.
+        If source.Format = PixelFormats.Rgb48 Then
+            SwapRedBlue16(ptr, bmpData.Width, bmpData.Height, bmpData.Stride, 6)
+        ElseIf source.Format = PixelFormats.Rgba64 Then
+            SwapRedBlue16(ptr, bmpData.Width, bmpData.Height, bmpData.Stride, 8)
+        End If
+
         ' Unlock the bits.
         bm.UnlockBits(bmpData)
 
         Return bm
 
     End Function
+
+    Private Sub SwapRedBlue16(ByVal ptr As IntPtr, ByVal width As Integer, ByVal height As Integer, ByVal stride As Integer, ByVal bytesPerPixel As Integer)
+        Dim row(stride - 1) As Byte
+        For y As Integer = 0 To height - 1
+            Dim rowPtr As IntPtr = IntPtr.Add(ptr, y * stride)
+            Marshal.Copy(rowPtr, row, 0, stride)
+            For x As Integer = 0 To width - 1
+                Dim i As Integer = x * bytesPerPixel
+                Dim b0 As Byte = row(i)
+                Dim b1 As Byte = row(i + 1)
+                row(i) = row(i + 4)
+                row(i + 1) = row(i + 5)
+                row(i + 4) = b0
+                row(i + 5) = b1
+            Next x
+            Marshal.Copy(row, 0, rowPtr, stride)
+        Next y
+    End Sub
 
 #End Region
 
