@@ -56,7 +56,8 @@ Public Class AppSettings
         Dim TryToCreate As Boolean = True
         Dim Worked As Boolean
 
-        ' Runs at most twice: the second attempt follows recreating the file.
+        ' Runs at most twice: the second attempt follows recreating a file that holds no XML, or
+        ' retries an existing one.
         SyncLock FileLock
         Do
             If fiDocuments.Directory.Exists = False Then CreateDirectories(fiDocuments.Directory)
@@ -77,11 +78,22 @@ Public Class AppSettings
                 Exit Do
 
             ElseIf TryToCreate Then
-                ' Rewriting the file discards every other stored key.
+                ' Rewriting the file discards every other stored key, so only a file that is no
+                ' XML document is rewritten.
                 TryToCreate = False
                 fiDocuments.Refresh()
 
-                If fiDocuments.Exists Then fiDocuments.Delete()
+                If fiDocuments.Exists Then
+                    Try
+                        Dim LDoc As New XmlDocument
+                        LDoc.Load(fiDocuments.FullName)
+                        Continue Do
+                    Catch ex As XmlException
+                        fiDocuments.Delete()
+                    Catch ex As Exception
+                        Continue Do
+                    End Try
+                End If
 
 
                 cXml.StartSaveSettings(fiDocuments.FullName, False)
