@@ -51,8 +51,8 @@ Public Module modMath
 
         'Get angle at left base
         Function GetLeftBaseRadianAngle() As Double
-            ' Asin only returns values from 0 to π/2, so this angle is always the acute one even
-            ' when the left base angle is obtuse. In the example 4/5 gives 0.93 rad.
+            ' Acos of the left offset (a − b − x) over the left leg runs from 0 to π, so an obtuse
+            ' left base angle is kept. In the example 3/5 gives 0.93 rad.
             GetLeftBaseRadianAngle = System.Math.Round(LeftBaseAngle(), 2)
         End Function 'GetLeftBaseRadianAngle
 
@@ -63,15 +63,14 @@ Public Module modMath
 
         ' The unrounded angles, in radians; the radian and degree forms each round their own result.
         Private Function LeftBaseAngle() As Double
-            Return System.Math.Asin(GetHeight() / m_LeftLeg)
+            Return System.Math.Acos((m_LongBase - m_ShortBase - GetRightSmallBase()) / m_LeftLeg)
         End Function
 
         Private Function RightBaseAngle() As Double
             Dim RightBase As Double = GetRightSmallBase()
-            ' Law of cosines on the right-leg triangle. Because h² = d² − x², this reduces to x/d:
-            ' 3/5 gives Acos(0.6) ≈ 0.93. A negative x gives an obtuse angle. x = 0 gives 0/0,
-            ' which is NaN.
-            Dim AngleToChange As Double = (System.Math.Pow(m_RightLeg, 2) + System.Math.Pow(RightBase, 2) - System.Math.Pow(GetHeight(), 2)) / (2 * RightBase * m_RightLeg)
+            ' Right-leg triangle: the cosine is x/d, so 3/5 gives Acos(0.6) ≈ 0.93. A negative x
+            ' gives an obtuse angle, and x = 0 a right angle.
+            Dim AngleToChange As Double = RightBase / m_RightLeg
             Return System.Math.Acos(AngleToChange)
         End Function
         'Convert angle to degree at left base
@@ -737,15 +736,15 @@ Public Module modMath
     ''' <remarks></remarks>
     Public Function IsLarger(ByVal V1 As String, ByVal V2 As String) As Boolean
         Dim i As Integer, Max As Integer
-        ' Characters are compared by code only over the shorter length. When one string is a
-        ' prefix of the other, the result is False in both directions, so "ab" vs "a" is False.
+        ' Characters are compared by code over the shorter length. When one string is a prefix
+        ' of the other, the longer one is larger, so "ab" vs "a" is True.
         Max = V1.Length
         If V2.Length < Max Then Max = V2.Length
         For i = 1 To Max
             If Asc(Mid(V1, i, 1)) > Asc(Mid(V2, i, 1)) Then Return True
-            If Asc(Mid(V1, i, 1)) < Asc(Mid(V2, i, 1)) Then Exit For
+            If Asc(Mid(V1, i, 1)) < Asc(Mid(V2, i, 1)) Then Return False
         Next
-        Return False
+        Return V1.Length > V2.Length
     End Function
 
     ''' <summary>
@@ -1037,7 +1036,7 @@ Public Module modMath
                 Exit For
             End If
         Next i
-        Select Case MultiplierChar.ToLower
+        Select Case MultiplierChar.Trim.ToLower
             Case "" : iValue = iValue
             Case "hz" : iValue = iValue
             Case "khz" : iValue *= 1000
