@@ -511,14 +511,15 @@ Public Class clsXmlBuilder
         GetFullFile = New List(Of String)
         Dim LItem As String
         Dim LItems As New Dictionary(Of String, Object)
+        Dim LPendingDoc As XmlDocument = XmlDoc
 
         Try
 
 
             If File.Exists(FileName) = False Then Exit Try
 
-            ' Always reloads from disk and replaces XmlDoc, so unsaved changes of an open session
-            ' are not seen and are dropped.
+            ' Always reloads from disk, so unsaved changes of an open session are not listed; the
+            ' session's document is put back at the end.
             Try
                 StartLoadSettings(FileName)
             Catch
@@ -634,6 +635,7 @@ Public Class clsXmlBuilder
 
         End Try
 
+        XmlDoc = LPendingDoc
         MutexWaiter(FileName).Set()
 
 
@@ -757,6 +759,7 @@ Public Class clsXmlBuilder
                         For Index = 0 To 5
                             LCallstack.AppendLine(GetCallingMethodeString(Index))
                         Next
+                        MessageBox.Show(ex.Message & LCallstack.ToString)
 
                     End If
 
@@ -1219,7 +1222,7 @@ Public Class clsXmlBuilder
     End Sub
 
     ''' <summary>
-    ''' When True, ReadSingleValue skips collecting call context after a read error.
+    ''' When True, ReadSingleValue shows no message with the call context after a read error.
     ''' </summary>
     Public HideError As Boolean
 End Class

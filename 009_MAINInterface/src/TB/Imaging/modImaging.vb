@@ -54,7 +54,7 @@ Namespace TB.Imaging
 			Dim PosOffset As Integer = 0
 			Dim CharPos As Integer
 			For CharPos = 0 To RtbWork.TextLength - 1
-				If RtbWork.Text.Substring(CharPos) = vbCr Then
+				If CharPos < RtbWork.TextLength AndAlso RtbWork.Text.Substring(CharPos, 1) = vbCr Then
 					RtbWork.SelectionStart = CharPos
 					RtbWork.SelectionLength = 1
 					RtbWork.SelectedText = String.Empty
@@ -241,6 +241,7 @@ Namespace TB.Imaging
 				Loop
 			End Using
 
+			OffsetBrush.Dispose()
 			RtbWork.Dispose()
 			If OwnDummy Then
 				RtbDummy.Dispose()
@@ -1024,13 +1025,13 @@ Namespace TB.Imaging
 		End Structure
 
 		Public Function Bitmap_To_ImageDataInfoStructure(ByVal bm As Bitmap) As ImageDataInfoStructure
+			Dim ImgStruck As New ImageDataInfoStructure
 			Try
-				Dim ImgStruck As New ImageDataInfoStructure
 				Dim ImgData() As Byte
 
 				' ErrorNumberOfFunction records the last step reached: 1 start, 2 valid bitmap, 3
 				' data copied, 4 pointer taken, 0 done. After a caught exception the function
-				' returns a zeroed structure.
+				' returns the structure with the step it failed at.
 				ImgStruck.ErrorNumberOfFunction = 1
 
 				If (Not bm Is Nothing) AndAlso (Not bm.Size.IsEmpty) Then
@@ -1071,6 +1072,7 @@ Namespace TB.Imaging
 				MsgBox("Error in modImaging:Bitmap_To_ImageDataInfoStructure: " & ex.Message)
 			End Try
 
+			Return ImgStruck
 		End Function
 
 		''' <summary>
@@ -1140,11 +1142,11 @@ Namespace TB.Imaging
 			' Draw faded image at final position
 			Using G As Graphics = Graphics.FromImage(bmSrc1)
 				' Draws into bmSrc1 itself, so the caller's bitmap is changed and returned. The
-				' target rectangle uses bmSrc2's size and the source rectangle bmSrc1's, which is
-				' why both must be the same size.
+				' target and source rectangles both use bmSrc2's size, so it is drawn unscaled at the
+				' top left.
 				rect = New Rectangle(0, 0, bmSrc2.Width, bmSrc2.Height)
 				imgAttr.SetColorMatrix(NewColorMatrix)
-				G.DrawImage(bmSrc2, rect, 0, 0, bmSrc1.Width, bmSrc1.Height, GraphicsUnit.Pixel, imgAttr)
+				G.DrawImage(bmSrc2, rect, 0, 0, bmSrc2.Width, bmSrc2.Height, GraphicsUnit.Pixel, imgAttr)
 			End Using
 
 			imgAttr.Dispose()
@@ -1263,6 +1265,7 @@ Namespace TB.Imaging
 			Dim img As Image = CaptureScreen(handle)
 
 			img.Save(filename, format)
+			img.Dispose()
 		End Sub
 
 		''' <summary>

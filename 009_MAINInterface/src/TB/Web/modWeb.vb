@@ -218,8 +218,8 @@ Public Module modWeb
             ret = ""
 
             For i As Integer = 0 To bytes.Length - 1
-                ' "X" does not pad, so bytes 00-1A-2B-03-04-05 give "01A2B345".
-                ret += bytes(i).ToString("X")
+                ' "X2" pads each byte, so bytes 00-1A-2B-03-04-05 give "001A2B030405".
+                ret += bytes(i).ToString("X2")
             Next
 
             If String.IsNullOrEmpty(ret.Trim()) = False Then
@@ -436,11 +436,12 @@ Public Module modWeb
 
     Public Function ReadFileFromWebSite(URL As String) As Byte()
         ' OrElse binds looser than AndAlso. Either the text starts with "file", or it has a
-        ' backslash and no slash. In both cases it is handled on disk, with the URL text as
-        ' Content.
+        ' backslash and no slash. In both cases it is handled on disk: an existing file is read,
+        ' otherwise the URL text goes to the overload above as Content.
         If URL.StartsWith(Uri.UriSchemeFile) = True OrElse URL.Contains("/") = False AndAlso URL.Contains("\") = True Then
             Dim Requested As New Uri(URL)
             Dim localpath As String = Requested.LocalPath()
+            If File.Exists(localpath) Then Return ReadFileWithoutLock(localpath)
             Return ReadFileFromWebSite(localpath, URL)
         End If
 

@@ -169,8 +169,8 @@ Public Interface IDispatch
 	''' GetIDsOfNames and Invoke instead return it as an Integer.
 	''' </summary>
 	Function GetTypeInfo(<MarshalAs(UnmanagedType.U4)> ByVal iTInfo As Integer, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer) As System.Runtime.InteropServices.ComTypes.ITypeInfo
-	<PreserveSig()> Function GetIDsOfNames(ByRef riid As System.Guid, ByVal rgsNames() As String, <MarshalAs(UnmanagedType.U4)> ByVal cNames As Integer, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer, ByVal rgDispId() As Integer) As Integer
-	<PreserveSig()> Function Invoke(ByVal dispIdMember As Integer, ByRef riid As System.Guid, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer, <MarshalAs(UnmanagedType.U4)> ByVal dwFlags As Integer, ByRef pDispParams As System.Runtime.InteropServices.ComTypes.DISPPARAMS, <Out()> ByVal pVarResult() As Object, ByRef pExcepInfo As System.Runtime.InteropServices.ComTypes.EXCEPINFO, <Out()> ByVal pArgErr() As IntPtr) As Integer
+	<PreserveSig()> Function GetIDsOfNames(ByRef riid As System.Guid, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.LPWStr, SizeParamIndex:=2)> ByVal rgsNames() As String, <MarshalAs(UnmanagedType.U4)> ByVal cNames As Integer, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer, <Out(), MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=2)> ByVal rgDispId() As Integer) As Integer
+	<PreserveSig()> Function Invoke(ByVal dispIdMember As Integer, ByRef riid As System.Guid, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer, <MarshalAs(UnmanagedType.U4)> ByVal dwFlags As Integer, ByRef pDispParams As System.Runtime.InteropServices.ComTypes.DISPPARAMS, <Out(), MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.Struct)> ByVal pVarResult() As Object, ByRef pExcepInfo As System.Runtime.InteropServices.ComTypes.EXCEPINFO, <Out(), MarshalAs(UnmanagedType.LPArray)> ByVal pArgErr() As IntPtr) As Integer
 End Interface
 
 
