@@ -603,6 +603,12 @@ Public Class clsLorsatroDeviceFS2
             fMessageBox.Dispose()
             fMessageBox = Nothing
         End If
+        TmrStart.Stop()
+        TmrCheckIsReady.Stop()
+        TmrStateCheck.Stop()
+        TmrProgressWaiter.Stop()
+        TmrGuiControlsReady.Stop()
+        TmrExecute.Stop()
         MyBase.Dispose(disposing)
     End Sub
 
@@ -1098,7 +1104,7 @@ Public Class clsLorsatroDeviceFS2
     ''' </summary>
     Private Sub TmrStateCheckInterval_Tick(sender As Object, e As System.EventArgs) Handles TmrProgressWaiter.Tick
         If Run = False Then
-            TmrStateCheck.Stop()
+            TmrProgressWaiter.Stop()
             Exit Sub
         End If
         Dim _Newvalue As Integer = ReadyIndicatorValuePercent
