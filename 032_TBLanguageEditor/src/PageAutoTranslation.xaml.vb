@@ -108,6 +108,9 @@ Public Class PageAutoTranslation
       If Now.Subtract(_LastDownload).TotalMinutes < 1 Then
         GoTo Fin
       End If
+      ' A stalled client refuses new requests; a new one also drops the late answer for another row.
+      Web.CancelAsync()
+      Web = New WebClient
     End If
     _LastDownload = Now
     _IsDownloading = True
@@ -207,7 +210,7 @@ Fin:
         ' tags. An empty match keeps the old suggestion.
         Dim _result As String = modString.ExtractStringFromString(result, Ind, "<d:Text m:type=""Edm.String"">", "</d:Text>")
         If Not String.IsNullOrEmpty(_result) Then
-          Wi.TranslatedSuggestion = ParseResult(_result)
+          Wi.TranslatedSuggestion = ParseResult(WebUtility.HtmlDecode(_result))
           cShared._ContentChanged = True
         End If
       Else
