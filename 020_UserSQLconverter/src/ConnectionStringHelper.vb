@@ -59,7 +59,7 @@ Public Class ConnectionStringHelper
 
           ConfigurationManager.ConnectionStrings.Add(NewConnectionStringSetting)
         Catch ex As Exception
-          ex = ex
+          MessageBox.Show("#Error: Database connection could not be set" & vbCrLf & ex.Message)
         End Try
       End If
     Else

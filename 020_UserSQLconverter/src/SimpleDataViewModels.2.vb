@@ -215,13 +215,13 @@ Public Class UserInfo2014ViewModelItems
     End Sub
     ''' <summary>
     ''' Each failing statement before Item.Save is skipped and the next one runs, while errors from
-    ''' Item.Save reach the caller. Every save resets both dates to now, sets ActiveAdmin so the profile is
-    ''' listed on the next load, and sets Title to "Private".
+    ''' Item.Save reach the caller. Every save sets DateModified (and DateCreated when not set) to now, sets
+    ''' ActiveAdmin so the profile is listed on the next load, and sets Title to "Private".
     ''' </summary>
     Public Sub Save(ByVal Item As UserInfo2014ViewModelItem)
         On Error Resume Next
         Item.ActiveAdmin = True
-        Item.DateCreated = Date.Now
+        If Item.DateCreated = Nothing Then Item.DateCreated = Date.Now
         Item.DateModified = Date.Now
         Item.Title = "Private"
 

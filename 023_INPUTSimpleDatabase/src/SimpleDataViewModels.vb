@@ -28,6 +28,19 @@ Public Class SimpleDataViewModels
         FilteredItems = CollectionViewSource.GetDefaultView(Items)
     End Sub
 
+    ' Items read by the last load, the file section number each one came from, and that file.
+    Private _LoadedItems As New List(Of SimpleDataViewModel)
+    Private _LoadedSections As New List(Of Integer)
+    Private _LoadedFile As String = ""
+
+    Private Function SectionIndexOf(fi As IO.FileInfo, it As SimpleDataViewModel, defaultIndex As Integer) As Integer
+        If fi.FullName <> _LoadedFile Then Return defaultIndex
+        For k As Integer = 0 To _LoadedItems.Count - 1
+            If _LoadedItems(k) Is it Then Return _LoadedSections(k)
+        Next
+        Return defaultIndex
+    End Function
+
     Public Property FilteredItems As ICollectionView
     Public Property IsDataLoaded As Boolean
     Private WithEvents _Nav As Windows.Navigation.NavigationService
@@ -325,6 +338,7 @@ Public Class SimpleDataViewModels
             Dim fi = DirectCast(ThObj, IO.FileInfo)
             Dim tmr As DateTime = DateTime.Now
             Dim L As New List(Of SimpleDataViewModel)
+            Dim LS As New List(Of Integer)
 #Disable Warning BC42016
             Dim cXml As New clsXmlBuilder
 #Enable Warning BC42016
@@ -374,6 +388,7 @@ Public Class SimpleDataViewModels
                                 ' rows would split one item into several.
                                 If newItemNum <> oldItemNum Then
                                     AddItem(L, IT, fs)
+                                    If LS.Count < L.Count Then LS.Add(oldItemNum)
 
                                     fs = Nothing
                                     IT = New SimpleDataViewModel
@@ -463,8 +478,10 @@ Public Class SimpleDataViewModels
 
                 ' Flushes the last item, which has no following item number to trigger AddItem.
                 AddItem(L, IT, fs)
+                If LS.Count < L.Count Then LS.Add(oldItemNum)
 
                 cXml.EndLoadSettings(fi.FullName)
+                _LoadedItems = L : _LoadedSections = LS : _LoadedFile = fi.FullName
 
                 ' Items are added through the dispatcher; each Add fires _Items_CollectionChanged,
                 ' which sets Id and SaveNeeded.
@@ -676,14 +693,14 @@ Public Class SimpleDataViewModels
 
                 For i1 As Integer = 0 To Items.Count - 1
                     Dim l = Items(i1)
-                    ' The XML key uses the list index i1, as Save does, so the file must match the
-                    ' current Items order.
+                    ' The XML key is the section number the item was loaded from, or the list
+                    ' index i1, as Save does.
                     If D.ContainsKey(l.UniqueHash) Then
                         Dim c As Integer = D.Item(l.UniqueHash)
                         ' The property is set through the dispatcher; the file is changed directly
                         ' here.
                         If Dispatcher IsNot Nothing Then Dispatcher.BeginInvoke(Sub() l.StatisticCountPublic = c)
-                        cXmlF.Modify(fi.FullName, "SimpleDataViewModel" & i1.ToString, "Main", "StatisticCountPublic", c.ToString("0"))
+                        cXmlF.Modify(fi.FullName, "SimpleDataViewModel" & SectionIndexOf(fi, l, i1).ToString, "Main", "StatisticCountPublic", c.ToString("0"))
                     End If
                 Next
                 cXmlF.EndSaveSettings(fi.FullName)
@@ -760,7 +777,7 @@ Public Class SimpleDataViewModels
                 If l.StatisticCountLocalChanged Then
                     l.StatisticCountLocalChanged = False
                     newSt &= l.UniqueHash & ";"
-                    cXmlFactory.Modify("SimpleDataViewModel" & i1.ToString, "Main", "StatisticCountLocal", l.StatisticCountLocal.ToString("0"))
+                    cXmlFactory.Modify("SimpleDataViewModel" & SectionIndexOf(fi, l, i1).ToString, "Main", "StatisticCountLocal", l.StatisticCountLocal.ToString("0"))
                 End If
             End If
             ' For example, 200 items at i1 = 99 give 49.5; the final 100 is set after the loop.
@@ -773,6 +790,7 @@ Public Class SimpleDataViewModels
 
 
         Next
+        If Not StatisticOnly AndAlso fi.FullName = _LoadedFile Then _LoadedItems = New List(Of SimpleDataViewModel) : _LoadedSections = New List(Of Integer)
         cXmlFactory.Modify("MainInfo", "Database", "ItemCount", Items.Count.ToString)
 
         If newCXmlFactory Then cXmlFactory.Dispose()

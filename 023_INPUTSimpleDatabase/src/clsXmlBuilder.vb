@@ -393,10 +393,9 @@ Public Class clsXmlBuilder
         ' ist  eine xml Variable bereits offen?
         Try
             If System.IO.File.Exists(FileName) Then
-                ' Replaces any document opened by StartSaveSettings, and EndLoadSettings clears it
-                ' below, so do not call this between StartSaveSettings and EndSaveSettings.
-                ' Unsaved changes would be lost.
-                Call StartLoadSettings(FileName)
+                ' A document opened by StartSaveSettings is listed as it stands and left open.
+                Dim OpenFlag As Boolean = XmlDoc IsNot Nothing
+                If OpenFlag = False Then Call StartLoadSettings(FileName)
                 SetModifyedFlag(False)
 
                 Dim FoundFirst As Boolean = False
@@ -465,7 +464,7 @@ Public Class clsXmlBuilder
                 End With
 
                 ' Writes the file back so the updated Accessed values persist.
-                EndLoadSettings(FileName)
+                If OpenFlag = False Then EndLoadSettings(FileName)
             End If
         Catch ex As Exception
         End Try

@@ -177,7 +177,9 @@ Public Class DynamicButtonHelper
 				udBox.Maximum = vp.Maximum
 				udBox.Interval = vp.Interval
 				udBox.DefaultValue = vp.Default
-				udBox.Value = vp.GetValue(gObject.ValueText)
+				Dim udValue As Double = 0
+				Double.TryParse(gObject.ValueText,udValue)
+				udBox.Value = udValue
 				udBox.Title = gObject.Title
 				udBox.imgIcon.Source = GetImageForButton(udBox.Title)
 				gObject.FrameWorkElementTarget = udBox
