@@ -92,6 +92,7 @@ Namespace TB.SystemMain.Language
                             If (item.File.FullName = LanguageShortIndicator) Or
                                (item.File.Name = LanguageShortIndicator) Then
                                 SelectedLanguageItem = item
+                                item.Load()
                                 Exit For
                             End If
                         End If
@@ -103,6 +104,7 @@ Namespace TB.SystemMain.Language
 #Region "Constructors"
 
         Private Sub Initialize()
+            If TmrLoadDefaultEnglish IsNot Nothing Then TmrLoadDefaultEnglish.Dispose()
             TmrLoadDefaultEnglish = New Timers.Timer
             ' 15000 ms, the delay before a default language is applied. No SynchronizingObject is
             ' set, so Elapsed is raised on a thread-pool thread.
@@ -178,7 +180,7 @@ Namespace TB.SystemMain.Language
 
             If tmp.Length < 4 OrElse
                Not tmp.Substring(tmp.Length - 4).Contains(".") Then
-                tmp &= "language.ini"
+                tmp = IO.Path.Combine(tmp, "language.ini")
             End If
 
             Dim x As New IO.FileInfo(tmp)
@@ -434,7 +436,7 @@ Namespace TB.SystemMain.Language
             FileName &= ".lan"
 
             Dim Lang As New clsWordItems
-            Lang.File = New FileInfo(IO.Path.Combine(DataBaseFolder, FileName))
+            Lang.File = New FileInfo(IO.Path.Combine(If(String.IsNullOrEmpty(DataBaseFolder), modSystem.AppPath & "language\", DataBaseFolder), FileName))
             Lang.Save()
 
             Return Lang.File
@@ -507,6 +509,7 @@ Namespace TB.SystemMain.Language
                                 Dim item As New clsWordItem
                                 item.Key = Key
                                 Me.SelectedLanguageItem.WordCollection.Add(item)
+                                _DataChanged = True
                             End If
                         End If
 
@@ -558,6 +561,8 @@ Namespace TB.SystemMain.Language
             If Not Me.disposedValue Then
                 If disposing Then
                     If TmrLoadDefaultEnglish IsNot Nothing Then TmrLoadDefaultEnglish.Dispose()
+                    If BW_Load IsNot Nothing Then BW_Load.Dispose()
+                    BW_SelectedLanguageEvent.Dispose()
                     DoAutoSaveLanguageItems()
                 End If
             End If
