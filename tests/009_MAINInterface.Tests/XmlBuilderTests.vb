@@ -49,4 +49,19 @@ Public Class XmlBuilderTests
         Assert.True(New MAINInterface.clsXmlBuilder().ReadSingleValue(FileName, "frmMain", "txtName", "Text", Value))
         Assert.Equal("Four", Value)
     End Sub
+
+    ' Listing the file while a save session is open must not drop the session's changes.
+    <Fact>
+    Public Sub GetFullFile_DuringSaveSession_KeepsTheSessionChanges()
+        Dim Writer As New MAINInterface.clsXmlBuilder
+        Assert.True(Writer.Modify(FileName, "frmMain", "txtName", "Text", "One"))
+        Assert.True(Writer.StartSaveSettings(FileName, False))
+        Assert.True(Writer.Modify(FileName, "frmMain", "txtName", "Text", "Two"))
+        Writer.GetFullFile(FileName)
+        Writer.EndSaveSettings(FileName)
+
+        Dim Value As String = Nothing
+        Assert.True(New MAINInterface.clsXmlBuilder().ReadSingleValue(FileName, "frmMain", "txtName", "Text", Value))
+        Assert.Equal("Two", Value)
+    End Sub
 End Class

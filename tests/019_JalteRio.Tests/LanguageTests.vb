@@ -65,4 +65,58 @@ Public Class LanguageTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub LoadFromFile_LoadsTheWords_SoSetWordKeepsTheOthers()
+        Dim Folder As IO.DirectoryInfo = NewFolder()
+        Try
+            Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
+                                                .WordCollection = New List(Of clsWordItem)}
+            Items.WordCollection.Add(New clsWordItem With {.Key = "Hello", .TranslatedLanguage = "Hallo"})
+            Items.WordCollection.Add(New clsWordItem With {.Key = "No", .TranslatedLanguage = "Nein"})
+            Items.Save()
+
+            Dim Language As New clsLanguage2011
+            Language.DataBaseFolder = Folder.FullName
+            Language.IniFileName = IO.Path.Combine(Folder.FullName, "language.ini")
+            Language.LoadFromFile("de - German.lan")
+            Assert.True(Language.SetWord("Hello", "Guten Tag"))
+            Language.Dispose()
+
+            Dim Reread As New clsWordItems With {.File = New IO.FileInfo(Items.File.FullName)}
+            Dim Value As String = Nothing
+            Assert.True(Reread.GetWord("Hello", Value))
+            Assert.Equal("Guten Tag", Value)
+            Assert.True(Reread.GetWord("No", Value))
+            Assert.Equal("Nein", Value)
+        Finally
+            Folder.Delete(True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReadKeysFromRegisteredControls_NewKeysAreSavedOnDispose()
+        Dim Folder As IO.DirectoryInfo = NewFolder()
+        Try
+            Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
+                                                .WordCollection = New List(Of clsWordItem)}
+            Items.WordCollection.Add(New clsWordItem With {.Key = "Hello", .TranslatedLanguage = "Hallo"})
+            Items.Save()
+
+            Dim Language As New clsLanguage2011
+            Language.DataBaseFolder = Folder.FullName
+            Language.IniFileName = IO.Path.Combine(Folder.FullName, "language.ini")
+            Language.SelectedLanguageItem = Language.GetAvailableLanguages.Single
+            Language.SelectedLanguageItem.Load()
+            AddHandler Language.ReadKeys, Sub(ByRef Keys As List(Of String)) Keys.Add("Main btnNew")
+            Language.ReadKeysFromRegisteredControls()
+            Language.Dispose()
+
+            Dim Reread As New clsWordItems With {.File = New IO.FileInfo(Items.File.FullName)}
+            Reread.Load()
+            Assert.Equal({"Hello", "Main btnNew"}, Reread.WordCollection.Select(Function(w) w.Key).ToArray)
+        Finally
+            Folder.Delete(True)
+        End Try
+    End Sub
+
 End Class

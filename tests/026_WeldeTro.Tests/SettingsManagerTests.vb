@@ -85,6 +85,20 @@ Public Class SettingsManagerTests
         Assert.True(m.DoLoad)
     End Sub
 
+    <Fact>
+    Public Sub DoSave_WhileNotConnected_IsClearedSoALaterSaveRequestCounts()
+        ' Not connected and not running: the 200 ms save timer writes nothing and must clear DoSave.
+        Dim m As New clsSettingsManager
+        m.DoSave = True
+        Dim frame As New System.Windows.Threading.DispatcherFrame
+        Dim stopper As New System.Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(800)}
+        AddHandler stopper.Tick, Sub() frame.Continue = False
+        stopper.Start()
+        System.Windows.Threading.Dispatcher.PushFrame(frame)
+        stopper.Stop()
+        Assert.False(m.DoSave)
+    End Sub
+
     <Theory>
     <InlineData(Nothing, Nothing, 0)>
     <InlineData(1, 1, 0)>

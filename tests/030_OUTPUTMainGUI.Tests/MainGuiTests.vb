@@ -68,6 +68,14 @@ Public Class MainGuiHelperTests
         Assert.Equal("1", h.GetItem("Main Key;", "Sub Key"))
     End Sub
 
+    ' A plain read (two-argument GetItem) of a missing key must not write it to the file or cache.
+    <Fact>
+    Public Sub ButtonLayout_GetItem_PlainReadDoesNotCreateTheKey()
+        Dim h As New ButtonLayoutHelper()
+        Assert.Equal("", h.GetItem("ButtonStyle", "Missing"))
+        Assert.Empty(h.dic)
+    End Sub
+
     <Theory>
     <InlineData("a<b>&""c'", "a&lt;b&gt;&amp;&quot;c&apos;")>
     <InlineData("&lt;", "&amp;lt;")>

@@ -187,4 +187,62 @@ Public Class LanguageTests
         Assert.Equal(MineAfter, a.English)
         Assert.Equal(TheirsAfter, b.English)
     End Sub
+
+    <Fact>
+    Public Sub SetWord_OnAnExistingKey_IsSavedOnDispose()
+        Using Lang As New clsLanguage2011
+            Lang.DataBaseFolder = Folder.FullName
+            Lang.IniFileName = Path.Combine(Folder.FullName, "language.ini")
+            NewLanguageFile("de - German.lan", Word("k", "Yes", "Ja"))
+            Lang.SelectedLanguageItem = Lang.GetAvailableLanguages.Single
+            Lang.SelectedLanguageItem.Load()
+            Assert.True(Lang.SetWord("k", "Jawohl"))
+        End Using
+        Dim Items As New clsWordItems
+        Items.File = New FileInfo(Path.Combine(Folder.FullName, "de - German.lan"))
+        Dim Value As String = Nothing
+        Assert.True(Items.GetWord("k", Value))
+        Assert.Equal("Jawohl", Value)
+    End Sub
+
+    <Fact>
+    Public Sub ReadKeysFromRegisteredControls_NewKeysAreSavedOnDispose()
+        Using Lang As New clsLanguage2011
+            Lang.DataBaseFolder = Folder.FullName
+            Lang.IniFileName = Path.Combine(Folder.FullName, "language.ini")
+            NewLanguageFile("de - German.lan", Word("k", "Yes", "Ja"))
+            Lang.SelectedLanguageItem = Lang.GetAvailableLanguages.Single
+            Lang.SelectedLanguageItem.Load()
+            AddHandler Lang.ReadKeys, Sub(ByRef Keys As List(Of String)) Keys.Add("Main btnNew")
+            Lang.ReadKeysFromRegisteredControls()
+        End Using
+        Dim Items As New clsWordItems
+        Items.File = New FileInfo(Path.Combine(Folder.FullName, "de - German.lan"))
+        Items.Load()
+        Assert.Equal({"k", "Main btnNew"}, Items.WordCollection.Select(Function(w) w.Key).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub LoadFromFile_LoadsTheWords_SoSetWordKeepsTheOthers()
+        NewLanguageFile("de - German.lan", Word("k", "Yes", "Ja"), Word("n", "No", "Nein"))
+        Using Lang As New clsLanguage2011
+            Lang.AutoSave = False
+            Lang.DataBaseFolder = Folder.FullName
+            Lang.LoadFromFile("de - German.lan")
+            Assert.True(Lang.SetWord("k", "Jawohl"))
+            Assert.Equal("Jawohl", Lang.GetWord("k"))
+            Assert.Equal("Nein", Lang.GetWord("n"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IniFileName_AFolderWithoutSeparator_KeepsTheIniInThatFolder()
+        Using Lang As New clsLanguage2011
+            Lang.AutoSave = False
+            Lang.DataBaseFolder = Folder.FullName
+            Lang.IniFileName = Folder.FullName
+            Lang.SelectedLanguageItem = NewLanguageFile("de - German.lan")
+            Assert.Equal(Path.Combine(Folder.FullName, "language.ini"), Lang.SaveLanguageIni())
+        End Using
+    End Sub
 End Class

@@ -1,0 +1,61 @@
+Imports System.Drawing.Imaging
+Imports MAINInterface.TB.Imaging
+
+''' <summary>
+''' The GDI+ helpers of the toolbox (modImaging).
+''' </summary>
+Public Class ImagingTests
+
+    ' A 400 x 200 box and a square: fit inside gives 200 x 200, fill and crop gives 400 x 400.
+    <Fact>
+    Public Sub SizeInRectWithRatio_WithFitFull_FillsTheBox()
+        Assert.Equal(New Size(200, 200), modImaging.SizeInRectWithRatio(New Size(400, 200), New Size(100, 100), False))
+        Assert.Equal(New Size(400, 400), modImaging.SizeInRectWithRatio(New Size(400, 200), New Size(100, 100), True))
+    End Sub
+
+    ' In 32 bpp premultiplied data byte 3 is alpha and byte 0 blue.
+    <Fact>
+    Public Sub SetAlphaValueToImage_ChangesAlphaNotBlue()
+        Dim bm As New Bitmap(1, 1, PixelFormat.Format32bppPArgb)
+        bm.SetPixel(0, 0, Color.FromArgb(255, 0, 0, 200))
+        modImaging.SetAlphaValueToImage(bm, 128)
+        Dim Data As BitmapData = bm.LockBits(New Rectangle(0, 0, 1, 1), ImageLockMode.ReadOnly, PixelFormat.Format32bppPArgb)
+        Dim Blue As Integer = Runtime.InteropServices.Marshal.ReadByte(Data.Scan0, 0)
+        Dim Alpha As Integer = Runtime.InteropServices.Marshal.ReadByte(Data.Scan0, 3)
+        bm.UnlockBits(Data)
+        Assert.Equal(200, Blue)
+        Assert.Equal(128, Alpha)
+    End Sub
+
+    ' Two blur passes in one call give what two calls of one pass give.
+    <Fact>
+    Public Sub ChangeColor_BlurTwoPasses_EqualsTwoSinglePasses()
+        Dim Src(63) As Byte
+        For i As Integer = 0 To Src.Length - 1
+            Src(i) = CByte((i * 37) Mod 256)
+        Next
+        Dim Twice() As Byte = CType(Src.Clone(), Byte())
+        modImaging.ChangeColor(Twice, Nothing, New Size(4, 4), PixelFormat.Format32bppArgb, New Integer() {3, 0, 200, 1})
+        Dim Once() As Byte = CType(Src.Clone(), Byte())
+        modImaging.ChangeColor(Once, Nothing, New Size(4, 4), PixelFormat.Format32bppArgb, New Integer() {3, 0, 100, 1})
+        modImaging.ChangeColor(Once, Nothing, New Size(4, 4), PixelFormat.Format32bppArgb, New Integer() {3, 0, 100, 1})
+        Assert.Equal(Once, Twice)
+    End Sub
+
+    ' A 2 x 2 red overlay on a 4 x 4 white background covers the top left 2 x 2 pixels.
+    <Fact>
+    Public Sub AlphaBlendPicture_SmallerOverlay_IsDrawnUnscaled()
+        Dim Back As New Bitmap(4, 4, PixelFormat.Format32bppArgb)
+        Using G As Graphics = Graphics.FromImage(Back)
+            G.Clear(Color.White)
+        End Using
+        Dim Over As New Bitmap(2, 2, PixelFormat.Format32bppArgb)
+        Using G As Graphics = Graphics.FromImage(Over)
+            G.Clear(Color.Red)
+        End Using
+        Dim Result As Bitmap = modImaging.AlphaBlendPicture(Back, Over, 100)
+        Assert.Equal(Color.Red.ToArgb, Result.GetPixel(1, 1).ToArgb)
+        Assert.Equal(Color.White.ToArgb, Result.GetPixel(2, 2).ToArgb)
+    End Sub
+
+End Class
