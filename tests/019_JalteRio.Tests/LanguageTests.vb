@@ -11,6 +11,24 @@ Public Class LanguageTests
         Return Folder
     End Function
 
+    ' Saves "de - German.lan" in Folder with the given key and translation pairs.
+    Private Shared Function SaveWords(Folder As IO.DirectoryInfo, ParamArray KeysAndWords() As String) As clsWordItems
+        Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
+                                            .WordCollection = New List(Of clsWordItem)}
+        For i As Integer = 0 To KeysAndWords.Length - 1 Step 2
+            Items.WordCollection.Add(New clsWordItem With {.Key = KeysAndWords(i), .TranslatedLanguage = KeysAndWords(i + 1)})
+        Next
+        Items.Save()
+        Return Items
+    End Function
+
+    Private Shared Function NewLanguage(Folder As IO.DirectoryInfo) As clsLanguage2011
+        Dim Language As New clsLanguage2011
+        Language.DataBaseFolder = Folder.FullName
+        Language.IniFileName = IO.Path.Combine(Folder.FullName, "language.ini")
+        Return Language
+    End Function
+
     <Fact>
     Public Sub LanguageName_OfAFileWithoutSeparator_IsItsWholeName()
         Dim En As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(IO.Path.GetTempPath, "English.lan"))}
@@ -23,10 +41,7 @@ Public Class LanguageTests
     Public Sub Save_TwiceOnANewFile_ReplacesItAgain()
         Dim Folder As IO.DirectoryInfo = NewFolder()
         Try
-            Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
-                                                .WordCollection = New List(Of clsWordItem)}
-            Items.WordCollection.Add(New clsWordItem With {.Key = "Hello", .TranslatedLanguage = "Hallo"})
-            Items.Save()
+            Dim Items As clsWordItems = SaveWords(Folder, "Hello", "Hallo")
             Items.WordCollection(0).TranslatedLanguage = "Guten Tag"
             Items.Save()
 
@@ -43,16 +58,10 @@ Public Class LanguageTests
     Public Sub SetWord_OnAnExistingKey_IsAutosaved()
         Dim Folder As IO.DirectoryInfo = NewFolder()
         Try
-            Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
-                                                .WordCollection = New List(Of clsWordItem)}
-            Items.WordCollection.Add(New clsWordItem With {.Key = "Hello", .TranslatedLanguage = "Hallo"})
-            Items.Save()
+            Dim Items As clsWordItems = SaveWords(Folder, "Hello", "Hallo")
 
-            Dim Language As New clsLanguage2011
-            Language.DataBaseFolder = Folder.FullName
-            Language.IniFileName = IO.Path.Combine(Folder.FullName, "language.ini")
+            Dim Language As clsLanguage2011 = NewLanguage(Folder)
             Language.LoadFromFile(Items.File.FullName)
-            Language.SelectedLanguageItem.Load()
             Assert.True(Language.SetWord("Hello", "Guten Tag"))
             Language.Dispose()
 
@@ -69,15 +78,9 @@ Public Class LanguageTests
     Public Sub LoadFromFile_LoadsTheWords_SoSetWordKeepsTheOthers()
         Dim Folder As IO.DirectoryInfo = NewFolder()
         Try
-            Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
-                                                .WordCollection = New List(Of clsWordItem)}
-            Items.WordCollection.Add(New clsWordItem With {.Key = "Hello", .TranslatedLanguage = "Hallo"})
-            Items.WordCollection.Add(New clsWordItem With {.Key = "No", .TranslatedLanguage = "Nein"})
-            Items.Save()
+            Dim Items As clsWordItems = SaveWords(Folder, "Hello", "Hallo", "No", "Nein")
 
-            Dim Language As New clsLanguage2011
-            Language.DataBaseFolder = Folder.FullName
-            Language.IniFileName = IO.Path.Combine(Folder.FullName, "language.ini")
+            Dim Language As clsLanguage2011 = NewLanguage(Folder)
             Language.LoadFromFile("de - German.lan")
             Assert.True(Language.SetWord("Hello", "Guten Tag"))
             Language.Dispose()
@@ -97,14 +100,9 @@ Public Class LanguageTests
     Public Sub ReadKeysFromRegisteredControls_NewKeysAreSavedOnDispose()
         Dim Folder As IO.DirectoryInfo = NewFolder()
         Try
-            Dim Items As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(Folder.FullName, "de - German.lan")),
-                                                .WordCollection = New List(Of clsWordItem)}
-            Items.WordCollection.Add(New clsWordItem With {.Key = "Hello", .TranslatedLanguage = "Hallo"})
-            Items.Save()
+            Dim Items As clsWordItems = SaveWords(Folder, "Hello", "Hallo")
 
-            Dim Language As New clsLanguage2011
-            Language.DataBaseFolder = Folder.FullName
-            Language.IniFileName = IO.Path.Combine(Folder.FullName, "language.ini")
+            Dim Language As clsLanguage2011 = NewLanguage(Folder)
             Language.SelectedLanguageItem = Language.GetAvailableLanguages.Single
             Language.SelectedLanguageItem.Load()
             AddHandler Language.ReadKeys, Sub(ByRef Keys As List(Of String)) Keys.Add("Main btnNew")
