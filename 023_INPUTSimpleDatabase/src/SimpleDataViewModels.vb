@@ -28,16 +28,13 @@ Public Class SimpleDataViewModels
         FilteredItems = CollectionViewSource.GetDefaultView(Items)
     End Sub
 
-    ' Items read by the last load, the file section number each one came from, and that file.
-    Private _LoadedItems As New List(Of SimpleDataViewModel)
-    Private _LoadedSections As New List(Of Integer)
+    ' The file section number each item of the last load came from, and that file.
+    Private _LoadedSections As New Dictionary(Of SimpleDataViewModel, Integer)
     Private _LoadedFile As String = ""
 
     Private Function SectionIndexOf(fi As IO.FileInfo, it As SimpleDataViewModel, defaultIndex As Integer) As Integer
-        If fi.FullName <> _LoadedFile Then Return defaultIndex
-        For k As Integer = 0 To _LoadedItems.Count - 1
-            If _LoadedItems(k) Is it Then Return _LoadedSections(k)
-        Next
+        Dim Section As Integer
+        If fi.FullName = _LoadedFile AndAlso _LoadedSections.TryGetValue(it, Section) Then Return Section
         Return defaultIndex
     End Function
 
@@ -338,7 +335,7 @@ Public Class SimpleDataViewModels
             Dim fi = DirectCast(ThObj, IO.FileInfo)
             Dim tmr As DateTime = DateTime.Now
             Dim L As New List(Of SimpleDataViewModel)
-            Dim LS As New List(Of Integer)
+            Dim LS As New Dictionary(Of SimpleDataViewModel, Integer)
 #Disable Warning BC42016
             Dim cXml As New clsXmlBuilder
 #Enable Warning BC42016
@@ -388,7 +385,7 @@ Public Class SimpleDataViewModels
                                 ' rows would split one item into several.
                                 If newItemNum <> oldItemNum Then
                                     AddItem(L, IT, fs)
-                                    If LS.Count < L.Count Then LS.Add(oldItemNum)
+                                    If LS.Count < L.Count Then LS(IT) = oldItemNum
 
                                     fs = Nothing
                                     IT = New SimpleDataViewModel
@@ -478,10 +475,10 @@ Public Class SimpleDataViewModels
 
                 ' Flushes the last item, which has no following item number to trigger AddItem.
                 AddItem(L, IT, fs)
-                If LS.Count < L.Count Then LS.Add(oldItemNum)
+                If LS.Count < L.Count Then LS(IT) = oldItemNum
 
                 cXml.EndLoadSettings(fi.FullName)
-                _LoadedItems = L : _LoadedSections = LS : _LoadedFile = fi.FullName
+                _LoadedSections = LS : _LoadedFile = fi.FullName
 
                 ' Items are added through the dispatcher; each Add fires _Items_CollectionChanged,
                 ' which sets Id and SaveNeeded.
@@ -790,7 +787,7 @@ Public Class SimpleDataViewModels
 
 
         Next
-        If Not StatisticOnly AndAlso fi.FullName = _LoadedFile Then _LoadedItems = New List(Of SimpleDataViewModel) : _LoadedSections = New List(Of Integer)
+        If Not StatisticOnly AndAlso fi.FullName = _LoadedFile Then _LoadedSections = New Dictionary(Of SimpleDataViewModel, Integer)
         cXmlFactory.Modify("MainInfo", "Database", "ItemCount", Items.Count.ToString)
 
         If newCXmlFactory Then cXmlFactory.Dispose()

@@ -25,14 +25,12 @@ Public Class SimpleDataViewModels
 
     Public StatisticDownloadedFromWeb As DateTime = DateTime.MinValue
 
-    ' Items read by the last load and the file section number each one came from.
-    Private _LoadedItems As New List(Of SimpleDataViewModel)
-    Private _LoadedSections As New List(Of Integer)
+    ' The file section number each item of the last load came from.
+    Private _LoadedSections As New Dictionary(Of SimpleDataViewModel, Integer)
 
     Private Function SectionIndexOf(it As SimpleDataViewModel, defaultIndex As Integer) As Integer
-        For k As Integer = 0 To _LoadedItems.Count - 1
-            If _LoadedItems(k) Is it Then Return _LoadedSections(k)
-        Next
+        Dim Section As Integer
+        If _LoadedSections.TryGetValue(it, Section) Then Return Section
         Return defaultIndex
     End Function
 
@@ -326,7 +324,7 @@ Public Class SimpleDataViewModels
             Dim fi As FileInfo = DirectCast(ThObj, FileInfo)
             Dim cXmlReadFileChanged As DateTime = DateTime.Now
             Dim LocalItems As New List(Of SimpleDataViewModel)
-            Dim LocalSections As New List(Of Integer)
+            Dim LocalSections As New Dictionary(Of SimpleDataViewModel, Integer)
             Dim xml = New clsXmlBuilder
 
             If fi.Exists Then
@@ -367,7 +365,7 @@ Public Class SimpleDataViewModels
                                 ' drop as a duplicate.
                                 If tmp <> currentStaticLastSimpeDataViewModelId Then
                                     AddItem(LocalItems, currentItem, currentAddData)
-                                    If LocalSections.Count < LocalItems.Count Then LocalSections.Add(currentStaticLastSimpeDataViewModelId)
+                                    If LocalSections.Count < LocalItems.Count Then LocalSections(currentItem) = currentStaticLastSimpeDataViewModelId
                                     currentAddData = Nothing
                                     currentItem = New SimpleDataViewModel
                                     currentItem.AddTag("FILE")
@@ -440,10 +438,9 @@ Public Class SimpleDataViewModels
                 ' Flushes the last record, which has no following section change to trigger
                 ' AddItem.
                 AddItem(LocalItems, currentItem, currentAddData)
-                If LocalSections.Count < LocalItems.Count Then LocalSections.Add(currentStaticLastSimpeDataViewModelId)
+                If LocalSections.Count < LocalItems.Count Then LocalSections(currentItem) = currentStaticLastSimpeDataViewModelId
 
                 xml.EndLoadSettings(fi.FullName)
-                _LoadedItems = LocalItems
                 _LoadedSections = LocalSections
 
                 If Dispatcher IsNot Nothing Then
@@ -713,7 +710,7 @@ Public Class SimpleDataViewModels
             End If
         Next
 
-        If Not StatisticOnly Then _LoadedItems = New List(Of SimpleDataViewModel) : _LoadedSections = New List(Of Integer)
+        If Not StatisticOnly Then _LoadedSections = New Dictionary(Of SimpleDataViewModel, Integer)
         cXmlFactory.Modify("MainInfo", "Database", "ItemCount", Items.Count.ToString)
         If OwnFactory Then cXmlFactory.Dispose()
 
