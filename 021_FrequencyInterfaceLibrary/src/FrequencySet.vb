@@ -1,179 +1,256 @@
-Imports System.Collections.ObjectModel
 Imports System.ComponentModel
 
 ''' <summary>
-''' Holds a selection flag and a list of frequency sets. PropertyChanged is raised only when a
-''' value actually changes.
+''' Holds one generator setting. Every setter raises PropertyChanged only when the stored value
+''' actually changes, so assigning the same value again notifies nothing.
 ''' </summary>
-Public Class FrequencyDatabaseItem
+Public Class FrequencySet
     Implements INotifyPropertyChanged
-    Public Property Notes As New Dictionary(Of String, Object)
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-    Protected Sub RaisePropertyChanged(ByVal name As String)
+    Public Property Notes As New Dictionary(Of String, Object)
+
+    Protected Sub RaisePropertyChanged(name As String) ' For "property changed" notifications. 
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(name))
     End Sub
+
+    ''' <summary>
+    ''' Builds a new set with every property and each Notes entry copied across. The clone has
+    ''' no PropertyChanged subscribers, so the copies raise no outside notifications.
+    ''' </summary>
+    Public Function Clone() As FrequencySet
+        Dim n As FrequencySet = New FrequencySet
+        n.EnvelopeActive = EnvelopeActive
+        n.Frequency = Frequency
+        n.IsEditing = IsEditing
+        n.IsRunning = IsRunning
+        n.IsSelected = IsSelected
+        n.IsProtected = IsProtected
+        n.IsVisible = IsVisible
+        n.MeasureValuePercent = MeasureValuePercent
+        n.PowerPercent = PowerPercent
+        n.Time = Time
+        n.WaveForm = WaveForm
+        n.WobblePercent = WobblePercent
+        ' Notes can be set to Nothing from outside. In that case the clone keeps its own empty
+        ' dictionary.
+        If Not Notes Is Nothing Then
+            For Each tk As String In Notes.Keys
+                ' Entries are added one at a time into the clone's own dictionary, so the two
+                ' sets never share the same Notes instance.
+                MAINInterface.TB.Controls.modControls.AddToDic(n.Notes, tk, Notes(tk))
+            Next
+        End If
+        Return n
+    End Function
+
+    Private _IsVisible As Boolean = True
+    Public Property IsVisible As Boolean
+        Get
+            Return _IsVisible
+        End Get
+        Set(value As Boolean)
+            If _IsVisible <> value Then
+                _IsVisible = value
+                RaisePropertyChanged("IsVisible")
+            End If
+        End Set
+    End Property
+
+    Private _IsEditing As Boolean = False
+    Public Property IsEditing As Boolean
+        Get
+            Return _IsEditing
+        End Get
+        Set(value As Boolean)
+            If _IsEditing <> value Then
+                _IsEditing = value
+                RaisePropertyChanged("IsEditing")
+            End If
+        End Set
+    End Property
 
     Private _IsSelected As Boolean = False
     Public Property IsSelected As Boolean
         Get
             Return _IsSelected
         End Get
-        Set(ByVal value As Boolean)
-            If _IsSelected = value Then Return
-            _IsSelected = value
-            RaisePropertyChanged("IsSelected")
+        Set(value As Boolean)
+            If _IsSelected <> value Then
+                _IsSelected = value
+                RaisePropertyChanged("IsSelected")
+            End If
         End Set
     End Property
 
-    Private _FrequencyItems As ObservableCollection(Of FrequencySet) = Nothing
-    Public Property FrequencyItems As ObservableCollection(Of FrequencySet)
+    Private _IsRunning As Boolean = False
+    Public Property IsRunning As Boolean
         Get
-            Return _FrequencyItems
+            Return _IsRunning
         End Get
-        Set(ByVal value As ObservableCollection(Of FrequencySet))
-            ' This is a reference check: assigning a different collection with the same items
-            ' still raises the event.
-            If _FrequencyItems Is value Then Return
-            _FrequencyItems = value
-            RaisePropertyChanged("FrequencyItems")
+        Set(value As Boolean)
+            If _IsRunning <> value Then
+                _IsRunning = value
+                RaisePropertyChanged("IsRunning")
+            End If
         End Set
     End Property
 
+    Private _Frequency As Double = 0
+    Public Property Frequency As Double
+        Get
+            Return _Frequency
+        End Get
+        Set(value As Double)
+            ' Rounding to 6 decimals happens before the comparison, so floating-point noise
+            ' does not count as a change. For example, 432.0000004 is stored as 432 and raises
+            ' nothing if 432 was already set.
+            value = Math.Round(value, 6)
+            If _Frequency <> value Then
+                _Frequency = value
+                RaisePropertyChanged("Frequency")
+            End If
+        End Set
+    End Property
+
+    Private _WobblePercent As Double = 0
+    Public Property WobblePercent As Double
+        Get
+            Return _WobblePercent
+        End Get
+        Set(value As Double)
+            If _WobblePercent <> value Then
+                _WobblePercent = value
+                RaisePropertyChanged("WobblePercent")
+            End If
+        End Set
+    End Property
+
+    Private _EnvelopeActive As Boolean = False
+    Public Property EnvelopeActive As Boolean
+        Get
+            Return _EnvelopeActive
+        End Get
+        Set(value As Boolean)
+            If _EnvelopeActive <> value Then
+                _EnvelopeActive = value
+                RaisePropertyChanged("EnvelopeActive")
+            End If
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Defaults to 60 percent.
+    ''' </summary>
+    Private _PowerPercent As Double = 60 ' volume
+    Public Property PowerPercent As Double
+        Get
+            Return _PowerPercent
+        End Get
+        Set(value As Double)
+            If _PowerPercent <> value Then
+                _PowerPercent = value
+                RaisePropertyChanged("PowerPercent")
+            End If
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Time is stored in ticks. The default is 3 minutes, which is 3 × 60 × 10,000,000 =
+    ''' 1,800,000,000 ticks.
+    ''' </summary>
+    Private _Time As Long = TimeSpan.FromMinutes(3).Ticks
+    Public Property Time As Long
+        Get
+            Return _Time
+        End Get
+        Set(value As Long)
+            If _Time <> value Then
+                _Time = value
+                RaisePropertyChanged("Time")
+            End If
+        End Set
+    End Property
+
+    Private _WaveForm As WaveFormEnum = WaveFormEnum.Auto
+    Public Property WaveForm As WaveFormEnum
+        Get
+            Return _WaveForm
+        End Get
+        Set(value As WaveFormEnum)
+            If _WaveForm <> value Then
+                _WaveForm = value
+                RaisePropertyChanged("WaveForm")
+            End If
+        End Set
+    End Property
+
+    Private _MeasureValuePercent As Double = 0
+    Public Property MeasureValuePercent As Double
+        Get
+            Return _MeasureValuePercent
+        End Get
+        Set(value As Double)
+            If _MeasureValuePercent <> value Then
+                _MeasureValuePercent = value
+                RaisePropertyChanged("MeasureValuePercent")
+            End If
+        End Set
+    End Property
+
+    Private _IsProtected As Boolean
+    Public Property IsProtected As Boolean
+        Get
+            Return _IsProtected
+        End Get
+        Set(value As Boolean)
+            If _IsProtected <> value Then
+                _IsProtected = value
+                RaisePropertyChanged("IsProtected")
+            End If
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Defined as the exact negation of =, so the two operators can never disagree.
+    ''' </summary>
+    Public Shared Operator <>(ByVal obj1 As FrequencySet, ByVal obj2 As FrequencySet) As Boolean
+        Return Not (obj1 = obj2)
+    End Operator
+
+    ''' <summary>
+    ''' Two sets are equal when EnvelopeActive, Frequency, PowerPercent, Time, WaveForm and
+    ''' WobblePercent all match. The state flags, MeasureValuePercent and Notes are ignored. Two
+    ''' Nothing values are equal; Nothing and a set are not.
+    ''' </summary>
+    Public Shared Operator =(ByVal obj1 As FrequencySet, ByVal obj2 As FrequencySet) As Boolean
+        Dim Rtn As Boolean = True
+        ' The null checks use Is rather than =, because = here would call this operator again
+        ' and recurse.
+        If Not obj1 Is Nothing And obj2 Is Nothing Then
+            Rtn = False
+        End If
+        If obj1 Is Nothing And Not obj2 Is Nothing Then
+            Rtn = False
+        End If
+        If Rtn = True Then
+            If Not obj1 Is Nothing And Not obj2 Is Nothing Then
+                If Not obj1.EnvelopeActive = obj2.EnvelopeActive Then Rtn = False
+                If Not obj1.Frequency = obj2.Frequency Then Rtn = False
+                If Not obj1.PowerPercent = obj2.PowerPercent Then Rtn = False
+                If Not obj1.Time = obj2.Time Then Rtn = False
+                If Not obj1.WaveForm = obj2.WaveForm Then Rtn = False
+                If Not obj1.WobblePercent = obj2.WobblePercent Then Rtn = False
+            End If
+        End If
+        Return Rtn
+    End Operator
+
+    Public Overrides Function ToString() As String
+        ' Frequency is printed unformatted, percentages with one decimal, and Time converted
+        ' from ticks to a TimeSpan.
+        Return "FREQUENCY: " & Frequency.ToString & ", POWER: " & PowerPercent.ToString("0.0") & ", TIME: " & TimeSpan.FromTicks(Time).ToString & ", WAVEFORM: " & WaveForm.ToString & ", WOBBLE: " & WobblePercent.ToString("0.0") & ", MV: " & MeasureValuePercent.ToString("0.0") & ", SELECTED: " & IsSelected.ToString
+    End Function
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
 End Class
-
-
-Namespace Helper
-    Public Module FrequencyHelper
-
-        ''' <summary>
-        ''' A Nothing source gives an empty collection, not Nothing. Clone is called on every
-        ''' element, so elements must not be Nothing.
-        ''' </summary>
-        Public Function CloneCollection(ByVal Source As ObservableCollection(Of FrequencySet)) As ObservableCollection(Of FrequencySet)
-            Dim result As New ObservableCollection(Of FrequencySet)
-            If Not Source Is Nothing Then
-                For Each f As FrequencySet In Source
-                    result.Add(f.Clone())
-                Next
-            End If
-            Return result
-        End Function
-
-        ''' <summary>
-        ''' Nothing entries are skipped. If Values itself is Nothing, the three ByRef results are
-        ''' left as the caller passed them and are not set to -1.0.
-        ''' </summary>
-        Public Sub GetFreqencyRange(ByVal Values As ObservableCollection(Of FrequencySet),
-                                    ByRef MinimumResult As Double,
-                                    ByRef MaximumResult As Double,
-                                    ByRef SmallestDeltaResult As Double)
-            Dim tmp As New List(Of Double)
-            If Not Values Is Nothing Then
-                For Each v As FrequencySet In Values
-                    If Not v Is Nothing Then
-                        tmp.Add(v.Frequency)
-                    End If
-                Next
-                GetFreqencyRange(tmp.ToArray, MinimumResult, MaximumResult, SmallestDeltaResult)
-            End If
-        End Sub
-
-
-        ''' <summary>
-        ''' Only values above zero count. Every result stays -1.0 when no positive value is present.
-        ''' The delta is taken between consecutive positive values in the given order, not sorted.
-        ''' Example: {100, 300, 150} gives min 100, max 300 and deltas 200 and 150, so the smallest
-        ''' is 150.
-        ''' </summary>
-        Public Sub GetFreqencyRange(ByVal Values As Double(),
-                                    ByRef MinimumResult As Double,
-                                    ByRef MaximumResult As Double,
-                                    ByRef SmallestDeltaResult As Double)
-            ' ergibt max. min und kleinsten sinnvollen DELTA Wert
-
-            MinimumResult = -1.0
-            MaximumResult = -1.0
-            SmallestDeltaResult = -1.0
-            Dim delta As Double
-            Dim oldValue As Double?
-            oldValue = Nothing
-            If Values Is Nothing Then Exit Sub
-            For Each v As Double In Values
-                If v > 0.0 Then
-                    ' -1.0 marks "not set yet". It cannot clash with a real value because only
-                    ' positive values reach this point.
-                    If MinimumResult = -1.0 Or MinimumResult > v Then
-                        MinimumResult = v
-                    End If
-                    If MaximumResult = -1.0 Or MaximumResult < v Then
-                        MaximumResult = v
-                    End If
-                    ' The first positive value has no predecessor, so delta stays 0 and the check
-                    ' below skips it.
-                    If oldValue.HasValue = True Then
-                        delta = Math.Abs(v - oldValue.Value)
-                    End If
-                    ' Equal neighbours give delta 0 and never count as the smallest step.
-                    If delta > 0.0 Then
-                        If SmallestDeltaResult = -1.0 Or SmallestDeltaResult > delta Then
-                            SmallestDeltaResult = delta
-                        End If
-                    End If
-                    oldValue = v
-                End If
-            Next
-
-
-        End Sub
-
-
-        ''' <summary>
-        ''' Matches the trimmed text against the WaveFormEnum names, ignoring case, then tries a few
-        ''' aliases only if nothing matched. Unknown text gives Auto. A Nothing argument throws at
-        ''' Trim.
-        ''' </summary>
-        Public Function WaveFormFromString(ByVal WaveFormString As String) As WaveFormEnum
-            Dim result As WaveFormEnum = WaveFormEnum.Auto
-            Dim s As String
-            s = WaveFormString.Trim.ToLower
-            Dim c As Integer
-            For c = 0 To [Enum].GetNames(GetType(WaveFormEnum)).Length - 1
-                Dim n As String = [Enum].GetNames(GetType(WaveFormEnum))(c)
-                If s = n.ToLower Then
-                    result = [Enum].GetValues(GetType(WaveFormEnum))(c)
-                End If
-            Next
-            If result = WaveFormEnum.Auto Then
-                If s = "sin" Then
-                    result = WaveFormEnum.Sine
-                End If
-                If s = "sine" Then
-                    result = WaveFormEnum.Sine
-                End If
-                If s = "sinus" Then
-                    result = WaveFormEnum.Sine
-                End If
-                If s = "rect" Then
-                    result = WaveFormEnum.Rectangle
-                End If
-                If s = "rec" Then
-                    result = WaveFormEnum.Rectangle
-                End If
-                If s = "squ" Then
-                    result = WaveFormEnum.Square
-                End If
-                If s = "carrier" Then
-                    result = WaveFormEnum.Smart
-                End If
-                If s = "0" Then
-                    result = WaveFormEnum.Off
-                End If
-            End If
-            Return result
-
-        End Function
-    End Module
-
-End Namespace
