@@ -8,7 +8,7 @@ Public Class ImagingTests
 
     ' A 400 x 200 box and a square: fit inside gives 200 x 200, fill and crop gives 400 x 400.
     <Fact>
-    Public Sub SizeInRectWithRatio_WithFitFull_FillsTheBox()
+    Public Sub SizeInRectWithRatio_FitsInsideOrWithFitFullFillsTheBox()
         Assert.Equal(New Size(200, 200), modImaging.SizeInRectWithRatio(New Size(400, 200), New Size(100, 100), False))
         Assert.Equal(New Size(400, 400), modImaging.SizeInRectWithRatio(New Size(400, 200), New Size(100, 100), True))
     End Sub
