@@ -187,33 +187,33 @@ repeat:
         ' Count is read again each round because RemoveAt shrinks the list.
         If i <= FrequencyItemsOut.Count - 1 Then
             Dim FreqItem As FrequencySet = FrequencyItemsOut.Item(i)
-            Dim ResultToRemove As Boolean = False
+            Dim FoundInSelectedInput As Boolean = False
 
-            If ResultToRemove = False AndAlso GetIsSelected(SelectorEnum.Channel1) Then
+            If FoundInSelectedInput = False AndAlso GetIsSelected(SelectorEnum.Channel1) Then
                 If _FrequencyItemsIn1 IsNot Nothing Then
                     If _FrequencyItemsIn1.Contains(FreqItem) Then
-                        ResultToRemove = True
+                        FoundInSelectedInput = True
                     End If
                 End If
             End If
 
-            If ResultToRemove = False AndAlso GetIsSelected(SelectorEnum.Channel2) Then
+            If FoundInSelectedInput = False AndAlso GetIsSelected(SelectorEnum.Channel2) Then
                 If _FrequencyItemsIn2 IsNot Nothing Then
                     If _FrequencyItemsIn2.Contains(FreqItem) Then
-                        ResultToRemove = True
+                        FoundInSelectedInput = True
                     End If
                 End If
             End If
 
-            If ResultToRemove = False AndAlso GetIsSelected(SelectorEnum.Channel3) Then
+            If FoundInSelectedInput = False AndAlso GetIsSelected(SelectorEnum.Channel3) Then
                 If _FrequencyItemsIn3 IsNot Nothing Then
                     If _FrequencyItemsIn3.Contains(FreqItem) Then
-                        ResultToRemove = True
+                        FoundInSelectedInput = True
                     End If
                 End If
             End If
 
-            If ResultToRemove = False Then
+            If FoundInSelectedInput = False Then
                 FrequencyItemsOut.RemoveAt(i)
                 ' Keeps the same index after the += 1 below, since the next item has moved into
                 ' it.
