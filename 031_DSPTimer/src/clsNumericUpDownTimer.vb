@@ -37,19 +37,19 @@ Public Class clsNumericUpDownTimer
             Return _Value
         End Get
         Set(ByVal value As Single)
-            Dim _NewValueDouble As Single
+            Dim _NewValue As Single
 
-            _NewValueDouble = value
+            _NewValue = value
             If Single.IsNaN(value) Then value = 0
             If Single.IsInfinity(value) Then value = 0
             'only value between minium and maximum shall be allowed
             ' With Minimum 0 and Maximum 2000, an input of 2500 is stored as 2000.
-            _NewValueDouble = Math.Max(Math.Min(_NewValueDouble, Math.Max(_Minimum, _Maximum)), Math.Min(_Minimum, _Maximum))
+            _NewValue = Math.Max(Math.Min(_NewValue, Math.Max(_Minimum, _Maximum)), Math.Min(_Minimum, _Maximum))
             ' ValueInteger is updated before the equality check, so it follows every assignment.
-            ValueInteger = _NewValueDouble
-            If _Value = _NewValueDouble Then Exit Property
+            ValueInteger = _NewValue
+            If _Value = _NewValue Then Exit Property
 
-            _Value = _NewValueDouble
+            _Value = _NewValue
             OnPropertyChanged(Me.Guid)
         End Set
     End Property
