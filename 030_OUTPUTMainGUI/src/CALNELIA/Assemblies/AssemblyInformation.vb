@@ -411,9 +411,7 @@ Namespace CALNELIA.Assemblies
             End If
 
             Dim uriStr = "pack://application:,,,/" & executingAssembly.GetName().Name & ";component/" & relativePath
-            Dim resultUri = New Uri(uriStr, UriKind.Absolute)
-
-            Return resultUri
+            Return New Uri(uriStr, UriKind.Absolute)
         End Function
     End Class
 End Namespace

@@ -8,8 +8,7 @@ Public Class CenterToolTipConverter : Implements System.Windows.Data.IMultiValue
             Dim Tooltip_Width As Double = CType(values(1), Double)
             ' Left offset that centres the tooltip on the label. For example, label 100 and
             ' tooltip 60 give 20. A wider tooltip gives a negative value.
-            Dim Result As Double = (LBL_Width / 2) - (Tooltip_Width / 2)
-            Return Result
+            Return (LBL_Width / 2) - (Tooltip_Width / 2)
         Catch
             Return Double.NaN
         End Try

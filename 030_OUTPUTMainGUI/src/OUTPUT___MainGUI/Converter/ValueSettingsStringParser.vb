@@ -99,19 +99,19 @@ Public Class ValueSettingsStringParser
     Public Shared Function GetButtonType(ByVal gObject As clsGuiInfo) As ButtonType
         Dim di As IBase = TryCast(gObject.Parent, IBase)
         If gObject.ValueInfo IsNot Nothing AndAlso gObject.ValueInfo.SettingsAvailable Then
-            Dim ghg As Converter.ValueSettingsStringParser = New Converter.ValueSettingsStringParser(gObject.ValueInfo.ValueSettingsString)
+            Dim parser As Converter.ValueSettingsStringParser = New Converter.ValueSettingsStringParser(gObject.ValueInfo.ValueSettingsString)
 
             ' Infinite Range from a zero Interval counts as greater than 1, so it falls to
             ' LEDSegment.
-            If Not ghg.IsOptionList AndAlso ghg.Range > 1 Then
-                If ghg.Interval > 0 Then
+            If Not parser.IsOptionList AndAlso parser.Range > 1 Then
+                If parser.Interval > 0 Then
                     Return ButtonType.NummericUpDown
                 Else
                     Return ButtonType.LEDSegment
                 End If
-            ElseIf ghg.IsOptionList Then
+            ElseIf parser.IsOptionList Then
                 Return ButtonType.OptionList
-            ElseIf Not ghg.IsOptionList AndAlso ghg.Minimum = 0 AndAlso ghg.Maximum = 1 AndAlso ghg.Range = 1 Then
+            ElseIf Not parser.IsOptionList AndAlso parser.Minimum = 0 AndAlso parser.Maximum = 1 AndAlso parser.Range = 1 Then
                 Return ButtonType.CheckBox
             End If
         End If

@@ -53,11 +53,8 @@ Public NotInheritable Class UIRender
 
     Public Shared Function GetUIElementBitmapSource(target As UIElement, renderSize As Size) As BitmapSource
 
-        Dim stream As BitmapImage = RenderUIElement(target, renderSize)
-
         ' BitmapImage derives from BitmapSource, so no conversion happens here.
-        Dim bitmapSource As BitmapSource = stream
-        Return bitmapSource
+        Return RenderUIElement(target, renderSize)
 
     End Function
 End Class
