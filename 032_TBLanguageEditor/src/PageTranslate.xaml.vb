@@ -84,22 +84,22 @@ Public Class PageTranslate
 
                 Dim IdxSplit As Integer = LangLine.IndexOf(" - ")
                 Dim strEnglish As String = LangLine.Substring(IdxSplit + " - ".Length)
-                Dim ageRed As String = LangLine.Substring(0, IdxSplit)
+                Dim langCode As String = LangLine.Substring(0, IdxSplit)
 
-                Dim ageRedGOOG As String = ""
+                Dim webItem As String = ""
                 If PageAutoTranslation.LanguageMsItems.WebItems.Count > 0 Then
-                    ageRedGOOG = (From it In PageAutoTranslation.LanguageMsItems.WebItems Where it.ToLower = strEnglish.Trim.ToLower Select it).FirstOrDefault
-                    If ageRedGOOG Is Nothing Then
+                    webItem = (From it In PageAutoTranslation.LanguageMsItems.WebItems Where it.ToLower = strEnglish.Trim.ToLower Select it).FirstOrDefault
+                    If webItem Is Nothing Then
                         ' A "!" prefix marks a code whose English name has no match in the web
                         ' language list. Codes are marked only when that list is not empty.
-                        ageRed = "!" & ageRed
+                        langCode = "!" & langCode
                     Else
-                        GoogleItems.Add(ageRedGOOG)
+                        GoogleItems.Add(webItem)
                     End If
                 End If
 
                 ' Entries are shown as "English name - code", for example "German - de".
-                LangLine = strEnglish & " - " & ageRed
+                LangLine = strEnglish & " - " & langCode
                 cmbGoogleLanguage.Items.Add(LangLine)
                 ' Every entry containing "english" is selected as it is added, so the last one
                 ' wins unless a saved index is restored below.

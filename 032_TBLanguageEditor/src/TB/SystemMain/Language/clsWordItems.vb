@@ -282,10 +282,10 @@ Public Class clsWordItems
         For Each _Item In WordCollection
             If Not String.IsNullOrEmpty(_Item.Key) Then
                 Dim _TranslatedString As String = _Item.TranslatedSuggestion
-                Dim _OlinName = _Item.Key
+                Dim _ResourceName = _Item.Key
                 ' Keys keep only ASCII letters, digits, space, "-" and "_", so keys differing only
                 ' in other characters get the same resource name.
-                _OlinName = MAINInterface.TB.String.modString.TrimToChars(_OlinName, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789 -_".ToCharArray)
+                _ResourceName = MAINInterface.TB.String.modString.TrimToChars(_ResourceName, "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789 -_".ToCharArray)
 
                 ' The translation wins over the suggestion; English goes into the comment, which
                 ' LoadResx reads back as English.
@@ -293,7 +293,7 @@ Public Class clsWordItems
                     _TranslatedString = _Item.TranslatedLanguage
                 End If
 
-                Dim resxdatanode As New System.Resources.ResXDataNode(_OlinName, _TranslatedString)
+                Dim resxdatanode As New System.Resources.ResXDataNode(_ResourceName, _TranslatedString)
                 resxdatanode.Comment = _Item.English
                 resx.AddResource(resxdatanode)
             End If

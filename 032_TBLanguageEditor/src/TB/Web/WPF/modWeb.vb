@@ -13,10 +13,9 @@ Namespace TB.Web.WPF
             ' The leading slash is dropped because the component prefix already ends in one. A
             ' Nothing PagePath throws here.
             If PagePath.StartsWith("/") Then PagePath = PagePath.Substring(1)
-            Dim SIn As String = CA.GetName().Name
+            Dim AssemblyShortName As String = CA.GetName().Name
             ' Resources are resolved in the assembly that contains this module.
-            Dim Uriat As New System.Uri("pack://application:,,,/" & SIn & ";component/" & PagePath, UriKind.Absolute)
-            Return Uriat
+            Return New System.Uri("pack://application:,,,/" & AssemblyShortName & ";component/" & PagePath, UriKind.Absolute)
 
         End Function
 
