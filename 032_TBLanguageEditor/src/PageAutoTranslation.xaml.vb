@@ -174,8 +174,7 @@ Fin:
         Web.Credentials = New NetworkCredential(accountKey, accountKey)
       End If
     End If
-    Dim uSource As Uri = New Uri(TranslatorRequestUri, UriKind.Absolute)
-    Return uSource
+    Return New Uri(TranslatorRequestUri, UriKind.Absolute)
   End Function
 
   Private Sub Web_DownloadDataCompleted(sender As Object, e As DownloadDataCompletedEventArgs) Handles Web.DownloadDataCompleted
@@ -231,7 +230,6 @@ Fin:
     Return s.Trim.TrimStart("!"c)
   End Function
   Private Function ParseResult(ByVal Content As String) As String
-    Dim s As String = Content
-    Return s
+    Return Content
   End Function
 End Class

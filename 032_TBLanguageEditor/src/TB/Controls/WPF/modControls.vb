@@ -137,8 +137,7 @@ Public Module modControls
                     ' Every item, the last one included, is followed by "|". An empty list gives
                     ' "".
                     For Each item In a
-                        Dim SItem = CType(item, [Object])
-                        Rtn &= TypeToString(SItem) & "|"
+                        Rtn &= TypeToString(item) & "|"
                     Next
                 ElseIf TypeOf Src Is IDictionary Then
                     If TypeOf Src Is Dictionary(Of String, Object) Then

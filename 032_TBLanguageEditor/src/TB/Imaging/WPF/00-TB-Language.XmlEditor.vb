@@ -311,8 +311,7 @@ Public Module modImaging
     Private Function CreateBitmapSourceFromBitmap(stream As System.IO.Stream) As System.Windows.Media.Imaging.BitmapSource
         Try
             Dim BD = System.Windows.Media.Imaging.BitmapDecoder.Create(stream, System.Windows.Media.Imaging.BitmapCreateOptions.PreservePixelFormat, System.Windows.Media.Imaging.BitmapCacheOption.OnLoad)
-            Dim bmI = New System.Windows.Media.Imaging.WriteableBitmap(Linq.Enumerable.Single(BD.Frames))
-            Return bmI
+            Return New System.Windows.Media.Imaging.WriteableBitmap(Linq.Enumerable.Single(BD.Frames))
         Catch ex As Exception
 
         End Try

@@ -200,7 +200,7 @@ Namespace TB.SystemMain.Language
         sTagString = "|"
       End If
 
-      If Not CType(ctl, Object) Is Nothing Then
+      If Not ctl Is Nothing Then
         If TypeOf (ctl.Tag) Is String AndAlso ctl.Tag.ToString.Contains(sTagString) Then
           Return True
         End If
