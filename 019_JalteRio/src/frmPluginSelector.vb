@@ -53,7 +53,7 @@ Public Class frmPluginSelector
         End If
     End Sub
 
-    Private Sub dgv_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgv.CellClick
+    Private Sub dgv_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgv.CellClick
         If e.RowIndex > -1 Then ShowPlugInInfo(CType(dgv.Rows(e.RowIndex).Tag, clsPiaPlugins.PluginInfoStructure))
     End Sub
 End Class

@@ -504,11 +504,11 @@ Partial Public Class ucEditor
                 'Draw Background Img from Guiinfo
                 Dim pic As Bitmap = GetPropertyThumbnail(pPaintProp)
                 If pic IsNot Nothing Then
-                    Dim aaa As RectangleF = MyPath.GetBounds
+                    Dim IconRect As RectangleF = MyPath.GetBounds
                     ' The icon is inset by a seventh of the bounds on each side, e.g. 70 wide
                     ' leaves 50.
-                    aaa.Inflate(New Size(-aaa.Width / 7, -aaa.Height / 7))
-                    gr.DrawImage(pic, aaa, New RectangleF(0, 0, pic.Width, pic.Height), GraphicsUnit.Pixel)
+                    IconRect.Inflate(New Size(-IconRect.Width / 7, -IconRect.Height / 7))
+                    gr.DrawImage(pic, IconRect, New RectangleF(0, 0, pic.Width, pic.Height), GraphicsUnit.Pixel)
                 End If
 
 
@@ -557,9 +557,6 @@ Partial Public Class ucEditor
             ' Enums are reduced to their underlying type, so an Integer-backed enum is coloured as
             ' Integer. Types not listed, e.g. Double or Short, fall through to Object.
             If O.GetType.IsEnum Then O = System.Convert.ChangeType(O, System.Enum.GetUnderlyingType(O.GetType))
-            If TypeOf (O) Is MAINInterface.TB.Projects.PluginManager.clsGuiInfo Then
-                O = DirectCast(O, MAINInterface.TB.Projects.PluginManager.clsGuiInfo)
-            End If
 
             ' Cases are tested in order: Bitmap before Image, and Object last as the match for any
             ' other non-null value.
