@@ -80,9 +80,9 @@ Class MainWindow
 
     Private Sub Start()
 
-        Dim tt = _Database.fUserSets
+        Dim UserSets = _Database.fUserSets
 
-        Dim collectionAllMy As ObservableCollection(Of fUserSets) = New ObservableCollection(Of fUserSets)(UserConversion.UsersToConvert(tt))
+        Dim collectionAllMy As ObservableCollection(Of fUserSets) = New ObservableCollection(Of fUserSets)(UserConversion.UsersToConvert(UserSets))
         For counter1 As Integer = 0 To collectionAllMy.Count - 1
             ' Divides by Count - 1 so the last user reaches 100; with 5 users this gives 0, 25,
             ' 50, 75, 100. Math.Max keeps a single user from dividing by zero.
