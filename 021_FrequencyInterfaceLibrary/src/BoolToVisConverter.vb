@@ -64,12 +64,12 @@ Public Class BoolToVisConverter
                 value = False
             End If
         End If
-        Dim longValue As Double
+        Dim numericValue As Double
         ' A numeric value is True when it is nonzero, so 0.5 is True as well.
         If Not TypeOf value Is Boolean AndAlso IsNumeric(value) Then
             Dim stringValue = CStr(value)
-            Double.TryParse(stringValue, longValue)
-            If longValue = 0 Then
+            Double.TryParse(stringValue, numericValue)
+            If numericValue = 0 Then
                 value = False
             Else
                 value = True

@@ -67,22 +67,22 @@ Public Class WaveToOpacityConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
 
-        Dim foo As Double = 0.25
+        Dim opacity As Double = 0.25
         Dim wave As WaveFormEnum = value
         ' Sine counts as adjustable only if this shared flag is set when the conversion runs.
         Dim supportsSineAmp As Boolean = ucFrequencySet.SineAmplitudeAdjustmentSupported
 
         If wave = WaveFormEnum.Rectangle Or wave = WaveFormEnum.Square Or wave = WaveFormEnum.Smart Or (wave = WaveFormEnum.Sine And supportsSineAmp) Then
-            foo = 1
+            opacity = 1
         End If
 
         ' Boolean targets get True only at full opacity, so the same rule can drive an enabled
         ' state.
         If targetType Is GetType(Boolean) Then
-            Return foo > 0.5
+            Return opacity > 0.5
         End If
 
-        Return foo
+        Return opacity
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.ConvertBack

@@ -59,7 +59,7 @@ Public Class ucWave : Implements INotifyPropertyChanged
 
         ' Add any initialization after the InitializeComponent() call.
         Tmr = New DispatcherTimer
-        Tmr.Interval = TimeSpan.FromMilliseconds(2)
+        Tmr.Interval = TimeSpan.FromMilliseconds(_DelayMs)
     End Sub
 
     Private Sub GenerateSine()
