@@ -1275,7 +1275,7 @@ Public Class clsLorsatroDeviceCompact20
         End If
 
     End Sub
-    Private Sub TmrStateCheckInterval_Tick(sender As Object, e As EventArgs) Handles TmrProgressWaiter.Tick
+    Private Sub TmrProgressWaiter_Tick(sender As Object, e As EventArgs) Handles TmrProgressWaiter.Tick
         If Run = False Then
 
             TmrProgressWaiter.Stop()

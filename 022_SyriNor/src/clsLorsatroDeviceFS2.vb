@@ -1102,7 +1102,7 @@ Public Class clsLorsatroDeviceFS2
     ''' Drives the progress animation: 1 point per 100 ms tick while the device is connected, 5
     ''' points per 40 ms tick otherwise. That is roughly 10 s versus 0.8 s per sweep.
     ''' </summary>
-    Private Sub TmrStateCheckInterval_Tick(sender As Object, e As System.EventArgs) Handles TmrProgressWaiter.Tick
+    Private Sub TmrProgressWaiter_Tick(sender As Object, e As System.EventArgs) Handles TmrProgressWaiter.Tick
         If Run = False Then
             TmrProgressWaiter.Stop()
             Exit Sub
