@@ -315,7 +315,7 @@ Public Class PageDatabaseView2014
 
             If DatabaseItem.FrequencyItems IsNot Nothing Then
                 For Each FrequencyItem As FrequencyInterfaceLibrary.FrequencySet In DatabaseItem.FrequencyItems
-                    Dim NewFrequencyItem As FrequencyInterfaceLibrary.FrequencySet = CType(FrequencyItem, FrequencyInterfaceLibrary.FrequencySet)
+                    Dim NewFrequencyItem As FrequencyInterfaceLibrary.FrequencySet = FrequencyItem
                     NewFrequencyItem.MeasureValuePercent = DatabaseItem.MeasureValuePercent
                     NewFrequencyItem.IsSelected = True
                     NewFrequencyItem.IsProtected = DatabaseItem.IsProtected
@@ -830,7 +830,7 @@ Public Class PageDatabaseView2014
             'Database Item:
             If DatabaseItem.FrequencyItems IsNot Nothing Then
                 For Each FrequencyItem As FrequencyInterfaceLibrary.FrequencySet In DatabaseItem.FrequencyItems
-                    Dim NewFrequencyItem As FrequencyInterfaceLibrary.FrequencySet = CType(FrequencyItem, FrequencyInterfaceLibrary.FrequencySet)
+                    Dim NewFrequencyItem As FrequencyInterfaceLibrary.FrequencySet = FrequencyItem
                     NewFrequencyItem.MeasureValuePercent = DatabaseItem.MeasureValuePercent
                     NewFrequencyItem.IsSelected = True
                     NewFrequencyItem.IsProtected = DatabaseItem.IsProtected

@@ -485,7 +485,7 @@ Public Class SimpleDataViewModels
                 If Not String.IsNullOrEmpty(cItem.Tags) Then
                     ' Tags are split on "," and trimmed. Comparison is case-sensitive, and each
                     ' tag is kept once.
-                    For Each tmp In DirectCast(cItem.Tags, String).Split(",")
+                    For Each tmp In cItem.Tags.Split(",")
                         tmp = tmp.Trim
                         If Not String.IsNullOrEmpty(tmp) Then
                             If Not LTagsOfAllItems.Contains(tmp) Then
@@ -680,7 +680,7 @@ Public Class SimpleDataViewModels
                                 ' FrequencySets go to subsections "FrequencyItems0",
                                 ' "FrequencyItems1" and so on, in list order, which the loader
                                 ' relies on.
-                                Dim tmpFunRelUs As Boolean = cXmlFactory.Modify("SimpleDataViewModel" & i.ToString, currentProp.Name & count.ToString, cProp.Name, value)
+                                cXmlFactory.Modify("SimpleDataViewModel" & i.ToString, currentProp.Name & count.ToString, cProp.Name, value)
                             Next
                             count += 1
                         Next

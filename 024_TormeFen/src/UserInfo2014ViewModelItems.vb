@@ -140,7 +140,7 @@ Public Class UserInfo2014ViewModelItems
     Function UserById(Id As Integer) As UserInfo2014ViewModelItem
         Dim uInfos As UserInfo2014ViewModelItem = Nothing
 
-        uInfos = Me.Users.Where(Function(it) CInt(it.Id) = Id).FirstOrDefault
+        uInfos = Me.Users.Where(Function(it) it.Id = Id).FirstOrDefault
 
         Return uInfos
     End Function
