@@ -22,12 +22,12 @@ Public Class DemoWindow
         cDatabase.GuiInfoPanel = New clsGuiInfo
 
         'Auslagerung des cDatabase.GuiInfoPanel in das ehemalige clsGuiInfo Khell muss ein element vorhanden sein
-        Dim FckVB = CType(cDatabase.GuiInfoPanel.FrameWorkElementSource, System.Windows.Controls.Grid)
+        Dim PanelGrid = CType(cDatabase.GuiInfoPanel.FrameWorkElementSource, System.Windows.Controls.Grid)
         'ParentPanel entfernen
-        Dim paren = CType(FckVB.Parent, System.Windows.Controls.Grid)
-        paren.Children.Remove(FckVB)
+        Dim paren = CType(PanelGrid.Parent, System.Windows.Controls.Grid)
+        paren.Children.Remove(PanelGrid)
         'gui einfügen
-        Me.LayoutRoot.Children.Add(FckVB)
+        Me.LayoutRoot.Children.Add(PanelGrid)
 
     End Sub
 

@@ -335,7 +335,7 @@ Public Class SimpleDataViewModels
             Dim fi = DirectCast(ThObj, IO.FileInfo)
             Dim tmr As DateTime = DateTime.Now
             Dim L As New List(Of SimpleDataViewModel)
-            Dim LS As New Dictionary(Of SimpleDataViewModel, Integer)
+            Dim LoadedSections As New Dictionary(Of SimpleDataViewModel, Integer)
 #Disable Warning BC42016
             Dim cXml As New clsXmlBuilder
 #Enable Warning BC42016
@@ -385,7 +385,7 @@ Public Class SimpleDataViewModels
                                 ' rows would split one item into several.
                                 If newItemNum <> oldItemNum Then
                                     AddItem(L, IT, fs)
-                                    If LS.Count < L.Count Then LS(IT) = oldItemNum
+                                    If LoadedSections.Count < L.Count Then LoadedSections(IT) = oldItemNum
 
                                     fs = Nothing
                                     IT = New SimpleDataViewModel
@@ -475,10 +475,10 @@ Public Class SimpleDataViewModels
 
                 ' Flushes the last item, which has no following item number to trigger AddItem.
                 AddItem(L, IT, fs)
-                If LS.Count < L.Count Then LS(IT) = oldItemNum
+                If LoadedSections.Count < L.Count Then LoadedSections(IT) = oldItemNum
 
                 cXml.EndLoadSettings(fi.FullName)
-                _LoadedSections = LS : _LoadedFile = fi.FullName
+                _LoadedSections = LoadedSections : _LoadedFile = fi.FullName
 
                 ' Items are added through the dispatcher; each Add fires _Items_CollectionChanged,
                 ' which sets Id and SaveNeeded.

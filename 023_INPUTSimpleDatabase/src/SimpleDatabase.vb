@@ -95,10 +95,10 @@ Public Class BoolToVisConverter
         ' Numbers map to False for zero and True otherwise; for example 0 gives False and 3
         ' gives True. A Boolean is skipped so it is not parsed again.
         If Not TypeOf (value) Is Boolean AndAlso Information.IsNumeric(value) Then
-            Dim valInt As String = CStr(value)
+            Dim valText As String = CStr(value)
 
 
-            Double.TryParse(valInt, NumValue)
+            Double.TryParse(valText, NumValue)
             If NumValue = 0 Then
                 value = False
             Else
