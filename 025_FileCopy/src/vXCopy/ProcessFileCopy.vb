@@ -98,7 +98,7 @@ Class ProcessFileCopy
             fiDst = New System.IO.FileInfo(fileToProcess.destFile)
             ' While bComplete is False, the destination's last access time gets this fixed value.
             ' When bComplete is True, it gets the source's last access time instead.
-            Dim sourceLastWriteTime As DateTime = New DateTime(1980, 2, 1, 23, 59, 59)
+            Dim sourceLastAccessTime As DateTime = New DateTime(1980, 2, 1, 23, 59, 59)
             Dim sourceCreationTime As DateTime = fiSrc.CreationTimeUtc
             Dim sourceWriteTime As DateTime = fiSrc.LastWriteTimeUtc
             ' Read from the source before the destination is reset to Normal. The value is kept in
@@ -107,8 +107,8 @@ Class ProcessFileCopy
 
             File.SetAttributes(fileToProcess.destFile, FileAttributes.Normal)
             ' set the Last Access to 1 February 1980
-            If bComplete Then sourceLastWriteTime = fiSrc.LastAccessTimeUtc
-            File.SetLastAccessTimeUtc(fiDst.FullName, sourceLastWriteTime)
+            If bComplete Then sourceLastAccessTime = fiSrc.LastAccessTimeUtc
+            File.SetLastAccessTimeUtc(fiDst.FullName, sourceLastAccessTime)
 
             File.SetCreationTimeUtc(fiDst.FullName, sourceCreationTime)
             File.SetLastWriteTimeUtc(fiDst.FullName, sourceWriteTime)
@@ -184,7 +184,7 @@ Class ProcessFileCopy
         Dim DstCTime As TimeSpan
 
         Dim ProcessStatus As Decimal
-        Dim ChunckSize() As Byte
+        Dim ChunkBuffer() As Byte
 
         Try
             'Open file from source and Dest 
@@ -292,7 +292,7 @@ Class ProcessFileCopy
 
                 ProcessStatus = 0
                 nBufferSize = GetChunkSize(fsrFile.Length)
-                ReDim ChunckSize(nBufferSize - 1)
+                ReDim ChunkBuffer(nBufferSize - 1)
 
                 ' Starts at the existing destination length, so a resumed copy counts the bytes
                 ' already there.
@@ -302,9 +302,9 @@ Class ProcessFileCopy
                 ' below. Example: 10,000 bytes with 4096-byte chunks copies 8192 here and 1808
                 ' after the loop. For an empty file the array is empty and the loop does not run.
                 While fswFile.Position < fsrFile.Length - nBufferSize
-                    Dim nRead As Integer = fsrFile.Read(ChunckSize, 0, nBufferSize)
+                    Dim nRead As Integer = fsrFile.Read(ChunkBuffer, 0, nBufferSize)
                     If nRead = 0 Then Exit While
-                    fswFile.Write(ChunckSize, 0, nRead)
+                    fswFile.Write(ChunkBuffer, 0, nRead)
                     nbyte = CInt(fsrFile.Length - fswFile.Position)
                     ProcessStatus = (CDec(fswFile.Length) / fsrFile.Length) * 100
                     Monitor.Enter(stateLock)          ' this starts a block of code that uses locks
@@ -316,8 +316,8 @@ Class ProcessFileCopy
                 End While
                 nbyte = CInt(fsrFile.Length - fsrFile.Position)
                 If nbyte <> 0 Then
-                    nbyte = fsrFile.Read(ChunckSize, 0, nbyte)
-                    fswFile.Write(ChunckSize, 0, nbyte)
+                    nbyte = fsrFile.Read(ChunkBuffer, 0, nbyte)
+                    fswFile.Write(ChunkBuffer, 0, nbyte)
                 End If
                 fswFile.Flush()
                 nbyte = CInt(fsrFile.Length - fsrFile.Position)
