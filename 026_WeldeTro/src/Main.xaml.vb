@@ -53,10 +53,10 @@ Public Class clsFileIo
     Sub Save(ByVal fiDst As FileInfo, ByVal ThemeTitle As String, ByVal LPlugins As Dictionary(Of String, Object))
         Dim e As New FileArgs(fiDst, ThemeTitle, LPlugins)
         ' Runs on the calling thread, so the file is written by the time Save returns.
-        Me.SaveAsync(e)
+        Me.SaveNow(e)
     End Sub
 
-    Private Sub SaveAsync(ByVal args As FileArgs)
+    Private Sub SaveNow(ByVal args As FileArgs)
 
         Dim fiDst As FileInfo = args.fiDst
         _cXml = New clsXmlBuilder
@@ -98,10 +98,10 @@ Public Class clsFileIo
         Dim e As New FileArgs(fiDst, ThemeTitle, LPlugins)
         ' Converted values land in the caller's dictionary, because FileArgs holds the same
         ' reference.
-        Me.LoadAsync(e)
+        Me.LoadNow(e)
     End Sub
 
-    Private Sub LoadAsync(ByVal args As FileArgs)
+    Private Sub LoadNow(ByVal args As FileArgs)
 
         Dim fiDst As FileInfo = args.fiDst
 

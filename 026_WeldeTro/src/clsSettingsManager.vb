@@ -638,12 +638,12 @@ Public Class clsSettingsManager
         For index = Me.GetType.GetProperties.Count - 1 To 0 Step -1
             Dim pi = Me.GetType.GetProperties()(index)
             If di.ContainsKey(pi.Name) Then
-                Dim K1 = di(pi.Name)
-                Dim B2 As Boolean = True
-                If TypeOf K1 Is String Then
-                    If String.IsNullOrEmpty(CStr(K1)) Then B2 = False
+                Dim StoredValue = di(pi.Name)
+                Dim ApplyValue As Boolean = True
+                If TypeOf StoredValue Is String Then
+                    If String.IsNullOrEmpty(CStr(StoredValue)) Then ApplyValue = False
                 End If
-                If B2 = True Then pi.SetValue(Me, K1)
+                If ApplyValue = True Then pi.SetValue(Me, StoredValue)
             End If
         Next
         Return di
