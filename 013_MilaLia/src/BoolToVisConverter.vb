@@ -63,8 +63,7 @@ Public Class BoolToVisConverter
         Dim z As String = CStr(value)
         Dim x As Double
         Double.TryParse(z, x)
-        Dim y As Double = x
-        If y = 0 Then
+        If x = 0 Then
           value = False
         Else
           value = True

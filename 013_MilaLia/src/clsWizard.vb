@@ -569,8 +569,7 @@ Public Class SnapShotEventImageConverter
     End If
 
 
-    Dim imgSource As ImageSource = New BitmapImage(TimerImg)
-    Return imgSource
+    Return New BitmapImage(TimerImg)
   End Function
   Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) _
       As Object Implements IValueConverter.ConvertBack
@@ -622,10 +621,10 @@ Public Class NotBool
 
   Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
     ' Both directions invert, and Nothing counts as False, so it becomes True.
-    Return CBool(Not CBool(value))
+    Return Not CBool(value)
   End Function
 
   Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-    Return CBool(Not CBool(value))
+    Return Not CBool(value)
   End Function
 End Class

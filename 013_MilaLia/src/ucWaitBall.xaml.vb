@@ -5,7 +5,7 @@ Imports System.Windows.Media.Animation
 Public Class ucWaitBall
   Public Shared ReadOnly RunProperty As DependencyProperty =
                            DependencyProperty.Register("Run", GetType(Boolean), GetType(ucWaitBall),
-                           New FrameworkPropertyMetadata(CBool(False), New PropertyChangedCallback(AddressOf OnRunChanged)))
+                           New FrameworkPropertyMetadata(False, New PropertyChangedCallback(AddressOf OnRunChanged)))
 
   Private Shared Sub OnRunChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
     Dim c As ucWaitBall = d
