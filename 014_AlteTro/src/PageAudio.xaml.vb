@@ -353,7 +353,7 @@ Public Class RealTimeWAVPlayer
 
         For sampleIndex As Integer = 0 To totalSampleLength - 1
             Dim sampleValue = CByte(Math.Truncate(Byte.MaxValue \ 2 + (Byte.MaxValue \ 2) * Math.Sin(2 * (Math.PI / sampleRate) * frequency * (sampleIndex \ 2))))
-            samples.Add(CByte(sampleValue))
+            samples.Add(sampleValue)
         Next
 
         Me.play(samples.ToArray())

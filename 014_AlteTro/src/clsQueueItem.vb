@@ -143,7 +143,6 @@ Public Class clsQueueItem
     End Function
 
     Public Overrides Function ToString() As String
-        Dim Body As String = "ENC=" & Encoding.CodePage & ", DIR=" & Direction & ", DATA=" & Me.Text
-        Return Body
+        Return "ENC=" & Encoding.CodePage & ", DIR=" & Direction & ", DATA=" & Me.Text
     End Function
 End Class

@@ -233,7 +233,7 @@ Public Class ucColoredDataItem
         Dim oRet As String = ""
         For oIndex As Integer = 0 To value.Length - 1
             Dim oGrabK As String = value.Substring(oIndex, 1)
-            Dim oAscii As Integer = AscW(CStr(oGrabK))
+            Dim oAscii As Integer = AscW(oGrabK)
             If ReadWriteReturn Then
                 If oAscii = 13 Then
                     oRet &= vbCr

@@ -175,7 +175,7 @@ Partial Public Class ucCommandRow
     Private Shared Sub OnIfsChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim source As ucCommandRow = CType(d, ucCommandRow)
         Dim oldIfs As List(Of String) = CType(e.OldValue, List(Of String))
-        Dim newIfs As List(Of String) = CType(source.Ifs, List(Of String))
+        Dim newIfs As List(Of String) = source.Ifs
         source.OnIfsChanged(oldIfs, newIfs)
     End Sub
     Protected Overridable Sub OnIfsChanged(oldIfs As List(Of String), newIfs As List(Of String))
@@ -208,7 +208,7 @@ Partial Public Class ucCommandRow
 
     Public Shared ReadOnly IsSelectedProperty As DependencyProperty =
         DependencyProperty.Register("IsSelected", GetType(Boolean), GetType(ucCommandRow),
-            New FrameworkPropertyMetadata(CType(False, Boolean),
+            New FrameworkPropertyMetadata(False,
                 New PropertyChangedCallback(AddressOf OnIsSelectedChanged)))
 
     Property IsSelected() As Boolean
@@ -223,7 +223,7 @@ Partial Public Class ucCommandRow
     Private Shared Sub OnIsSelectedChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim source As ucCommandRow = CType(d, ucCommandRow)
         Dim oldIsSelected As Boolean = CBool(e.OldValue)
-        Dim newIsSelected As Boolean = CBool(source.IsSelected)
+        Dim newIsSelected As Boolean = source.IsSelected
         source.OnIsSelectedChanged(oldIsSelected, newIsSelected)
     End Sub
     Protected Overridable Sub OnIsSelectedChanged(oldIsSelected As Boolean, newIsSelected As Boolean)
@@ -241,7 +241,7 @@ Partial Public Class ucCommandRow
 
     Public Shared ReadOnly IndexProperty As DependencyProperty =
         DependencyProperty.Register("Index", GetType(Integer), GetType(ucCommandRow),
-            New FrameworkPropertyMetadata(CType(0, Integer)))
+            New FrameworkPropertyMetadata(0))
 
     Property Index() As Integer
         Get

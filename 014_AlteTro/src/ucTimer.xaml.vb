@@ -4,12 +4,12 @@ Imports System.Windows.Controls
 Public Class ucTimer
     Public Shared ReadOnly RunProperty As DependencyProperty =
      DependencyProperty.Register("Run", GetType(Boolean), GetType(ucTimer),
-     New FrameworkPropertyMetadata(CType(False, Boolean),
+     New FrameworkPropertyMetadata(False,
      New PropertyChangedCallback(AddressOf OnRunChanged)))
 
     Public Shared ReadOnly IntervalProperty As DependencyProperty =
       DependencyProperty.Register("Interval", GetType(Integer), GetType(ucTimer),
-      New FrameworkPropertyMetadata(CType(0, Integer),
+      New FrameworkPropertyMetadata(0,
       New PropertyChangedCallback(AddressOf OnIntervalChanged)))
     Dim WithEvents BWTimer As BackgroundWorker
     ''' <summary>
