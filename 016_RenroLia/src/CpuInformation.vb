@@ -45,7 +45,6 @@ Public Class CpuInformation
     End Function
     Public Function GetAllVirtualCpus() As Integer
         'Virtual Cpu's
-        Dim VirtualCoreCount As Integer = Environment.ProcessorCount
-        Return VirtualCoreCount
+        Return Environment.ProcessorCount
     End Function
 End Class

@@ -130,7 +130,7 @@ Public Class Uninstall
                 End If
                 ' _index counts only the entries added, so comment and empty lines keep the bar
                 ' below 100 until the call after the loop.
-                SetProgress(CDbl(_index / _ProgMultiplier) * 100)
+                SetProgress(_index / _ProgMultiplier * 100)
             Next
         End If
         SetProgress(100)

@@ -121,10 +121,10 @@ Partial Public Class WindowInstallFile
             ' Configurations 0 and 1 preselect nothing. For each listed file, its parent folder is
             ' searched for a package such as "*(3)*.pip" for configuration 3. The last match stays
             ' selected.
-            If CInt(tmpDeviceConfig) > 1 Then
+            If tmpDeviceConfig > 1 Then
                 For Each obj In lst1.Items
                     Dim fi As FileInfo = obj
-                    Dim tmpSearch = "*(" + CInt(tmpDeviceConfig).ToString + ")*.pip"
+                    Dim tmpSearch = "*(" + tmpDeviceConfig.ToString + ")*.pip"
                     Dim L As New List(Of String)(My.Computer.FileSystem.GetFiles(fi.Directory.Parent.FullName, FileIO.SearchOption.SearchAllSubDirectories, tmpSearch))
                     If L.Count > 0 Then
                         lst1.SelectedItem = fi
