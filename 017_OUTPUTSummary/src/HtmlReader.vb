@@ -257,8 +257,8 @@ Public Class HtmlReader
                 ' --------------------------------------------------------------------------------------------------
                 ' Dateibeschreibung übername oder Frequenzbeschreibung
                 ' --------------------------------------------------------------------------------------------------
-                If CType(it.Notes, Dictionary(Of String, Object)).ContainsKey("Title") Then
-                    txt = CType(it.Notes, Dictionary(Of String, Object))("Title")
+                If it.Notes.ContainsKey("Title") Then
+                    txt = it.Notes("Title")
                     ' Titles over 50 characters are cut to 47 plus "...", so at most 50 are shown.
                     If txt.Length > 50 Then
                         txt = txt.Substring(0, 47) & "..."
@@ -268,9 +268,9 @@ Public Class HtmlReader
                 ' --------------------------------------------------------------------------------------------------
                 ' Match - Resultate übernehmen
                 ' --------------------------------------------------------------------------------------------------
-                If CType(it.Notes, Dictionary(Of String, Object)).ContainsKey("MatchDelta") Then
+                If it.Notes.ContainsKey("MatchDelta") Then
                     ' farbig einfügen die Differenz zweier Frequenzen hinzufügen
-                    Dim F As Double = CType(it.Notes, Dictionary(Of String, Object))("MatchDelta")
+                    Dim F As Double = it.Notes("MatchDelta")
                     Dim sp As String = String.Format("Δ {0:F0}Hz, ", F)
                     sb.Append(sp)
                     sb.Append(FrequencyMatchSpan(F))

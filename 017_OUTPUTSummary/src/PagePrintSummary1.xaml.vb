@@ -416,10 +416,10 @@ Public Class BoolToVisConverter
         End If
 
         If Not TypeOf value Is Boolean AndAlso IsNumeric(value) Then
-            Dim _iReturn As Double
+            Dim _number As Double
             Dim _str As String = CStr(value)
-            Double.TryParse(_str, _iReturn)
-            If _iReturn = 0 Then
+            Double.TryParse(_str, _number)
+            If _number = 0 Then
                 value = False
             Else
                 value = True
