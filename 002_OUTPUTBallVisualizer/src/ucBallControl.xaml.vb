@@ -14,7 +14,7 @@ Partial Public Class ucBallControl
     ''' </summary>
     Shared Sub New()
         BallColorProperty = DependencyProperty.Register("BallColor", GetType(Color), GetType(ucBallControl),
-            New FrameworkPropertyMetadata(DirectCast(Colors.Yellow, Color)))
+            New FrameworkPropertyMetadata(Colors.Yellow))
     End Sub
 
     Public Sub New()

@@ -61,7 +61,7 @@ Public Class clsValueSettingsStringParser
     ''' </summary>
     Public ReadOnly Property Range As Single
         Get
-            Return CType(Maximum - Minimum, Single) / Interval
+            Return (Maximum - Minimum) / Interval
         End Get
     End Property
     Public Function GetValue(ByVal ValueText As String) As Single

@@ -488,7 +488,7 @@ DrawLinesLoop:
       ' wrapped by Mod; for Byte, 300.7 becomes 300 and then 44.
       If DestinationType.Name = GetType(String).Name Then
         '' String
-        DstObj = CType(Src, String)
+        DstObj = Src
       ElseIf DestinationType.Name = GetType(Boolean).Name Then
         '' Two control ellipse
         DstObj = math.modMath.BooleanConverter(Src)
