@@ -74,17 +74,17 @@ Public Class clsSolratix : Inherits clsDspTemplate
             ' Labels are set only while connected and after the window exists, so switching the
             ' language does not create the window.
             If _Connect And _Window IsNot Nothing Then
-                clsLanguageControlHelper.SetLanguageToControls("txtHitsLabel", CType(Me.cLanguage, ILanguage), WindowInstance.ucChart1.txtHitsLabel, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("txtItemsLabel", CType(Me.cLanguage, ILanguage), WindowInstance.ucChart1.txtItemsLabel, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("txtFrequenciesLabel", CType(Me.cLanguage, ILanguage), WindowInstance.ucChart1.txtFrequenciesLabel, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("txtFrequencyCaption", CType(Me.cLanguage, ILanguage), WindowInstance.ucChart1.txtFrequencyCaption, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("btnLockFrequencies", CType(Me.cLanguage, ILanguage), WindowInstance.btnLockFrequencies, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("btnCalcClip", CType(Me.cLanguage, ILanguage), WindowInstance.btnCalcClip, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("btnRandomFrequencies", CType(Me.cLanguage, ILanguage), WindowInstance.btnRandomFrequencies, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("btnAutoScaleHoricontal", CType(Me.cLanguage, ILanguage), WindowInstance.btnAutoScaleHoricontal, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("btnPrint", CType(Me.cLanguage, ILanguage), WindowInstance.btnPrint, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("btnZoomVertical", CType(Me.cLanguage, ILanguage), WindowInstance.btnZoomVertical, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("txtZoomVerticalCaption", CType(Me.cLanguage, ILanguage), WindowInstance.txtZoomVerticalCaption, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("txtHitsLabel", Me.cLanguage, WindowInstance.ucChart1.txtHitsLabel, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("txtItemsLabel", Me.cLanguage, WindowInstance.ucChart1.txtItemsLabel, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("txtFrequenciesLabel", Me.cLanguage, WindowInstance.ucChart1.txtFrequenciesLabel, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("txtFrequencyCaption", Me.cLanguage, WindowInstance.ucChart1.txtFrequencyCaption, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("btnLockFrequencies", Me.cLanguage, WindowInstance.btnLockFrequencies, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("btnCalcClip", Me.cLanguage, WindowInstance.btnCalcClip, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("btnRandomFrequencies", Me.cLanguage, WindowInstance.btnRandomFrequencies, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("btnAutoScaleHoricontal", Me.cLanguage, WindowInstance.btnAutoScaleHoricontal, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("btnPrint", Me.cLanguage, WindowInstance.btnPrint, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("btnZoomVertical", Me.cLanguage, WindowInstance.btnZoomVertical, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("txtZoomVerticalCaption", Me.cLanguage, WindowInstance.txtZoomVerticalCaption, AutoGenerateIfNotAvailable)
                 ' FrequencyWord is shared, so a new translation changes it for every instance; an
                 ' empty lookup result keeps the previous word.
                 Dim taxt As String = FrequencyWord
@@ -93,17 +93,17 @@ Public Class clsSolratix : Inherits clsDspTemplate
                         FrequencyWord = taxt
                     End If
                 End If
-                clsLanguageControlHelper.SetLanguageToControls("btnChartAsBar", CType(Me.cLanguage, ILanguage), WindowInstance.btnChartAsBar, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("btnTrash", CType(Me.cLanguage, ILanguage), WindowInstance.btnTrash, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("btnChartAsBar", Me.cLanguage, WindowInstance.btnChartAsBar, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("btnTrash", Me.cLanguage, WindowInstance.btnTrash, AutoGenerateIfNotAvailable)
                 cLanguage.GetWord("clsSolratix.Graph.DeleteSolratixQuestion", WindowInstance.DeleteAllQuestionString, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("txtAutoClipTooltip", CType(Me.cLanguage, ILanguage), WindowInstance.txtAutoClipTooltip, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("txtAutoClipSetup", CType(Me.cLanguage, ILanguage), WindowInstance.txtAutoClipSetup, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("txtAutoClipTooltip", Me.cLanguage, WindowInstance.txtAutoClipTooltip, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("txtAutoClipSetup", Me.cLanguage, WindowInstance.txtAutoClipSetup, AutoGenerateIfNotAvailable)
                 ' These keys keep the rb names while the targets are the text elements, so
                 ' existing translations stay under these keys.
-                clsLanguageControlHelper.SetLanguageToControls("rbAutoClipDevice", CType(Me.cLanguage, ILanguage), WindowInstance.txtAutoClipDevice, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("rbAutoClipValue", CType(Me.cLanguage, ILanguage), WindowInstance.txtAutoClipValue, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("rbAutoClipMinimum", CType(Me.cLanguage, ILanguage), WindowInstance.txtAutoClipMinimum, AutoGenerateIfNotAvailable)
-                clsLanguageControlHelper.SetLanguageToControls("rbAutoClipMaximum", CType(Me.cLanguage, ILanguage), WindowInstance.txtAutoClipMaximum, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("rbAutoClipDevice", Me.cLanguage, WindowInstance.txtAutoClipDevice, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("rbAutoClipValue", Me.cLanguage, WindowInstance.txtAutoClipValue, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("rbAutoClipMinimum", Me.cLanguage, WindowInstance.txtAutoClipMinimum, AutoGenerateIfNotAvailable)
+                clsLanguageControlHelper.SetLanguageToControls("rbAutoClipMaximum", Me.cLanguage, WindowInstance.txtAutoClipMaximum, AutoGenerateIfNotAvailable)
             End If
         End If
 
