@@ -1664,9 +1664,7 @@ Namespace TB.Imaging
 
 			' Even at the same size a clone comes back, so the result is always a new bitmap.
 			If SrcBm.Size = NewSize Then
-				Dim b As Bitmap = CType(SrcBm.Clone(), Bitmap)
-
-				Return b
+				Return CType(SrcBm.Clone(), Bitmap)
 			End If
 
 			' The target is created before the clamps below, so NewSize needs at least 1 x 1.

@@ -187,9 +187,7 @@ Public Module modWeb
         Try
             Dim bytes As Byte() = Net.IPAddress.Parse(IpAddress).GetAddressBytes()
 
-            Dim ressult As UInt32 = (CUInt(bytes(0)) << 24) Or (CUInt(bytes(1)) << 16) Or (CUInt(bytes(2)) << 8) Or CUInt(bytes(3))
-
-            Return ressult
+            Return (CUInt(bytes(0)) << 24) Or (CUInt(bytes(1)) << 16) Or (CUInt(bytes(2)) << 8) Or CUInt(bytes(3))
         Catch ex As Exception
 
         End Try
@@ -333,8 +331,7 @@ Public Module modWeb
     Public Function ReadFileFromFtp(Url As String, UserName As String, Password As String, enc As Text.Encoding) As String
         Dim Data As Byte() = ReadFileFromFtp(Url, UserName, Password)
         If Data Is Nothing Then Return ""
-        Dim ret As String = enc.GetString(Data)
-        Return ret
+        Return enc.GetString(Data)
     End Function
     ''' <summary>
     ''' Returns Nothing on any failure. The buffer has 4097 elements because VB takes the upper

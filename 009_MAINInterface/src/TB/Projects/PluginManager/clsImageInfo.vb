@@ -381,8 +381,7 @@ Namespace TB.Projects.PluginManager
       ' The Graphics returned is the cached instance owned by this object. The external lock stays
       ' held until Unlock.
       Lock()
-      Dim gr = CheckOrCreateGraphics()
-      Return gr
+      Return CheckOrCreateGraphics()
     End Function
 
     Public Sub Unlock()
@@ -575,7 +574,7 @@ Namespace TB.Projects.PluginManager
         sb.Append("Image= NOTHING, ")
       Else
         sb.Append("Size= " & ImageSize.Width.ToString() & "x" & ImageSize.Height.ToString() & ", ")
-        sb.Append(CInt(BytesPerPixel * 8).ToString() & "bpp, ")
+        sb.Append((BytesPerPixel * 8).ToString() & "bpp, ")
       End If
       sb.Append("MatrixEmpty= " & IsImageMatrixEmpty().ToString() & ", ")
       If _FirstOwner IsNot Nothing Then
