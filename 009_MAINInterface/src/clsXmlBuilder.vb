@@ -432,9 +432,9 @@ Public Class clsXmlBuilder
                 Try
 
                     ' Ein XML-Datei hat nur 1 Wurzelelement (root)
-                    Dim Draugout As XmlNode = XmlDoc.DocumentElement.SelectSingleNode("/*/" & BaseKey & "/" & ControlName & "[Name=" & AttributName & "]")
+                    Dim ExistingNode As XmlNode = XmlDoc.DocumentElement.SelectSingleNode("/*/" & BaseKey & "/" & ControlName & "[Name=" & AttributName & "]")
 
-                    If Draugout Is Nothing Then
+                    If ExistingNode Is Nothing Then
                         ' Control - Element schreiben
                         '---------------------------------------
                         Dim LElementBaseKey As XmlElement = .Item("Settings")
@@ -462,7 +462,7 @@ Public Class clsXmlBuilder
                     Else
                         ' GetNamedItem returns Nothing for a missing attribute; the resulting
                         ' exception leaves Modify False.
-                        Draugout.Attributes.GetNamedItem(AttributName).Value = Value
+                        ExistingNode.Attributes.GetNamedItem(AttributName).Value = Value
                         Modify = True
 
                     End If
