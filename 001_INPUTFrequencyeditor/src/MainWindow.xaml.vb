@@ -1111,7 +1111,7 @@ Partial Public Class MainWindow
     ''' Clearing the card selection runs ItemControl1_SelectionChanged, which clears IsSelected on
     ''' visible items before the grid takes over. The grid is then rebound to the full list.
     ''' </summary>
-    Private Sub btnShowAsList_Checked(sender As Object, e As RoutedEventArgs) Handles btnShowAsList.Checked, btnShowAsList.Unchecked
+    Private Sub btnShowAsList_CheckedChanged(sender As Object, e As RoutedEventArgs) Handles btnShowAsList.Checked, btnShowAsList.Unchecked
 
         Me.ItemControl1.SelectedIndex = -1
         Me.dgv1.ItemsSource = Me.FrequencyItemsAll

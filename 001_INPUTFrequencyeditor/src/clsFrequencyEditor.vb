@@ -172,12 +172,12 @@ Public Class clsFrequencyEditor
                     _dtLastBackSubmit = Date.Now
                     Dim all = _Window.FrequencyItemsAll
                     ' Without an upstream list the window's own list is handed on as the output.
-                    Dim Empty = If(_FrequencyItems, all)
+                    Dim OutputItems = If(_FrequencyItems, all)
                     ' The setter returns early for the same reference, so the field is cleared
                     ' first. Setting the same collection again then reruns UpdateConnectAndRun and
                     ' raises the change to the host.
                     _FrequencyItems = Nothing
-                    FrequencyItems = Empty
+                    FrequencyItems = OutputItems
                 End If
                 Return
             Case "FrequencyItems"
