@@ -77,8 +77,8 @@ Public Class SineWaveProvider32
     End Sub
 
     ''' <summary>
-    ''' Running sample position kept across Read calls, so consecutive buffers join without
-    ''' restarting the wave.
+    ''' Running sample count kept across Read calls; it restarts at 0 after one second of samples.
+    ''' The wave itself follows phase.
     ''' </summary>
     Private sample As Integer
 
@@ -108,13 +108,13 @@ Public Class SineWaveProvider32
     Public Overrides Function Read(buffer As Single(), offset As Integer, sampleCount As Integer) As Integer
         Dim sampleRate As Integer = Me.WaveFormat.SampleRate
         For n As Integer = 0 To sampleCount - 1
-            ' The phase is 2π·f·t with t = sample / sampleRate; at 16000 Hz and 1000 Hz each
-            ' sample advances 1/16 of a cycle.
+            ' Each sample advances the phase by 2π·f / sampleRate; at 16000 Hz and 1000 Hz that is
+            ' 1/16 of a cycle.
             buffer(n + offset) = CSng(Amplitude * Math.Sin(phase))
             phase = (phase + (2 * Math.PI * Frequency) / sampleRate) Mod (2 * Math.PI)
             sample += 1
 
-            ' restart oscillate waveform .
+            ' restart the sample count after one second.
             If sample >= sampleRate Then sample = 0
         Next
         ' Every request is filled completely, so this stream never ends on its own.

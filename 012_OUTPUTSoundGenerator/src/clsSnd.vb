@@ -49,8 +49,8 @@ Public Class clsSnd
         ' again and RunWorkerCompleted starts another run.
         _ForceReset = False
         If _Run Then
-            ' A device is built only when none exists, so Frequency and AmplitudePercent are read
-            ' only when it is created.
+            ' A device is built only when none exists, so FrequencyCalculated and AmplitudePercent
+            ' are read only when it is created.
             If waveOutDevice Is Nothing Then
 
                 Dim sineProvider As New SineWaveProvider32
