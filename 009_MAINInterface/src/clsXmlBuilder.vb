@@ -96,6 +96,19 @@ Public Class clsXmlBuilder
     End Sub
 
     ''' <summary>
+    ''' Loads the file for a read. A load error clears XmlDoc before it reaches the caller, so
+    ''' no half-loaded document is left open.
+    ''' </summary>
+    Private Sub LoadForReading(ByVal FileName As String)
+        Try
+            StartLoadSettings(FileName)
+        Catch
+            XmlDoc = Nothing
+            Throw
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Methode zum schreiben der Xml-Datei starten
     ''' </summary>
     ''' <returns></returns>
@@ -520,12 +533,7 @@ Public Class clsXmlBuilder
 
             ' Always reloads from disk, so unsaved changes of an open session are not listed; the
             ' session's document is put back at the end.
-            Try
-                StartLoadSettings(FileName)
-            Catch
-                XmlDoc = Nothing
-                Throw
-            End Try
+            LoadForReading(FileName)
             ' False stamps only the Accessed values, at most once per TimeForModificationSeconds.
             SetModifyedFlag(False)
 
@@ -707,12 +715,7 @@ Public Class clsXmlBuilder
             If XmlDoc Is Nothing Then
                 OpenFlag = False
 
-                Try
-                    StartLoadSettings(FileName)
-                Catch
-                    XmlDoc = Nothing
-                    Throw
-                End Try
+                LoadForReading(FileName)
                 SetModifyedFlag(False)
             End If
 
