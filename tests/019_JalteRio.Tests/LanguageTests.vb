@@ -29,6 +29,14 @@ Public Class LanguageTests
         Return Language
     End Function
 
+    ' Reads Key back from the file that Items was saved to; the key must be there.
+    Private Shared Function SavedWord(Items As clsWordItems, Key As String) As String
+        Dim Reread As New clsWordItems With {.File = New IO.FileInfo(Items.File.FullName)}
+        Dim Value As String = Nothing
+        Assert.True(Reread.GetWord(Key, Value))
+        Return Value
+    End Function
+
     <Fact>
     Public Sub LanguageName_OfAFileWithoutSeparator_IsItsWholeName()
         Dim En As New clsWordItems With {.File = New IO.FileInfo(IO.Path.Combine(IO.Path.GetTempPath, "English.lan"))}
@@ -45,10 +53,7 @@ Public Class LanguageTests
             Items.WordCollection(0).TranslatedLanguage = "Guten Tag"
             Items.Save()
 
-            Dim Reread As New clsWordItems With {.File = New IO.FileInfo(Items.File.FullName)}
-            Dim Value As String = Nothing
-            Assert.True(Reread.GetWord("Hello", Value))
-            Assert.Equal("Guten Tag", Value)
+            Assert.Equal("Guten Tag", SavedWord(Items, "Hello"))
         Finally
             Folder.Delete(True)
         End Try
@@ -65,10 +70,7 @@ Public Class LanguageTests
             Assert.True(Language.SetWord("Hello", "Guten Tag"))
             Language.Dispose()
 
-            Dim Reread As New clsWordItems With {.File = New IO.FileInfo(Items.File.FullName)}
-            Dim Value As String = Nothing
-            Assert.True(Reread.GetWord("Hello", Value))
-            Assert.Equal("Guten Tag", Value)
+            Assert.Equal("Guten Tag", SavedWord(Items, "Hello"))
         Finally
             Folder.Delete(True)
         End Try
@@ -85,12 +87,8 @@ Public Class LanguageTests
             Assert.True(Language.SetWord("Hello", "Guten Tag"))
             Language.Dispose()
 
-            Dim Reread As New clsWordItems With {.File = New IO.FileInfo(Items.File.FullName)}
-            Dim Value As String = Nothing
-            Assert.True(Reread.GetWord("Hello", Value))
-            Assert.Equal("Guten Tag", Value)
-            Assert.True(Reread.GetWord("No", Value))
-            Assert.Equal("Nein", Value)
+            Assert.Equal("Guten Tag", SavedWord(Items, "Hello"))
+            Assert.Equal("Nein", SavedWord(Items, "No"))
         Finally
             Folder.Delete(True)
         End Try

@@ -20,6 +20,15 @@ Public Class LanguageTests
         Return Items
     End Function
 
+    ' Reads Key back from the language file at FilePath; the key must be there.
+    Private Shared Function SavedWord(FilePath As String, Key As String) As String
+        Dim Items As New clsWordItems
+        Items.File = New FileInfo(FilePath)
+        Dim Value As String = Nothing
+        Assert.True(Items.GetWord(Key, Value))
+        Return Value
+    End Function
+
     Private Shared Function Word(Key As String, English As String, Translated As String) As clsWordItem
         Dim wi As New clsWordItem
         wi.Key = Key
@@ -146,15 +155,8 @@ Public Class LanguageTests
         Items.Save()
         Assert.Equal(Xml, File.ReadAllText(Resx))
 
-        Dim Value As String = Nothing
-        Dim FromResx As New clsWordItems
-        FromResx.File = New FileInfo(Resx)
-        Assert.True(FromResx.GetWord("k", Value))
-        Assert.Equal("Ja", Value)
-        Dim FromLan As New clsWordItems
-        FromLan.File = New FileInfo(Path.Combine(Folder.FullName, "de - German.lan"))
-        Assert.True(FromLan.GetWord("k", Value))
-        Assert.Equal("Jawohl", Value)
+        Assert.Equal("Ja", SavedWord(Resx, "k"))
+        Assert.Equal("Jawohl", SavedWord(Path.Combine(Folder.FullName, "de - German.lan"), "k"))
     End Sub
 
     <Fact>
@@ -164,11 +166,7 @@ Public Class LanguageTests
             Lang.DataBaseFolder = Folder.FullName
             Dim fi As FileInfo = Lang.CreateNewLanguage("DE", "German")
             Assert.Equal("de - German.lan", fi.Name)
-            Dim Items As New clsWordItems
-            Items.File = fi
-            Dim Value As String = Nothing
-            Assert.True(Items.GetWord("k", Value))
-            Assert.Equal("Ja", Value)
+            Assert.Equal("Ja", SavedWord(fi.FullName, "k"))
 
             Dim NewFile As FileInfo = Lang.CreateNewLanguage("fr", "French")
             Assert.True(File.Exists(NewFile.FullName))
@@ -198,11 +196,7 @@ Public Class LanguageTests
             Lang.SelectedLanguageItem.Load()
             Assert.True(Lang.SetWord("k", "Jawohl"))
         End Using
-        Dim Items As New clsWordItems
-        Items.File = New FileInfo(Path.Combine(Folder.FullName, "de - German.lan"))
-        Dim Value As String = Nothing
-        Assert.True(Items.GetWord("k", Value))
-        Assert.Equal("Jawohl", Value)
+        Assert.Equal("Jawohl", SavedWord(Path.Combine(Folder.FullName, "de - German.lan"), "k"))
     End Sub
 
     <Fact>
