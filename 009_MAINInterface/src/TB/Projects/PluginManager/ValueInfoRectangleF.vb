@@ -42,14 +42,13 @@ Namespace TB.Projects.PluginManager
         Public Overrides Function Trimvalue(Value As RectangleF) As RectangleF
             If Not SettingsAvailable Then Return Value
 
-            ' Each field is clamped between the matching fields of Minimum and Maximum, not to the
-            ' area they cover.
+            ' Snap first, then clamp, so no field ends up past its limit. Each field is clamped
+            ' between the matching fields of Minimum and Maximum, not to the area they cover.
+            Value = SnapValueToIntervall(Value)
             Value.Width = myTrim(Value.Width, Minimum.Width, Maximum.Width)
             Value.Height = myTrim(Value.Height, Minimum.Height, Maximum.Height)
             Value.X = myTrim(Value.X, Minimum.X, Maximum.X)
             Value.Y = myTrim(Value.Y, Minimum.Y, Maximum.Y)
-            ' Snapping after clamping can move a field past its limit.
-            Value = SnapValueToIntervall(Value)
 
             LastValue = Value
             Return Value

@@ -67,10 +67,10 @@ Namespace TB.Projects.PluginManager
         Public Overrides Function Trimvalue(Value As Single) As Single
             If Not SettingsAvailable Then Return Value
 
-            Value = myTrim(Value, Minimum, Maximum)
-            ' Snapping comes after clamping, so the result can leave Minimum..Maximum when the
-            ' limits are not multiples of Interval.
+            ' Snapping comes before clamping, so the result stays within Minimum..Maximum even when
+            ' the limits are not multiples of Interval.
             Value = SnapValueToIntervall(Value)
+            Value = myTrim(Value, Minimum, Maximum)
 
             LastValue = Value
             Return Value

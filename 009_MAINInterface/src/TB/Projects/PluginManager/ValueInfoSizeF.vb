@@ -42,10 +42,10 @@ Namespace TB.Projects.PluginManager
             ' Without settings, the value passes through unchanged and LastValue is not updated.
             If Not SettingsAvailable Then Return Value
 
-            ' Width and height are clamped independently, and each is snapped with its own step.
+            ' Width and height are each snapped with its own step, then clamped independently.
+            Value = SnapValueToIntervall(Value)
             Value.Width = myTrim(Value.Width, Minimum.Width, Maximum.Width)
             Value.Height = myTrim(Value.Height, Minimum.Height, Maximum.Height)
-            Value = SnapValueToIntervall(Value)
 
             LastValue = Value
             Return Value
