@@ -23,9 +23,12 @@ Public Class SnapshotToStringConverter
 
                 Try
                     For Each ss As String In LScript
+                        ' A line without "=" is shown unchanged, so it comes back as it was.
+                        If Not ss.Contains("=") Then
+                            Result &= ss & vbNewLine
+                            Continue For
+                        End If
                         Dim SName As String = ss.Split("=")(0)
-                        ' A line without "=" throws here and ends the translation. Lines already
-                        ' added are kept.
                         Dim SValue As String = ss.Substring(SName.Length + 1)
                         SValue = MAINInterface.TB.String.modString.TrimStart(SValue, " ", True)
                         SName = MyTranslation(SName)
