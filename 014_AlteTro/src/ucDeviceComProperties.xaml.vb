@@ -1200,6 +1200,7 @@ Public Class ucDeviceComProperties
     ''' </summary>
     Private Sub ReaderThreadProcess()
         Dim dtLast As Date = Date.Now
+        Dim dtLastLinkCheck As Date = Date.Now
         Dim Wait As Integer = Math.Max(2, _MinimumReadTimeoutMilliSeconds)
         Dim LastInCount As Integer = 0
         'Calculate big buffer.
@@ -1214,9 +1215,10 @@ Public Class ucDeviceComProperties
                 If _IsConnected = False Then Exit Do
                 If _MinimumReadTimeoutMilliSeconds <= 0 OrElse Date.Now.Subtract(dtLast).TotalMilliseconds > _MinimumReadTimeoutMilliSeconds Then
                     dtLast = Date.Now
-                    Dim SinceLastRead As TimeSpan = Date.Now.Subtract(dtLast) 'Nonsense... should be renamed
+                    Dim SinceLastRead As TimeSpan = Date.Now.Subtract(dtLastLinkCheck) 'time since the last telnet link check
                     If _IsTelnetMode Then
                         If SinceLastRead.TotalMilliseconds > 5000 Then
+                            dtLastLinkCheck = Date.Now
                             If cTelnet.Connected = False Then
                                 Disconnect() 'automatically sets _IsConnected to false
                                 _IsConnected = False
