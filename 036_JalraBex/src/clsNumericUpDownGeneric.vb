@@ -83,9 +83,8 @@ Public MustInherit Class clsNumericUpDownGeneric(Of T)
 
 
     Public Sub CompleteGuiInfo(ByVal GuiInfo As MAINInterface.TB.Projects.PluginManager.clsGuiInfo)
-        ' A Nothing editor is replaced by a new one.
-        If GuiInfo Is Nothing Then InitGuiInfo()
-        AddHandler _GuiInfo.ValueChanged, AddressOf GuiInfoValueChanged
+        ' A Nothing editor is replaced by a new one, which InitGuiInfo hooks through the property.
+        If GuiInfo Is Nothing Then InitGuiInfo() Else AddHandler _GuiInfo.ValueChanged, AddressOf GuiInfoValueChanged
     End Sub
     Public Sub InitGuiInfo(ByVal Title As String)
         InitGuiInfo()

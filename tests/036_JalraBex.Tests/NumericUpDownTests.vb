@@ -54,4 +54,16 @@ Public Class NumericUpDownTests
         Assert.Equal(6.0F, P.Value)
     End Sub
 
+    <Fact>
+    Public Sub LabelEdits_AfterANothingLabel_ReachValueOnlyFromTheCurrentLabel()
+        Dim P As New clsNumericUpDownSingle
+        P.GuiInfo = Nothing
+        Dim OldLabel As clsGuiInfo = P.GuiInfo
+        OldLabel.ValueText = "3"
+        Assert.Equal(3.0F, P.Value)
+        P.GuiInfo = New clsGuiInfo
+        OldLabel.ValueText = "8"
+        Assert.Equal(3.0F, P.Value)
+    End Sub
+
 End Class
