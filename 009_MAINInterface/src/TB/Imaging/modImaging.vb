@@ -1054,7 +1054,10 @@ Namespace TB.Imaging
 				'Get the raw data and its pointer
 				ImgData = modImaging.BitmapDataToArray(bm, bm.PixelFormat)
 				ImgStruck.ErrorNumberOfFunction = 3
-				ImgStruck.ImageMemoryIntPtr = Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(ImgData, 0)
+				' A copy in unmanaged memory, which the garbage collector neither moves nor frees. The
+				' caller frees it with Marshal.FreeHGlobal once no bitmap made from it is used.
+				ImgStruck.ImageMemoryIntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(ImgData.Length)
+				Runtime.InteropServices.Marshal.Copy(ImgData, 0, ImgStruck.ImageMemoryIntPtr, ImgData.Length)
 				ImgStruck.ErrorNumberOfFunction = 4
 
 				If Not ImgData Is Nothing Then
@@ -1861,6 +1864,18 @@ Namespace TB.Imaging
 		End Function
 
 		''' <summary>
+		''' Holds the pin of an array whose memory a bitmap from ArrayToBitmapData uses, and frees it
+		''' once that bitmap has been collected.
+		''' </summary>
+		Private NotInheritable Class PinnedArray
+			Public Handle As GCHandle
+			Protected Overrides Sub Finalize()
+				Handle.Free()
+			End Sub
+		End Class
+		Private ReadOnly PinnedArrays As New Runtime.CompilerServices.ConditionalWeakTable(Of Bitmap, PinnedArray)
+
+		''' <summary>
 		''' Converts a Array to a new Bitmap or converts a Array to a Pointer to the first element in the Array
 		''' </summary>
 		''' <param name="ArrSrc">Source Array</param>
@@ -1882,7 +1897,8 @@ Namespace TB.Imaging
 				ImageHandle = GCHandle.Alloc(ArrSrc, GCHandleType.Pinned)
 				Dim ImgPointer As IntPtr = ImageHandle.AddrOfPinnedObject()
 				bmDst = New Bitmap(ImageSize.Width, ImageSize.Height, Stride, SourceArrayPixelFormat, ImgPointer)
-				ImageHandle.Free()
+				' The bitmap uses the array's memory, so the pin lasts until the bitmap is collected.
+				PinnedArrays.Add(bmDst, New PinnedArray With {.Handle = ImageHandle})
 
 				Return bmDst
 			End If
