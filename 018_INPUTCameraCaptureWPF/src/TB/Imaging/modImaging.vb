@@ -1002,8 +1002,11 @@ Public Module modImaging
 
             imgInfoStruc.ErrorNumberOfFunction = 3
 
-            'Pointer auf Memory
-            imgInfoStruc.ImageMemoryIntPtr = Marshal.UnsafeAddrOfPinnedArrayElement(ImageByteArray, 0)
+            'Pointer auf Memory: a copy in unmanaged memory, which the garbage collector neither
+            'moves nor frees. The caller frees it with Marshal.FreeHGlobal once no bitmap made from
+            'it is used.
+            imgInfoStruc.ImageMemoryIntPtr = Marshal.AllocHGlobal(ImageByteArray.Length)
+            Marshal.Copy(ImageByteArray, 0, imgInfoStruc.ImageMemoryIntPtr, ImageByteArray.Length)
 
             imgInfoStruc.ErrorNumberOfFunction = 4
 
@@ -1668,6 +1671,18 @@ Public Module modImaging
     End Function
 
 
+    ''' <summary>
+    ''' Holds the pin of an array whose memory a bitmap from ArrayToBitmapData uses, and frees it
+    ''' once that bitmap has been collected.
+    ''' </summary>
+    Private NotInheritable Class PinnedArray
+        Public Handle As GCHandle
+        Protected Overrides Sub Finalize()
+            Handle.Free()
+        End Sub
+    End Class
+    Private ReadOnly PinnedArrays As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Bitmap, PinnedArray)
+
     Public Function ArrayToBitmapData(ByVal ArrSrc() As Byte, ByVal ImageSize As Size, ByVal SourceArrayPixelFormat As PixelFormat, ByVal Stride As Integer, ByVal MakeACopy As Boolean) As Bitmap
         ' With MakeACopy True the Stride argument is ignored.
         If MakeACopy Then Return ArrayToBitmapData(ArrSrc, ImageSize, SourceArrayPixelFormat)
@@ -1678,7 +1693,8 @@ Public Module modImaging
         Dim ptr As IntPtr = gch.AddrOfPinnedObject
         'Bitmap erzeugen
         bmp = New Bitmap(ImageSize.Width, ImageSize.Height, Stride, SourceArrayPixelFormat, ptr)
-        gch.Free()
+        ' The bitmap uses the array's memory, so the pin lasts until the bitmap is collected.
+        PinnedArrays.Add(bmp, New PinnedArray With {.Handle = gch})
         Return bmp
     End Function
 

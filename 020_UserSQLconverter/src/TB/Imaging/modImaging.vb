@@ -867,7 +867,10 @@ Public Module modImaging
             End If
             Dim DataImg As Byte() = BitmapDataToArray(bm, bm.PixelFormat)
             IDI.ErrorNumberOfFunction = 3
-            IDI.ImageMemoryIntPtr = Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(DataImg, 0)
+            ' A copy in unmanaged memory, which the garbage collector neither moves nor frees. The
+            ' caller frees it with Marshal.FreeHGlobal once no bitmap made from it is used.
+            IDI.ImageMemoryIntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(DataImg.Length)
+            Runtime.InteropServices.Marshal.Copy(DataImg, 0, IDI.ImageMemoryIntPtr, DataImg.Length)
             IDI.ErrorNumberOfFunction = 4
             If DataImg IsNot Nothing Then
                 IDI.ImageDataByteLenght = DataImg.Length
@@ -1394,6 +1397,18 @@ Public Module modImaging
         End If
     End Function
     ''' <summary>
+    ''' Holds the pin of an array whose memory a bitmap from ArrayToBitmapData uses, and frees it
+    ''' once that bitmap has been collected.
+    ''' </summary>
+    Private NotInheritable Class PinnedArray
+        Public Handle As System.Runtime.InteropServices.GCHandle
+        Protected Overrides Sub Finalize()
+            Handle.Free()
+        End Sub
+    End Class
+    Private ReadOnly PinnedArrays As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Bitmap, PinnedArray)
+
+    ''' <summary>
     ''' Converts a Byte-Array into a BitmapData-Object
     ''' </summary>
     ''' <param name="ArrSrc">Array as Base to creating a Bitmap</param>
@@ -1410,7 +1425,8 @@ Public Module modImaging
         Dim gchA As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(ArrSrc, System.Runtime.InteropServices.GCHandleType.Pinned)
         Dim ipA As IntPtr = gchA.AddrOfPinnedObject
         bmRet = New Bitmap(ImageSize.Width, ImageSize.Height, Stride, SourceArrayPixelFormat, ipA)
-        gchA.Free()
+        ' The bitmap uses the array's memory, so the pin lasts until the bitmap is collected.
+        PinnedArrays.Add(bmRet, New PinnedArray With {.Handle = gchA})
         Return bmRet
     End Function
 
