@@ -65,7 +65,9 @@ Class MainWindow
                     Try
                         Start()
                     Catch ex As Exception
-
+                        ' Users saved before the failure stay saved; the button allows a new run.
+                        System.Windows.MessageBox.Show("#Error while converting: " & ex.Message)
+                        btnStart.IsEnabled = True
                     End Try
 
 
