@@ -58,4 +58,16 @@ Public Class ImagingTests
         Assert.Equal(Color.White.ToArgb, Result.GetPixel(2, 2).ToArgb)
     End Sub
 
+    ' Blue 0 and green 216 put the bytes 00 D8, a lone UTF-16 high surrogate, at the start of the
+    ' BMP pixel data, which holds the bottom row first.
+    <Fact>
+    Public Sub BitmapToString_StringToBitmap_KeepsPixelsThatAreNoValidUtf16()
+        Dim bm As New Bitmap(2, 2, PixelFormat.Format24bppRgb)
+        For y As Integer = 0 To 1
+            For x As Integer = 0 To 1 : bm.SetPixel(x, y, Color.FromArgb(0, 216, 0)) : Next
+        Next
+        Dim Back As Bitmap = modImaging.StringToBitmap(modImaging.BitmapToString(bm))
+        Assert.Equal(Color.FromArgb(0, 216, 0).ToArgb, Back.GetPixel(0, 1).ToArgb)
+    End Sub
+
 End Class

@@ -1925,22 +1925,22 @@ Namespace TB.Imaging
 			Try
 				Dim bytearray As Byte() = Nothing
 
-				'Decode String With UniCode Encoding
+				'Decode the Base64 string straight to the bytes
 				Try
 					' If decoding throws, the string is used as it is.
-					value = FromBase64String(value, System.Text.Encoding.Unicode)
+					bytearray = Convert.FromBase64String(value)
 				Catch ex As Exception
 				End Try
 
-				If Not value Is Nothing Then
+				If bytearray Is Nothing Then
 					' Convert the String to an array of bytes. 
 					bytearray = Encoding.Unicode.GetBytes(value.ToCharArray())
 				End If
 
 				' Convert the array of Bytes To bitmap.
 				If Not bytearray Is Nothing AndAlso bytearray.Length > 0 Then
-					' Mirrors BitmapToString: the text is turned back into bytes with UTF-16, the
-					' encoding that produced it.
+					' Mirrors BitmapToString: the Base64 text holds the file bytes themselves, not
+					' their UTF-16 text, which would replace pairs that are no valid UTF-16.
 					bm = ArrayToBitmap(bytearray)
 				End If
 
@@ -1969,8 +1969,7 @@ Namespace TB.Imaging
 				' The string carries a complete BMP file, not raw pixels. Any failure returns
 				' Nothing.
 				bytearray = BitmapToArray(bm, ImageFormat.Bmp)
-				temp = System.Text.Encoding.Unicode.GetString(bytearray)
-				temp = ToBase64String(temp, System.Text.Encoding.Unicode)
+				temp = Convert.ToBase64String(bytearray)
 			Catch ex As Exception
 			End Try
 

@@ -956,7 +956,7 @@ Public Module modImaging
             For x = 0 To bm.Width - 1
                 'Pixelposition in arr
                 pos = y * data.Stride + x * nch
-                System.Runtime.InteropServices.Marshal.WriteByte(data.Scan0, pos + 0, NewValue)
+                System.Runtime.InteropServices.Marshal.WriteByte(data.Scan0, pos + 3, NewValue)
             Next
         Next
 
@@ -1091,7 +1091,7 @@ Public Module modImaging
         Using g As Graphics = Graphics.FromImage(bmSrc1)
             Dim bmDstRect As New Rectangle(0, 0, bmSrc2.Width, bmSrc2.Height)
             imageAttributes.SetColorMatrix(cm)
-            g.DrawImage(bmSrc2, bmDstRect, 0, 0, bmSrc1.Width, bmSrc1.Height, GraphicsUnit.Pixel, imageAttributes)
+            g.DrawImage(bmSrc2, bmDstRect, 0, 0, bmSrc2.Width, bmSrc2.Height, GraphicsUnit.Pixel, imageAttributes)
         End Using
         imageAttributes.Dispose()
         Return bmSrc1
@@ -1301,7 +1301,9 @@ Public Module modImaging
                 End Using
                 bmSrc.Dispose()
             Else
-                bmDst = bmSrc
+                ' The copy holds its own pixels, so the stream can be closed.
+                bmDst = New Bitmap(bmSrc)
+                bmSrc.Dispose()
             End If
         Catch ex As Exception
 
@@ -1621,12 +1623,12 @@ Public Module modImaging
             ' When Base64 decoding fails, value is taken as it stands as the UTF-16 text of the
             ' image bytes.
             Try
-                value = TB.[String].modString.FromBase64String(value, System.Text.Encoding.Unicode)
+                arr = Convert.FromBase64String(value)
             Catch ex As Exception
             End Try
 
 
-            If (value IsNot Nothing) Then
+            If (arr Is Nothing) Then
                 arr = System.Text.Encoding.Unicode.GetBytes(value.ToCharArray())
             End If
 
@@ -1649,8 +1651,8 @@ Public Module modImaging
     ''' <param name="bm"></param>
     ''' <returns></returns>
     Public Function BitmapToString(ByVal bm As Bitmap) As String
-        ' Encodes bm as a BMP, reads those bytes as UTF-16 text at two bytes per character, then
-        ' Base64-encodes that text. StringToBitmap reverses these steps. Any error gives Nothing.
+        ' Encodes bm as a BMP and Base64-encodes those bytes, not their UTF-16 text, which would
+        ' replace pairs that are no valid UTF-16. StringToBitmap reverses this. Any error gives Nothing.
         If bm Is Nothing Then Return Nothing
 
         Dim ImgByteArray() As Byte = Nothing
@@ -1658,9 +1660,7 @@ Public Module modImaging
 
         Try
             ImgByteArray = BitmapToArray(bm, ImageFormat.Bmp)
-            str = System.Text.Encoding.Unicode.GetString(ImgByteArray)
-
-            str = TB.[String].modString.ToBase64String(str, System.Text.Encoding.Unicode)
+            str = Convert.ToBase64String(ImgByteArray)
 
         Catch ex As Exception
 

@@ -1440,10 +1440,10 @@ Public Module modImaging
         Dim bm As Bitmap = Nothing : Try
 
             Dim bytes As Byte() = Nothing : Try
-                value = User_SQL_converter.TB.String.modString.FromBase64String(value, System.Text.Encoding.Unicode)
+                bytes = Convert.FromBase64String(value)
             Catch ex As Exception
             End Try
-            If value IsNot Nothing Then bytes = System.Text.Encoding.Unicode.GetBytes(value.ToCharArray)
+            If bytes Is Nothing Then bytes = System.Text.Encoding.Unicode.GetBytes(value.ToCharArray)
             If bytes IsNot Nothing AndAlso bytes.Length > 0 Then bm = ArrayToBitmap(bytes)
 
 
@@ -1460,10 +1460,9 @@ Public Module modImaging
         Dim bytes As Byte()
         Dim ret As String = Nothing : Try
             bytes = BitmapToArray(bm, Drawing.Imaging.ImageFormat.Bmp)
-            ' The BMP bytes are read as a UTF-16 string before the base64 step. StringToBitmap
-            ' reverses both steps with the same encoding.
-            ret = System.Text.Encoding.Unicode.GetString(bytes)
-            ret = User_SQL_converter.TB.String.modString.ToBase64String(ret, System.Text.Encoding.Unicode)
+            ' The BMP bytes themselves go to base64, not their UTF-16 text, which would replace
+            ' pairs that are no valid UTF-16. StringToBitmap reverses this.
+            ret = Convert.ToBase64String(bytes)
         Catch ex As Exception
         End Try
         Return ret
