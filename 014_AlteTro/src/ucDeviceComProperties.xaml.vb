@@ -1541,8 +1541,12 @@ Public Class ucDeviceComProperties
                 Dim PortInfo As clsPortInfo = cmbPort.SelectedItem
                 Dim WebPath As New Uri(PortInfo.SettingsPathOnline, UriKind.Absolute)
                 Dim File As String = SELREREX.SystemMain.modSystem.DocumentPath & "settings\devices\" & PortInfo.DeviceUniqueIdByteString & ".xml"
-                My.Computer.Network.UploadFile(File, WebPath, "ONLINE_DB_USER", "ONLINE_DB_PASSWORD", True, 5000)
-                Windows.MessageBox.Show("Data stored in online database")
+                Try
+                    My.Computer.Network.UploadFile(File, WebPath, "ONLINE_DB_USER", "ONLINE_DB_PASSWORD", True, 5000)
+                    Windows.MessageBox.Show("Data stored in online database")
+                Catch ex As Exception
+                    Windows.MessageBox.Show("Data not stored in online database: " & ex.Message)
+                End Try
                 TmrAutoDetect.Tag = "END"
             Case "START"
                 ucWaitBallAutoDetect.Visibility = Windows.Visibility.Visible
