@@ -771,11 +771,13 @@ Public Class clsXmlBuilder
 
             End With
 
-            ' With SaveModifyFlagAfterReadSingleValue False, a document loaded here stays in
-            ' XmlDoc. Later calls read it from memory, and Modify treats it as an open session.
+            ' A document loaded here is released again. With SaveModifyFlagAfterReadSingleValue
+            ' False it is not written back first.
             If OpenFlag = False Then
                 If SaveModifyFlagAfterReadSingleValue Then
                     EndLoadSettings(FileName)
+                Else
+                    XmlDoc = Nothing
                 End If
 
             End If

@@ -467,10 +467,11 @@ Public Class clsXmlBuilder
                 End With
 
                 ' When True, a read that opened the file writes it back to store the Accessed
-                ' stamp. When False, the document stays in XmlDoc, and later reads on this
-                ' instance use it instead of the disk.
+                ' stamp. When False, the document is released without writing it.
                 If _DoSaveSettigns = False AndAlso SaveModifyFlagAfterReadSingleValue Then
                     EndLoadSettings(FileName)
+                ElseIf _DoSaveSettigns = False Then
+                    XmlDoc = Nothing
                 End If
             End If
         Catch ex As Exception

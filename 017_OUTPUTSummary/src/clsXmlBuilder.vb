@@ -559,11 +559,12 @@ Public Class clsXmlBuilder
                     End Try
 
                 End With
-                ' With SaveModifyFlagAfterReadSingleValue False, a document loaded here stays in
-                ' XmlDoc. Later reads then use it without looking at the file again, and Modify
-                ' treats it as an open session and does not save.
+                ' With SaveModifyFlagAfterReadSingleValue False, a document loaded here is
+                ' released without being written back.
                 If haveToHopeForTheBest = False AndAlso SaveModifyFlagAfterReadSingleValue = True Then
                     Call EndLoadSettings(FileName)
+                ElseIf haveToHopeForTheBest = False Then
+                    XmlDoc = Nothing
                 End If
 
 

@@ -490,10 +490,11 @@ Public Class clsXmlBuilder
                 End With
 
                 ' Saving here only records the Accessed stamp. If the file was loaded here and the
-                ' flag is off, the document stays in XmlDoc, and later calls read from that
-                ' in-memory copy instead of the file.
+                ' flag is off, the document is released without saving.
                 If WeareLoaded = False AndAlso Me.SaveModifyFlagAfterReadSingleValue Then
                     Me.EndLoadSettings(FileName)
+                ElseIf WeareLoaded = False Then
+                    Me.XmlDoc = Nothing
                 End If
             End If
 

@@ -37,8 +37,8 @@ Public Class clsXmlBuilder
     ''' </summary>
     Public Property TimeForModificationSeconds As Integer = 30
     ''' <summary>
-    ''' When False, ReadSingleValue leaves a document it opened itself loaded. Later calls then see
-    ''' it as open and read the cached copy instead of the file.
+    ''' When False, ReadSingleValue releases a document it opened itself without writing back the
+    ''' Accessed stamp.
     ''' </summary>
     Public Property SaveModifyFlagAfterReadSingleValue As Boolean = True
     ''' <summary>
@@ -549,8 +549,8 @@ Public Class clsXmlBuilder
                 End With
                 If IsOpen = False Then
                     ' The document is written back, saving the updated Accessed values, and then
-                    ' cleared.
-                    If SaveModifyFlagAfterReadSingleValue = True Then EndLoadSettings(FileName)
+                    ' cleared. With the flag False it is cleared without writing.
+                    If SaveModifyFlagAfterReadSingleValue = True Then EndLoadSettings(FileName) Else XmlDoc = Nothing
                 End If
             End If
         Catch ex As Exception

@@ -361,11 +361,12 @@ Public Class clsXmlBuilder
                     End Try
                 End With
                 ' Only a document opened by this call is closed here. When
-                ' SaveModifyFlagAfterReadSingleValue is False it stays in XmlDoc, and later calls
-                ' read that in-memory copy without reloading the file.
+                ' SaveModifyFlagAfterReadSingleValue is False it is not written back first.
                 If OpenFlag = False Then
                     If Me.SaveModifyFlagAfterReadSingleValue = True Then
                         Me.EndLoadSettings(FileName)
+                    Else
+                        XmlDoc = Nothing
                     End If
                 End If
             End If

@@ -50,6 +50,20 @@ Public Class XmlBuilderTests
         Assert.Equal("Four", Value)
     End Sub
 
+    ' A read that is not to write back its Accessed stamp must still release the document, so a
+    ' Modify that follows saves its change to the file.
+    <Fact>
+    Public Sub Modify_AfterReadWithoutSavingTheStamp_WritesTheFile()
+        Assert.True(New MAINInterface.clsXmlBuilder().Modify(FileName, "frmMain", "txtName", "Text", "One"))
+        Dim Writer As New MAINInterface.clsXmlBuilder
+        Writer.SaveModifyFlagAfterReadSingleValue = False
+        Dim Value As String = Nothing
+        Assert.True(Writer.ReadSingleValue(FileName, "frmMain", "txtName", "Text", Value))
+        Assert.True(Writer.Modify(FileName, "frmMain", "txtName", "Text", "Two"))
+        Assert.True(New MAINInterface.clsXmlBuilder().ReadSingleValue(FileName, "frmMain", "txtName", "Text", Value))
+        Assert.Equal("Two", Value)
+    End Sub
+
     ' Listing the file while a save session is open must not drop the session's changes.
     <Fact>
     Public Sub GetFullFile_DuringSaveSession_KeepsTheSessionChanges()
