@@ -263,8 +263,10 @@ Public Class PageTranslate
         Next
     End Sub
     Private Sub btnPasteKeywords_Click(sender As Object, e As RoutedEventArgs)
-        If cShared.ClipboardItems Is Nothing = False Then
+        If cShared.ClipboardItems Is Nothing = False AndAlso cShared.cLang.SelectedLanguageItem Is Nothing = False Then
             PasteKeywords()
+        ElseIf cShared.ClipboardItems Is Nothing = False Then
+            MessageBox.Show("No language selected to use with data. To create new language, use the 'New' button. Perhaps a refresh is needed after creating new language.")
         Else
             MessageBox.Show("No items in clipboard." & vbCrLf & "Select the items in source language first and copy it by using the copy icon.")
         End If
