@@ -646,10 +646,11 @@ Public Class clsLorsatroDeviceCompact20
         End Get
         Set(value As String)
             MyBase.DataBaseFolder = value
-            Dim st As String = _DataBaseFolder
+            Dim st As String = DataBaseFolder
             If st Is Nothing Then st = String.Empty
             If st.EndsWith("\") = False Then st &= "\"
             If st.EndsWith("composition_settings\") = False Then st &= "composition_settings\"
+            MyBase.DataBaseFolder = st
 
 
         End Set

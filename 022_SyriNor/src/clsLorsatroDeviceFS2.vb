@@ -52,8 +52,8 @@ Public Class clsLorsatroDeviceFS2
         Set(value As String)
             If _ActiveCompositionName <> value Then
                 _ActiveCompositionName = value
-                ' The setting file path is built when the name is set, e.g. folder "C:\db\" and
-                ' name "A" give "C:\db\A.xml". A later folder change does not update it.
+                ' The setting file path is built when the name is set, e.g. folder "C:\db" and
+                ' name "A" give "C:\db\composition_settings\A.xml". A later folder change does not update it.
                 ActiveSettingFileName = DataBaseFolder & ActiveCompositionName & ".xml"
                 OnPropertyChanged(Guid)
             End If
@@ -66,10 +66,11 @@ Public Class clsLorsatroDeviceFS2
         End Get
         Set
             MyBase.DataBaseFolder = Value
-            Dim Path As String = _DataBaseFolder
+            Dim Path As String = DataBaseFolder
             If Path Is Nothing Then Path = String.Empty
             If Path.EndsWith("\") = False Then Path &= "\"
             If Path.EndsWith("composition_settings\") = False Then Path &= "composition_settings\"
+            MyBase.DataBaseFolder = Path
         End Set
     End Property
 
