@@ -150,7 +150,9 @@ Partial Public Class PageSearchUserOnline
 
             Next
 
-            ' Navigates back only after every field was written without an exception.
+            ' Navigates back only after every field was written without an exception. The detail
+            ' page then keeps Save enabled for the changed address.
+            PageUserDetails.AddressTakenOver = True
             cStatic.NavigationService.GoBack()
         Catch ex As Exception
             MessageBox.Show(ex.Message)

@@ -8,12 +8,14 @@ Imports TormeFen.TB
 
 ''' <summary>
 ''' Edits cStatic.UserItemForDetailPage through data binding. The only unsaved-changes flag is
-''' whether btnSave is enabled.
+''' whether btnSave is enabled; an address taken over on the search page reaches it through
+''' AddressTakenOver.
 ''' </summary>
 Public Class PageUserDetails
   Private WithEvents Navi As System.Windows.Navigation.NavigationService
   Dim cPrint As New PrintProcessing.clsPrint
   Dim MsgBoxProceedWithoutSavingData As String = "Data not saved. Proceed without saving data?"
+  Friend Shared AddressTakenOver As Boolean
 
   Private Sub PageUserDetails_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
     Try
@@ -67,8 +69,10 @@ Public Class PageUserDetails
       End If
 
 
-      ' This comes after the record is bound, so a freshly opened record starts as unchanged.
-      btnSave.IsEnabled = False
+      ' This comes after the record is bound, so a freshly opened record starts as unchanged,
+      ' while an address taken over on the search page counts as an edit.
+      btnSave.IsEnabled = AddressTakenOver
+      AddressTakenOver = False
 
     Catch ex As Exception
       ' A load failure shows in the first-name field and its tooltip instead of being thrown.
