@@ -223,7 +223,7 @@ Partial Public Class ucCopy
             If fi_mainstart IsNot Nothing Then fiApp = fi_mainstart
 
 
-            If Application.MainApplicationExeName IsNot Nothing Then
+            If Application.MainApplicationExeName IsNot Nothing AndAlso fiApp IsNot Nothing Then
                 Application.MainApplicationExe = fiApp
                 Dim ApplicationName As String = Application.ApplicationName
                 Dim ApplicationDescription As String = Application.ApplicationDescription
@@ -674,6 +674,7 @@ Partial Public Class ucCopy
 
     Public Sub StartCopy()
         txtCanceled.Visibility = Visibility.Hidden
+        _Canceld = False
 
         ' Stopping first restarts the full interval when StartCopy is called again.
         TimerStart.Stop()
