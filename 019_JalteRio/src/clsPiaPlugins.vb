@@ -349,6 +349,7 @@ Public Class clsPiaPlugins
         Next
 
 
+        RefreshPiaPluginHandlers(True)
         RaiseEvent AvailablePluginsLoaded()
     End Sub
     Dim DicAss As New Dictionary(Of String, System.Reflection.Assembly)

@@ -26,6 +26,31 @@ Public Class PluginFolderTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub RefreshPluginInfosFromDirectory_KeepsTheMessagesOfTheOperatingPlugins()
+        Dim Dir As New IO.DirectoryInfo(IO.Path.Combine(IO.Path.GetTempPath, "PluginFolderTests_" & System.Guid.NewGuid.ToString("N")))
+        Dir.Create()
+        Try
+            Dim Pia As New clsPiaPlugins
+            Pia.PluginDirectory = Dir
+            Dim Template As New JalraBex.clsNumericUpDownSingle
+            Pia.AddNewOperatingPlugin(New clsPiaPlugins.PluginInfoStructure With {.ClassName = Template.ClassName, .Plugin = Template}, "", 1)
+            Dim Running = CType(Pia.LOperatingPluginInfos(0).Plugin, JalraBex.clsNumericUpDownSingle)
+            Dim Received As String = Nothing
+            AddHandler Pia.ReceivingMessage, Sub(sender As Object, Command As String, Param1 As Object, Param2 As Object, ByRef Result As Object) Received = Command
+
+            ' The plugin list is read again while the plugin runs; its messages must still come.
+            Pia.RefreshPluginInfosFromDirectory()
+            Running.OnSendMessage(Running, "Ping", Nothing, Nothing, Nothing)
+            Assert.Equal("Ping", Received)
+        Finally
+            Try
+                Dir.Delete(True)
+            Catch
+            End Try
+        End Try
+    End Sub
+
     Private Shared Function Compile(ByVal Dir As IO.DirectoryInfo, ByVal Name As String, ByVal Source As String, ByVal ParamArray References() As String) As String
         Dim Options As New CodeDom.Compiler.CompilerParameters(References, IO.Path.Combine(Dir.FullName, Name & ".dll"))
         Dim Result = New Microsoft.CSharp.CSharpCodeProvider().CompileAssemblyFromSource(Options, Source)
