@@ -753,10 +753,13 @@ Public Class frmEditor
     Private Sub cmbCanvasSize_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles cmbCanvasSize.SelectedIndexChanged
         Dim Value As String = cmbCanvasSize.Text
         ' Expects "width,height" inside the parentheses. "Normal canvas (1100,800)" gives 1100 x
-        ' 800, and non-numeric parts make CInt throw.
+        ' 800; text that is not two numbers keeps the current size.
         Value = MAINInterface.TB.String.modString.ExtractStringFromString(Value, 0, "(", ")")
         Dim arr = Value.Split(",")
-        UcEditor1.CanvasSize = New Size(CInt(arr(0)), CInt(arr(1)))
+        Try
+            UcEditor1.CanvasSize = New Size(CInt(arr(0)), CInt(arr(1)))
+        Catch ex As Exception
+        End Try
         UcEditor1.RefreshUserControl()
         ' The result is written back in the same "(w,h)" form, so pressing Enter again re-applies
         ' it.

@@ -89,10 +89,10 @@ Partial Public Class ucEditor
     End Sub
 
     Private Sub SaveAsBitmapToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveAsBitmapToolStripMenuItem.Click
+        Dim TMP As Size = ClientSize
+        Dim Alt As Size = Me.CanvasSize
+        Dim AltZoom As Integer = Me.TrackBarZoomMain.Value
         Try
-            Dim TMP As Size = ClientSize
-            Dim Alt As Size = Me.CanvasSize
-            Dim AltZoom As Integer = Me.TrackBarZoomMain.Value
 
             Dim ScaleWidth As Single = 4000 / CanvasSize.Width
             Dim ScaleHeight As Single = 4000 / CanvasSize.Height
@@ -133,12 +133,13 @@ Partial Public Class ucEditor
                 bmExport.Save(dlgbmSave.FileName, Imaging.ImageFormat.Bmp)
             End If
 
-            ' This restores the canvas size saved at the start. It is reached only if nothing above
-            ' threw.
+        Catch ex As Exception
+            RaiseEvent OnError(Me, ex)
+        Finally
+            ' This restores the canvas size saved at the start, also after an error.
             CanvasSize = Alt
             Me.TrackBarZoomMain.Value = AltZoom
             pic.ClientSize = TMP
-        Catch
         End Try
     End Sub
 #End Region

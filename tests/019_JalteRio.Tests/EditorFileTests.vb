@@ -52,4 +52,17 @@ Public Class EditorFileTests
         Assert.False(X.Connect Or X.Run)
     End Sub
 
+    <Fact>
+    Public Sub CanvasSize_TypedWithoutComma_KeepsTheCurrentSize()
+        Using Form As New frmEditor
+            Dim Combo = CType(Form.Controls.Find("cmbCanvasSize", True)(0), Windows.Forms.ComboBox)
+            Dim Editor = CType(Form.Controls.Find("UcEditor1", True)(0), ucEditor)
+            Dim Before As Size = Editor.CanvasSize
+            ' The user types a size without a comma and presses Enter.
+            Combo.Text = "800"
+            GetType(frmEditor).GetMethod("cmbCanvasSize_KeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form, New Object() {Combo, New Windows.Forms.KeyEventArgs(Windows.Forms.Keys.Enter)})
+            Assert.Equal(Before, Editor.CanvasSize)
+        End Using
+    End Sub
+
 End Class
