@@ -27,6 +27,15 @@ Public Class ImagingTests
         Assert.Equal(128, Alpha)
     End Sub
 
+    ' Threshold (mode 6) on a dark pixel, all channels selected: each colour byte of BGRA data
+    ' takes its own channel of the replacement colour, so red stays red.
+    <Fact>
+    Public Sub ChangeColor_Threshold_WritesEachChannelOfTheReplacementColour()
+        Dim Pixel() As Byte = {10, 20, 30, 255}
+        modImaging.ChangeColor(Pixel, Nothing, New Size(1, 1), PixelFormat.Format32bppArgb, New Integer() {6, 1, 1, 1, 128, Color.FromArgb(200, 255, 100, 0).ToArgb, Color.White.ToArgb})
+        Assert.Equal(New Byte() {0, 100, 255, 200}, Pixel)
+    End Sub
+
     ' Two blur passes in one call give what two calls of one pass give.
     <Fact>
     Public Sub ChangeColor_BlurTwoPasses_EqualsTwoSinglePasses()

@@ -795,7 +795,7 @@ Namespace TB.Imaging
 									newRed = newRed / Vg
 								End If
 
-								' Value(1), Value(2), Value(3) = 1 set byte 0, 1, 2 to the R, G, B
+								' Value(1), Value(2), Value(3) = 1 set byte 2, 1, 0 to the R, G, B
 								' of Value(5) when the average is below Value(4), else to those of
 								' Value(6). Alpha comes from Value(5) if any selected byte was
 								' below the threshold.
@@ -803,11 +803,11 @@ Namespace TB.Imaging
 								If Value(1) = 1 Then
 									If newRed < Value(4) Then
 										NewColor = Color.FromArgb(Value(5))
-										Red = NewColor.R
+										Blue = NewColor.R
 										Vg += 1
 									Else
 										NewColor = Color.FromArgb(Value(6))
-										Red = NewColor.R
+										Blue = NewColor.R
 									End If
 								End If
 								If Value(2) = 1 Then
@@ -823,11 +823,11 @@ Namespace TB.Imaging
 								If Value(3) = 1 Then
 									If newRed < Value(4) Then
 										NewColor = Color.FromArgb(Value(5))
-										Blue = NewColor.B
+										Red = NewColor.B
 										Vg += 1
 									Else
 										NewColor = Color.FromArgb(Value(6))
-										Blue = NewColor.B
+										Red = NewColor.B
 									End If
 								End If
 

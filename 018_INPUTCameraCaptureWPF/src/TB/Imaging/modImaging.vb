@@ -777,10 +777,10 @@ Public Module modImaging
                             ' seven elements.
                             If Value(1) = 1 Then
                                 If bb2 < Value(4) Then
-                                    bb1 = System.Drawing.Color.FromArgb(Value(5)).R
+                                    br1 = System.Drawing.Color.FromArgb(Value(5)).R
                                     p = p + 1
                                 Else
-                                    bb1 = System.Drawing.Color.FromArgb(Value(6)).R
+                                    br1 = System.Drawing.Color.FromArgb(Value(6)).R
                                 End If
                             End If
                             If Value(2) = 1 Then
@@ -793,10 +793,10 @@ Public Module modImaging
                             End If
                             If Value(3) = 1 Then
                                 If bb2 < Value(4) Then
-                                    br1 = System.Drawing.Color.FromArgb(Value(5)).B
+                                    bb1 = System.Drawing.Color.FromArgb(Value(5)).B
                                     p = p + 1
                                 Else
-                                    br1 = System.Drawing.Color.FromArgb(Value(6)).B
+                                    bb1 = System.Drawing.Color.FromArgb(Value(6)).B
                                 End If
                             End If
 

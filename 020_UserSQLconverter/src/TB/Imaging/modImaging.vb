@@ -639,10 +639,10 @@ Public Module modImaging
 
                             If Value(1) = 1 Then
                                 If mB < Value(4) Then
-                                    newb = Drawing.Color.FromArgb(Value(5)).R
+                                    newr = Drawing.Color.FromArgb(Value(5)).R
                                     correct += 1
                                 Else
-                                    newb = Drawing.Color.FromArgb(Value(6)).R
+                                    newr = Drawing.Color.FromArgb(Value(6)).R
                                 End If
                             End If
                             If Value(2) = 1 Then
@@ -655,10 +655,10 @@ Public Module modImaging
                             End If
                             If Value(3) = 1 Then
                                 If mB < Value(4) Then
-                                    newr = Drawing.Color.FromArgb(Value(5)).B
+                                    newb = Drawing.Color.FromArgb(Value(5)).B
                                     correct += 1
                                 Else
-                                    newr = Drawing.Color.FromArgb(Value(6)).B
+                                    newb = Drawing.Color.FromArgb(Value(6)).B
                                 End If
                             End If
 
