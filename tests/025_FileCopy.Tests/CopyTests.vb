@@ -52,14 +52,22 @@ Public Class CopyTests
         Assert.True(Math.Abs((File.GetLastWriteTimeUtc(src) - File.GetLastWriteTimeUtc(dst)).TotalMilliseconds) < 1)
     End Sub
 
-    <Fact>
-    Public Sub SameTimesShorterDestination_Resumes()
+    ' Offset puts both files that far past 0 (sparse), so a destination past 2 GB resumes too.
+    <Theory>
+    <InlineData(0L)>
+    <InlineData(2500000000L)>
+    Public Sub SameTimesShorterDestination_Resumes(offset As Long)
         Dim src = Path.Combine(dir, "src.bin")
         Dim dst = Path.Combine(dir, "dst.bin")
         Dim data = Bytes(10000, 2)
-        File.WriteAllBytes(src, data)
         Dim part(2999) As Byte ' zeros: shows the existing prefix is kept, not copied again
-        File.WriteAllBytes(dst, part)
+        For Each f In {src, dst}
+            Using fs As New FileStream(f, FileMode.Create)
+                fs.SetLength(offset)
+                fs.Seek(offset, SeekOrigin.Begin)
+                If f = src Then fs.Write(data, 0, data.Length) Else fs.Write(part, 0, part.Length)
+            End Using
+        Next
         ' Whole seconds: the file system keeps them exactly, and the copier compares ticks.
         Dim t As New Date(2020, 1, 1, 0, 0, 0, DateTimeKind.Utc)
         For Each f In {src, dst}
@@ -67,8 +75,12 @@ Public Class CopyTests
             File.SetLastWriteTimeUtc(f, t)
         Next
         Assert.True(RunCopy(src, dst))
-        Dim result = File.ReadAllBytes(dst)
-        Assert.Equal(10000, result.Length)
+        Dim result(9999) As Byte
+        Using fs As New FileStream(dst, FileMode.Open, FileAccess.Read)
+            Assert.Equal(offset + 10000, fs.Length)
+            fs.Seek(offset, SeekOrigin.Begin)
+            fs.Read(result, 0, result.Length)
+        End Using
         Assert.Equal(part, result.Take(3000).ToArray())
         Assert.Equal(data.Skip(3000).ToArray(), result.Skip(3000).ToArray())
     End Sub

@@ -31,7 +31,7 @@ Class ProcessFileCopy
     Friend fileAttributes As FileAttributes
     Private bAppend As Boolean = False
     Private nStartOffset As Long = 0
-    Private nbyte As Integer = 0
+    Private nbyte As Long = 0
     Private sStatus As String = ""
     ''' <summary>
     ''' nRow is never assigned, so ItemNumber is always set to 0.
@@ -228,7 +228,7 @@ Class ProcessFileCopy
                         sStatus = "Same Version (resume)"
                         bAppend = True
                         fswFile = New FileStream(fileToProcess.destFile, FileMode.Append, FileAccess.Write)
-                        nStartOffset = CInt(fswFile.Length)
+                        nStartOffset = fswFile.Length
                         fsrFile.Seek(fiFileDest.Length, SeekOrigin.Begin)
                         fswFile.Seek(fiFileDest.Length, SeekOrigin.Begin)
                         fileToProcess.ItemNumber = nRow
@@ -305,7 +305,7 @@ Class ProcessFileCopy
                     Dim nRead As Integer = fsrFile.Read(ChunkBuffer, 0, nBufferSize)
                     If nRead = 0 Then Exit While
                     fswFile.Write(ChunkBuffer, 0, nRead)
-                    nbyte = CInt(fsrFile.Length - fswFile.Position)
+                    nbyte = fsrFile.Length - fswFile.Position
                     ProcessStatus = (CDec(fswFile.Length) / fsrFile.Length) * 100
                     Monitor.Enter(stateLock)          ' this starts a block of code that uses locks
                     fileToProcess.ProcessStatus = ProcessStatus
