@@ -75,7 +75,7 @@ Class clsTextEncodingDetector
                         ElseIf bom(0) = 0 AndAlso bom(1) = 0 AndAlso bom(2) = &HFE AndAlso bom(3) = &HFF Then
                             If Not DetectedEncoding = "UCS-4" Then Consistant = False
                         Else
-                            If Not DetectedEncoding = "ASCII" Then Consistant = False
+                            ' A chunk without a byte order mark fits every encoding.
                         End If
                     End If
                 End While
@@ -98,6 +98,7 @@ Class clsTextEncodingDetector
                 sw.WriteLine(line)
             End While
         End Using
+        sr.Close()
 
     End Sub
 
