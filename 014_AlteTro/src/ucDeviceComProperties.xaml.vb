@@ -1021,14 +1021,18 @@ Public Class ucDeviceComProperties
                 ' A zero or negative delay writes the whole array in one call.
                 If _DelayForEachCharacterForSendDataMilliSeconds > 0 = False Then
                     'The writing speed is no issue = no delay
-                    If _IsTelnetMode Then
-                        If cTelnet.Connected = False Then Continue Do
-                        Dim ssValue As String = EncSelector1.CurrentEncoding.GetString(Current)
-                        cTelnet.Send(ssValue, False)
-                    Else
-                        If _com.IsOpen = False Then Continue Do
-                        _com.Write(Current, 0, Current.Length)
-                    End If
+                    Try
+                        If _IsTelnetMode Then
+                            If cTelnet.Connected = False Then Continue Do
+                            Dim ssValue As String = EncSelector1.CurrentEncoding.GetString(Current)
+                            cTelnet.Send(ssValue, False)
+                        Else
+                            If _com.IsOpen = False Then Continue Do
+                            _com.Write(Current, 0, Current.Length)
+                        End If
+                    Catch ex As Exception
+                        ' The link closed or the write timed out: this array is skipped.
+                    End Try
                 Else
                     'Devices can produce errors when the speed is faster than expected and reads more than one char per time => Add delay for each character for send data
                     For n = 0 To Current.Length - 1
