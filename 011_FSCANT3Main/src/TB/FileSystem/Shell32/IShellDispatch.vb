@@ -107,7 +107,7 @@ Namespace TB.FileSystem.Shell32
     <InterfaceTypeAttribute(ComInterfaceType.InterfaceIsIUnknown)> _
     Public Interface IDispatch
         <PreserveSigAttribute()> _
-        Function GetTypeInfoCount() As Integer
+        Function GetTypeInfoCount(<OutAttribute()> ByRef pctinfo As Integer) As Integer
         ''' <summary>
         ''' Without PreserveSig a failing HRESULT is thrown as an exception, and the type info that
         ''' is passed out becomes the return value.

@@ -11,7 +11,7 @@ Namespace TB.FileSystem.Shell32
         ''' With PreserveSig the HRESULT comes back as the Integer result instead of being thrown.
         ''' </summary>
         <PreserveSig()> _
-        Function GetTypeInfoCount() As Integer
+        Function GetTypeInfoCount(<Out()> ByRef pctinfo As Integer) As Integer
         ''' <summary>
         ''' Without PreserveSig, a failing HRESULT is raised as an exception. The COM out parameter
         ''' becomes the return value.

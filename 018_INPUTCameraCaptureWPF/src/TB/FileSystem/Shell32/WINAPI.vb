@@ -141,7 +141,7 @@ Namespace TB.FileSystem.Shell32
         ''' raw return value instead of throwing on a failure HRESULT.
         ''' </summary>
         <PreserveSig>
-        Function GetTypeInfoCount() As Integer
+        Function GetTypeInfoCount(<Out> ByRef pctinfo As Integer) As Integer
 
         ''' <summary>
         ''' Without PreserveSig, a failure HRESULT becomes an exception and the ITypeInfo out value

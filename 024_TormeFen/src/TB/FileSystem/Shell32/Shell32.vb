@@ -104,7 +104,7 @@ Namespace TB.FileSystem.Shell32
         ''' PreserveSig returns the HRESULT as an Integer instead of throwing on failure.
         ''' </summary>
         <PreserveSig()>
-        Function GetTypeInfoCount() As Integer
+        Function GetTypeInfoCount(<Out()> ByRef pctinfo As Integer) As Integer
         Function GetTypeInfo(<MarshalAs(UnmanagedType.U4)> iTInfo As Integer, <MarshalAs(UnmanagedType.U4)> lcid As Integer) As ComTypes.ITypeInfo
         <PreserveSig()>
         Function GetIDsOfNames(ByRef riid As Guid, rgsNames() As String, <MarshalAs(UnmanagedType.U4)> cNames As Integer, <MarshalAs(UnmanagedType.U4)> lcid As Integer, rgDispId() As Integer) As Integer

@@ -11,7 +11,7 @@ Namespace TB.FileSystem.Shell32
 		''' PreserveSig returns the HRESULT as an Integer instead of throwing on failure.
 		''' </summary>
 		<PreserveSig()>
-		Function GetTypeInfoCount() As Integer
+		Function GetTypeInfoCount(<Out()> ByRef pctinfo As Integer) As Integer
 		''' <summary>
 		''' Without PreserveSig, a failing HRESULT here is raised as an exception.
 		''' </summary>
