@@ -41,9 +41,13 @@ Public Class NumericUpDownTests
         Assert.Equal(Expected, P.Value)
     End Sub
 
-    <Fact>
-    Public Sub LabelEdits_ReachValueOnlyFromTheCurrentLabel()
+    ' Also after the label was set to Nothing, which puts a new label in its place.
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub LabelEdits_ReachValueOnlyFromTheCurrentLabel(ByVal AfterANothingLabel As Boolean)
         Dim P As New clsNumericUpDownSingle
+        If AfterANothingLabel Then P.GuiInfo = Nothing
         Dim OldLabel As clsGuiInfo = P.GuiInfo
         OldLabel.ValueText = "3"
         Assert.Equal(3.0F, P.Value)
@@ -52,18 +56,6 @@ Public Class NumericUpDownTests
         Assert.Equal(3.0F, P.Value)
         P.GuiInfo.ValueText = "6"
         Assert.Equal(6.0F, P.Value)
-    End Sub
-
-    <Fact>
-    Public Sub LabelEdits_AfterANothingLabel_ReachValueOnlyFromTheCurrentLabel()
-        Dim P As New clsNumericUpDownSingle
-        P.GuiInfo = Nothing
-        Dim OldLabel As clsGuiInfo = P.GuiInfo
-        OldLabel.ValueText = "3"
-        Assert.Equal(3.0F, P.Value)
-        P.GuiInfo = New clsGuiInfo
-        OldLabel.ValueText = "8"
-        Assert.Equal(3.0F, P.Value)
     End Sub
 
 End Class
